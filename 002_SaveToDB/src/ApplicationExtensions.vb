@@ -5,6 +5,7 @@ Friend Module ApplicationExtensions
     ' 1 to activate debug messages
     Private DebugScreenUpdating As New System.Diagnostics.BooleanSwitch("DebugScreenUpdating", "Debug ScreenUpdating")
 
+    <System.Runtime.CompilerServices.Extension()>
     Sub ScreenUpdatingLogged(ByVal app As Excel.Application, ByVal logName As String, ByVal screenUpdating As Boolean)
         ' The value is written only when the state differs, so repeated calls don't touch Excel.
         If app.ScreenUpdating = screenUpdating Then
@@ -77,6 +78,7 @@ Friend Module ApplicationExtensions
     ''' <param name="app"></param>
     ''' <returns>True for edit mode.</returns>
     ''' <remarks></remarks>
+    <System.Runtime.CompilerServices.Extension()>
     Friend Function AppInEditMode(ByVal app As Excel.Application) As Boolean
         ' Control 18 is looked up in the built-in menu bar and is disabled while a cell is being
         ' edited. If the control is missing, the result is False.

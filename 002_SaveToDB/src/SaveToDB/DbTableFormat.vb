@@ -8,6 +8,7 @@ Imports Galtario.Core
 Imports System.Xml
 Imports System.Globalization
 Imports TableViews
+Imports SaveToDB.AddInGlobal
 
 Namespace SaveToDB
 Friend NotInheritable Class DbTableFormat

@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports SaveToDB.ErrorHandler
 Imports SaveToDB.TaskPaneManager
-Imports SaveToDB.tableViews
+Imports TableViews
 
 Namespace SaveToDB
 Public NotInheritable Class dbCellEditor

@@ -3,7 +3,7 @@ Imports System.ComponentModel
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports SaveToDB.ErrorHandler
 Imports SaveToDB.TaskPaneManager
-Imports SaveToDB.tableViews
+Imports TableViews
 
 Namespace SaveToDB
 Public NotInheritable Class dbListEditor

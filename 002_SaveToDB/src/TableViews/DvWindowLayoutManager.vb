@@ -1,6 +1,7 @@
 Imports Microsoft.Office.Interop
 Imports Galtario.ExcelCore
 Imports Galtario.ExcelStorage
+Imports Galtario.ExcelCore.ExcelFunctions
 
 Namespace TableViews
 

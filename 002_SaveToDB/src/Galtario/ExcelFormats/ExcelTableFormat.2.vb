@@ -39,7 +39,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
     For Each b As Integer In FormatConditionBorders
       borderObj = CallByName(fcObj, "Borders", CallType.Get, b)
       Dim bpr As String
-      bpr = propParent & String.Format(CultureInfo.InvariantCulture, "Border{0}.", b)
+      bpr = propParent & String.Format(Globalization.CultureInfo.InvariantCulture, "Border{0}.", b)
       LoadBorderProperties(borderObj, columnName, bpr)
     Next
   End Sub
@@ -88,10 +88,10 @@ Partial Friend NotInheritable Class ExcelTableFormat
           colorScale = colorScales(i)
           ' Keys use 1-based, culture-invariant indices so the load side can rebuild and probe
           ' them exactly.
-          Store.SaveObjectProperties(colorScale, columnName, propParent & String.Format(CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).", i), ColorScaleProperties)
+          Store.SaveObjectProperties(colorScale, columnName, propParent & String.Format(Globalization.CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).", i), ColorScaleProperties)
           Dim clr As Object = Nothing
           clr = CallByName(colorScale, "FormatColor", CallType.Get)
-          SaveColorProperties(clr, columnName, propParent & String.Format(CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).FormatColor.", i), Nothing)
+          SaveColorProperties(clr, columnName, propParent & String.Format(Globalization.CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).FormatColor.", i), Nothing)
         Next
       Case XlFormatConditionType.xlDatabar
         SaveFormatConditionDataBar(fcObj, columnName, propParent)
@@ -104,7 +104,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
         For i As Integer = 1 To ics.Count
           Dim ic As IconCriterion
           ic = ics(i)
-          Store.SaveObjectProperties(ic, columnName, propParent & String.Format(CultureInfo.InvariantCulture, "IconCriteria({0}).", i), IconCriteriaProperties)
+          Store.SaveObjectProperties(ic, columnName, propParent & String.Format(Globalization.CultureInfo.InvariantCulture, "IconCriteria({0}).", i), IconCriteriaProperties)
         Next
       Case XlFormatConditionType.xlTop10
         Store.SaveObjectProperties(fcObj, columnName, propParent, Top10Properties)
@@ -193,8 +193,8 @@ Partial Friend NotInheritable Class ExcelTableFormat
           For i As Integer = 1 To colorScales.Count
             Dim colorScale As ColorScaleCriterion
             colorScale = CallByName(colorScales, "Item", CallType.Get, i)
-            Store.LoadObjectProperties(colorScale, columnName, propParent & String.Format(CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).", i), ColorScaleProperties)
-            LoadColorProperties(CallByName(colorScale, "FormatColor", CallType.Get), columnName, propParent & String.Format(CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).FormatColor.", i))
+            Store.LoadObjectProperties(colorScale, columnName, propParent & String.Format(Globalization.CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).", i), ColorScaleProperties)
+            LoadColorProperties(CallByName(colorScale, "FormatColor", CallType.Get), columnName, propParent & String.Format(Globalization.CultureInfo.InvariantCulture, "ColorScaleCriteria({0}).FormatColor.", i))
           Next
         Case XlFormatConditionType.xlDatabar
           result = fcRange.FormatConditions.AddDatabar()

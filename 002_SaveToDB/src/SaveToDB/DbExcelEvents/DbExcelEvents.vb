@@ -1,6 +1,6 @@
 Imports SaveToDB.DbExternalEvents
 Imports SaveToDB.ExcelApp
-Imports SaveToDB.TableViews.DvExcelEvents
+Imports TableViews.DvExcelEvents
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports Galtario.ExcelEvents
 

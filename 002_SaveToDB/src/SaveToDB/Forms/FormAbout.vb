@@ -1,6 +1,7 @@
 Imports System.Globalization
 Imports System.Reflection
 Imports Galtario.Core
+Imports SaveToDB.AppReg
 
 Namespace SaveToDB.Forms
 Friend Class FormAbout

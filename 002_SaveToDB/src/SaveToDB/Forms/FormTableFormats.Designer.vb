@@ -336,7 +336,7 @@ Partial Class FormTableFormats
         '
         'DbTableFormatInfoBindingSource
         '
-        Me.DbTableFormatInfoBindingSource.DataSource = GetType(Global.SaveToDB.DbTableFormatInfo)
+        Me.DbTableFormatInfoBindingSource.DataSource = GetType(Global.SaveToDB.Forms.DbTableFormatInfo)
         '
         'FormTableFormats
         '

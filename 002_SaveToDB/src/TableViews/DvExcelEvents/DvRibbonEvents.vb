@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Imports Microsoft.Office.Interop
 Imports Galtario.Core
 Imports Galtario.ExcelRibbon
-Imports Galtario.ExcelRibbon.ApplicationExtensions
 
 Namespace TableViews.DvExcelEvents
 

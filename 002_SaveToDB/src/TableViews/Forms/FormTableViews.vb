@@ -108,7 +108,7 @@ Friend Class FormTableViews
             form.ViewNames = Me.ViewsList
             form.ViewName = viewName
             form.RenameMode = True
-            If form.ShowDialog() <> Windows.Forms.DialogResult.OK Then
+            If form.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then
                 Exit Sub
             End If
             newName = form.ViewName
@@ -211,19 +211,19 @@ Friend Class FormTableViews
     End Sub
 
     Private Sub Form_HelpButtonClicked(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.HelpButtonClicked
-        AppHelp.ShowHelp(Nothing, Windows.Forms.HelpNavigator.TopicId, "1101")
+        AppHelp.ShowHelp(Nothing, System.Windows.Forms.HelpNavigator.TopicId, "1101")
         ' Cancelling keeps the form out of context-help cursor mode.
         e.Cancel = True
     End Sub
 
     Private Sub Form_HelpRequested(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs) Handles Me.HelpRequested
-        AppHelp.ShowHelp(Nothing, Windows.Forms.HelpNavigator.TopicId, "1101")
+        AppHelp.ShowHelp(Nothing, System.Windows.Forms.HelpNavigator.TopicId, "1101")
         ' Marked handled so F1 is not passed on to a parent.
         hlpevent.Handled = True
     End Sub
 
     Private Sub ButtonHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonHelp.Click
-        AppHelp.ShowHelp(Nothing, Windows.Forms.HelpNavigator.TopicId, "1101")
+        AppHelp.ShowHelp(Nothing, System.Windows.Forms.HelpNavigator.TopicId, "1101")
     End Sub
 
 End Class

@@ -1,0 +1,15 @@
+' Stand-in for Office's shared interop assembly (Microsoft.Office.Core): the CommandBar object, with the members the add-in calls.
+
+Namespace Microsoft.Office.Core
+
+    Public Class CommandBar
+
+        Public Property Controls As Global.Microsoft.Office.Core.CommandBarControls
+
+        Public Function FindControl(Optional [Type] As Object = Nothing, Optional Id As Object = Nothing, Optional Tag As Object = Nothing, Optional Visible As Object = Nothing, Optional Recursive As Object = Nothing) As Global.Microsoft.Office.Core.CommandBarControl
+            Return Nothing
+        End Function
+
+    End Class
+
+End Namespace

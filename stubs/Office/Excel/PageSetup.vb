@@ -1,0 +1,17 @@
+' Stand-in for Excel's primary interop assembly (Microsoft.Office.Interop.Excel): the PageSetup object, with the members the add-in calls.
+
+Namespace Microsoft.Office.Interop.Excel
+
+    Public Class PageSetup
+
+        Public Property FitToPagesTall As Object
+
+        Public Property FitToPagesWide As Object
+
+        Public Property PrintArea As String
+
+        Public Property Zoom As Object
+
+    End Class
+
+End Namespace

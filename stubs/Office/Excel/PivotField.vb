@@ -1,0 +1,74 @@
+' Stand-in for Excel's primary interop assembly (Microsoft.Office.Interop.Excel): the PivotField object, with the members the add-in calls.
+
+Namespace Microsoft.Office.Interop.Excel
+
+    Public Class PivotField
+
+        Public Property AllItemsVisible As Boolean
+
+        Public Property Application As Application
+
+        Public Sub AutoSort(Order As Integer, Field As String)
+        End Sub
+
+        Public Sub AutoSortEx(Order As Integer, Field As String, Optional PivotLine As Object = Nothing, Optional CustomSubtotal As Object = Nothing)
+        End Sub
+
+        Public Property BaseField As Object
+
+        Public Property BaseItem As Object
+
+        Public Property Calculation As XlPivotFieldCalculation
+
+        Public Property Caption As String
+
+        Public Sub ClearAllFilters()
+        End Sub
+
+        Public Property CubeField As CubeField
+
+        Public Property CurrentPage As Object
+
+        Public Property CurrentPageName As String
+
+        Public Property DataRange As Range
+
+        Public Property EnableMultiplePageItems As Boolean
+
+        Public Property [Function] As XlConsolidationFunction
+
+        Public Property HiddenItemsList As Object
+
+        Public Property IncludeNewItemsInFilter As Boolean
+
+        Public Property IsCalculated As Boolean
+
+        Public Property LabelRange As Range
+
+        Public Property MemoryUsed As Integer
+
+        Public Property Name As String
+
+        Public Property NumberFormat As String
+
+        Public Property Orientation As XlPivotFieldOrientation
+
+        Public Function PivotItems(Optional Index As Object = Nothing) As Object
+            Return Nothing
+        End Function
+
+        Public Property Position As Object
+
+        Public Property SourceName As String
+
+        Public ReadOnly Property VisibleItems(Optional Index As Object = Nothing) As Object
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        Public Property VisibleItemsList As Object
+
+    End Class
+
+End Namespace

@@ -1,0 +1,30 @@
+' Stand-in for Excel's primary interop assembly (Microsoft.Office.Interop.Excel): the PivotItem object, with the members the add-in calls.
+
+Namespace Microsoft.Office.Interop.Excel
+
+    Public Class PivotItem
+
+        Public Property Caption As String
+
+        Public Sub Delete()
+        End Sub
+
+        Public Property IsCalculated As Boolean
+
+        Public Property Parent As PivotField
+
+        Public Property RecordCount As Integer
+
+        Public Property ShowDetail As Boolean
+
+        Public Property SourceName As Object
+
+        Public Property SourceNameStandard As String
+
+        Public Property Value As String
+
+        Public Property Visible As Boolean
+
+    End Class
+
+End Namespace
