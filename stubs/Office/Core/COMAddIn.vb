@@ -3,9 +3,13 @@
 Namespace Microsoft.Office.Core
 
     Public Class COMAddIn
-
         Public Property [Object] As Object
 
+        Public Property ProgId As String
+
+        Public Property Description As String
+
+        Public Property Connect As Boolean = True
     End Class
 
 End Namespace

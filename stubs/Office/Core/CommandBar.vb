@@ -3,13 +3,13 @@
 Namespace Microsoft.Office.Core
 
     Public Class CommandBar
+        Public Property Name As String
 
-        Public Property Controls As Global.Microsoft.Office.Core.CommandBarControls
+        Public Property Controls As New Global.Microsoft.Office.Core.CommandBarControls
 
         Public Function FindControl(Optional [Type] As Object = Nothing, Optional Id As Object = Nothing, Optional Tag As Object = Nothing, Optional Visible As Object = Nothing, Optional Recursive As Object = Nothing) As Global.Microsoft.Office.Core.CommandBarControl
-            Return Nothing
+            Return Controls.Find(Id, Tag)
         End Function
-
     End Class
 
 End Namespace

@@ -2,6 +2,7 @@
 
 Namespace Microsoft.Office.Core
 
+    ''' <summary>A button; Execute clicks it, raising Click.</summary>
     Public Class CommandBarButton
         Inherits CommandBarControl
         Implements _CommandBarButtonEvents_Event
@@ -11,6 +12,12 @@ Namespace Microsoft.Office.Core
         Public Property State As Global.Microsoft.Office.Core.MsoButtonState
 
         Public Event Click As _CommandBarButtonEvents_ClickEventHandler Implements _CommandBarButtonEvents_Event.Click
+
+        Public Overrides Sub Execute()
+            Dim cancelDefault As Boolean = False
+            RaiseEvent Click(Me, cancelDefault)
+            If Not cancelDefault Then MyBase.Execute()
+        End Sub
     End Class
 
 End Namespace

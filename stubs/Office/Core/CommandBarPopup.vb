@@ -5,8 +5,7 @@ Namespace Microsoft.Office.Core
     Public Class CommandBarPopup
         Inherits CommandBarControl
 
-        Public Property Controls As Global.Microsoft.Office.Core.CommandBarControls
-
+        Public Property Controls As New Global.Microsoft.Office.Core.CommandBarControls
     End Class
 
 End Namespace

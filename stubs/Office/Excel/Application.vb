@@ -1,7 +1,13 @@
 ' Stand-in for Excel's primary interop assembly (Microsoft.Office.Interop.Excel): the Application object, with the members the add-in calls.
 
+Imports System.Globalization
+Imports Microsoft.Office.Core
+
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>The Excel application: its workbooks, the active workbook, sheet, window and selection,
+    ''' and the events, raised only while EnableEvents is True. A host program or test creates it with
+    ''' New Application().</summary>
     Public Class Application
 
         Public Event SheetChange As AppEvents_SheetChangeEventHandler
@@ -25,95 +31,337 @@ Namespace Microsoft.Office.Interop.Excel
         Public Event WorkbookPivotTableOpenConnection As AppEvents_WorkbookPivotTableOpenConnectionEventHandler
         Public Event WorkbookPivotTableCloseConnection As AppEvents_WorkbookPivotTableCloseConnectionEventHandler
 
-        Public Property ActiveCell As Range
+        Friend _ActiveWorkbook As Workbook
+        Friend ReadOnly _Find As New FindSettings
+        Friend _Clipboard As Range
+        ''' <summary>The user's undo steps, oldest first, with what undoes each.</summary>
+        Friend ReadOnly UndoSteps As New List(Of KeyValuePair(Of String, Action))
 
-        Public Property ActiveSheet As Object
+        Public Sub New()
+            Workbooks = New Workbooks With {._Application = Me}
+            WorksheetFunction = New WorksheetFunction With {._Application = Me}
+            COMAddIns = New COMAddIns
+            CommandBars = New CommandBars
+            Dim undo As CommandBarControl = CommandBars("Standard").Controls.Add(Id:=128)
+            undo.Caption = "&Undo"
+            undo._List = Function() UndoSteps.Select(Function(s) s.Key).Reverse().ToList()
+            undo._Action = AddressOf Me.Undo
+            CommandBars("Worksheet Menu Bar").Controls.Add(Id:=18).Caption = "&Duplicate"
+            CommandBars("Cell").Controls.Add(Id:=3125)._Action = Sub() CType(Selection, Range)?.ClearContents()
+        End Sub
 
-        Public Property ActiveWindow As Window
+#Region "State"
+        Public Property Version As String = "16.0"
 
-        Public Property ActiveWorkbook As Workbook
+        Public Property EnableEvents As Boolean = True
 
-        Public Property COMAddIns As Global.Microsoft.Office.Core.COMAddIns
+        Public Property ScreenUpdating As Boolean = True
 
-        Public Property CommandBars As Global.Microsoft.Office.Core.CommandBars
+        Public Property DisplayAlerts As Boolean = True
 
-        Public Property Cursor As XlMousePointer
+        Public Property PrintCommunication As Boolean = True
+
+        Public Property MoveAfterReturn As Boolean = True
+
+        Public Property ShowWindowsInTaskbar As Boolean = True
+
+        Public Property Cursor As XlMousePointer = XlMousePointer.xlDefault
 
         Public Property CutCopyMode As XlCutCopyMode
 
-        Public Property DisplayAlerts As Boolean
-
-        Public Property EnableEvents As Boolean
-
-        Public Function Evaluate(Name As Object) As Object
-            Return Nothing
-        End Function
-
-        Public Sub [Goto](Optional Reference As Object = Nothing, Optional Scroll As Object = Nothing)
-        End Sub
-
         Public Property Hwnd As Integer
 
-        Public Function InputBox(Prompt As String, Optional Title As Object = Nothing, Optional [Default] As Object = Nothing, Optional Left As Object = Nothing, Optional Top As Object = Nothing, Optional HelpFile As Object = Nothing, Optional HelpContextID As Object = Nothing, Optional [Type] As Object = Nothing) As Object
-            Return Nothing
-        End Function
+        Public Property Path As String = AppDomain.CurrentDomain.BaseDirectory
 
-        Public ReadOnly Property International(Optional Index As Object = Nothing) As Object
-            Get
-                Return Nothing
-            End Get
-        End Property
+        Public Property UsableHeight As Double = 600
 
-        Public Function Intersect(Arg1 As Range, Arg2 As Range, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Range
-            Return Nothing
-        End Function
+        Public Property UsableWidth As Double = 1000
 
-        Public Property MoveAfterReturn As Boolean
+        Public Property COMAddIns As COMAddIns
 
-        Public Property Path As String
-
-        Public Property PrintCommunication As Boolean
-
-        Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
-            Get
-                Return Nothing
-            End Get
-        End Property
-
-        Public Function Run(Optional Macro As Object = Nothing, Optional Arg1 As Object = Nothing, Optional Arg2 As Object = Nothing, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Object
-            Return Nothing
-        End Function
-
-        Public Property ScreenUpdating As Boolean
-
-        Public Property Selection As Object
-
-        Public Property Sheets As Sheets
-
-        Public Property ShowWindowsInTaskbar As Boolean
-
-        Public Sub Undo()
-        End Sub
-
-        Public Function Union(Arg1 As Range, Arg2 As Range, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Range
-            Return Nothing
-        End Function
-
-        Public Property UsableHeight As Double
-
-        Public Property UsableWidth As Double
-
-        Public Property Version As String
-
-        Public Property Windows As Windows
+        Public Property CommandBars As CommandBars
 
         Public Property Workbooks As Workbooks
 
         Public Property WorksheetFunction As WorksheetFunction
 
-        Public Function Match(Arg1 As Object, Arg2 As Object, Optional Arg3 As Object = Nothing) As Object
-            Return Nothing
+        ''' <summary>What Run calls, by macro name.</summary>
+        Public ReadOnly Property Macros As New Dictionary(Of String, Func(Of Object(), Object))(StringComparer.OrdinalIgnoreCase)
+
+        Public ReadOnly Property International(Optional Index As Object = Nothing) As Object
+            Get
+                Dim culture As CultureInfo = CultureInfo.CurrentCulture
+                Select Case CInt(Index)
+                    Case 3 : Return culture.NumberFormat.NumberDecimalSeparator
+                    Case 4 : Return culture.NumberFormat.NumberGroupSeparator
+                    Case 5 : Return culture.TextInfo.ListSeparator
+                    Case 14 : Return If(culture.NumberFormat.NumberDecimalSeparator = ",", ".", ",")
+                    Case 15 : Return ";"
+                End Select
+                Return Nothing
+            End Get
+        End Property
+#End Region
+
+#Region "Active objects"
+        Public Property ActiveWorkbook As Workbook
+            Get
+                Return _ActiveWorkbook
+            End Get
+            Set(value As Workbook)
+                value.Activate()
+            End Set
+        End Property
+
+        Public Property ActiveWindow As Window
+            Get
+                If _ActiveWorkbook Is Nothing Then Return Nothing
+                Return CType(_ActiveWorkbook._Windows.Items(0), Window)
+            End Get
+            Set(value As Window)
+                value.Activate()
+            End Set
+        End Property
+
+        Public Property ActiveSheet As Object
+            Get
+                Return _ActiveWorkbook?._ActiveSheet
+            End Get
+            Set(value As Object)
+                CType(value, Worksheet).Activate()
+            End Set
+        End Property
+
+        Public Property ActiveCell As Range
+            Get
+                Return ActiveWindow?.ActiveCell
+            End Get
+            Set(value As Range)
+                value.Activate()
+            End Set
+        End Property
+
+        Public Property Selection As Object
+            Get
+                Return ActiveWindow?.Selection
+            End Get
+            Set(value As Object)
+                CType(value, Range).Select()
+            End Set
+        End Property
+
+        Public Property Sheets As Sheets
+            Get
+                Return _ActiveWorkbook?.Sheets
+            End Get
+            Set(value As Sheets)
+            End Set
+        End Property
+
+        Public Property Windows As Windows
+            Get
+                Dim result As New Windows
+                For Each wb As Workbook In Workbooks
+                    result.Items.AddRange(wb._Windows.Items)
+                Next
+                Return result
+            End Get
+            Set(value As Windows)
+            End Set
+        End Property
+
+        ''' <summary>Activates the reference's sheet and selects it.</summary>
+        Public Sub [Goto](Optional Reference As Object = Nothing, Optional Scroll As Object = Nothing)
+            Dim target As Range = If(TypeOf Reference Is Range, CType(Reference, Range), Range(Reference))
+            target.Worksheet.Activate()
+            target.Select()
+        End Sub
+#End Region
+
+#Region "Ranges"
+        ''' <summary>An address or name on the active sheet ("Sheet!A1" on another one), or the box of two cells.</summary>
+        Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
+            Get
+                Dim sheet As Worksheet = TryCast(ActiveSheet, Worksheet)
+                If sheet Is Nothing AndAlso TypeOf Cell1 Is Range Then sheet = CType(Cell1, Range)._Sheet
+                If sheet Is Nothing Then Throw Fail("Method 'Range' of object '_Global' failed")
+                Return sheet.Range(Cell1, Cell2)
+            End Get
+        End Property
+
+        ''' <summary>The cells all ranges share, or Nothing.</summary>
+        Public Function Intersect(Arg1 As Range, Arg2 As Range, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Range
+            Dim ranges As List(Of Range) = RangeArguments(Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9, Arg10, Arg11, Arg12, Arg13, Arg14, Arg15, Arg16, Arg17, Arg18, Arg19, Arg20, Arg21, Arg22, Arg23, Arg24, Arg25, Arg26, Arg27, Arg28, Arg29, Arg30)
+            Dim areas As List(Of Area) = ranges(0)._Areas
+            For Each other As Range In ranges.Skip(1)
+                Dim result As New List(Of Area)
+                For Each a As Area In areas
+                    For Each b As Area In other._Areas
+                        If a.Intersects(b) Then result.Add(a.Intersection(b))
+                    Next
+                Next
+                areas = result
+            Next
+            If areas.Count = 0 Then Return Nothing
+            Return New Range(ranges(0)._Sheet, areas)
         End Function
+
+        ''' <summary>The areas of all ranges together.</summary>
+        Public Function Union(Arg1 As Range, Arg2 As Range, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Range
+            Dim ranges As List(Of Range) = RangeArguments(Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9, Arg10, Arg11, Arg12, Arg13, Arg14, Arg15, Arg16, Arg17, Arg18, Arg19, Arg20, Arg21, Arg22, Arg23, Arg24, Arg25, Arg26, Arg27, Arg28, Arg29, Arg30)
+            Return New Range(ranges(0)._Sheet, ranges.SelectMany(Function(r) r._Areas))
+        End Function
+
+        ''' <summary>The given ranges, which must lie on one sheet.</summary>
+        Private Shared Function RangeArguments(ParamArray args As Object()) As List(Of Range)
+            Dim result As List(Of Range) = args.Where(Function(a) Not IsMissing(a)).Cast(Of Range).ToList()
+            If result.Any(Function(r) r._Sheet IsNot result(0)._Sheet) Then Throw Fail("Method of object '_Global' failed")
+            Return result
+        End Function
+
+        ''' <summary>A reference or name as a Range, a literal, or a cell's value for "=A1".</summary>
+        Public Function Evaluate(Name As Object) As Object
+            Dim sheet As Worksheet = TryCast(ActiveSheet, Worksheet)
+            If sheet Is Nothing Then Return New Global.System.Runtime.InteropServices.ErrorWrapper(-2146826259).ErrorCode
+            Dim target As Range = sheet.Resolve(CStr(Name).TrimStart("="c))
+            If target IsNot Nothing AndAlso Not CStr(Name).StartsWith("=", StringComparison.Ordinal) Then Return target
+            Return Xl.Evaluate(CStr(Name), sheet, 0)
+        End Function
+
+        ''' <summary>The position of a value in a range (exact match), or the #N/A code when missing, as
+        ''' MATCH returns through COM.</summary>
+        Public Function Match(Arg1 As Object, Arg2 As Object, Optional Arg3 As Object = Nothing) As Object
+            Dim target As Range = CType(Arg2, Range)
+            Dim a As Area = target.First
+            Dim what As String = CStr(Arg1).Replace("~*", ChrW(1)).Replace("~?", ChrW(2)).Replace("~~", "~")
+            For Each key As Long In target._Sheet.KeysIn(a, True)
+                Dim r As Integer = CInt(key \ KeyBase), c As Integer = CInt(key Mod KeyBase)
+                Dim text As String = FormatText(target._Sheet.CellValue(r, c, 0), "General")
+                If String.Equals(text, what.Replace(ChrW(1), "*").Replace(ChrW(2), "?"), StringComparison.CurrentCultureIgnoreCase) Then
+                    Return If(a.Columns = 1, r - a.R1 + 1, c - a.C1 + 1)
+                End If
+            Next
+            Return -2146826246
+        End Function
+#End Region
+
+#Region "Dialogs, macros and undo"
+        ''' <summary>No one answers here: returns False, as Cancel does.</summary>
+        Public Function InputBox(Prompt As String, Optional Title As Object = Nothing, Optional [Default] As Object = Nothing, Optional Left As Object = Nothing, Optional Top As Object = Nothing, Optional HelpFile As Object = Nothing, Optional HelpContextID As Object = Nothing, Optional [Type] As Object = Nothing) As Object
+            Return False
+        End Function
+
+        Public Function Run(Optional Macro As Object = Nothing, Optional Arg1 As Object = Nothing, Optional Arg2 As Object = Nothing, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Object
+            Dim name As String = CStr(Macro)
+            If name.Contains("!") Then name = name.Substring(name.LastIndexOf("!"c) + 1)
+            Dim body As Func(Of Object(), Object) = Nothing
+            If Not Macros.TryGetValue(name, body) Then Throw Fail("Cannot run the macro '" & CStr(Macro) & "'.")
+            Dim args As Object() = {Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9, Arg10, Arg11, Arg12, Arg13, Arg14, Arg15, Arg16, Arg17, Arg18, Arg19, Arg20, Arg21, Arg22, Arg23, Arg24, Arg25, Arg26, Arg27, Arg28, Arg29, Arg30}
+            Return body(args.Where(Function(a) Not IsMissing(a)).ToArray())
+        End Function
+
+        ''' <summary>What a user's typing does: writes the cell as a formula, keeps an undo step and raises SheetChange.</summary>
+        Public Sub TypeValue(Target As Range, Value As Object)
+            Dim before As Object = Target.Formula
+            Target.Formula = Value
+            UndoSteps.Add(New KeyValuePair(Of String, Action)("Typing '" & CStr(Value) & "' in " & Target.Address(False, False), Sub() Target.Formula = before))
+        End Sub
+
+        ''' <summary>Undoes the user's last step.</summary>
+        Public Sub Undo()
+            If UndoSteps.Count = 0 Then Return
+            Dim last As KeyValuePair(Of String, Action) = UndoSteps(UndoSteps.Count - 1)
+            UndoSteps.RemoveAt(UndoSteps.Count - 1)
+            last.Value.Invoke()
+        End Sub
+#End Region
+
+#Region "Events"
+        ''' <summary>Raises SheetBeforeDoubleClick as a double-click on Target does; returns Cancel.</summary>
+        Public Function RaiseSheetBeforeDoubleClick(Sh As Object, Target As Range) As Boolean
+            Dim cancel As Boolean = False
+            If EnableEvents Then RaiseEvent SheetBeforeDoubleClick(Sh, Target, cancel)
+            Return cancel
+        End Function
+
+        ''' <summary>Raises SheetBeforeRightClick as a right-click on Target does; returns Cancel.</summary>
+        Public Function RaiseSheetBeforeRightClick(Sh As Object, Target As Range) As Boolean
+            Dim cancel As Boolean = False
+            If EnableEvents Then RaiseEvent SheetBeforeRightClick(Sh, Target, cancel)
+            Return cancel
+        End Function
+
+        ''' <summary>Raises SheetPivotTableUpdate as a pivot table refresh does.</summary>
+        Public Sub RaiseSheetPivotTableUpdate(Sh As Object, Target As PivotTable)
+            If EnableEvents Then RaiseEvent SheetPivotTableUpdate(Sh, Target)
+        End Sub
+
+        Friend Sub OnSheetChange(sh As Object, target As Range)
+            If EnableEvents Then RaiseEvent SheetChange(sh, target)
+        End Sub
+
+        Friend Sub OnSheetSelectionChange(sh As Object, target As Range)
+            If EnableEvents Then RaiseEvent SheetSelectionChange(sh, target)
+        End Sub
+
+        Friend Sub OnSheetActivate(sh As Object)
+            If EnableEvents Then RaiseEvent SheetActivate(sh)
+        End Sub
+
+        Friend Sub OnSheetDeactivate(sh As Object)
+            If EnableEvents Then RaiseEvent SheetDeactivate(sh)
+        End Sub
+
+        Friend Sub OnWorkbookNewSheet(wb As Workbook, sh As Object)
+            If EnableEvents Then RaiseEvent WorkbookNewSheet(wb, sh)
+        End Sub
+
+        Friend Sub OnNewWorkbook(wb As Workbook)
+            If EnableEvents Then RaiseEvent NewWorkbook(wb)
+        End Sub
+
+        Friend Function OnWorkbookBeforeClose(wb As Workbook) As Boolean
+            Dim cancel As Boolean = False
+            If EnableEvents Then RaiseEvent WorkbookBeforeClose(wb, cancel)
+            Return cancel
+        End Function
+
+        Friend Function OnWorkbookBeforeSave(wb As Workbook) As Boolean
+            Dim cancel As Boolean = False
+            If EnableEvents Then RaiseEvent WorkbookBeforeSave(wb, False, cancel)
+            Return cancel
+        End Function
+
+        Friend Sub OnWorkbookAfterSave(wb As Workbook)
+            If EnableEvents Then RaiseEvent WorkbookAfterSave(wb, True)
+        End Sub
+
+        Friend Sub OnWindowResize(wn As Window)
+            If EnableEvents Then RaiseEvent WindowResize(wn._Workbook, wn)
+        End Sub
+
+        ''' <summary>Switches the active workbook: WindowDeactivate and WorkbookDeactivate of the old one,
+        ''' WorkbookOpen for an opened one, then WorkbookActivate and WindowActivate.</summary>
+        Friend Sub ActivateWorkbook(wb As Workbook, Optional opened As Boolean = False)
+            Dim old As Workbook = _ActiveWorkbook
+            If old Is wb Then Return
+            If old IsNot Nothing AndAlso EnableEvents Then
+                RaiseEvent WindowDeactivate(old, CType(old._Windows.Items(0), Window))
+                RaiseEvent WorkbookDeactivate(old)
+            End If
+            _ActiveWorkbook = wb
+            If wb Is Nothing OrElse Not EnableEvents Then Return
+            If opened Then RaiseEvent WorkbookOpen(wb)
+            RaiseEvent WorkbookActivate(wb)
+            RaiseEvent WindowActivate(wb, CType(wb._Windows.Items(0), Window))
+        End Sub
+
+        Friend Sub CloseWorkbook(wb As Workbook)
+            Workbooks.Items.Remove(wb)
+            If _Clipboard IsNot Nothing AndAlso _Clipboard._Sheet._Workbook Is wb Then _Clipboard = Nothing
+            If _ActiveWorkbook Is wb Then ActivateWorkbook(CType(Workbooks.Items.LastOrDefault(), Workbook))
+        End Sub
+#End Region
 
     End Class
 

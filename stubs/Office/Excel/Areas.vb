@@ -2,8 +2,15 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>The areas of a range, each as a Range.</summary>
     Public Class Areas
         Implements IEnumerable
+
+        Default Public ReadOnly Property Item(Index As Integer) As Range
+            Get
+                Return CType(ItemAt(Index), Range)
+            End Get
+        End Property
 
         Public ReadOnly Property Count As Integer
             Get

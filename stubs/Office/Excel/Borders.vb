@@ -5,16 +5,22 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Borders
         Implements IEnumerable
 
+        Friend _Owner As Range
+
         Default Public ReadOnly Property _Default(Index As XlBordersIndex) As Border
             Get
-                Return Nothing
+                Return New Border With {._Owner = _Owner, ._Index = Index}
             End Get
         End Property
 
-        Friend ReadOnly Items As New List(Of Object)
+        Friend ReadOnly Property Items As List(Of Object)
+            Get
+                Return {7, 8, 9, 10}.Select(Function(i) CObj(_Default(CType(i, XlBordersIndex)))).ToList()
+            End Get
+        End Property
 
         Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
+            Return _Default(CType(index, XlBordersIndex))
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator

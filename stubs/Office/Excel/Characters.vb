@@ -3,9 +3,9 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class Characters
+        Public Property Font As New Font
 
-        Public Property Font As Font
-
+        Public Property Text As String = ""
     End Class
 
 End Namespace

@@ -8,10 +8,10 @@ Friend Module Collections
             For Each item In items
                 If String.Equals(CStr(CallByName(item, "Name", CallType.Get)), CStr(index), StringComparison.OrdinalIgnoreCase) Then Return item
             Next
-            Throw New Runtime.InteropServices.COMException("Subscript out of range", -2147352565)
+            Throw New Global.System.Runtime.InteropServices.COMException("Subscript out of range", -2147352565)
         End If
         Dim i = CInt(index)
-        If i < 1 OrElse i > items.Count Then Throw New Runtime.InteropServices.COMException("Subscript out of range", -2147352565)
+        If i < 1 OrElse i > items.Count Then Throw New Global.System.Runtime.InteropServices.COMException("Subscript out of range", -2147352565)
         Return items(i - 1)
     End Function
 

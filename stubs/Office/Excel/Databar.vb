@@ -3,6 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class Databar
+        Inherits FormatCondition
 
         Public Property MaxPoint As ConditionValue
 

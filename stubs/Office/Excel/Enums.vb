@@ -5,6 +5,9 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlApplicationInternational
         xlListSeparator = 5
         xlColumnSeparator = 14
+        xlDecimalSeparator = 3
+        xlThousandsSeparator = 4
+        xlRowSeparator = 15
     End Enum
 
     Public Enum XlAutoFilterOperator
@@ -20,11 +23,14 @@ Namespace Microsoft.Office.Interop.Excel
         xlFilterDynamic = 11
         xlFilterNoFill = 12
         xlFilterNoIcon = 14
+        xlOr = 2
     End Enum
 
     Public Enum XlBordersIndex
         xlEdgeLeft = 7
         xlEdgeRight = 10
+        xlEdgeTop = 8
+        xlEdgeBottom = 9
     End Enum
 
     Public Enum XlCellType
@@ -52,6 +58,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlCutCopyMode
         xlCut = 2
+        xlCopy = 1
     End Enum
 
     Public Enum XlDVAlertStyle
@@ -75,6 +82,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlDeleteShiftDirection
         xlShiftUp = -4162
+        xlShiftToLeft = -4159
     End Enum
 
     Public Enum XlDirection
@@ -131,6 +139,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlInsertShiftDirection
         xlShiftDown = -4121
+        xlShiftToRight = -4161
     End Enum
 
     Public Enum XlLayoutRowType
@@ -165,6 +174,9 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlPasteType
         xlPasteValuesAndNumberFormats = 12
+        xlPasteAll = -4104
+        xlPasteValues = -4163
+        xlPasteFormats = -4122
     End Enum
 
     Public Enum XlPattern
@@ -216,14 +228,17 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlReferenceStyle
         xlA1 = 1
+        xlR1C1 = -4150
     End Enum
 
     Public Enum XlSearchDirection
         xlNext = 1
+        xlPrevious = 2
     End Enum
 
     Public Enum XlSearchOrder
         xlByRows = 1
+        xlByColumns = 2
     End Enum
 
     Public Enum XlSheetType
@@ -234,6 +249,7 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlSheetVisibility
         xlSheetVisible = -1
         xlSheetVeryHidden = 2
+        xlSheetHidden = 0
     End Enum
 
     Public Enum XlSortDataOption
@@ -250,6 +266,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlSortOrder
         xlAscending = 1
+        xlDescending = 2
     End Enum
 
     Public Enum XlSortOrientation
@@ -280,6 +297,7 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlYesNoGuess
         xlGuess = 0
         xlYes = 1
+        xlNo = 2
     End Enum
 
 End Namespace

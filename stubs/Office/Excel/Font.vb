@@ -2,12 +2,55 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>The font of a range's cells (kept per cell), or of a comment's characters.</summary>
     Public Class Font
+        Friend _Owner As Range
+        Private ReadOnly _Own As New Dictionary(Of String, Object)
+
+        Private Function [Get](key As String, defaultValue As Object) As Object
+            If _Owner Is Nothing Then Return If(_Own.ContainsKey(key), _Own(key), defaultValue)
+            Return _Owner.GetStyle("Font." & key, defaultValue)
+        End Function
+
+        Private Sub [Set](key As String, value As Object)
+            If _Owner Is Nothing Then _Own(key) = value Else _Owner.SetStyle("Font." & key, value)
+        End Sub
 
         Public Property Bold As Object
+            Get
+                Return [Get]("Bold", False)
+            End Get
+            Set(value As Object)
+                [Set]("Bold", value)
+            End Set
+        End Property
+
+        Public Property Italic As Object
+            Get
+                Return [Get]("Italic", False)
+            End Get
+            Set(value As Object)
+                [Set]("Italic", value)
+            End Set
+        End Property
 
         Public Property Size As Object
+            Get
+                Return [Get]("Size", 11.0)
+            End Get
+            Set(value As Object)
+                [Set]("Size", value)
+            End Set
+        End Property
 
+        Public Property Color As Object
+            Get
+                Return [Get]("Color", 0.0)
+            End Get
+            Set(value As Object)
+                [Set]("Color", value)
+            End Set
+        End Property
     End Class
 
 End Namespace

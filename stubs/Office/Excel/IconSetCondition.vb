@@ -3,6 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class IconSetCondition
+        Inherits FormatCondition
 
         Public Property IconCriteria As IconCriteria
 

@@ -2,7 +2,10 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>A pivot cache: it keeps its source and places pivot tables, whose fields (and items)
+    ''' come from the header row (and values) of a range source.</summary>
     Public Class PivotCache
+        Friend _Workbook As Workbook
 
         Public Property CommandText As Object
 
@@ -10,8 +13,27 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Connection As Object
 
+        ''' <summary>Places a pivot table at the destination cell and lists it in the sheet's PivotTables.</summary>
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing, Optional ReadData As Object = Nothing, Optional DefaultVersion As Object = Nothing) As PivotTable
-            Return Nothing
+            Dim cell As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), _Workbook.SheetList(0).Resolve(CStr(TableDestination)))
+            Dim sheet As Worksheet = cell._Sheet
+            Dim name As String = If(IsMissing(TableName), Nothing, CStr(TableName))
+            If String.IsNullOrEmpty(name) Then name = "PivotTable" & (sheet._PivotTables.Count + 1)
+            Dim result As New PivotTable With {._Sheet = sheet, .Name = name, .CacheIndex = Index, .TableRange1 = cell.Cells(1, 1), .TableRange2 = cell.Cells(1, 1)}
+            Dim source As Range = If(TypeOf SourceData Is Range, CType(SourceData, Range), If(TypeOf SourceData Is String, sheet.Resolve(CStr(SourceData)), Nothing))
+            If source IsNot Nothing Then
+                Dim a As Area = source.First
+                For c As Integer = a.C1 To a.C2
+                    Dim field As New PivotField With {._Table = result, .Name = FormatText(source._Sheet.CellValue(a.R1, c, 0), "General")}
+                    field.SourceName = field.Name
+                    For Each text As String In Enumerable.Range(a.R1 + 1, Math.Max(0, a.Rows - 1)).Select(Function(r) FormatText(source._Sheet.CellValue(r, c, 0), "General")).Distinct()
+                        field.PivotItems().Add(text)
+                    Next
+                    result._Fields.Items.Add(field)
+                Next
+            End If
+            sheet._PivotTables.Items.Add(result)
+            Return result
         End Function
 
         Public Property Index As Integer
@@ -28,7 +50,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property SourceData As Object
 
         Public Property SourceType As XlPivotTableSourceType
-
     End Class
 
 End Namespace

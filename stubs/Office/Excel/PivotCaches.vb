@@ -5,8 +5,23 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class PivotCaches
         Implements IEnumerable
 
+        Friend _Workbook As Workbook
+
         Public Function Create(SourceType As XlPivotTableSourceType, Optional SourceData As Object = Nothing, Optional Version As Object = Nothing) As PivotCache
-            Return Nothing
+            Dim result As New PivotCache With {._Workbook = _Workbook, .SourceType = SourceType, .SourceData = SourceData}
+            Items.Add(result)
+            result.Index = Items.Count
+            Return result
+        End Function
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Items.Count
+            End Get
+        End Property
+
+        Public Function Item(Index As Object) As PivotCache
+            Return CType(ItemAt(Index), PivotCache)
         End Function
 
         Friend ReadOnly Items As New List(Of Object)

@@ -2,11 +2,20 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>A field of a pivot table; its orientation puts it among the row, column, page or data fields.</summary>
     Public Class PivotField
+        Friend _Table As PivotTable
+        Private _Items As PivotItems
 
         Public Property AllItemsVisible As Boolean
 
         Public Property Application As Application
+            Get
+                Return _Table?._Sheet.Application
+            End Get
+            Set(value As Application)
+            End Set
+        End Property
 
         Public Sub AutoSort(Order As Integer, Field As String)
         End Sub
@@ -51,10 +60,12 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property NumberFormat As String
 
-        Public Property Orientation As XlPivotFieldOrientation
+        Public Property Orientation As XlPivotFieldOrientation = XlPivotFieldOrientation.xlHidden
 
         Public Function PivotItems(Optional Index As Object = Nothing) As Object
-            Return Nothing
+            If _Items Is Nothing Then _Items = New PivotItems With {._Field = Me}
+            If IsMissing(Index) Then Return _Items
+            Return _Items.Item(Index)
         End Function
 
         Public Property Position As Object
@@ -63,7 +74,10 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property VisibleItems(Optional Index As Object = Nothing) As Object
             Get
-                Return Nothing
+                Dim result As New PivotItems With {._Field = Me}
+                result.Items.AddRange(CType(PivotItems(), PivotItems).Items.Where(Function(i) CType(i, PivotItem).Visible))
+                If IsMissing(Index) Then Return result
+                Return result.Item(Index)
             End Get
         End Property
 

@@ -6,6 +6,8 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Caption As String
 
+        Public Property Name As String
+
         Public Sub Delete()
         End Sub
 
@@ -23,7 +25,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Value As String
 
-        Public Property Visible As Boolean
+        Public Property Visible As Boolean = True
 
     End Class
 

@@ -5,7 +5,10 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class PivotItems
         Implements IEnumerable
 
+        Friend _Field As PivotField
+
         Public Sub Add(Name As String)
+            Items.Add(New PivotItem With {.Name = Name, .Caption = Name, .Value = Name, .SourceName = Name, .SourceNameStandard = Name, .Parent = _Field})
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -15,7 +18,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Function Item(Index As Object) As Object
-            Return Nothing
+            Return ItemAt(Index)
         End Function
 
         Friend ReadOnly Items As New List(Of Object)

@@ -2,8 +2,11 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>The pivot tables of a worksheet.</summary>
     Public Class PivotTables
         Implements IEnumerable
+
+        Friend _Sheet As Worksheet
 
         Public ReadOnly Property Count As Integer
             Get
@@ -12,7 +15,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Function Item(Index As Object) As PivotTable
-            Return Nothing
+            Return CType(ItemAt(Index), PivotTable)
         End Function
 
         Friend ReadOnly Items As New List(Of Object)

@@ -6,11 +6,22 @@ Namespace Microsoft.Office.Interop.Excel
         Implements IEnumerable
 
         Public Function Add(Key As Range, Optional SortOn As Object = Nothing, Optional Order As Object = Nothing, Optional CustomOrder As Object = Nothing, Optional DataOption As Object = Nothing) As SortField
-            Return Nothing
+            Dim result As New SortField With {.Key = Key, .Order = If(IsMissing(Order), XlSortOrder.xlAscending, CType(Order, XlSortOrder))}
+            If Not IsMissing(SortOn) Then result.SortOn = CType(SortOn, XlSortOn)
+            If Not IsMissing(DataOption) Then result.DataOption = CType(DataOption, XlSortDataOption)
+            Items.Add(result)
+            Return result
         End Function
 
         Public Sub Clear()
+            Items.Clear()
         End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Items.Count
+            End Get
+        End Property
 
         Friend ReadOnly Items As New List(Of Object)
 

@@ -3,11 +3,11 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class TextFrame
+        Private ReadOnly _Characters As New Characters
 
         Public Function Characters(Optional Start As Object = Nothing, Optional Length As Object = Nothing) As Characters
-            Return Nothing
+            Return _Characters
         End Function
-
     End Class
 
 End Namespace

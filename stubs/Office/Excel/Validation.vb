@@ -2,13 +2,32 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>A data validation rule, shared by the cells Add gives it to.</summary>
     Public Class Validation
+        Friend _Owner As Range
 
         Public Sub Add([Type] As XlDVType, Optional AlertStyle As Object = Nothing, Optional [Operator] As Object = Nothing, Optional Formula1 As Object = Nothing, Optional Formula2 As Object = Nothing)
+            Me.Type = [Type]
+            If Not IsMissing(AlertStyle) Then Me.AlertStyle = CInt(AlertStyle)
+            If Not IsMissing([Operator]) Then Me.Operator = CInt([Operator])
+            Me.Formula1 = If(IsMissing(Formula1), Nothing, CStr(Formula1))
+            Me.Formula2 = If(IsMissing(Formula2), Nothing, CStr(Formula2))
+            For Each a As Area In _Owner._Areas
+                For r As Integer = a.R1 To a.R2
+                    For c As Integer = a.C1 To a.C2
+                        _Owner._Sheet.EnsureCell(r, c).Validation = Me
+                    Next
+                Next
+            Next
         End Sub
 
         Public Sub Delete()
+            For Each key As Long In _Owner._Sheet.KeysIn(_Owner._Areas, False)
+                _Owner._Sheet.Grid(key).Validation = Nothing
+            Next
         End Sub
+
+        Public Property AlertStyle As Integer = 1
 
         Public Property ErrorMessage As String
 
@@ -16,9 +35,11 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Formula1 As String
 
-        Public Property IgnoreBlank As Boolean
+        Public Property Formula2 As String
 
-        Public Property InCellDropdown As Boolean
+        Public Property IgnoreBlank As Boolean = True
+
+        Public Property InCellDropdown As Boolean = True
 
         Public Property InputMessage As String
 
@@ -26,12 +47,11 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property [Operator] As Integer
 
-        Public Property ShowError As Boolean
+        Public Property ShowError As Boolean = True
 
-        Public Property ShowInput As Boolean
+        Public Property ShowInput As Boolean = True
 
         Public Property [Type] As Integer
-
     End Class
 
 End Namespace
