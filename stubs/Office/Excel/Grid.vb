@@ -360,6 +360,7 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Formulas"
         Private ReadOnly A1Reference As New Regex("(?<![A-Za-z0-9_.\]])(\$?)([A-Z]{1,3})(\$?)(\d+)(?![A-Za-z0-9_(!])")
+        Private ReadOnly CellReference As New Regex("(?<![A-Za-z0-9_.\]])(?:(?:'[^']+'|[A-Za-z_][A-Za-z0-9_.]*)!)?\$?[A-Z]{1,3}\$?\d+(?::\$?[A-Z]{1,3}\$?\d+)?(?![A-Za-z0-9_(!])")
         Private ReadOnly R1C1Reference As New Regex("(?<![A-Za-z0-9_.])R(\[-?\d+\]|\d*)C(\[-?\d+\]|\d*)(?![A-Za-z0-9_(!])")
 
         ''' <summary>Rewrites the references outside string literals.</summary>
@@ -394,8 +395,8 @@ Namespace Microsoft.Office.Interop.Excel
             Return If(absolute, "$", "") & If(isColumn, ColumnName(n), CStr(n))
         End Function
 
-        ''' <summary>Evaluates what the stand-in can without a calculation engine: a literal, a reference or
-        ''' a name; anything else reads as empty.</summary>
+        ''' <summary>Evaluates a literal, a reference or a name, or an expression over literals and single
+        ''' cells (ClosedXML's calculation engine); what it cannot evaluate reads as empty.</summary>
         Friend Function Evaluate(formula As String, sheet As Worksheet, depth As Integer) As Object
             Dim text As String = formula.TrimStart("="c).Trim()
             If depth > 20 OrElse text = "" Then Return Nothing
@@ -405,9 +406,26 @@ Namespace Microsoft.Office.Interop.Excel
             If String.Equals(text, "TRUE", StringComparison.OrdinalIgnoreCase) Then Return True
             If String.Equals(text, "FALSE", StringComparison.OrdinalIgnoreCase) Then Return False
             Dim target As Range = sheet.Resolve(text)
-            If target Is Nothing Then Return Nothing
-            If target.Count = 1 Then Return target._Sheet.CellValue(target.Row, target.Column, depth + 1)
-            Return Nothing
+            If target IsNot Nothing Then
+                If target.Count = 1 Then Return target._Sheet.CellValue(target.Row, target.Column, depth + 1)
+                Return Nothing
+            End If
+            Try
+                Dim expression As String = RewriteReferences(text, CellReference,
+                    Function(m As Match)
+                        Dim cell As Range = sheet.Resolve(m.Value)
+                        If cell Is Nothing OrElse cell.Count <> 1 Then Throw New FormatException(m.Value)
+                        Dim v As Object = cell._Sheet.CellValue(cell.Row, cell.Column, depth + 1)
+                        If TypeOf v Is String Then Return """" & CStr(v).Replace("""", """""") & """"
+                        If TypeOf v Is Boolean Then Return If(CBool(v), "TRUE", "FALSE")
+                        Return CDbl(If(ToValue2(v), 0.0)).ToString("R", CultureInfo.InvariantCulture)
+                    End Function)
+                Dim result As Object = ClosedXML.Excel.XLWorkbook.EvaluateExpr(expression)
+                If TypeOf result Is String OrElse TypeOf result Is Boolean OrElse TypeOf result Is Date Then Return result
+                Return Convert.ToDouble(result, CultureInfo.InvariantCulture)
+            Catch ex As Exception
+                Return Nothing
+            End Try
         End Function
 #End Region
 

@@ -15,7 +15,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Places a pivot table at the destination cell and lists it in the sheet's PivotTables.</summary>
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing, Optional ReadData As Object = Nothing, Optional DefaultVersion As Object = Nothing) As PivotTable
-            Dim cell As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), _Workbook.SheetList(0).Resolve(CStr(TableDestination)))
+            Dim cell As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), CType(_Workbook._Application.Range(TableDestination), Range))
             Dim sheet As Worksheet = cell._Sheet
             Dim name As String = If(IsMissing(TableName), Nothing, CStr(TableName))
             If String.IsNullOrEmpty(name) Then name = "PivotTable" & (sheet._PivotTables.Count + 1)
@@ -23,11 +23,12 @@ Namespace Microsoft.Office.Interop.Excel
             Dim source As Range = If(TypeOf SourceData Is Range, CType(SourceData, Range), If(TypeOf SourceData Is String, sheet.Resolve(CStr(SourceData)), Nothing))
             If source IsNot Nothing Then
                 Dim a As Area = source.First
-                For c As Integer = a.C1 To a.C2
+                For column As Integer = a.C1 To a.C2
+                    Dim c As Integer = column
                     Dim field As New PivotField With {._Table = result, .Name = FormatText(source._Sheet.CellValue(a.R1, c, 0), "General")}
                     field.SourceName = field.Name
                     For Each text As String In Enumerable.Range(a.R1 + 1, Math.Max(0, a.Rows - 1)).Select(Function(r) FormatText(source._Sheet.CellValue(r, c, 0), "General")).Distinct()
-                        field.PivotItems().Add(text)
+                        CType(field.PivotItems(), PivotItems).Add(text)
                     Next
                     result._Fields.Items.Add(field)
                 Next

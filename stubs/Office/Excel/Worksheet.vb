@@ -467,8 +467,9 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Insert and delete"
         ''' <summary>Inserts or deletes the cells of an area, shifting the cells beside it down/up (byRows)
-        ''' or right/left, and moving or resizing the tables, names, filters and format conditions.</summary>
-        Friend Sub Shift(a As Area, byRows As Boolean, insert As Boolean)
+        ''' or right/left, and moving or resizing the tables (but keep), names, filters and format
+        ''' conditions. A table left with its header only gets an empty insert row.</summary>
+        Friend Sub Shift(a As Area, byRows As Boolean, insert As Boolean, Optional keep As ListObject = Nothing)
             Dim moved As New Dictionary(Of Long, Cell)
             For Each pair As KeyValuePair(Of Long, Cell) In Grid
                 Dim r As Integer = CInt(pair.Key \ KeyBase), c As Integer = CInt(pair.Key Mod KeyBase)
@@ -493,10 +494,11 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
             End If
             For Each lo As ListObject In _ListObjects.Items.Cast(Of ListObject).ToList()
+                If lo Is keep Then Continue For
                 If Not MoveArea(lo._Area, a, byRows, insert, lo._Area) Then
                     _ListObjects.Items.Remove(lo)
                 ElseIf lo._Area.Rows < 2 Then
-                    Shift(New Area(lo._Area.R1 + 1, lo._Area.C1, lo._Area.R1 + 1, lo._Area.C2), True, True)
+                    Shift(New Area(lo._Area.R1 + 1, lo._Area.C1, lo._Area.R1 + 1, lo._Area.C2), True, True, lo)
                     lo._Area = New Area(lo._Area.R1, lo._Area.C1, lo._Area.R1 + 1, lo._Area.C2)
                     lo._IsEmpty = True
                 End If

@@ -1,0 +1,62 @@
+Imports Galtario.ExcelStorage
+Imports Microsoft.Office.Interop.Excel
+
+Public Class WorkbookAsDBTests
+
+    Private Const DataSheet As String = "SaveToDB_Data"
+
+    Private Shared Function NewWorkbook() As Workbook
+        Dim wb As Workbook = New Application().Workbooks.Add()
+        WorkbookAsDB.InsertSheet(wb, DataSheet)
+        Return wb
+    End Function
+
+    <Fact>
+    Public Sub ListsKeepTheirBlocksInTheVeryHiddenSheetWhenAnotherListGrowsOrGoes()
+        Dim wb As Workbook = NewWorkbook()
+        WorkbookAsDB.SaveArray(wb, DataSheet, "A", New Object(,) {{"x", 1}, {"y", 2}})
+        WorkbookAsDB.SaveArray(wb, DataSheet, "B", New Object(,) {{"keep", 3}})
+        WorkbookAsDB.SaveArray(wb, DataSheet, "A", New Object(,) {{"p", 1}, {"q", 2}, {"r", 3}, {"s", 4}})
+
+        Assert.Equal(XlSheetVisibility.xlSheetVeryHidden, CType(wb.Sheets(DataSheet), Worksheet).Visible)
+        Assert.Equal("Sheet1", CType(wb.ActiveSheet, Worksheet).Name)
+        Dim a As Object(,) = WorkbookAsDB.LoadArray(wb, DataSheet, "A")
+        Assert.Equal({4, 2}, {a.GetUpperBound(0), a.GetUpperBound(1)})
+        Assert.Equal("s", a(4, 1))
+        Assert.Equal(4.0, a(4, 2))
+        Assert.Equal("keep", WorkbookAsDB.LoadArray(wb, DataSheet, "B")(1, 1))
+
+        WorkbookAsDB.ClearData(wb, DataSheet, "A")
+        Assert.False(WorkbookAsDB.HasData(wb, DataSheet, "A"))
+        Assert.Equal(3.0, WorkbookAsDB.LoadArray(wb, DataSheet, "B")(1, 2))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeListNameRenamesTheMarkersSoTheListLoadsUnderItsNewName()
+        Dim wb As Workbook = NewWorkbook()
+        WorkbookAsDB.SaveArray(wb, DataSheet, "Orders", New Object() {"a", "b"})
+        WorkbookAsDB.SaveArray(wb, DataSheet, "Other", New Object() {"c"})
+
+        WorkbookAsDB.ChangeListName(wb, DataSheet, "Orders", "Sales")
+
+        Assert.Equal({"Sales", "Other"}, WorkbookAsDB.GetListNameList(wb, DataSheet, ""))
+        Assert.Equal("Sales", WorkbookAsDB.FindFirstListName(wb, DataSheet, "Sal"))
+        Assert.Equal("b", WorkbookAsDB.LoadArray(wb, DataSheet, "Sales")(2, 1))
+        Assert.Null(WorkbookAsDB.LoadArray(wb, DataSheet, "Orders"))
+    End Sub
+
+    <Fact>
+    Public Sub AMarkerWithoutItsPartnerIsRenamedAndTheListCountsAsMissing()
+        Dim wb As Workbook = NewWorkbook()
+        Dim ws As Worksheet = CType(wb.Sheets(DataSheet), Worksheet)
+        ws.Range("A5").Value = "Start Lost"
+
+        Assert.False(WorkbookAsDB.HasData(wb, DataSheet, "Lost"))
+        Dim startRow, endRow As Integer
+        WorkbookAsDB.FindOldData(ws, "Lost", startRow, endRow)
+
+        Assert.Equal({0, -2146826246}, {startRow, endRow})
+        Assert.Equal("Start Lost without the end!!!", ws.Range("A5").Value)
+    End Sub
+
+End Class
