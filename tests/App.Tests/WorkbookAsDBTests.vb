@@ -32,6 +32,23 @@ Public Class WorkbookAsDBTests
     End Sub
 
     <Fact>
+    Public Sub SavedListsAndTheirHiddenSheetComeBackWhenTheWorkbookIsReopened()
+        Dim wb As Workbook = NewWorkbook()
+        WorkbookAsDB.SaveArray(wb, DataSheet, "A", New Object(,) {{"007", Date.Today}})
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "wbdb_" & Guid.NewGuid().ToString("N") & ".xlsx")
+        wb.SaveAs(file)
+        wb.Close()
+
+        Dim reopened As Workbook = wb.Application.Workbooks.Open(file)
+
+        Assert.Equal(XlSheetVisibility.xlSheetVeryHidden, CType(reopened.Sheets(DataSheet), Worksheet).Visible)
+        Dim a As Object(,) = WorkbookAsDB.LoadArray(reopened, DataSheet, "A")
+        Assert.Equal({7.0, Date.Today}, {a(1, 1), a(1, 2)})
+        WorkbookAsDB.DeleteSheet(reopened, DataSheet)
+        Assert.Equal(1, reopened.Sheets.Count)
+    End Sub
+
+    <Fact>
     Public Sub ChangeListNameRenamesTheMarkersSoTheListLoadsUnderItsNewName()
         Dim wb As Workbook = NewWorkbook()
         WorkbookAsDB.SaveArray(wb, DataSheet, "Orders", New Object() {"a", "b"})

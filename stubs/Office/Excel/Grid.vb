@@ -360,6 +360,7 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Formulas"
         Private ReadOnly A1Reference As New Regex("(?<![A-Za-z0-9_.\]])(\$?)([A-Z]{1,3})(\$?)(\d+)(?![A-Za-z0-9_(!])")
+        Private ReadOnly LocalReference As New Regex("(?<![A-Za-z0-9_.\]!'])(\$?)([A-Z]{1,3})(\$?)(\d+)(?![A-Za-z0-9_(!])")
         Private ReadOnly CellReference As New Regex("(?<![A-Za-z0-9_.\]])(?:(?:'[^']+'|[A-Za-z_][A-Za-z0-9_.]*)!)?\$?[A-Z]{1,3}\$?\d+(?::\$?[A-Z]{1,3}\$?\d+)?(?![A-Za-z0-9_(!])")
         Private ReadOnly R1C1Reference As New Regex("(?<![A-Za-z0-9_.])R(\[-?\d+\]|\d*)C(\[-?\d+\]|\d*)(?![A-Za-z0-9_(!])")
 
@@ -379,6 +380,18 @@ Namespace Microsoft.Office.Interop.Excel
                     Dim rowPart As String = If(m.Groups(3).Value = "$", "R" & r, If(r = row, "R", "R[" & (r - row) & "]"))
                     Dim columnPart As String = If(m.Groups(1).Value = "$", "C" & c, If(c = column, "C", "C[" & (c - column) & "]"))
                     Return rowPart & columnPart
+                End Function)
+        End Function
+
+        ''' <summary>Moves a formula's references to its own sheet as an insert or delete moves the cells;
+        ''' a reference to a deleted cell becomes #REF!.</summary>
+        Friend Function MoveReferences(formula As String, a As Area, byRows As Boolean, insert As Boolean) As String
+            Return RewriteReferences(formula, LocalReference,
+                Function(m As Match)
+                    Dim r As Integer = CInt(m.Groups(4).Value), c As Integer = ColumnNumber(m.Groups(2).Value)
+                    Dim moved As Area
+                    If Not _Worksheet.MoveArea(New Area(r, c, r, c), a, byRows, insert, moved) Then Return "#REF!"
+                    Return m.Groups(1).Value & ColumnName(moved.C1) & m.Groups(3).Value & moved.R1
                 End Function)
         End Function
 

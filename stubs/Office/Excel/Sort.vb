@@ -2,8 +2,8 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
-    ''' <summary>A sort of a sheet's range or of a table's data rows: a stable sort of whole rows by the
-    ''' sort fields, in Excel's order (numbers, text, logicals, errors; empty cells last).</summary>
+    ''' <summary>A sort of a sheet's range or of a table's data rows: a stable sort of whole rows (formulas
+    ''' moving with them) by the sort fields, in Excel's order (numbers, text, logicals, errors; empty cells last).</summary>
     Public Class Sort
         Friend _Sheet As Worksheet
         Friend _Table As ListObject
@@ -63,7 +63,9 @@ Namespace Microsoft.Office.Interop.Excel
             For i As Integer = 0 To ordered.Count - 1
                 For c As Integer = a.C1 To a.C2
                     Dim source As Cell = sheet.GetCell(ordered(i), c)
-                    If source IsNot Nothing Then copies(CLng(a.R1 + i) * KeyBase + c) = source
+                    If source Is Nothing Then Continue For
+                    If source.Formula IsNot Nothing Then source.Formula = FromR1C1(ToR1C1(source.Formula, ordered(i), c), a.R1 + i, c)
+                    copies(CLng(a.R1 + i) * KeyBase + c) = source
                 Next
             Next
             For Each key As Long In sheet.KeysIn(a, False)

@@ -467,8 +467,8 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Insert and delete"
         ''' <summary>Inserts or deletes the cells of an area, shifting the cells beside it down/up (byRows)
-        ''' or right/left, and moving or resizing the tables (but keep), names, filters and format
-        ''' conditions. A table left with its header only gets an empty insert row.</summary>
+        ''' or right/left, and moving or resizing the formulas' references, the tables (but keep), names,
+        ''' filters and format conditions. A table left with its header only gets an empty insert row.</summary>
         Friend Sub Shift(a As Area, byRows As Boolean, insert As Boolean, Optional keep As ListObject = Nothing)
             Dim moved As New Dictionary(Of Long, Cell)
             For Each pair As KeyValuePair(Of Long, Cell) In Grid
@@ -483,6 +483,7 @@ Namespace Microsoft.Office.Interop.Excel
             Grid.Clear()
             For Each pair As KeyValuePair(Of Long, Cell) In moved
                 Grid.Add(pair.Key, pair.Value)
+                If pair.Value.Formula IsNot Nothing Then pair.Value.Formula = MoveReferences(pair.Value.Formula, a, byRows, insert)
             Next
             If If(byRows, a.EntireRows, a.EntireColumns) Then
                 Dim lines As Dictionary(Of Integer, Dictionary(Of String, Object)) = If(byRows, RowStyles, ColumnStyles)
