@@ -12,54 +12,39 @@ Public Class ExcelEventsTests
         Return wb
     End Function
 
-    Private Sub OnOpen(sender As Object, e As WorkbookOpenEventArgs)
-        Log.Add("Open " & e.Wb.Name)
-    End Sub
-
-    Private Sub OnNew(sender As Object, e As WorkbookNewEventArgs)
-        Log.Add("New " & e.Wb.Name)
-    End Sub
-
-    Private Sub OnActivate(sender As Object, e As WorkbookActivateEventArgs)
-        Log.Add("Activate " & e.Wb.Name)
-    End Sub
-
-    Private Sub OnDeactivate(sender As Object, e As WorkbookDeactivateEventArgs)
-        Log.Add("Deactivate " & e.Wb.Name)
-    End Sub
-
-    Private Sub OnClose(sender As Object, e As WorkbookCloseEventArgs)
-        Log.Add("Close " & e.Name)
-    End Sub
-
-    Private Sub OnRename(sender As Object, e As SheetRenameEventArgs)
-        Log.Add("SheetRename " & e.SourceSheetName & ">" & e.NewSheetName)
-    End Sub
-
-    Private Sub OnCopy(sender As Object, e As SheetCopyEventArgs)
-        Log.Add("SheetCopy " & String.Join(",", e.NewSheetNames()))
-    End Sub
-
-    Private Sub OnDelete(sender As Object, e As SheetDeleteEventArgs)
-        Log.Add("SheetDelete " & String.Join(",", e.DeletedSheetNames()))
+    ''' <summary>Logs "WorkbookOpen book", "SheetRename old>new" and the like.</summary>
+    Private Sub Record(sender As Object, e As EventArgs)
+        Dim detail As String
+        If TypeOf e Is ActiveWorkbookEventArgs Then
+            detail = CType(e, ActiveWorkbookEventArgs).Wb.Name
+        ElseIf TypeOf e Is WorkbookCloseEventArgs Then
+            detail = CType(e, WorkbookCloseEventArgs).Name
+        ElseIf TypeOf e Is SheetRenameEventArgs Then
+            detail = CType(e, SheetRenameEventArgs).SourceSheetName & ">" & CType(e, SheetRenameEventArgs).NewSheetName
+        ElseIf TypeOf e Is SheetCopyEventArgs Then
+            detail = String.Join(",", CType(e, SheetCopyEventArgs).NewSheetNames())
+        Else
+            detail = String.Join(",", CType(e, SheetDeleteEventArgs).DeletedSheetNames())
+        End If
+        Log.Add(e.GetType().Name.Replace("EventArgs", "") & " " & detail)
     End Sub
 
     <Fact>
     Public Sub StartupReplaysOpenForSavedBooksAndNewForUnsavedOnesAndCatchesLaterSheetAndCloseChanges()
-        AddHandler ExcelEvents.WorkbookOpen, AddressOf OnOpen
-        AddHandler ExcelEvents.WorkbookNew, AddressOf OnNew
-        AddHandler ExcelEvents.WorkbookActivate, AddressOf OnActivate
-        AddHandler ExcelEvents.WorkbookDeactivate, AddressOf OnDeactivate
-        AddHandler ExcelEvents.WorkbookClose, AddressOf OnClose
-        AddHandler ExcelEvents.SheetRename, AddressOf OnRename
-        AddHandler ExcelEvents.SheetCopy, AddressOf OnCopy
-        AddHandler ExcelEvents.SheetDelete, AddressOf OnDelete
+        AddHandler ExcelEvents.WorkbookOpen, AddressOf Record
+        AddHandler ExcelEvents.WorkbookNew, AddressOf Record
+        AddHandler ExcelEvents.WorkbookActivate, AddressOf Record
+        AddHandler ExcelEvents.WorkbookDeactivate, AddressOf Record
+        AddHandler ExcelEvents.WorkbookClose, AddressOf Record
+        AddHandler ExcelEvents.SheetRename, AddressOf Record
+        AddHandler ExcelEvents.SheetCopy, AddressOf Record
+        AddHandler ExcelEvents.SheetDelete, AddressOf Record
         Try
             Dim app As New Application()
             Dim saved As Workbook = SavedWorkbook(app)
             Dim fresh As Workbook = app.Workbooks.Add()
             ExcelEvents.LoadWorkbooksAtStartup(app)
-            Assert.Equal({"Open " & saved.Name, "Deactivate " & saved.Name, "New Book2", "Activate Book2"}, Log)
+            Assert.Equal({"WorkbookOpen " & saved.Name, "WorkbookDeactivate " & saved.Name, "WorkbookNew Book2", "WorkbookActivate Book2"}, Log)
             Assert.True(ExcelEvents.SheetExists(saved, "Sheet1"))
 
             Log.Clear()
@@ -75,16 +60,16 @@ Public Class ExcelEventsTests
             Log.Clear()
             fresh.Close()
             ExcelEvents.LoadWorkbooksAtStartup(app)
-            Assert.Equal({"Close " & saved.Name, "Open " & saved.Name}, Log)
+            Assert.Equal({"WorkbookClose " & saved.Name, "WorkbookOpen " & saved.Name}, Log)
         Finally
-            RemoveHandler ExcelEvents.WorkbookOpen, AddressOf OnOpen
-            RemoveHandler ExcelEvents.WorkbookNew, AddressOf OnNew
-            RemoveHandler ExcelEvents.WorkbookActivate, AddressOf OnActivate
-            RemoveHandler ExcelEvents.WorkbookDeactivate, AddressOf OnDeactivate
-            RemoveHandler ExcelEvents.WorkbookClose, AddressOf OnClose
-            RemoveHandler ExcelEvents.SheetRename, AddressOf OnRename
-            RemoveHandler ExcelEvents.SheetCopy, AddressOf OnCopy
-            RemoveHandler ExcelEvents.SheetDelete, AddressOf OnDelete
+            RemoveHandler ExcelEvents.WorkbookOpen, AddressOf Record
+            RemoveHandler ExcelEvents.WorkbookNew, AddressOf Record
+            RemoveHandler ExcelEvents.WorkbookActivate, AddressOf Record
+            RemoveHandler ExcelEvents.WorkbookDeactivate, AddressOf Record
+            RemoveHandler ExcelEvents.WorkbookClose, AddressOf Record
+            RemoveHandler ExcelEvents.SheetRename, AddressOf Record
+            RemoveHandler ExcelEvents.SheetCopy, AddressOf Record
+            RemoveHandler ExcelEvents.SheetDelete, AddressOf Record
         End Try
     End Sub
 
