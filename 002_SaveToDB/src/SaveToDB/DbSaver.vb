@@ -840,27 +840,7 @@ Namespace SaveToDB
                 If sourceColumns.Contains(field.Name) Then
                     fieldsSaved.Add(field.Name)
 
-                    ' note the 0 and 1 are not used but deliberately left out to make config string conversion easier
-                    data(i, 3) = field.Name
-                    data(i, 4) = field.OrdinalPosition
-                    data(i, 5) = field.ColumnDefault
-                    data(i, 6) = field.IsNullable
-                    data(i, 7) = field.IsIdentity
-                    data(i, 8) = field.IsComputed
-                    data(i, 9) = field.DataType
-                    data(i, 10) = field.MaxLength
-                    data(i, 11) = field.Precision
-                    data(i, 12) = field.Scale
-                    data(i, 13) = field.IsPrimaryKey
-                    data(i, 14) = ConfigStringToStorageValue(field._TranslatedName)
-                    data(i, 15) = ConfigStringToStorageValue(field.TranslatedDescription)
-                    data(i, 16) = field.ValueQuerySchema
-                    data(i, 17) = field.ValueQueryName
-                    data(i, 18) = field.ValueQueryType.TypeName
-                    ' The formula flag is stored as the text "True" or "False" and read back with
-                    ' CBool in LoadFields.
-                    data(i, 19) = formulaColumns.Contains(field.Name).ToString
-                    data(i, 20) = field.ValueQueryCode
+                    SetFieldRow(data, i, field, formulaColumns.Contains(field.Name))
                     i += 1
                 End If
             Next j
@@ -879,6 +859,59 @@ Namespace SaveToDB
             Next column
 
             WorkbookAsDB.SaveArray(connectionInfo.Workbook, "SaveToDB_Data", key, data, i)
+        End Sub
+
+        '''
+        ''' Save the fields, as loaded from the database
+        ''' 
+        Friend Shared Sub SaveFields(ByVal wb As Excel.Workbook, _
+                                     ByVal connection As DbObjectConnection, _
+                                     ByVal schema As String, _
+                                     ByVal name As String, _
+                                     ByVal list As IList(Of DbFieldInfo))
+            Dim key As String = FieldsKey(connection, schema, name)
+
+            If Not AddInGlobal.AddInEnabled(wb) Then
+                ' the addin removes the options at disable
+                Return
+            End If
+
+            Dim data(list.Count - 1, 20) As String
+            For i As Integer = 0 To list.Count - 1
+                SetFieldRow(data, i, list(i), list(i).IsFormulaColumn)
+            Next i
+
+            WorkbookAsDB.SaveArray(wb, "SaveToDB_Data", key, data)
+        End Sub
+
+        '''
+        ''' Fills row i of the fields array in the layout LoadFields reads
+        ''' 
+        Private Shared Sub SetFieldRow(ByVal data(,) As String, _
+                                       ByVal i As Integer, _
+                                       ByVal field As DbFieldInfo, _
+                                       ByVal isFormulaColumn As Boolean)
+            ' note the 0 and 1 are not used but deliberately left out to make config string conversion easier
+            data(i, 3) = field.Name
+            data(i, 4) = field.OrdinalPosition
+            data(i, 5) = field.ColumnDefault
+            data(i, 6) = field.IsNullable
+            data(i, 7) = field.IsIdentity
+            data(i, 8) = field.IsComputed
+            data(i, 9) = field.DataType
+            data(i, 10) = field.MaxLength
+            data(i, 11) = field.Precision
+            data(i, 12) = field.Scale
+            data(i, 13) = field.IsPrimaryKey
+            data(i, 14) = ConfigStringToStorageValue(field._TranslatedName)
+            data(i, 15) = ConfigStringToStorageValue(field.TranslatedDescription)
+            data(i, 16) = field.ValueQuerySchema
+            data(i, 17) = field.ValueQueryName
+            data(i, 18) = field.ValueQueryType.TypeName
+            ' The formula flag is stored as the text "True" or "False" and read back with
+            ' CBool in LoadFields.
+            data(i, 19) = isFormulaColumn.ToString
+            data(i, 20) = field.ValueQueryCode
         End Sub
 
         '''
