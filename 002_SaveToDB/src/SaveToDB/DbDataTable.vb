@@ -800,13 +800,13 @@ Friend NotInheritable Class DbDataTable
         Dim ws As Worksheet = sd.Worksheet
         If sd.ObjectType.IsParametersSupported() Then
             For Each entry As DbParameterInfo In sd.Parameters
-                DbNamedCells.UpdateNamedCell(ws, entry.Name, sd.Item(entry.Name))
+                DbNamedCells.UpdateNamedCell(ws, entry.Name, sd.CommandValue(entry.Name))
                 DbNamedCells.UpdateNamedCell(ws, entry.Name & "__name", sd.CommandRibbonValue(entry.Name))
             Next
         Else
             For Each entry As DbFieldBaseInfo In sd.Fields
                 If entry.IsOnRibbon Then
-                    DbNamedCells.UpdateNamedCell(ws, entry.Name, sd.Item(entry.Name))
+                    DbNamedCells.UpdateNamedCell(ws, entry.Name, sd.CommandValue(entry.Name))
                     DbNamedCells.UpdateNamedCell(ws, entry.Name & "__name", sd.CommandRibbonValue(entry.Name))
                 End If
             Next

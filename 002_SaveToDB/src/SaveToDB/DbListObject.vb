@@ -127,6 +127,26 @@ Partial Friend Class DbListObject
         CopyFromConnectedObject(connectionInfo, isCrossCopy)
     End Sub
 
+    Private Sub CopyFromExcelListObject(lo As ListObject)
+        Dim ws As Worksheet = lo.Parent
+        TableType = ExcelTableType.Table
+        _ListObject = lo
+        _Workbook = ws.Parent
+        _LastSheetName = ws.Name
+        _LastListObjectName = lo.Name
+        _LastAddress = lo.Range.Address
+
+        HasDatabaseQueryTableCurrent = HasDatabaseQueryTable
+        If HasDatabaseQueryTableCurrent Then
+            Dim qt As QueryTable = lo.QueryTable
+            Dim connString As String = qt.Connection.ToString
+            CommandText = CStr(qt.CommandText)
+            ' The query table may hold a protected password; Connection keeps the plain one.
+            Connection.ExcelConnectionString = PasswordProtection.UnprotectConnectionString(connString)
+            SourceConnectionString = connString
+        End If
+    End Sub
+
     Private Sub CopyFromExcelPivotTable(pt As PivotTable)
         Dim ws As Worksheet = pt.Parent
         TableType = ExcelTableType.PivotTable

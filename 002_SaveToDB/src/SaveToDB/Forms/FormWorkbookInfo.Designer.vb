@@ -733,7 +733,7 @@ Partial Class FormWorkbookInfo
         '
         'ColumnDatabaseObjectTranslatedDesc
         '
-        Me.ColumnDatabaseObjectTranslatedDesc.DataPropertyName = "TranslatedDesc"
+        Me.ColumnDatabaseObjectTranslatedDesc.DataPropertyName = "TranlatedDesc"
         Me.ColumnDatabaseObjectTranslatedDesc.HeaderText = "Translated Description"
         Me.ColumnDatabaseObjectTranslatedDesc.MinimumWidth = 3
         Me.ColumnDatabaseObjectTranslatedDesc.Name = "ColumnDatabaseObjectTranslatedDesc"
