@@ -32,27 +32,18 @@ Namespace Galtario.Data
 #Region "Ribbon values"
 
         ''' <summary>
-        ''' Nothing gives an empty string. A date without a time part is shown as a short date,
-        ''' other dates with the time; numbers are written in the ribbon culture.
+        ''' The ribbon text of an Excel value, as fields and parameters show it.
         ''' </summary>
         Friend Shared Function ExcelValueToRibbonValue(ByVal value As Object) As String
-            If value Is Nothing OrElse TypeOf value Is DBNull Then Return String.Empty
-            If TypeOf value Is DateTime Then
-                Dim dateValue = CDate(value)
-                If dateValue.TimeOfDay = TimeSpan.Zero Then
-                    Return dateValue.ToString("d", AppCultureInfo)
-                End If
-                Return dateValue.ToString("G", AppCultureInfo)
-            End If
-            Return Convert.ToString(value, AppCultureInfo)
+            Return DbDataTypes.ExcelValueToRibbonValue(value)
         End Function
 
         ''' <summary>
-        ''' Reads ribbon text in the ribbon culture. An empty text gives Nothing; text that does not
-        ''' fit the type throws InvalidCastException.
+        ''' Reads ribbon text as a value of the type, as fields and parameters read it; text that
+        ''' does not fit the type throws InvalidCastException.
         ''' </summary>
         Friend Shared Function RibbonValueToExcelValue(ByVal value As String, ByVal excelType As DbExcelType) As Object
-            Return ConvertText(value, excelType, AppCultureInfo)
+            Return DbDataTypes.RibbonValueToExcelValue(value, excelType)
         End Function
 
 #End Region
@@ -60,17 +51,43 @@ Namespace Galtario.Data
 #Region "SQL values"
 
         ''' <summary>
-        ''' Reads a value taken from SQL text (already without quotes), in the invariant culture.
-        ''' NULL and an empty text give Nothing.
+        ''' Reads a value taken from SQL text (already without quotes) in the invariant culture, as
+        ''' the value types the ribbon gives (Long, Decimal, Double, Boolean, DateTime, TimeSpan,
+        ''' Guid, text). NULL and an empty text give Nothing; a value that does not fit the type
+        ''' stays text.
         ''' </summary>
         Friend Shared Function SqlValueToExcelValue(ByVal value As String, ByVal excelType As DbExcelType) As Object
-            If String.Equals(value, "NULL", StringComparison.OrdinalIgnoreCase) Then Return Nothing
-            Try
-                Return ConvertText(value, excelType, CultureInfo.InvariantCulture)
-            Catch ex As InvalidCastException
-                ' A value that does not fit the type stays text.
-                Return value
-            End Try
+            If String.IsNullOrEmpty(value) OrElse String.Equals(value, "NULL", StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            Dim text = value.Trim()
+            Dim culture = CultureInfo.InvariantCulture
+            Select Case excelType
+                Case DbExcelType.Integer
+                    Dim number As Long
+                    If Long.TryParse(text, NumberStyles.Integer, culture, number) Then Return number
+                Case DbExcelType.DecimalNumber
+                    Dim number As Decimal
+                    If Decimal.TryParse(text, NumberStyles.Float, culture, number) Then Return number
+                Case DbExcelType.Double, DbExcelType.Currency
+                    Dim number As Double
+                    If Double.TryParse(text, NumberStyles.Float, culture, number) Then Return number
+                Case DbExcelType.Boolean
+                    Select Case text.ToUpperInvariant()
+                        Case "1", "TRUE", "T"
+                            Return True
+                        Case "0", "FALSE", "F"
+                            Return False
+                    End Select
+                Case DbExcelType.Date, DbExcelType.DateTime
+                    Dim dateValue As DateTime
+                    If DateTime.TryParse(text, culture, DateTimeStyles.None, dateValue) Then Return dateValue
+                Case DbExcelType.Time
+                    Dim timeValue As TimeSpan
+                    If TimeSpan.TryParse(text, culture, timeValue) Then Return timeValue
+                Case DbExcelType.Guid
+                    Dim guidValue As Guid
+                    If Guid.TryParse(text, guidValue) Then Return guidValue
+            End Select
+            Return value
         End Function
 
         ''' <summary>
@@ -83,38 +100,6 @@ Namespace Galtario.Data
         End Function
 
 #End Region
-
-        Private Shared Function ConvertText(ByVal value As String, ByVal excelType As DbExcelType,
-            ByVal culture As CultureInfo) As Object
-
-            If String.IsNullOrEmpty(value) Then Return Nothing
-            Dim text = value.Trim()
-            Select Case excelType
-                Case DbExcelType.Integer, DbExcelType.DecimalNumber, DbExcelType.Double, DbExcelType.Currency
-                    Dim number As Double
-                    If Double.TryParse(text, NumberStyles.Float Or NumberStyles.AllowThousands, culture, number) Then Return number
-                Case DbExcelType.Boolean
-                    Select Case text.ToUpperInvariant()
-                        Case "1", "TRUE", "YES", "Y", "ON"
-                            Return True
-                        Case "0", "FALSE", "NO", "N", "OFF"
-                            Return False
-                    End Select
-                    Dim flag As Boolean
-                    If Boolean.TryParse(text, flag) Then Return flag
-                Case DbExcelType.Date, DbExcelType.DateTime, DbExcelType.Time
-                    Dim dateValue As DateTime
-                    If DateTime.TryParse(text, culture, DateTimeStyles.None, dateValue) OrElse
-                        DateTime.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.None, dateValue) Then
-                        ' A time is kept on Excel's day zero, as Excel holds a time without a date.
-                        If excelType = DbExcelType.Time Then Return DateTime.FromOADate(0).Add(dateValue.TimeOfDay)
-                        Return dateValue
-                    End If
-                Case Else
-                    Return value
-            End Select
-            Throw New InvalidCastException(String.Format(CultureInfo.InvariantCulture, "'{0}' is not a {1} value", value, excelType))
-        End Function
 
     End Class
 

@@ -10,8 +10,8 @@ Namespace Galtario.Data
     ''' </summary>
     ''' <remarks>
     ''' The texts read are the ones the add-in writes: SELECT list FROM object [WHERE name = value
-    ''' AND …], EXEC object args, CALL object(args), {call object(args)} and SELECT * FROM
-    ''' object(args). Anything else is a query that names no single object.
+    ''' AND …], EXEC object args, CALL object(args), {call object(args)}, SELECT * FROM
+    ''' object(args) and SELECT object(args). Anything else is a query that names no single object.
     ''' </remarks>
     Friend NotInheritable Class DbSqlParser
 
@@ -36,6 +36,8 @@ Namespace Galtario.Data
         Private Shared ReadOnly SelectRegex As New Regex(
             "^SELECT\s+(?<list>.+?)\s+FROM\s+(?<object>" & QualifiedName & ")\s*(?<call>\(" & ArgumentList & "\))?" &
             "\s*(?:\bWHERE\s+(?<where>.+?))?\s*(?:\bORDER\s+BY\s+.+)?$", Options)
+        Private Shared ReadOnly FunctionSelectRegex As New Regex(
+            "^SELECT\s+(?<object>" & QualifiedName & ")\s*\(" & ArgumentList & "\)$", Options)
         Private Shared ReadOnly ExecRegex As New Regex(
             "^EXEC(?:UTE)?\s+(?<object>" & QualifiedName & ")(?:\s+" & ArgumentList & ")?$", Options)
         Private Shared ReadOnly CallRegex As New Regex(
@@ -61,7 +63,7 @@ Namespace Galtario.Data
         End Function
 
         ''' <summary>
-        ''' VIEW for an object name or a select from an object, FUNCTION for a select from a
+        ''' VIEW for an object name or a select from an object, FUNCTION for a select of or from a
         ''' function call, PROCEDURE for EXEC and CALL, QUERY for anything else.
         ''' </summary>
         Friend Shared Function GetObjectTypeFromCommandText(ByVal commandText As String) As String
@@ -69,6 +71,7 @@ Namespace Galtario.Data
             If String.IsNullOrEmpty(text) Then Return "QUERY"
             If ObjectNameRegex.IsMatch(text) Then Return "VIEW"
             If ExecRegex.IsMatch(text) OrElse CallRegex.IsMatch(text) Then Return "PROCEDURE"
+            If FunctionSelectRegex.IsMatch(text) Then Return "FUNCTION"
             Dim selectMatch = MatchSimpleSelect(text)
             If selectMatch Is Nothing Then Return "QUERY"
             Return If(selectMatch.Groups("call").Success, "FUNCTION", "VIEW")
@@ -84,6 +87,7 @@ Namespace Galtario.Data
             If ObjectNameRegex.IsMatch(text) Then Return text
             Dim m = ExecRegex.Match(text)
             If Not m.Success Then m = CallRegex.Match(text)
+            If Not m.Success Then m = FunctionSelectRegex.Match(text)
             If Not m.Success Then m = MatchSimpleSelect(text)
             If m Is Nothing OrElse Not m.Success Then Return Nothing
             Return m.Groups("object").Value
@@ -136,6 +140,7 @@ Namespace Galtario.Data
             If String.IsNullOrEmpty(text) Then Return
             Dim m = ExecRegex.Match(text)
             If Not m.Success Then m = CallRegex.Match(text)
+            If Not m.Success Then m = FunctionSelectRegex.Match(text)
             If m.Success Then
                 ParseArguments(m.Groups("arguments").Value, values)
                 Return
