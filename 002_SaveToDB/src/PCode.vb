@@ -193,8 +193,10 @@ Friend Class PCode
         For i = 0 To value.Length - 1
             ' Value is shifted to the left
             returnValue = CUInt(returnValue * Base32Chars.Length)
-            ' New char value is placed on the right
-            returnValue += Base32Chars.IndexOf(value.Chars(i))
+            ' New char value is placed on the right; a char outside the alphabet is not a digit
+            Dim digit As Integer = Base32Chars.IndexOf(value.Chars(i))
+            If digit < 0 Then Throw New ArgumentException("Not a product code character.", NameOf(value))
+            returnValue += CUInt(digit)
         Next
 
         Return returnValue
