@@ -93,6 +93,55 @@ Friend NotInheritable Class ExcelEvents
 		CheckSheetChanges(sh)
 	End Sub
 
+	Private Shared _Application As Excel.Application
+
+	''' <summary>
+	''' Attaches the Application_* handlers to Excel's application events.
+	''' </summary>
+	Friend Shared Sub Startup(ByVal app As Excel.Application)
+		_Application = app
+		AddHandler app.WindowDeactivate, AddressOf Application_WindowDeactivate
+		AddHandler app.WindowActivate, AddressOf Application_WindowActivate
+		AddHandler app.WindowResize, AddressOf Application_WindowResize
+		AddHandler app.SheetActivate, AddressOf Application_SheetActivate
+		AddHandler app.SheetDeactivate, AddressOf Application_SheetDeactivate
+		AddHandler app.SheetChange, AddressOf Application_SheetChange
+		AddHandler app.SheetSelectionChange, AddressOf Application_SheetSelectionChange
+		AddHandler app.WorkbookNewSheet, AddressOf Application_WorkbookNewSheet
+		AddHandler app.WorkbookOpen, AddressOf Application_WorkbookOpen
+		AddHandler app.WorkbookBeforeSave, AddressOf Application_WorkbookBeforeSave
+		AddHandler app.WorkbookAfterSave, AddressOf Application_WorkbookAfterSave
+		AddHandler app.WorkbookBeforeClose, AddressOf Application_WorkbookBeforeClose
+		AddHandler app.WorkbookDeactivate, AddressOf Application_WorkbookDeactivate
+		AddHandler app.WorkbookActivate, AddressOf Application_WorkbookActivate
+		AddHandler app.SheetPivotTableUpdate, AddressOf Application_SheetPivotTableUpdate
+		AddHandler app.WorkbookPivotTableOpenConnection, AddressOf Application_WorkbookPivotTableOpenConnection
+		AddHandler app.WorkbookPivotTableCloseConnection, AddressOf Application_WorkbookPivotTableCloseConnection
+	End Sub
+
+	Friend Shared Sub Shutdown()
+		Dim app As Excel.Application = _Application
+		If app Is Nothing Then Exit Sub
+		RemoveHandler app.WindowDeactivate, AddressOf Application_WindowDeactivate
+		RemoveHandler app.WindowActivate, AddressOf Application_WindowActivate
+		RemoveHandler app.WindowResize, AddressOf Application_WindowResize
+		RemoveHandler app.SheetActivate, AddressOf Application_SheetActivate
+		RemoveHandler app.SheetDeactivate, AddressOf Application_SheetDeactivate
+		RemoveHandler app.SheetChange, AddressOf Application_SheetChange
+		RemoveHandler app.SheetSelectionChange, AddressOf Application_SheetSelectionChange
+		RemoveHandler app.WorkbookNewSheet, AddressOf Application_WorkbookNewSheet
+		RemoveHandler app.WorkbookOpen, AddressOf Application_WorkbookOpen
+		RemoveHandler app.WorkbookBeforeSave, AddressOf Application_WorkbookBeforeSave
+		RemoveHandler app.WorkbookAfterSave, AddressOf Application_WorkbookAfterSave
+		RemoveHandler app.WorkbookBeforeClose, AddressOf Application_WorkbookBeforeClose
+		RemoveHandler app.WorkbookDeactivate, AddressOf Application_WorkbookDeactivate
+		RemoveHandler app.WorkbookActivate, AddressOf Application_WorkbookActivate
+		RemoveHandler app.SheetPivotTableUpdate, AddressOf Application_SheetPivotTableUpdate
+		RemoveHandler app.WorkbookPivotTableOpenConnection, AddressOf Application_WorkbookPivotTableOpenConnection
+		RemoveHandler app.WorkbookPivotTableCloseConnection, AddressOf Application_WorkbookPivotTableCloseConnection
+		_Application = Nothing
+	End Sub
+
 #Region "Excel Add-in event."
 
 	Public Shared Event WindowDeactivate As EventHandler(Of WindowDeactivateEventArgs)

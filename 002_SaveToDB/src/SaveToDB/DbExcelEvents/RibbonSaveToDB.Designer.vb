@@ -16,6 +16,8 @@ Friend Class RibbonSaveToDB : Inherits RibbonTableViews
         WebAuthSecurity.Salt.AppendChar("X"c)
         WebAuthSecurity.IV.AppendChar("X"c)
         WebAuthSecurity.Password.AppendChar("X"c)
+        ComboBoxParameters = {ComboBoxParameter1, ComboBoxParameter2, ComboBoxParameter3, ComboBoxParameter4, ComboBoxParameter5, ComboBoxParameter6}
+        DropDownParameters = {DropDownParameter1, DropDownParameter2, DropDownParameter3, DropDownParameter4, DropDownParameter5, DropDownParameter6}
     End Sub
 
 #End Region
