@@ -246,5 +246,80 @@ Friend NotInheritable Class DbExcelEvents
 
 #End Region
 
+    ''' <summary>
+    ''' Attaches the handlers to the application's double-click and right-click event and to the
+    ''' ExcelEvents events, and keeps the ribbon they update.
+    ''' </summary>
+    Friend Shared Sub Startup(ByVal ribbon As RibbonSaveToDB, ByVal app As Excel.Application)
+        MyRibbon = ribbon
+        _Application = app
+        AddHandler app.SheetBeforeDoubleClick, AddressOf Application_SheetBeforeDoubleClick
+        AddHandler app.SheetBeforeRightClick, AddressOf Application_SheetBeforeRightClick
+        AddHandler ExcelEvents.SheetSelectionChange, AddressOf ExcelEvent_SheetSelectionChange
+        AddHandler ExcelEvents.SheetPivotTableUpdate, AddressOf ExcelEvent_SheetPivotTableUpdate
+        AddHandler ExcelEvents.SheetChange, AddressOf ExcelEvent_SheetChange
+        AddHandler ExcelEvents.SheetDelete, AddressOf ExcelEvent_SheetDelete
+        AddHandler ExcelEvents.SheetRename, AddressOf ExcelEvent_SheetRename
+        AddHandler ExcelEvents.SheetCopy, AddressOf ExcelEvent_SheetCopy
+        AddHandler ExcelEvents.SheetCrossCopy, AddressOf ExcelEvent_SheetCrossCopy
+        AddHandler ExcelEvents.SheetCrossMove, AddressOf ExcelEvent_SheetCrossMove
+        AddHandler ExcelEvents.SheetActivate, AddressOf ExcelEvent_SheetActivate
+        AddHandler ExcelEvents.SheetDeactivate, AddressOf ExcelEvent_SheetDeactivate
+        AddHandler ExcelEvents.WindowActivate, AddressOf ExcelEvent_WindowActivate
+        AddHandler ExcelEvents.WindowResize, AddressOf ExcelEvent_WindowResize
+        AddHandler ExcelEvents.WindowDeactivate, AddressOf ExcelEvent_WindowDeactivate
+        AddHandler ExcelEvents.WorkbookOpen, AddressOf ExcelEvent_WorkbookOpen
+        AddHandler ExcelEvents.WorkbookNew, AddressOf ExcelEvent_WorkbookNew
+        AddHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
+        AddHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
+        AddHandler ExcelEvents.WorkbookBeforeSave, AddressOf ExcelEvent_WorkbookBeforeSave
+        AddHandler ExcelEvents.WorkbookBeforeClose, AddressOf ExcelEvent_WorkbookBeforeClose
+        AddHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
+        AddHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
+        AddHandler ExcelEvents.WorkbookPivotTableOpenConnection, AddressOf ExcelEvent_WorkbookPivotTableOpenConnection
+        AddHandler ExcelEvents.WorkbookPivotTableCloseConnection, AddressOf ExcelEvent_WorkbookPivotTableCloseConnection
+    End Sub
+
+    Friend Shared Sub Shutdown()
+        If _Application IsNot Nothing Then
+            RemoveHandler _Application.SheetBeforeDoubleClick, AddressOf Application_SheetBeforeDoubleClick
+            RemoveHandler _Application.SheetBeforeRightClick, AddressOf Application_SheetBeforeRightClick
+        End If
+        RemoveHandler ExcelEvents.SheetSelectionChange, AddressOf ExcelEvent_SheetSelectionChange
+        RemoveHandler ExcelEvents.SheetPivotTableUpdate, AddressOf ExcelEvent_SheetPivotTableUpdate
+        RemoveHandler ExcelEvents.SheetChange, AddressOf ExcelEvent_SheetChange
+        RemoveHandler ExcelEvents.SheetDelete, AddressOf ExcelEvent_SheetDelete
+        RemoveHandler ExcelEvents.SheetRename, AddressOf ExcelEvent_SheetRename
+        RemoveHandler ExcelEvents.SheetCopy, AddressOf ExcelEvent_SheetCopy
+        RemoveHandler ExcelEvents.SheetCrossCopy, AddressOf ExcelEvent_SheetCrossCopy
+        RemoveHandler ExcelEvents.SheetCrossMove, AddressOf ExcelEvent_SheetCrossMove
+        RemoveHandler ExcelEvents.SheetActivate, AddressOf ExcelEvent_SheetActivate
+        RemoveHandler ExcelEvents.SheetDeactivate, AddressOf ExcelEvent_SheetDeactivate
+        RemoveHandler ExcelEvents.WindowActivate, AddressOf ExcelEvent_WindowActivate
+        RemoveHandler ExcelEvents.WindowResize, AddressOf ExcelEvent_WindowResize
+        RemoveHandler ExcelEvents.WindowDeactivate, AddressOf ExcelEvent_WindowDeactivate
+        RemoveHandler ExcelEvents.WorkbookOpen, AddressOf ExcelEvent_WorkbookOpen
+        RemoveHandler ExcelEvents.WorkbookNew, AddressOf ExcelEvent_WorkbookNew
+        RemoveHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
+        RemoveHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
+        RemoveHandler ExcelEvents.WorkbookBeforeSave, AddressOf ExcelEvent_WorkbookBeforeSave
+        RemoveHandler ExcelEvents.WorkbookBeforeClose, AddressOf ExcelEvent_WorkbookBeforeClose
+        RemoveHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
+        RemoveHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
+        RemoveHandler ExcelEvents.WorkbookPivotTableOpenConnection, AddressOf ExcelEvent_WorkbookPivotTableOpenConnection
+        RemoveHandler ExcelEvents.WorkbookPivotTableCloseConnection, AddressOf ExcelEvent_WorkbookPivotTableCloseConnection
+        _Application = Nothing
+        MyRibbon = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' The add-in's context menu items answer through ContextMenuButton_Click.
+    ''' </summary>
+    Private Shared Sub Application_SheetBeforeRightClick(ByVal Sh As Object, ByVal Target As Excel.Range, ByRef Cancel As Boolean)
+        DbApp.RightClick(Sh, Target, Cancel, AddressOf ContextMenuButton_Click)
+    End Sub
+
+    Private Shared _Application As Excel.Application
+
 End Class
 End Namespace

@@ -182,5 +182,63 @@ Friend NotInheritable Class DvExcelEvents
         End If
 
     End Sub
+    ''' <summary>
+    ''' Attaches the handlers to the application's double-click event and to the
+    ''' ExcelEvents and ExcelHook events, and keeps the ribbon they update.
+    ''' </summary>
+    Friend Shared Sub Startup(ByVal ribbon As RibbonTableViews, ByVal app As Excel.Application)
+        MyRibbon = ribbon
+        _Application = app
+        AddHandler app.SheetBeforeDoubleClick, AddressOf Application_SheetBeforeDoubleClick
+        AddHandler ExcelEvents.SheetChange, AddressOf ExcelEvent_SheetChange
+        AddHandler ExcelEvents.SheetSelectionChange, AddressOf ExcelEvent_SheetSelectionChange
+        AddHandler ExcelEvents.SheetPivotTableUpdate, AddressOf ExcelEvent_SheetPivotTableUpdate
+        AddHandler ExcelEvents.WindowActivate, AddressOf ExcelEvent_WindowActivate
+        AddHandler ExcelEvents.WindowDeactivate, AddressOf ExcelEvent_WindowDeactivate
+        AddHandler ExcelEvents.WindowResize, AddressOf ExcelEvent_WindowResize
+        AddHandler ExcelEvents.WorkbookOpen, AddressOf ExcelEvent_WorkbookOpen
+        AddHandler ExcelEvents.WorkbookNew, AddressOf ExcelEvent_WorkbookNew
+        AddHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
+        AddHandler ExcelEvents.WorkbookBeforeSave, AddressOf ExcelEvent_WorkbookBeforeSave
+        AddHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
+        AddHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
+        AddHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
+        AddHandler ExcelEvents.SheetActivate, AddressOf ExcelEvent_SheetActivate
+        AddHandler ExcelEvents.SheetDelete, AddressOf ExcelEvent_SheetDelete
+        AddHandler ExcelEvents.SheetRename, AddressOf ExcelEvent_SheetRename
+        AddHandler ExcelHook.WorkbookWindowMoveSize, AddressOf ExcelHook_WorkbookWindowMoveSize
+        AddHandler ExcelHook.AppWindowMoveSize, AddressOf ExcelHook_AppWindowMoveSize
+        AddHandler ExcelHook.AppForegroundIdle, AddressOf ExcelHook_AppForegroundIdle
+    End Sub
+
+    Friend Shared Sub Shutdown()
+        If _Application IsNot Nothing Then
+            RemoveHandler _Application.SheetBeforeDoubleClick, AddressOf Application_SheetBeforeDoubleClick
+        End If
+        RemoveHandler ExcelEvents.SheetChange, AddressOf ExcelEvent_SheetChange
+        RemoveHandler ExcelEvents.SheetSelectionChange, AddressOf ExcelEvent_SheetSelectionChange
+        RemoveHandler ExcelEvents.SheetPivotTableUpdate, AddressOf ExcelEvent_SheetPivotTableUpdate
+        RemoveHandler ExcelEvents.WindowActivate, AddressOf ExcelEvent_WindowActivate
+        RemoveHandler ExcelEvents.WindowDeactivate, AddressOf ExcelEvent_WindowDeactivate
+        RemoveHandler ExcelEvents.WindowResize, AddressOf ExcelEvent_WindowResize
+        RemoveHandler ExcelEvents.WorkbookOpen, AddressOf ExcelEvent_WorkbookOpen
+        RemoveHandler ExcelEvents.WorkbookNew, AddressOf ExcelEvent_WorkbookNew
+        RemoveHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
+        RemoveHandler ExcelEvents.WorkbookBeforeSave, AddressOf ExcelEvent_WorkbookBeforeSave
+        RemoveHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
+        RemoveHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
+        RemoveHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
+        RemoveHandler ExcelEvents.SheetActivate, AddressOf ExcelEvent_SheetActivate
+        RemoveHandler ExcelEvents.SheetDelete, AddressOf ExcelEvent_SheetDelete
+        RemoveHandler ExcelEvents.SheetRename, AddressOf ExcelEvent_SheetRename
+        RemoveHandler ExcelHook.WorkbookWindowMoveSize, AddressOf ExcelHook_WorkbookWindowMoveSize
+        RemoveHandler ExcelHook.AppWindowMoveSize, AddressOf ExcelHook_AppWindowMoveSize
+        RemoveHandler ExcelHook.AppForegroundIdle, AddressOf ExcelHook_AppForegroundIdle
+        _Application = Nothing
+        MyRibbon = Nothing
+    End Sub
+
+    Private Shared _Application As Excel.Application
+
 End Class
 End Namespace
