@@ -183,13 +183,14 @@ Friend NotInheritable Class DvExcelEvents
 
     End Sub
     ''' <summary>
-    ''' Attaches the handlers to the application's double-click event and to the
+    ''' Attaches the handlers to the application's double-click and right-click events and to the
     ''' ExcelEvents and ExcelHook events, and keeps the ribbon they update.
     ''' </summary>
     Friend Shared Sub Startup(ByVal ribbon As RibbonTableViews, ByVal app As Excel.Application)
         MyRibbon = ribbon
         _Application = app
         AddHandler app.SheetBeforeDoubleClick, AddressOf Application_SheetBeforeDoubleClick
+        AddHandler app.SheetBeforeRightClick, AddressOf Application_SheetBeforeRightClick
         AddHandler ExcelEvents.SheetChange, AddressOf ExcelEvent_SheetChange
         AddHandler ExcelEvents.SheetSelectionChange, AddressOf ExcelEvent_SheetSelectionChange
         AddHandler ExcelEvents.SheetPivotTableUpdate, AddressOf ExcelEvent_SheetPivotTableUpdate
@@ -214,6 +215,7 @@ Friend NotInheritable Class DvExcelEvents
     Friend Shared Sub Shutdown()
         If _Application IsNot Nothing Then
             RemoveHandler _Application.SheetBeforeDoubleClick, AddressOf Application_SheetBeforeDoubleClick
+            RemoveHandler _Application.SheetBeforeRightClick, AddressOf Application_SheetBeforeRightClick
         End If
         RemoveHandler ExcelEvents.SheetChange, AddressOf ExcelEvent_SheetChange
         RemoveHandler ExcelEvents.SheetSelectionChange, AddressOf ExcelEvent_SheetSelectionChange
@@ -236,6 +238,13 @@ Friend NotInheritable Class DvExcelEvents
         RemoveHandler ExcelHook.AppForegroundIdle, AddressOf ExcelHook_AppForegroundIdle
         _Application = Nothing
         MyRibbon = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' The TableViews context menu items answer through ContextMenuButton_Click.
+    ''' </summary>
+    Private Shared Sub Application_SheetBeforeRightClick(ByVal Sh As Object, ByVal Target As Excel.Range, ByRef Cancel As Boolean)
+        DvApp.RightClick(Sh, Target, Cancel, AddressOf ContextMenuButton_Click)
     End Sub
 
     Private Shared _Application As Excel.Application
