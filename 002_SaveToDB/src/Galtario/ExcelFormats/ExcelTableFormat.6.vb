@@ -150,7 +150,7 @@ Namespace Galtario.ExcelFormats
                     Dim formatConditionType = Store.GetProperty(formatConditionTypeIndex & "Type")
                     If formatConditionType Is Nothing Then Exit For
                     Dim targetRange = dfo.DataRange
-                    LoadFormatCondition(formatConditionType, targetRange, fieldName, strFormatConditionIndex, cols, fs)
+                    LoadFormatCondition(formatConditionType, targetRange, fieldName, strFormatConditionIndex, cols, fs, Nothing, Nothing)
                 Next i
             Next dfo
             Dim app As Microsoft.Office.Interop.Excel.Application = pt.Application
