@@ -34,12 +34,8 @@ Friend Class FormHtml
             Dim isHtml = DetectTextFormat AndAlso value IsNot Nothing AndAlso value.TrimStart().StartsWith("<", StringComparison.Ordinal)
             _Browser.Visible = isHtml
             _TextBox.Visible = Not isHtml
-            If isHtml Then
-                _Browser.DocumentText = value
-                _TextBox.Text = Nothing
-            Else
-                _TextBox.Text = value
-            End If
+            _TextBox.Text = If(isHtml, Nothing, value)
+            If isHtml Then _Browser.DocumentText = value
         End Set
     End Property
 
