@@ -9,6 +9,7 @@ Public Class DataLoadTests
     <InlineData("SELECT ""a"", b FROM s.t WHERE c = 'x' AND d IS NULL", "VIEW", "s.t")>
     <InlineData("SELECT * FROM s.f(1, 'a)')", "FUNCTION", "s.f")>
     <InlineData("{call db.p(1)}", "PROCEDURE", "db.p")>
+    <InlineData("SELECT db.f(1, 'x')", "FUNCTION", "db.f")>
     <InlineData("EXEC dbo.p @a = 1", "PROCEDURE", "dbo.p")>
     <InlineData("SELECT a FROM t JOIN u ON t.id = u.id", "QUERY", Nothing)>
     <InlineData("SELECT * FROM t WHERE a > 1", "QUERY", Nothing)>
