@@ -8,6 +8,7 @@ Public Class DataConnectionTests
     <InlineData("OLEDB;Provider=SQLOLEDB.1;Data Source=.\SQLEXPRESS;Initial Catalog=Sales;Integrated Security=SSPI;", "Provider=SQLOLEDB", ".\SQLEXPRESS", "Sales", Nothing, Nothing, True)>
     <InlineData("ODBC;DRIVER={PostgreSQL Unicode};SERVER=db1;PORT=5433;DATABASE=shop;UID=alice;PWD={p;w};", "Driver={PostgreSQL Unicode}", "db1", "shop", "alice", "p;w", False)>
     <InlineData("ODBC;DSN=Warehouse;UID=bob;PWD=x;", "DSN=Warehouse", Nothing, Nothing, "bob", "x", False)>
+    <InlineData("OLEDB;Provider=MSOLAP;Data Source=olap1;Initial Catalog=Cube;", Nothing, "olap1", "Cube", Nothing, Nothing, False)>
     <InlineData("System.Data.SqlClient;Data Source=srv;Initial Catalog=db;User ID=u;Password=p;", "System.Data.SqlClient", "srv", "db", "u", "p", False)>
     Public Sub ParsesAndRebuildsExcelConnectionText(text As String, providerId As String, server As String, database As String,
                                                     userName As String, password As String, integratedSecurity As Boolean)

@@ -12,6 +12,10 @@ Namespace Galtario.Data
     Friend Class DbObjectConnection
 
         Private _Pairs As New List(Of KeyValuePair(Of String, String))
+        ''' <summary>
+        ''' The prefix (OLEDB;, ODBC;) of a connection text whose provider is unknown.
+        ''' </summary>
+        Private _UnknownPrefix As String
 
         ''' <param name="currentDirectory">The folder relative file names start from (the workbook's).</param>
         Friend Sub New(ByVal currentDirectory As String)
@@ -94,12 +98,13 @@ Namespace Galtario.Data
                         Return "TEXT;" & FileName & If(String.IsNullOrEmpty(CodePage), "", ";CodePage=" & CodePage)
                     Case Else
                         If _Pairs.Count = 0 Then Return Nothing
-                        Return DbConnectionStrings.Build(_Pairs, False)
+                        Return _UnknownPrefix & DbConnectionStrings.Build(_Pairs, _UnknownPrefix = "ODBC;")
                 End Select
             End Get
             Set(ByVal value As String)
                 _Pairs = New List(Of KeyValuePair(Of String, String))
                 _Provider = DbProviders.UnknownProvider
+                _UnknownPrefix = Nothing
                 If String.IsNullOrEmpty(value) Then Return
                 If value.StartsWith("URL;", StringComparison.OrdinalIgnoreCase) Then
                     _Provider = DbProviders.WebProvider
@@ -119,6 +124,7 @@ Namespace Galtario.Data
                 End If
                 Dim prefix As String = Nothing
                 Dim pairs = DbConnectionStrings.Parse(value, prefix)
+                _UnknownPrefix = prefix
                 Select Case prefix.ToUpperInvariant()
                     Case "OLEDB;"
                         SetConnectionString(DbProviders.OleDbProviderName, pairs)
@@ -182,6 +188,7 @@ Namespace Galtario.Data
         Friend Sub SetConnectionString(ByVal providerName As String, ByVal connectionString As String)
             _Pairs = New List(Of KeyValuePair(Of String, String))
             _Provider = DbProviders.UnknownProvider
+            _UnknownPrefix = Nothing
             SetConnectionString(providerName, DbConnectionStrings.Parse(connectionString))
         End Sub
 
