@@ -70,6 +70,15 @@ Namespace Galtario.Data
         End Property
 
         ''' <summary>
+        ''' Web data and text files have no credentials in the connection string.
+        ''' </summary>
+        Private ReadOnly Property IsWebOrText As Boolean
+            Get
+                Return _Provider.ProviderType = DbProviderType.Web OrElse _Provider.ProviderType = DbProviderType.Text
+            End Get
+        End Property
+
+        ''' <summary>
         ''' SQLite and Access keep their file in the database value.
         ''' </summary>
         Private ReadOnly Property IsFileDatabase As Boolean
@@ -315,7 +324,7 @@ Namespace Galtario.Data
                 Return DbConnectionStrings.GetValue(_Pairs, DbConnectionStrings.UserNameKeys)
             End Get
             Set(ByVal value As String)
-                If Not _Provider.Server.IsSqlDB AndAlso _Provider.ProviderType <> DbProviderType.Unknown Then Return
+                If IsWebOrText Then Return
                 DbConnectionStrings.SetValue(_Pairs, DbConnectionStrings.UserNameKeys, If(IsOdbc, "UID", "User ID"), value)
             End Set
         End Property
@@ -325,7 +334,7 @@ Namespace Galtario.Data
                 Return DbConnectionStrings.GetValue(_Pairs, DbConnectionStrings.PasswordKeys)
             End Get
             Set(ByVal value As String)
-                If Not _Provider.Server.IsSqlDB AndAlso _Provider.ProviderType <> DbProviderType.Unknown Then Return
+                If IsWebOrText Then Return
                 DbConnectionStrings.SetValue(_Pairs, DbConnectionStrings.PasswordKeys, If(IsOdbc, "PWD", "Password"), value)
             End Set
         End Property
@@ -343,7 +352,7 @@ Namespace Galtario.Data
                 End Select
             End Get
             Set(ByVal value As Boolean)
-                If value AndAlso Not _Provider.Server.IsSqlDB Then Return
+                If IsWebOrText Then Return
                 Dim text As String = Nothing
                 If value Then
                     text = If(IsOdbc, "Yes", If(_Provider.ProviderType = DbProviderType.Net, "True", "SSPI"))

@@ -42,6 +42,17 @@ Namespace Galtario.Data
             New DbProvider("Provider=ORAOLEDB", OleDbProviderName, DbProviderType.OleDb, DbServerType.OracleOleDb, OleDbFactory.Instance),
             New DbProvider("Provider=DB2OLEDB", OleDbProviderName, DbProviderType.OleDb, DbServerType.Db2, OleDbFactory.Instance),
             New DbProvider("Provider=IBMDADB2", OleDbProviderName, DbProviderType.OleDb, DbServerType.Db2, OleDbFactory.Instance)}
+
+        ''' <summary>
+        ''' The listed providers and the ODBC ones found so far (for choosing a provider).
+        ''' </summary>
+        Friend Shared ReadOnly Property Providers As IList(Of DbProvider)
+            Get
+                SyncLock _Providers
+                    Return _Providers.AsReadOnly()
+                End SyncLock
+            End Get
+        End Property
 #End Region
 
         ''' <summary>
