@@ -12,6 +12,10 @@ Namespace Galtario.Data
     Friend Class DbObjectConnection
 
         Private _Pairs As New List(Of KeyValuePair(Of String, String))
+        ''' <summary>
+        ''' The prefix (OLEDB;, ODBC;) of a connection text whose provider is unknown.
+        ''' </summary>
+        Private _UnknownPrefix As String
 
         ''' <param name="currentDirectory">The folder relative file names start from (the workbook's).</param>
         Friend Sub New(ByVal currentDirectory As String)
@@ -66,6 +70,15 @@ Namespace Galtario.Data
         End Property
 
         ''' <summary>
+        ''' Web data and text files have no credentials in the connection string.
+        ''' </summary>
+        Private ReadOnly Property IsWebOrText As Boolean
+            Get
+                Return _Provider.ProviderType = DbProviderType.Web OrElse _Provider.ProviderType = DbProviderType.Text
+            End Get
+        End Property
+
+        ''' <summary>
         ''' SQLite and Access keep their file in the database value.
         ''' </summary>
         Private ReadOnly Property IsFileDatabase As Boolean
@@ -94,12 +107,13 @@ Namespace Galtario.Data
                         Return "TEXT;" & FileName & If(String.IsNullOrEmpty(CodePage), "", ";CodePage=" & CodePage)
                     Case Else
                         If _Pairs.Count = 0 Then Return Nothing
-                        Return DbConnectionStrings.Build(_Pairs, False)
+                        Return _UnknownPrefix & DbConnectionStrings.Build(_Pairs, _UnknownPrefix = "ODBC;")
                 End Select
             End Get
             Set(ByVal value As String)
                 _Pairs = New List(Of KeyValuePair(Of String, String))
                 _Provider = DbProviders.UnknownProvider
+                _UnknownPrefix = Nothing
                 If String.IsNullOrEmpty(value) Then Return
                 If value.StartsWith("URL;", StringComparison.OrdinalIgnoreCase) Then
                     _Provider = DbProviders.WebProvider
@@ -119,6 +133,7 @@ Namespace Galtario.Data
                 End If
                 Dim prefix As String = Nothing
                 Dim pairs = DbConnectionStrings.Parse(value, prefix)
+                _UnknownPrefix = prefix
                 Select Case prefix.ToUpperInvariant()
                     Case "OLEDB;"
                         SetConnectionString(DbProviders.OleDbProviderName, pairs)
@@ -182,6 +197,7 @@ Namespace Galtario.Data
         Friend Sub SetConnectionString(ByVal providerName As String, ByVal connectionString As String)
             _Pairs = New List(Of KeyValuePair(Of String, String))
             _Provider = DbProviders.UnknownProvider
+            _UnknownPrefix = Nothing
             SetConnectionString(providerName, DbConnectionStrings.Parse(connectionString))
         End Sub
 
@@ -308,7 +324,7 @@ Namespace Galtario.Data
                 Return DbConnectionStrings.GetValue(_Pairs, DbConnectionStrings.UserNameKeys)
             End Get
             Set(ByVal value As String)
-                If Not _Provider.Server.IsSqlDB AndAlso _Provider.ProviderType <> DbProviderType.Unknown Then Return
+                If IsWebOrText Then Return
                 DbConnectionStrings.SetValue(_Pairs, DbConnectionStrings.UserNameKeys, If(IsOdbc, "UID", "User ID"), value)
             End Set
         End Property
@@ -318,7 +334,7 @@ Namespace Galtario.Data
                 Return DbConnectionStrings.GetValue(_Pairs, DbConnectionStrings.PasswordKeys)
             End Get
             Set(ByVal value As String)
-                If Not _Provider.Server.IsSqlDB AndAlso _Provider.ProviderType <> DbProviderType.Unknown Then Return
+                If IsWebOrText Then Return
                 DbConnectionStrings.SetValue(_Pairs, DbConnectionStrings.PasswordKeys, If(IsOdbc, "PWD", "Password"), value)
             End Set
         End Property
@@ -336,7 +352,7 @@ Namespace Galtario.Data
                 End Select
             End Get
             Set(ByVal value As Boolean)
-                If value AndAlso Not _Provider.Server.IsSqlDB Then Return
+                If IsWebOrText Then Return
                 Dim text As String = Nothing
                 If value Then
                     text = If(IsOdbc, "Yes", If(_Provider.ProviderType = DbProviderType.Net, "True", "SSPI"))
