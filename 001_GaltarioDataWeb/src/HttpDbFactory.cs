@@ -30,5 +30,15 @@ namespace Galtario.Data.Web
         {
             return new HttpDbConnectionStringBuilder();
         }
+
+        public override DbConnection CreateConnection()
+        {
+            return new HttpDbConnection();
+        }
+
+        public override DbCommand CreateCommand()
+        {
+            return new HttpDbCommand();
+        }
     }
 }

@@ -1,0 +1,33 @@
+Imports Microsoft.OData.Edm
+Imports SaveToDB
+
+Namespace Galtario.Data
+''' <summary>
+''' Saves the changed rows of an OData v4 entity set (see ODataQueryBuilder); changes go as PATCH.
+''' </summary>
+Friend NotInheritable Class ODataQueryBuilderTableV4
+    Inherits ODataQueryBuilder
+
+    Friend Sub New(ByVal model As IEdmModel, ByVal serviceUrl As String, ByVal schema As String, ByVal name As String,
+                   ByVal fields As IList(Of DbFieldInfo), ByVal fieldColumns As IDictionary(Of String, Integer),
+                   ByVal loadedFieldColumns As IDictionary(Of String, Integer), ByVal isPreview As Boolean, ByVal batchMode As Boolean)
+        MyBase.New(serviceUrl, name, fields, fieldColumns, loadedFieldColumns, batchMode)
+        Dim entitySet = If(model.EntityContainer Is Nothing, Nothing, model.EntityContainer.FindEntitySet(name))
+        If entitySet Is Nothing Then Throw EntitySetNotFound()
+        Dim entityType = entitySet.EntityType()
+        For Each edmProperty In entityType.StructuralProperties()
+            PropertyTypes(edmProperty.Name) = edmProperty.Type.FullName()
+        Next
+        For Each edmProperty In entityType.Key()
+            KeyNames.Add(edmProperty.Name)
+        Next
+    End Sub
+
+    Protected Overrides ReadOnly Property UpdateMethod As String
+        Get
+            Return "PATCH"
+        End Get
+    End Property
+
+End Class
+End Namespace
