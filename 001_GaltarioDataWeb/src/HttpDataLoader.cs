@@ -198,7 +198,7 @@ namespace Galtario.Data.Web
                     if (metadata != null && metadata.ContainsKey("uri")) values[EditLinkColumn] = metadata["uri"];
                     continue;
                 }
-                if (key.StartsWith("@") || key.StartsWith("odata.") || key.Contains("@odata.") || key.Contains("@"))
+                if (key.StartsWith("odata.") || key.Contains("@"))
                 {
                     continue;
                 }
