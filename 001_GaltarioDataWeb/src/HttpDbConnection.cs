@@ -20,7 +20,7 @@ namespace Galtario.Data.Web
         }
 
         public override string Database { get { return string.Empty; } }
-        public override string DataSource { get { return GetValue("Service URL"); } }
+        public override string DataSource { get { return GetValue("Url"); } }
         public override string ServerVersion { get { return string.Empty; } }
         public override ConnectionState State { get { return _State; } }
 

@@ -244,8 +244,7 @@ Friend MustInherit Class ODataQueryBuilder
     End Function
 
     Private Shared Function Failed(ByVal request As String, ByVal answer As String) As Boolean
-        DbLoader.LastMessage = request & vbCrLf & vbCrLf & answer
-        Return False
+        Return DbLoader.Fail(request & vbCrLf & vbCrLf & answer)
     End Function
 
 #End Region
