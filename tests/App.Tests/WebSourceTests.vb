@@ -1,0 +1,73 @@
+Imports System.IO
+Imports Microsoft.Office.Interop.Excel
+Imports SaveToDB
+Imports Stubs.WebService
+
+''' <summary>
+''' Tables from web and text sources, inserted and saved as the add-in's automation object does
+''' it (AddInUtilities), against the web service stand-in.
+''' </summary>
+Public Class WebSourceTests
+
+    Private Shared Function NewSheet() As Worksheet
+        Dim app As New Application()
+        ExcelApp.DbApp.Application = app
+        Return CType(app.Workbooks.Add().Worksheets(1), Worksheet)
+    End Function
+
+    ''' <summary>The column of the table's values under the header, as text.</summary>
+    Private Shared Function ColumnValues(lo As ListObject, header As String) As String
+        Dim column = lo.ListColumns(header).Index
+        Return String.Join("|", Enumerable.Range(1, lo.ListRows.Count).Select(Function(r) CStr(CType(lo.DataBodyRange.Cells(r, column), Range).Value)))
+    End Function
+
+    <Fact>
+    Public Sub InsertsTableFromJsonUrl()
+        Using service As New WebService()
+            Dim ws = NewSheet()
+            Dim utilities As New AddInUtilities()
+            Assert.True(utilities.InsertConnectedListObject(ws.Range("B3"), Nothing, service.Url & "/json/products", "HTTP"), utilities.LastResultMessage)
+            Assert.Equal("Apple|Pear|Plum", ColumnValues(ws.ListObjects(1), "Name"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertsTableFromCsvFile()
+        Dim fileName = Path.Combine(Path.GetTempPath(), "websource-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllLines(fileName, {"ID;Name;Price", "1;""Apple; red"";1.5", "2;Pear;2"})
+        Try
+            Dim ws = NewSheet()
+            Dim utilities As New AddInUtilities()
+            Assert.True(utilities.InsertConnectedListObject(ws.Range("B3"), fileName, fileName, "TEXT"), utilities.LastResultMessage)
+            Assert.Equal("Apple; red|Pear", ColumnValues(ws.ListObjects(1), "Name"))
+            Assert.Equal("1.5|2", ColumnValues(ws.ListObjects(1), "Price"))
+        Finally
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+    <Theory>
+    <InlineData("3")>
+    <InlineData("4")>
+    Public Sub ODataChangesAndNewRowsAreSaved(version As String)
+        Using service As New WebService()
+            Dim ws = NewSheet()
+            Dim utilities As New AddInUtilities()
+            Assert.True(utilities.InsertConnectedListObject(ws.Range("B3"), "URL;" & service.Url & "/odata" & version, "Products", "ENTITYSET"), utilities.LastResultMessage)
+            Dim lo = ws.ListObjects(1)
+
+            Dim changed = CType(lo.DataBodyRange.Cells(1, lo.ListColumns("Name").Index), Range)
+            changed.Value = "Quince"
+            DbChangeCache.Update(lo, changed)
+            Dim added = lo.ListRows.Add().Range
+            CType(added.Cells(1, lo.ListColumns("Name").Index), Range).Value = "Kiwi"
+            CType(added.Cells(1, lo.ListColumns("Price").Index), Range).Value = 4.0
+            DbChangeCache.Update(lo, added)
+
+            Assert.True(utilities.Save(lo), utilities.LastResultMessage)
+            Assert.Equal({"Quince", "Pear", "Plum", "Kiwi"}, service.Products(version).Select(Function(p) CStr(p("Name"))))
+            Assert.Equal(4.0, CDbl(service.Products(version)(3)("Price")))
+        End Using
+    End Sub
+
+End Class
