@@ -4,11 +4,11 @@ Imports SaveToDB
 
 Namespace Galtario.Data
 ''' <summary>
-''' Saves the changed rows of an OData v3 entity set (see ODataQueryBuilder); changes go as MERGE,
+''' Saves the changed rows of an OData v3 entity set (see ODataQueryBuilderTable); changes go as MERGE,
 ''' and Int64 and Decimal values as text, as v3 JSON writes them.
 ''' </summary>
 Friend NotInheritable Class ODataQueryBuilderTableV3
-    Inherits ODataQueryBuilder
+    Inherits ODataQueryBuilderTable
 
     Friend Sub New(ByVal model As IEdmModel, ByVal serviceUrl As String, ByVal schema As String, ByVal name As String,
                    ByVal fields As IList(Of DbFieldInfo), ByVal fieldColumns As IDictionary(Of String, Integer),

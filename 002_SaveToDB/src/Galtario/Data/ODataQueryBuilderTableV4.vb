@@ -3,10 +3,10 @@ Imports SaveToDB
 
 Namespace Galtario.Data
 ''' <summary>
-''' Saves the changed rows of an OData v4 entity set (see ODataQueryBuilder); changes go as PATCH.
+''' Saves the changed rows of an OData v4 entity set (see ODataQueryBuilderTable); changes go as PATCH.
 ''' </summary>
 Friend NotInheritable Class ODataQueryBuilderTableV4
-    Inherits ODataQueryBuilder
+    Inherits ODataQueryBuilderTable
 
     Friend Sub New(ByVal model As IEdmModel, ByVal serviceUrl As String, ByVal schema As String, ByVal name As String,
                    ByVal fields As IList(Of DbFieldInfo), ByVal fieldColumns As IDictionary(Of String, Integer),
