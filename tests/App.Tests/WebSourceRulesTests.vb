@@ -42,6 +42,23 @@ Public Class WebSourceRulesTests
         If parsed Then Assert.Equal(parameters, String.Join("|", list))
     End Sub
 
+    <Fact>
+    Public Sub TextFileReadsQuotedCellsAndNumbersFromTheWorkbookFolder()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Try
+            IO.File.WriteAllLines(IO.Path.Combine(folder, "sales.csv"), {"Name;Note;Price", "Apple;""red; """"sweet"""""";1.5", "Pear;;2"},
+                                  Text.Encoding.GetEncoding(1252))
+            Dim table = TextParser.LoadDataTable("sales.csv;CodePage=1252", folder)
+            Assert.Equal({"Name", "Note", "Price"}, table.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName))
+            Assert.Equal("red; ""sweet""", table.Rows(0)("Note"))
+            Assert.Equal(1.5, table.Rows(0)("Price"))
+            Assert.Equal(DBNull.Value, table.Rows(1)("Note"))
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     <Theory>
     <InlineData("/odata4/Products?$top=2", "/odata4")>
     <InlineData("/odata3/Products(1)", "/odata3")>
