@@ -31,10 +31,10 @@ Friend MustInherit Class ODataQueryBuilderTable
     Private ReadOnly _BatchMode As Boolean
     Private ReadOnly _Requests As New List(Of ODataRequest)
 
-    ''' <summary>The Edm type names of the entity's properties, filled by the derived builder.</summary>
-    Protected ReadOnly PropertyTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    ''' <summary>The entity's key properties, filled by the derived builder.</summary>
-    Protected ReadOnly KeyNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>The Edm type names of the entity's properties.</summary>
+    Private ReadOnly PropertyTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>The entity's key properties.</summary>
+    Private ReadOnly KeyNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     Protected Sub New(ByVal serviceUrl As String, ByVal name As String, ByVal fields As IList(Of DbFieldInfo),
                       ByVal fieldColumns As IDictionary(Of String, Integer),
@@ -45,6 +45,17 @@ Friend MustInherit Class ODataQueryBuilderTable
         _FieldColumns = fieldColumns
         _LoadedFieldColumns = loadedFieldColumns
         _BatchMode = batchMode
+    End Sub
+
+    ''' <summary>
+    ''' Takes the entity type from the derived builder's model: the Edm type name of each property,
+    ''' and the key.
+    ''' </summary>
+    Protected Sub SetEntityType(ByVal properties As IDictionary(Of String, String), ByVal keys As IEnumerable(Of String))
+        For Each pair In properties
+            PropertyTypes(pair.Key) = pair.Value
+        Next
+        KeyNames.UnionWith(keys)
     End Sub
 
     ''' <summary>The method that changes an entity: MERGE in v3, PATCH in v4.</summary>

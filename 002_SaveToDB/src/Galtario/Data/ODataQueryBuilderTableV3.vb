@@ -16,12 +16,8 @@ Friend NotInheritable Class ODataQueryBuilderTableV3
         MyBase.New(serviceUrl, name, fields, fieldColumns, loadedFieldColumns, batchMode)
         Dim entitySet = model.EntityContainers().Select(Function(c) c.FindEntitySet(name)).FirstOrDefault(Function(s) s IsNot Nothing)
         If entitySet Is Nothing Then Throw EntitySetNotFound()
-        For Each edmProperty In entitySet.ElementType.StructuralProperties()
-            PropertyTypes(edmProperty.Name) = edmProperty.Type.FullName()
-        Next
-        For Each edmProperty In entitySet.ElementType.Key()
-            KeyNames.Add(edmProperty.Name)
-        Next
+        SetEntityType(entitySet.ElementType.StructuralProperties().ToDictionary(Function(p) p.Name, Function(p) p.Type.FullName()),
+                      entitySet.ElementType.Key().Select(Function(p) p.Name))
     End Sub
 
     Protected Overrides ReadOnly Property UpdateMethod As String

@@ -15,12 +15,8 @@ Friend NotInheritable Class ODataQueryBuilderTableV4
         Dim entitySet = If(model.EntityContainer Is Nothing, Nothing, model.EntityContainer.FindEntitySet(name))
         If entitySet Is Nothing Then Throw EntitySetNotFound()
         Dim entityType = entitySet.EntityType()
-        For Each edmProperty In entityType.StructuralProperties()
-            PropertyTypes(edmProperty.Name) = edmProperty.Type.FullName()
-        Next
-        For Each edmProperty In entityType.Key()
-            KeyNames.Add(edmProperty.Name)
-        Next
+        SetEntityType(entityType.StructuralProperties().ToDictionary(Function(p) p.Name, Function(p) p.Type.FullName()),
+                      entityType.Key().Select(Function(p) p.Name))
     End Sub
 
     Protected Overrides ReadOnly Property UpdateMethod As String
