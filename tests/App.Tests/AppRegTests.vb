@@ -1,0 +1,104 @@
+Imports Microsoft.Win32
+Imports SaveToDB.AppReg
+Imports Galtario.Helpers
+
+''' <summary>
+''' The trial and product code rules as the ribbon info group (DbRibbonUpdate.UpdateRibbonInfo) and
+''' FormAbout read them, and the add-in's .reg texts. Each test starts without an install date or
+''' product code; the values found before are put back afterwards.
+''' </summary>
+Public Class AppRegTests
+    Implements IDisposable
+
+    Private Shared ReadOnly TestedValues As String() = {"InstallDate", "ProductCode"}
+    Private ReadOnly _SavedValues As New Dictionary(Of String, Object)
+
+    Public Sub New()
+        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
+            For Each name In TestedValues
+                _SavedValues(name) = key.GetValue(name)
+                key.DeleteValue(name, False)
+            Next
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
+            For Each name In TestedValues
+                If _SavedValues(name) Is Nothing Then key.DeleteValue(name, False) Else key.SetValue(name, _SavedValues(name))
+            Next
+        End Using
+    End Sub
+
+    Private Shared Sub SetRegistryValue(name As String, value As String)
+        Registry.SetValue("HKEY_CURRENT_USER\" & DbRegistry.SubKeyName, name, value)
+    End Sub
+
+    ''' <summary>What UpdateRibbonInfo reads: the ribbon is switched off when days left is 0.</summary>
+    Private Shared Function RibbonDaysLeft() As Integer
+        DbRegFunctions.CheckActivationCode()
+        Assert.Equal(0, DbRegFunctions.RegVersion)
+        Return DbRegFunctions.GetDaysLeft()
+    End Function
+
+    ''' <summary>What FormAbout reads: unregistered, it shows the days left.</summary>
+    Private Shared Function AboutDaysLeft() As Integer
+        DbRegFunctions.RegInstallDate = DbRegistry.InstallDate
+        Assert.False(DbRegFunctions.IsCodeOK())
+        Return DbRegFunctions.GetDaysLeft()
+    End Function
+
+    <Fact>
+    Public Sub FirstStartWritesInstallDateAndStartsTrial()
+        Assert.Equal(DbRegFunctions.TrialDays, RibbonDaysLeft())
+        Assert.Equal(Date.Today.ToString("yyyy-MM-dd"), Registry.GetValue("HKEY_CURRENT_USER\" & DbRegistry.SubKeyName, "InstallDate", Nothing))
+        Assert.Equal(DbRegFunctions.TrialDays, AboutDaysLeft())
+    End Sub
+
+    <Theory>
+    <InlineData(-10, DbRegFunctions.TrialDays - 10)>
+    <InlineData(-(DbRegFunctions.TrialDays - 1), 1)>
+    <InlineData(-DbRegFunctions.TrialDays, 0)>
+    <InlineData(-400, 0)>
+    <InlineData(1, 0)>
+    Public Sub DaysLeftCountFromStoredInstallDate(installDayOffset As Integer, expectedDaysLeft As Integer)
+        SetRegistryValue("InstallDate", Date.Today.AddDays(installDayOffset).ToString("yyyy-MM-dd"))
+        Assert.Equal(expectedDaysLeft, RibbonDaysLeft())
+        Assert.Equal(expectedDaysLeft, AboutDaysLeft())
+    End Sub
+
+    <Fact>
+    Public Sub InstallDateThatDoesNotParseIsExpiredAndKept()
+        SetRegistryValue("InstallDate", "soon")
+        Assert.Equal(0, RibbonDaysLeft())
+        Assert.Equal("soon", Registry.GetValue("HKEY_CURRENT_USER\" & DbRegistry.SubKeyName, "InstallDate", Nothing))
+    End Sub
+
+    <Theory>
+    <InlineData("BC-DF")>
+    <InlineData("222222-2222222-22222")>
+    <InlineData("AAAAAA-AAAAAAA-AAAAA")>
+    Public Sub ProductCodeFailingPCodeDoesNotRegister(productCode As String)
+        SetRegistryValue("InstallDate", Date.Today.AddDays(-400).ToString("yyyy-MM-dd"))
+        SetRegistryValue("ProductCode", productCode)
+        Assert.Equal(0, RibbonDaysLeft())
+        Assert.Equal(0, AboutDaysLeft())
+    End Sub
+
+    <Fact>
+    Public Sub RegFileTextsHoldTheAddInKeys()
+        Dim text = OfficeAddInRegisterHelper.GetMachineRegFileText("SaveToDB", "A ""quoted"" add-in", "file:///C:/Add-in/SaveToDB.vsto|vstolocal")
+        Assert.Equal(
+            "Windows Registry Editor Version 5.00" & vbCrLf & vbCrLf &
+            "[HKEY_LOCAL_MACHINE\Software\Microsoft\Office\Excel\Addins\SaveToDB]" & vbCrLf &
+            """FriendlyName""=""SaveToDB""" & vbCrLf &
+            """Description""=""A \""quoted\"" add-in""" & vbCrLf &
+            """LoadBehavior""=dword:00000003" & vbCrLf &
+            """Manifest""=""file:///C:/Add-in/SaveToDB.vsto|vstolocal""" & vbCrLf, text)
+        Dim userText = OfficeAddInRegisterHelper.GetUserRegFileText("SaveToDB", "D", "C:\Add-in\SaveToDB.vsto")
+        Assert.Contains("[HKEY_CURRENT_USER\Software\Microsoft\Office\Excel\Addins\SaveToDB]" & vbCrLf, userText)
+        Assert.Contains("""Manifest""=""C:\\Add-in\\SaveToDB.vsto""", userText)
+        Assert.EndsWith("SaveToDB.vsto|vstolocal", OfficeAddInRegisterHelper.GetAddInManifest())
+    End Sub
+
+End Class
