@@ -43,18 +43,12 @@ Friend Class DbPublishColumnInfo
     Public Property IsPrimaryKey As Boolean
 
     ''' <summary>
-    ''' A key takes whole numbers, short texts or GUIDs of a column without empty cells.
+    ''' A key is a column of whole numbers or GUIDs without empty cells.
     ''' </summary>
     Public ReadOnly Property CanPrimaryKey As Boolean
         Get
-            If IsFormula OrElse IsRowNum OrElse ExcelHasNothing Then Return False
-            Select Case ExcelDataType
-                Case DbExcelType.Integer, DbExcelType.Guid
-                    Return True
-                Case DbExcelType.Text
-                    Return ExcelMaxLength <= 255
-            End Select
-            Return False
+            Return Not IsFormula AndAlso Not IsRowNum AndAlso Not ExcelHasNothing AndAlso
+                (ExcelDataType = DbExcelType.Integer OrElse ExcelDataType = DbExcelType.Guid)
         End Get
     End Property
 

@@ -1,0 +1,153 @@
+Imports System.Data.Odbc
+Imports WinForms = System.Windows.Forms
+Imports Galtario.ConnectionWizard
+Imports Microsoft.Office.Interop.Excel
+Imports SaveToDB
+Imports SaveToDB.Forms
+
+''' <summary>
+''' The connection wizard as the ribbon runs it (DbConnectionWizard), its dialog driven through its
+''' own controls while it is open: insert a table, publish a table, change the connection.
+''' </summary>
+Public Class WizardTests
+
+    Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
+
+    Private Shared Function Execute(driver As String, sql As String) As Object
+        Using db As New OdbcConnection("DRIVER={" & driver & "};SERVER=" & Host & ";DATABASE=savetodb;UID=savetodb;PWD=savetodb")
+            db.Open()
+            Dim result As Object = Nothing
+            For Each statement In sql.Split(";"c)
+                Using command As New OdbcCommand(statement, db)
+                    result = command.ExecuteScalar()
+                End Using
+            Next
+            Return result
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A sheet with an Excel table at B3 whose first cell is active.
+    ''' </summary>
+    Private Shared Function NewSheet(ParamArray rows As Object()()) As Worksheet
+        Dim app As New Microsoft.Office.Interop.Excel.Application()
+        Dim ws = CType(app.Workbooks.Add().Worksheets(1), Worksheet)
+        For r = 0 To rows.Length - 1
+            For c = 0 To rows(r).Length - 1
+                CType(ws.Cells(3 + r, 2 + c), Range).Value = rows(r)(c)
+            Next
+        Next
+        ws.ListObjects.Add(XlListObjectSourceType.xlSrcRange, ws.Range("B3").CurrentRegion, , XlYesNoGuess.xlYes)
+        ws.Range("B3").Select()
+        Return ws
+    End Function
+
+    Private Shared Function Values(lo As ListObject, header As String) As String
+        Dim column = lo.ListColumns(header).Index
+        Return String.Join("|", Enumerable.Range(1, lo.ListRows.Count).Select(Function(r) CStr(CType(lo.DataBodyRange.Cells(r, column), Range).Value)))
+    End Function
+
+    ''' <summary>
+    ''' Runs the wizard; the steps drive its dialog once it shows, and message boxes are closed. A
+    ''' step that leaves the dialog open fails the test with the dialog's message.
+    ''' </summary>
+    Private Shared Function RunWizard(ws As Worksheet, mode As ConnectDialogMode, steps As Action(Of FormConnect)) As Boolean
+        Dim failure As String = Nothing
+        Dim driven = False
+        Dim handler As EventHandler =
+            Sub()
+                For Each form In WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
+                    Dim wizard = TryCast(form, FormConnect)
+                    If wizard Is Nothing Then
+                        form.Close()
+                    ElseIf Not driven Then
+                        driven = True
+                        Try
+                            steps(wizard)
+                            If wizard.DialogResult <> WinForms.DialogResult.OK Then failure = "The wizard stays open: " & wizard.LabelMessage.Text
+                        Catch ex As Exception
+                            failure = ex.ToString()
+                        End Try
+                        If failure IsNot Nothing Then wizard.Close()
+                    End If
+                Next
+            End Sub
+        AddHandler WinForms.Application.Idle, handler
+        Try
+            Dim result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode)
+            Assert.True(failure Is Nothing, failure)
+            Return result
+        Finally
+            RemoveHandler WinForms.Application.Idle, handler
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The provider, server and database steps, each followed by Next.
+    ''' </summary>
+    Private Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
+        wizard.ComboBoxProvider.SelectedIndex = wizard.ComboBoxProvider.FindString(provider)
+        wizard.ButtonNext.PerformClick()
+        wizard.ComboBoxServer.Text = Host
+        wizard.CheckBoxIntegratedSecurity.Checked = False
+        wizard.TextBoxUserName.Text = "savetodb"
+        wizard.TextBoxPassword.Text = "savetodb"
+        wizard.ButtonNext.PerformClick()
+        wizard.ComboBoxDatabase.Text = database
+        wizard.ButtonNext.PerformClick()
+    End Sub
+
+    Private Shared Sub InsertTable(ws As Worksheet, provider As String, queryObject As String)
+        Assert.True(RunWizard(ws, ConnectDialogMode.ConnectTables,
+            Sub(wizard)
+                Connect(wizard, provider, "savetodb")
+                wizard.ListBoxObjects.SelectedIndex = wizard.ListBoxObjects.FindString(queryObject & " (TABLE)")
+                wizard.ButtonFinish.PerformClick()
+            End Sub))
+    End Sub
+
+    <Fact>
+    Public Sub InsertsPostgreSqlTable()
+        Execute("PostgreSQL Unicode", "DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, 'Apple'), (2, 'Pear')")
+        Dim ws = NewSheet({"x"}, {1})
+        InsertTable(ws, "PostgreSQL", "public.wz_items")
+        Assert.Equal("Apple|Pear", Values(ws.ListObjects(1), "name"))
+    End Sub
+
+    <Fact>
+    Public Sub PublishesExcelTableToNewMariaDbTable()
+        Execute("MariaDB Unicode", "DROP TABLE IF EXISTS wz_published")
+        Dim ws = NewSheet({"Name", "Price", "Sold"}, {"Apple", 1.5, #2024-03-01#}, {"Pear", 2.0, #2024-03-02#})
+        Assert.True(RunWizard(ws, ConnectDialogMode.PublishQuery,
+            Sub(wizard)
+                Connect(wizard, "MySQL", "savetodb")
+                wizard.TextBoxTableName.Text = "wz_published"
+                wizard.ButtonFinish.PerformClick()
+            End Sub))
+        Assert.Equal(2L, CLng(Execute("MariaDB Unicode", "SELECT COUNT(*) FROM wz_published WHERE Price > 1 AND Sold < '2024-04-01'")))
+        Dim copy = CType(ws.Application.ActiveSheet, Worksheet).ListObjects(1)
+        Assert.Equal("Apple|Pear", Values(copy, "Name"))
+        Assert.Equal("1|2", Values(copy, "ID"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangesConnectionOfTables()
+        Execute("MariaDB Unicode", "CREATE DATABASE IF NOT EXISTS savetodb_wizard; DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, 'Apple');" &
+            "DROP TABLE IF EXISTS savetodb_wizard.wz_items; CREATE TABLE savetodb_wizard.wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO savetodb_wizard.wz_items VALUES (1, 'Quince')")
+        Dim ws = NewSheet({"x"}, {1})
+        InsertTable(ws, "MySQL", "savetodb.wz_items")
+        Assert.True(RunWizard(ws, ConnectDialogMode.SetupServers,
+            Sub(wizard)
+                wizard.ButtonNext.PerformClick()
+                wizard.ButtonNext.PerformClick()
+                wizard.ComboBoxDatabase.Text = "savetodb_wizard"
+                wizard.ButtonNext.PerformClick()
+                wizard.ButtonFinish.PerformClick()
+            End Sub))
+        Dim sd = DbListObjects.GetDbListObject(ws.ListObjects(1))
+        Assert.Equal("savetodb_wizard", sd.Connection.Database)
+        Assert.True(DbDataTable.ReloadQuery(sd, True, False))
+        Assert.Equal("Quince", Values(ws.ListObjects(1), "name"))
+    End Sub
+
+End Class
