@@ -40,14 +40,14 @@ Namespace Microsoft.Office.Tools
 
     End Class
 
-    ''' <summary>The add-in's task panes: Add makes a pane that hosts a user control.</summary>
+    ''' <summary>The add-in's task panes: Add makes a pane that hosts a user control, docked right at the control's size.</summary>
     Public Class CustomTaskPaneCollection
         Implements IEnumerable
 
         Private ReadOnly Items As New List(Of CustomTaskPane)
 
         Public Function Add(control As System.Windows.Forms.UserControl, title As String) As CustomTaskPane
-            Dim pane As New CustomTaskPane() With {.Control = control, .Title = title}
+            Dim pane As New CustomTaskPane() With {.Control = control, .Title = title, .Width = control.Width, .Height = control.Height}
             Items.Add(pane)
             Return pane
         End Function
