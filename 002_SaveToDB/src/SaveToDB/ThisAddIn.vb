@@ -45,6 +45,7 @@ Friend NotInheritable Class ThisAddIn
     End Function
 
     Private Sub ThisAddIn_Startup(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Startup
+        TaskPaneManager.CustomTaskPanes = CustomTaskPanes
         AddInGlobal.ExcelCultureInfo = CultureInfo.CurrentUICulture
         LoadLanguage()
         DbApp.Startup(Application)
