@@ -1,5 +1,8 @@
+Imports System.Reflection
+Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports SaveToDB.AppReg
+Imports SaveToDB.Forms
 Imports Galtario.Helpers
 
 ''' <summary>
@@ -10,6 +13,7 @@ Imports Galtario.Helpers
 Public Class AppRegTests
     Implements IDisposable
 
+    Private Const KeyName As String = "HKEY_CURRENT_USER\" & DbRegistry.SubKeyName
     Private Shared ReadOnly TestedValues As String() = {"InstallDate", "ProductCode"}
     Private ReadOnly _SavedValues As New Dictionary(Of String, Object)
 
@@ -30,10 +34,6 @@ Public Class AppRegTests
         End Using
     End Sub
 
-    Private Shared Sub SetRegistryValue(name As String, value As String)
-        Registry.SetValue("HKEY_CURRENT_USER\" & DbRegistry.SubKeyName, name, value)
-    End Sub
-
     ''' <summary>What UpdateRibbonInfo reads: the ribbon is switched off when days left is 0.</summary>
     Private Shared Function RibbonDaysLeft() As Integer
         DbRegFunctions.CheckActivationCode()
@@ -41,18 +41,25 @@ Public Class AppRegTests
         Return DbRegFunctions.GetDaysLeft()
     End Function
 
-    ''' <summary>What FormAbout reads: unregistered, it shows the days left.</summary>
-    Private Shared Function AboutDaysLeft() As Integer
-        DbRegFunctions.RegInstallDate = DbRegistry.InstallDate
-        Assert.False(DbRegFunctions.IsCodeOK())
-        Return DbRegFunctions.GetDaysLeft()
+    ''' <summary>What FormAbout shows when it opens: the trial's state, unless a product code verifies.</summary>
+    Private Shared Function AboutText() As String
+        Using about As New FormAbout
+            GetType(Form).GetMethod("OnLoad", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(about, {EventArgs.Empty})
+            Return about.LabelCopyrightExpire.Text
+        End Using
+    End Function
+
+    Private Shared Function TrialText(daysLeft As Integer) As String
+        If daysLeft = 0 Then Return "Trial period has expired"
+        If daysLeft = 1 Then Return "Trial period expires today"
+        Return String.Format("Trial period expires in {0} days", daysLeft)
     End Function
 
     <Fact>
     Public Sub FirstStartWritesInstallDateAndStartsTrial()
         Assert.Equal(DbRegFunctions.TrialDays, RibbonDaysLeft())
-        Assert.Equal(Date.Today.ToString("yyyy-MM-dd"), Registry.GetValue("HKEY_CURRENT_USER\" & DbRegistry.SubKeyName, "InstallDate", Nothing))
-        Assert.Equal(DbRegFunctions.TrialDays, AboutDaysLeft())
+        Assert.Equal(Date.Today.ToString("yyyy-MM-dd"), Registry.GetValue(KeyName, "InstallDate", Nothing))
+        Assert.Equal(TrialText(DbRegFunctions.TrialDays), AboutText())
     End Sub
 
     <Theory>
@@ -62,16 +69,16 @@ Public Class AppRegTests
     <InlineData(-400, 0)>
     <InlineData(1, 0)>
     Public Sub DaysLeftCountFromStoredInstallDate(installDayOffset As Integer, expectedDaysLeft As Integer)
-        SetRegistryValue("InstallDate", Date.Today.AddDays(installDayOffset).ToString("yyyy-MM-dd"))
+        Registry.SetValue(KeyName, "InstallDate", Date.Today.AddDays(installDayOffset).ToString("yyyy-MM-dd"))
         Assert.Equal(expectedDaysLeft, RibbonDaysLeft())
-        Assert.Equal(expectedDaysLeft, AboutDaysLeft())
+        Assert.Equal(TrialText(expectedDaysLeft), AboutText())
     End Sub
 
     <Fact>
     Public Sub InstallDateThatDoesNotParseIsExpiredAndKept()
-        SetRegistryValue("InstallDate", "soon")
+        Registry.SetValue(KeyName, "InstallDate", "soon")
         Assert.Equal(0, RibbonDaysLeft())
-        Assert.Equal("soon", Registry.GetValue("HKEY_CURRENT_USER\" & DbRegistry.SubKeyName, "InstallDate", Nothing))
+        Assert.Equal("soon", Registry.GetValue(KeyName, "InstallDate", Nothing))
     End Sub
 
     <Theory>
@@ -79,10 +86,11 @@ Public Class AppRegTests
     <InlineData("222222-2222222-22222")>
     <InlineData("AAAAAA-AAAAAAA-AAAAA")>
     Public Sub ProductCodeFailingPCodeDoesNotRegister(productCode As String)
-        SetRegistryValue("InstallDate", Date.Today.AddDays(-400).ToString("yyyy-MM-dd"))
-        SetRegistryValue("ProductCode", productCode)
+        Registry.SetValue(KeyName, "InstallDate", Date.Today.AddDays(-400).ToString("yyyy-MM-dd"))
+        Registry.SetValue(KeyName, "ProductCode", productCode)
         Assert.Equal(0, RibbonDaysLeft())
-        Assert.Equal(0, AboutDaysLeft())
+        Assert.False(DbRegFunctions.IsCodeOK())
+        Assert.Equal(TrialText(0), AboutText())
     End Sub
 
     <Fact>
