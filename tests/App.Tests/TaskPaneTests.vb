@@ -1,0 +1,154 @@
+Imports System.Data
+Imports System.Data.Odbc
+Imports System.IO
+Imports System.Windows.Forms
+Imports Microsoft.Office.Interop.Excel
+Imports SaveToDB
+
+''' <summary>
+''' Task panes as a user meets them, with the add-in started as ThisAddIn starts it: the cell
+''' editor, the list editor, a handler's result in its table's pane, and the pane's size and grid
+''' columns kept in the workbook.
+''' </summary>
+<Collection("Database")>
+Public Class TaskPaneTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
+    Private Shared ReadOnly ConnectionText As String = "ODBC;DRIVER={PostgreSQL Unicode};SERVER=" & Host & ";PORT=5432;DATABASE=savetodb;UID=savetodb;PWD=savetodb;"
+
+    Private ReadOnly App As New Microsoft.Office.Interop.Excel.Application()
+    Private ReadOnly AddIn As New ThisAddIn(App)
+
+    Public Sub New()
+        AddIn.OnStartup()
+        TableViews.DvOptions.ShowCellEditor = True
+        TableViews.DvOptions.ShowListEditor = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each wb As Workbook In App.Workbooks.Cast(Of Workbook).ToArray()
+            wb.Close(False)
+        Next
+        AddIn.OnShutdown()
+    End Sub
+
+    Private Function NewSheet() As Worksheet
+        Return CType(App.Workbooks.Add().Worksheets(1), Worksheet)
+    End Function
+
+    Private Function EditorPart(Of T As Control)(ws As Worksheet, pane As DbWorkbook.CommonTaskPane) As T
+        Dim dbwb = DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook))
+        Assert.True(dbwb.TaskPaneVisible(pane))
+        Return dbwb.CommonTaskPanes(pane).Control.Controls.OfType(Of T)().Single()
+    End Function
+
+    <Fact>
+    Public Sub CellEditorShowsLongTextAndSavesIt()
+        Dim ws = NewSheet()
+        App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+        ws.Range("B2").Select()
+
+        Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
+        Assert.Equal("first" & vbCrLf & "second", editor.EditBox.Text)
+        editor.EditBox.Text = "one" & vbCrLf & "two"
+        editor.SaveToolStripButton.PerformClick()
+        Assert.Equal("one" & vbLf & "two", ws.Range("B2").Value)
+
+        ws.Range("B2:C3").Select()
+        Assert.False(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)).CellEditorVisible)
+    End Sub
+
+    <Fact>
+    Public Sub ListEditorShowsValidationListAndWritesTheChosenValue()
+        Dim ws = NewSheet()
+        ws.Range("C3").Validation.Add(XlDVType.xlValidateList, Formula1:="red,green,blue")
+        ' The add-in reads a sheet's validated cells when the sheet is activated.
+        CType(ws.Parent, Workbook).Worksheets.Add()
+        ws.Activate()
+        ws.Range("C3").Select()
+
+        Dim editor = EditorPart(Of TaskPartListEditor)(ws, DbWorkbook.CommonTaskPane.ListEditor)
+        Assert.Equal({"red", "green", "blue"}, editor.Items.Select(Function(item) CStr(item)))
+        editor.ListBox1.SelectedItem = "green"
+        editor.SaveToolStripButton.PerformClick()
+        Assert.Equal("green", ws.Range("C3").Value)
+    End Sub
+
+    ''' <summary>
+    ''' Inserts tp_items with a SelectionChange handler whose target is the task pane, selects the
+    ''' first row and waits for the handler's table in the table's pane.
+    ''' </summary>
+    Private Function ShowItemDetails(ws As Worksheet) As TaskPartTable
+        Dim utilities As New AddInUtilities()
+        Assert.True(utilities.InsertConnectedListObject(ws.Range("B2"), ConnectionText, "tp_items", "TABLE"), utilities.LastResultMessage)
+        ws.Range("B3").Select()
+        Return WaitForTablePart(ws.ListObjects(1).Name)
+    End Function
+
+    Private Function WaitForTablePart(listObjectName As String) As TaskPartTable
+        Dim until = DateTime.Now.AddSeconds(20)
+        Do
+            System.Windows.Forms.Application.DoEvents()
+            Dim pane = AddIn.CustomTaskPanes.Cast(Of Microsoft.Office.Tools.CustomTaskPane)().FirstOrDefault(Function(p) p.Title = listObjectName)
+            Dim part = pane?.Control.Controls.OfType(Of TaskPartTable)().FirstOrDefault()
+            If part IsNot Nothing AndAlso part.Data IsNot Nothing AndAlso pane.Visible Then Return part
+            Threading.Thread.Sleep(20)
+        Loop While DateTime.Now < until
+        Throw New TimeoutException("No task pane table for " & listObjectName)
+    End Function
+
+    Private Shared Sub CreateItems()
+        Dim script = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "postgresql.sql"))
+        Using db As New OdbcConnection(ConnectionText.Substring(5))
+            db.Open()
+            For Each statement In script.Split(";"c).Concat({
+                    "DROP TABLE IF EXISTS tp_items",
+                    "CREATE TABLE tp_items (id int PRIMARY KEY, name varchar(20), price decimal(10,2))",
+                    "INSERT INTO tp_items VALUES (1, 'Apple', 1.5), (2, 'Pear', 2)",
+                    "DELETE FROM xls.handlers WHERE TABLE_NAME = 'tp_items'",
+                    "INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET)" &
+                        " VALUES ('public', 'tp_items', NULL, 'SelectionChange', 'tp_details', 'CODE', 'SELECT id, name, price FROM tp_items WHERE id >= @id', '_TaskPane')"})
+                If String.IsNullOrWhiteSpace(statement) Then Continue For
+                Using command As New OdbcCommand(statement, db)
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        DbLoader.ClearCache()
+    End Sub
+
+    <Fact>
+    Public Sub HandlerWithTaskPaneTargetShowsItsTable()
+        CreateItems()
+        Dim part = ShowItemDetails(NewSheet())
+        Assert.Equal({"Apple", "Pear"}, part.Data.Rows.Cast(Of DataRow).Select(Function(row) CStr(row("name"))))
+    End Sub
+
+    <Fact>
+    Public Sub PaneSizeAndColumnsSurviveSaveAndReopen()
+        CreateItems()
+        Dim ws = NewSheet()
+        Dim part = ShowItemDetails(ws)
+        Dim listObjectName = ws.ListObjects(1).Name
+        Dim pane = AddIn.CustomTaskPanes.Cast(Of Microsoft.Office.Tools.CustomTaskPane)().Single(Function(p) p.Title = listObjectName)
+        pane.Width = 333
+        part.Table.Columns("price").DefaultCellStyle.Format = "#,##0.00"
+
+        Dim fileName = Path.Combine(Path.GetTempPath(), "taskpanes-" & Guid.NewGuid().ToString("N") & ".xlsx")
+        Try
+            Dim wb = CType(ws.Parent, Workbook)
+            wb.SaveAs(fileName)
+            wb.Close()
+            ws = CType(App.Workbooks.Open(fileName).Worksheets(1), Worksheet)
+            ws.Range("B3").Select()
+
+            part = WaitForTablePart(listObjectName)
+            Assert.Equal(333, CType(part.Parent, TaskPaneControl).CustomTaskPane.Width)
+            Assert.Equal("#,##0.00", part.Table.Columns("price").DefaultCellStyle.Format)
+        Finally
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+End Class
