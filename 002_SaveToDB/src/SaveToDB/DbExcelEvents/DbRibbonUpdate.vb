@@ -450,7 +450,7 @@ Namespace SaveToDB.DbExcelEvents
         ''' </summary>
         Friend Shared Sub ProcessWorkbookTemplateFolder(ByRef folders() As String, ByRef opened() As Boolean, ByVal level As Integer)
             level += 1
-            For Each dir In Directory.GetDirectories(folders(level - 1))
+            For Each dir As String In Directory.GetDirectories(folders(level - 1))
                 folders(level) = dir
                 opened(level) = False
                 ProcessWorkbookTemplateFolder(folders, opened, level)
