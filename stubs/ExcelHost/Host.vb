@@ -1,0 +1,338 @@
+' Stand-in for the Excel program: it creates the Application, loads the add-in as the VSTO runtime does,
+' connects the worksheet functions, serves the ribbon, and does what a user types, one command a line.
+
+Imports System.Collections.Concurrent
+Imports System.Globalization
+Imports System.IO
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports Excel = Microsoft.Office.Interop.Excel
+
+Namespace ExcelHost
+
+    ''' <summary>The Excel program with the add-in loaded, driven by typed commands.</summary>
+    Public NotInheritable Class Host
+
+        Private Const HelpText As String =
+"ribbon                         the ribbon's controls: label, hidden/disabled, pressed, text, selected item
+click <id>                     press a ribbon button, or toggle a ribbon check box
+choose <id> [item]             list, or choose by label or index, the items of a drop-down, combo box or dynamic menu
+text <id> <text>               type text into a ribbon combo box or edit box
+type <cell> <value|=formula>   type into a cell of the active sheet (the add-in's worksheet functions are computed)
+select <range>                 select a range of the active sheet
+doubleclick <cell>             double-click a cell
+rightclick <cell> [caption]    right-click a cell: list its context menu, or choose the item with the caption
+sheet add [name] | rename <name> | delete [name] | activate <name>
+workbook new | open <file> | save [file] | close | activate <name>
+macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does
+print                          the active sheet's used range, its tables and the workbook's names
+help                           this list
+quit                           shut the add-in down and exit
+Arguments are written as in a formula: ""text"", numbers, TRUE/FALSE, cell references; ranges, tables,
+sheets and workbooks by address or name."
+
+        Private ReadOnly _Output As TextWriter
+        Private ReadOnly _Application As New Excel.Application()
+        Private ReadOnly _Functions As New SaveToDB.XLFunctions()
+        Private _AddIn As Microsoft.Office.Tools.AddInBase
+        Private _Ribbon As HostRibbon
+
+        Private Sub New(output As TextWriter)
+            _Output = output
+        End Sub
+
+        <STAThread>
+        Public Shared Sub Main()
+            Environment.ExitCode = Run(Console.In, Console.Out)
+        End Sub
+
+        ''' <summary>Starts Excel with the add-in, does the commands read from input until quit or the end
+        ''' of input, and shuts the add-in down. Returns the number of commands that failed.</summary>
+        Public Shared Function Run(input As TextReader, output As TextWriter) As Integer
+            Dim host As New Host(output)
+            Dim failures As Integer = host.Start()
+            ' Lines are read on another thread so that forms the add-in leaves open keep working between commands.
+            Dim lines As New BlockingCollection(Of String)
+            Dim reader As New Threading.Thread(
+                Sub()
+                    Dim line As String = input.ReadLine()
+                    While line IsNot Nothing
+                        lines.Add(line)
+                        line = input.ReadLine()
+                    End While
+                    lines.CompleteAdding()
+                End Sub) With {.IsBackground = True}
+            reader.Start()
+            Do Until lines.IsCompleted
+                Dim line As String = Nothing
+                If lines.TryTake(line, 50) Then
+                    Try
+                        If Not host.Execute(line) Then Exit Do
+                    Catch ex As Exception
+                        failures += host.Report(ex)
+                    End Try
+                End If
+                If System.Windows.Forms.Application.OpenForms.Count > 0 Then System.Windows.Forms.Application.DoEvents()
+            Loop
+            Try
+                host._AddIn?.OnShutdown()
+                host._Functions.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, Nothing)
+            Catch ex As Exception
+                failures += host.Report(ex)
+            End Try
+            Return failures
+        End Function
+
+        ''' <summary>Prints an error (the one inside a reflected call) and counts it.</summary>
+        Private Function Report(ex As Exception) As Integer
+            While TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing
+                ex = ex.InnerException
+            End While
+            _Output.WriteLine("error: " & ex.Message)
+            Return 1
+        End Function
+
+#Region "Start"
+        ''' <summary>Loads the add-in as the VSTO runtime does, connects the worksheet functions, loads the
+        ''' ribbon and opens a blank workbook. Returns the number of steps that failed.</summary>
+        Private Function Start() As Integer
+            Dim failures As Integer = 0
+            Dim ribbonObject As Object = Nothing
+            Try
+                Dim addInType As Type = Type.GetType("SaveToDB.ThisAddIn, SaveToDB")
+                If addInType Is Nothing Then
+                    _Output.WriteLine("add-in: SaveToDB.ThisAddIn is not in the SaveToDB assembly yet; the ribbon is read from its resource and has no callbacks")
+                Else
+                    _AddIn = CType(Activator.CreateInstance(addInType, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic, Nothing, New Object() {_Application}, Nothing), Microsoft.Office.Tools.AddInBase)
+                    ribbonObject = _AddIn.GetRibbonExtensibilityObject()
+                    _AddIn.OnStartup()
+                    _Application.COMAddIns.Register("SaveToDB", _AddIn.GetAutomationObject())
+                    _Output.WriteLine("add-in: SaveToDB started")
+                End If
+            Catch ex As Exception
+                failures += Report(ex)
+            End Try
+            _Functions.OnConnection(_Application, Extensibility.ext_ConnectMode.ext_cm_AfterStartup, Nothing, Nothing)
+            Try
+                _Ribbon = New HostRibbon(ribbonObject, _Output)
+            Catch ex As Exception
+                failures += Report(ex)
+            End Try
+            _Application.Workbooks.Add()
+            Return failures
+        End Function
+#End Region
+
+#Region "Commands"
+        ''' <summary>Does one typed command; False for quit.</summary>
+        Private Function Execute(line As String) As Boolean
+            Dim rest As String = Nothing
+            Dim command As String = FirstWord(line, rest).ToLowerInvariant()
+            Dim argument As String = Nothing
+            Select Case command
+                Case ""
+                Case "help" : _Output.WriteLine(HelpText)
+                Case "quit" : Return False
+                Case "ribbon" : Ribbon.Print()
+                Case "click" : Ribbon.Click(rest)
+                Case "choose" : Ribbon.Choose(FirstWord(rest, argument), argument)
+                Case "text" : Ribbon.TypeText(FirstWord(rest, argument), argument)
+                Case "type" : TypeInto(ActiveSheet.Range(FirstWord(rest, argument)), argument)
+                Case "select" : ActiveSheet.Range(rest).Select()
+                Case "doubleclick" : DoubleClick(ActiveSheet.Range(rest))
+                Case "rightclick" : RightClick(ActiveSheet.Range(FirstWord(rest, argument)), argument)
+                Case "sheet" : SheetCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
+                Case "workbook" : WorkbookCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
+                Case "macro" : Macro(FirstWord(rest, argument), argument)
+                Case "print" : PrintSheet()
+                Case Else : Throw New ArgumentException("unknown command '" & command & "'; type help")
+            End Select
+            Return True
+        End Function
+
+        ''' <summary>The first word of a line; the rest, trimmed, goes to rest.</summary>
+        Private Shared Function FirstWord(line As String, ByRef rest As String) As String
+            Dim text As String = line.Trim()
+            Dim space As Integer = text.IndexOfAny({" "c, ControlChars.Tab})
+            rest = If(space < 0, "", text.Substring(space + 1).Trim())
+            Return If(space < 0, text, text.Substring(0, space))
+        End Function
+
+        Private ReadOnly Property Ribbon As HostRibbon
+            Get
+                If _Ribbon Is Nothing Then Throw New InvalidOperationException("the add-in has no ribbon")
+                Return _Ribbon
+            End Get
+        End Property
+
+        Private ReadOnly Property ActiveSheet As Excel.Worksheet
+            Get
+                Dim sheet As Excel.Worksheet = TryCast(_Application.ActiveSheet, Excel.Worksheet)
+                If sheet Is Nothing Then Throw New InvalidOperationException("no workbook is open")
+                Return sheet
+            End Get
+        End Property
+
+        ''' <summary>Types a value or formula into a cell; a call of one of the add-in's worksheet
+        ''' functions is computed and its result written, as Excel's calculation does.</summary>
+        Private Sub TypeInto(target As Excel.Range, value As String)
+            Dim formula As Match = Regex.Match(value, "^=\s*(\w+)\s*\((.*)\)\s*$")
+            Dim method As MethodInfo = If(formula.Success, GetType(SaveToDB.XLFunctions).GetMethod(formula.Groups(1).Value, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase), Nothing)
+            If method Is Nothing Then
+                _Application.TypeValue(target, value)
+            Else
+                target.Value = method.Invoke(_Functions, Arguments(method, formula.Groups(2).Value))
+            End If
+        End Sub
+
+        ''' <summary>Selects the cell and double-clicks it.</summary>
+        Private Sub DoubleClick(target As Excel.Range)
+            target.Select()
+            If _Application.RaiseSheetBeforeDoubleClick(target.Worksheet, target) Then _Output.WriteLine("double-click handled by the add-in")
+        End Sub
+
+        ''' <summary>Selects the cell and right-clicks it; lists the context menu, or chooses the item with the caption.</summary>
+        Private Sub RightClick(target As Excel.Range, caption As String)
+            If _Application.Intersect(target, CType(_Application.Selection, Excel.Range)) Is Nothing Then target.Select()
+            If _Application.RaiseSheetBeforeRightClick(target.Worksheet, target) Then
+                _Output.WriteLine("right-click handled by the add-in")
+                Return
+            End If
+            Dim items As New List(Of KeyValuePair(Of String, Microsoft.Office.Core.CommandBarControl))
+            AddMenuItems(_Application.CommandBars(If(target.ListObject Is Nothing, "Cell", "List Range Popup")).Controls, "", items)
+            If caption = "" Then
+                For Each item In items
+                    _Output.WriteLine("  " & item.Key)
+                Next
+                Return
+            End If
+            Dim chosen = items.FirstOrDefault(Function(item) String.Equals(item.Key, caption, StringComparison.OrdinalIgnoreCase))
+            If chosen.Value Is Nothing Then Throw New ArgumentException("the context menu has no item '" & caption & "'")
+            chosen.Value.Execute()
+        End Sub
+
+        ''' <summary>The visible items of a context menu by caption, without '&amp;'; items of a submenu as "Submenu > Item".</summary>
+        Private Shared Sub AddMenuItems(controls As Microsoft.Office.Core.CommandBarControls, prefix As String, items As List(Of KeyValuePair(Of String, Microsoft.Office.Core.CommandBarControl)))
+            For Each control As Microsoft.Office.Core.CommandBarControl In controls
+                If Not control.Visible OrElse String.IsNullOrEmpty(control.Caption) Then Continue For
+                Dim caption As String = prefix & control.Caption.Replace("&", "")
+                If TypeOf control Is Microsoft.Office.Core.CommandBarPopup Then
+                    AddMenuItems(CType(control, Microsoft.Office.Core.CommandBarPopup).Controls, caption & " > ", items)
+                Else
+                    items.Add(New KeyValuePair(Of String, Microsoft.Office.Core.CommandBarControl)(caption, control))
+                End If
+            Next
+        End Sub
+
+        Private Sub SheetCommand(verb As String, name As String)
+            Dim book As Excel.Workbook = ActiveSheet.Parent
+            Select Case verb
+                Case "add"
+                    Dim sheet As Excel.Worksheet = book.Sheets.Add()
+                    If name <> "" Then sheet.Name = name
+                Case "rename" : ActiveSheet.Name = name
+                Case "delete" : CType(If(name = "", ActiveSheet, book.Sheets(name)), Excel.Worksheet).Delete()
+                Case "activate" : CType(book.Sheets(name), Excel.Worksheet).Activate()
+                Case Else : Throw New ArgumentException("sheet add [name] | rename <name> | delete [name] | activate <name>")
+            End Select
+        End Sub
+
+        Private Sub WorkbookCommand(verb As String, name As String)
+            Select Case verb
+                Case "new" : _Application.Workbooks.Add()
+                Case "open" : _Application.Workbooks.Open(name)
+                Case "save"
+                    If name = "" Then ActiveSheet.Parent.Save() Else ActiveSheet.Parent.SaveAs(name)
+                Case "close" : CType(ActiveSheet.Parent, Excel.Workbook).Close(False)
+                Case "activate" : _Application.Workbooks(name).Activate()
+                Case Else : Throw New ArgumentException("workbook new | open <file> | save [file] | close | activate <name>")
+            End Select
+        End Sub
+
+        ''' <summary>Calls a method of the add-in's automation object by name, as a macro does, and prints the result.</summary>
+        Private Sub Macro(name As String, text As String)
+            Dim utilities As Object = _Application.COMAddIns("SaveToDB").Object
+            Dim count As Integer = SplitArguments(text).Count
+            Dim method As MethodInfo = utilities.GetType().GetMethods().FirstOrDefault(Function(m) String.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase) AndAlso m.GetParameters().Length >= count)
+            If method Is Nothing Then Throw New MissingMethodException(utilities.GetType().FullName, name)
+            _Output.WriteLine(Show(method.Invoke(utilities, Arguments(method, text))))
+        End Sub
+
+        Private Shared Function Show(value As Object) As String
+            If TypeOf value Is Array Then Return String.Join(", ", CType(value, Array).Cast(Of Object).Select(AddressOf Show))
+            Return If(value Is Nothing, "(nothing)", Convert.ToString(value, CultureInfo.InvariantCulture))
+        End Function
+
+        ''' <summary>The active sheet's used range (row number, then each cell's text), tables and the workbook's names.</summary>
+        Private Sub PrintSheet()
+            Dim sheet As Excel.Worksheet = ActiveSheet
+            Dim book As Excel.Workbook = sheet.Parent
+            Dim used As Excel.Range = sheet.UsedRange
+            _Output.WriteLine(book.Name & " [" & sheet.Name & "] " & used.Address(False, False) & "; sheets: " & String.Join(", ", book.Sheets.Cast(Of Object).Select(Function(s) CStr(s.Name))))
+            For r As Integer = 1 To used.Rows.Count
+                Dim row As Integer = r
+                _Output.WriteLine(String.Join(ControlChars.Tab, {CStr(used.Row + row - 1)}.Concat(Enumerable.Range(1, used.Columns.Count).Select(Function(c) CStr(used.Cells(row, c).Text)))))
+            Next
+            For Each table As Excel.ListObject In sheet.ListObjects
+                _Output.WriteLine("table " & table.Name & " " & table.Range.Address(False, False))
+            Next
+            For Each name As Excel.Name In book.Names
+                _Output.WriteLine("name " & name.Name & " " & CStr(name.RefersTo))
+            Next
+        End Sub
+#End Region
+
+#Region "Arguments"
+        ''' <summary>The arguments of a call written as in a formula, converted to the method's parameter
+        ''' types; a missing optional one gets its default.</summary>
+        Private Function Arguments(method As MethodInfo, text As String) As Object()
+            Dim tokens As List(Of String) = SplitArguments(text)
+            Dim parameters As ParameterInfo() = method.GetParameters()
+            If tokens.Count > parameters.Length Then Throw New ArgumentException(method.Name & " takes " & parameters.Length & " arguments")
+            Return parameters.Select(Function(p, i) If(i < tokens.Count AndAlso tokens(i) <> "", Argument(tokens(i), p.ParameterType), If(p.IsOptional, p.DefaultValue, Nothing))).ToArray()
+        End Function
+
+        ''' <summary>Splits at the commas outside quotes.</summary>
+        Private Shared Function SplitArguments(text As String) As List(Of String)
+            Dim result As New List(Of String)
+            If text.Trim() = "" Then Return result
+            Dim start As Integer = 0
+            Dim quoted As Boolean = False
+            For i As Integer = 0 To text.Length
+                If i = text.Length OrElse (text(i) = ","c AndAlso Not quoted) Then
+                    result.Add(text.Substring(start, i - start).Trim())
+                    start = i + 1
+                ElseIf text(i) = """"c Then
+                    quoted = Not quoted
+                End If
+            Next
+            Return result
+        End Function
+
+        ''' <summary>"text", a number, TRUE/FALSE or a cell reference's value; a range, table, sheet or
+        ''' workbook by address or name when the parameter asks for one.</summary>
+        Private Function Argument(token As String, type As Type) As Object
+            Dim quoted As Boolean = token.Length >= 2 AndAlso token.StartsWith("""") AndAlso token.EndsWith("""")
+            Dim text As String = If(quoted, token.Substring(1, token.Length - 2).Replace("""""", """"), token)
+            If type Is GetType(Excel.Range) Then Return ActiveSheet.Range(text)
+            If type Is GetType(Excel.ListObject) Then Return ActiveSheet.ListObjects(text)
+            If type Is GetType(Excel.Worksheet) Then Return ActiveSheet.Parent.Sheets(text)
+            If type Is GetType(Excel.Workbook) Then Return _Application.Workbooks(text)
+            Dim value As Object = text
+            Dim flag As Boolean
+            Dim number As Double
+            If quoted Then
+            ElseIf Boolean.TryParse(text, flag) Then
+                value = flag
+            ElseIf Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, number) Then
+                value = number
+            Else
+                value = ActiveSheet.Range(text).Value
+            End If
+            Return If(type Is GetType(Object), value, Convert.ChangeType(value, type, CultureInfo.InvariantCulture))
+        End Function
+#End Region
+
+    End Class
+
+End Namespace
