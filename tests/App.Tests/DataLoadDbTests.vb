@@ -5,13 +5,20 @@ Imports Microsoft.Office.Interop.Excel
 Imports SaveToDB
 
 ''' <summary>
-''' The loader against PostgreSQL and MariaDB: metadata and configuration, object lists, data,
-''' value lists, table formats and failures. Each test creates its objects (dl_*) and the
-''' configuration schema from the shipped scripts.
+''' Loading against PostgreSQL and MariaDB: connected tables inserted and reloaded through
+''' DbDataTable, metadata and configuration, query lists, value lists, table formats and failures.
+''' Each test creates its objects (dl_*) and the configuration schema from the shipped scripts.
 ''' </summary>
+<Collection("Database")>
 Public Class DataLoadDbTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
+
+    Shared Sub New()
+        ' As DbApp.Startup wires them.
+        DbConnectedObjectInfo.StorageLoadFields = AddressOf DbSaver.LoadFields
+        DbConnectedObjectInfo.StorageLoadParameters = AddressOf DbSaver.LoadParameters
+    End Sub
 
     Private Shared Function ConnectionText(server As String) As String
         Return If(server = "PostgreSQL",
@@ -20,14 +27,14 @@ Public Class DataLoadDbTests
     End Function
 
     ''' <summary>
-    ''' Runs the configuration script and the statements of the test (separated by lines holding /).
+    ''' Runs the configuration script, then the statements.
     ''' </summary>
-    Private Shared Sub Run(server As String, statements As String)
+    Private Shared Sub Run(server As String, ParamArray statements() As String)
         Dim script = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", If(server = "PostgreSQL", "postgresql.sql", "mysql.sql")))
         Using db As New OdbcConnection(ConnectionText(server).Substring(5))
             db.Open()
-            For Each statement In script.Split(";"c).Concat(statements.Split({vbLf & "/" & vbLf}, StringSplitOptions.None))
-                If String.IsNullOrWhiteSpace(String.Join("", statement.Split({vbLf}, StringSplitOptions.None).Where(Function(l) Not l.TrimStart().StartsWith("--")))) Then Continue For
+            For Each statement In script.Split(";"c).Concat(statements)
+                If String.IsNullOrWhiteSpace(statement) Then Continue For
                 Using command As New OdbcCommand(statement, db)
                     command.ExecuteNonQuery()
                 End Using
@@ -36,21 +43,10 @@ Public Class DataLoadDbTests
         DbLoader.ClearCache()
     End Sub
 
-    Private Shared Function NewInfo(server As String, queryObject As String) As DbConnectedObjectInfo
-        Dim info As New DbConnectedObjectInfo(New DbWorkbook(New Workbook With {.Name = "Book1", .Path = ""}))
-        info.Connection.ExcelConnectionString = ConnectionText(server)
-        info.QueryObject = queryObject
-        Return info
-    End Function
-
-    Private Shared Function Schema(server As String) As String
-        Return If(server = "PostgreSQL", "public", "savetodb")
-    End Function
-
     Private Shared Sub CreateObjects(server As String)
-        Dim s = Schema(server)
         Dim pg = server = "PostgreSQL"
-        Run(server, String.Join(vbLf & "/" & vbLf,
+        Dim s = If(pg, "'public'", "'savetodb'")
+        Run(server,
             "DROP VIEW IF EXISTS dl_west",
             "DROP TABLE IF EXISTS dl_orders",
             "CREATE TABLE dl_orders (id " & If(pg, "serial", "int AUTO_INCREMENT") & " PRIMARY KEY, region varchar(20) NOT NULL, amount decimal(10,2))",
@@ -61,12 +57,59 @@ Public Class DataLoadDbTests
                    "CREATE PROCEDURE dl_orders_of(IN p_region varchar(20)) SELECT id, amount FROM dl_orders WHERE region = p_region"),
             "DELETE FROM xls.handlers WHERE TABLE_NAME LIKE 'dl%'",
             "DELETE FROM xls.translations WHERE TABLE_NAME LIKE 'dl%'",
-            "INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_SCHEMA, HANDLER_NAME, HANDLER_TYPE, TARGET_WORKSHEET)" &
-                " VALUES ('" & s & "', 'dl_orders', NULL, 'Actions', '" & s & "', 'dl_west', NULL, '_popup')," &
-                " ('" & s & "', 'dl_orders_of', 'p_region', 'ParameterValues', NULL, NULL, 'CODE', NULL)",
-            "UPDATE xls.handlers SET HANDLER_CODE = 'SELECT DISTINCT region FROM dl_orders' WHERE EVENT_NAME = 'ParameterValues'",
+            "INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_SCHEMA, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET) VALUES" &
+                " (" & s & ", 'dl_orders', NULL, 'Actions', " & s & ", 'dl_west', NULL, NULL, '_popup')," &
+                " (" & s & ", 'dl_orders_of', 'p_region', 'ParameterValues', NULL, NULL, 'CODE', 'SELECT DISTINCT region FROM dl_orders', NULL)",
             "INSERT INTO xls.translations (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, LANGUAGE_NAME, TRANSLATED_NAME) VALUES" &
-                " ('" & s & "', 'dl_orders', 'amount', 'en', 'Amount (USD)'), ('" & s & "', 'dl_west', NULL, 'en', 'West orders')"))
+                " (" & s & ", 'dl_orders', 'amount', 'en', 'Amount (USD)'), (" & s & ", 'dl_west', NULL, 'en', 'West orders')")
+    End Sub
+
+    Private Shared Function NewInfo(server As String, queryObject As String, Optional wb As Workbook = Nothing) As DbConnectedObjectInfo
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(If(wb, New Application().Workbooks.Add())))
+        info.Connection.ExcelConnectionString = ConnectionText(server)
+        info.QueryObject = queryObject
+        Return info
+    End Function
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub InsertsAndReloadsConnectedTablesInASheet(server As String)
+        CreateObjects(server)
+        Dim ws As Worksheet = CType(New Application().Workbooks.Add().Worksheets(1), Worksheet)
+        Dim insert = Function(queryObject As String, address As String)
+                         Dim info = NewInfo(server, queryObject, CType(ws.Parent, Workbook))
+                         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+                         Dim message As String = Nothing
+                         Dim sd = DbDataTable.InsertListObject(ws, address, info, False, Nothing, message)
+                         Assert.True(sd IsNot Nothing, message)
+                         Return sd
+                     End Function
+
+        Dim table = insert("dl_orders", "B2")
+        Assert.Equal(3, table.ListObject.ListRows.Count)
+        Assert.Equal("region", ws.Range("C2").Value)
+        Dim region = table.GetFieldByName("region")
+        Assert.True(DbLoader.LoadFieldValues(table, region, False), DbLoader.LastMessage)
+        Assert.Equal({"East", "West"}, region.Values.Select(Function(v) v.Value))
+
+        Dim routine = insert("dl_orders_of", "K2")
+        Dim reloadWith = Function(value As String)
+                             routine("p_region") = value
+                             Dim message As String = Nothing
+                             Assert.True(DbDataTable.ReloadQuery(routine, False, False, message), message)
+                             Return routine.ListObject.ListRows.Count
+                         End Function
+        Assert.Equal(2, reloadWith("West"))
+        Assert.Equal(1, reloadWith("East"))
+
+        Dim view = insert("dl_west", "G2")
+        Assert.Equal(2, view.ListObject.ListRows.Count)
+        Run(server, "DROP VIEW dl_west")
+        Dim before = ws.Range("G2:H4").Value
+        Assert.False(DbDataTable.ReloadQuery(view, True, False, Nothing))
+        Assert.Contains("dl_west", DbLoader.LastMessage)
+        Assert.Equal(before, ws.Range("G2:H4").Value)
     End Sub
 
     <Theory>
@@ -90,7 +133,7 @@ Public Class DataLoadDbTests
     <Theory>
     <InlineData("PostgreSQL", "FUNCTION")>
     <InlineData("MariaDB", "PROCEDURE")>
-    Public Sub LoadsRoutineParametersWithTheirValueListAndDataForEachValue(server As String, typeName As String)
+    Public Sub LoadsRoutineParametersWithTheirValueList(server As String, typeName As String)
         CreateObjects(server)
         Dim info = NewInfo(server, "dl_orders_of")
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
@@ -100,21 +143,12 @@ Public Class DataLoadDbTests
 
         Assert.True(DbLoader.LoadValues(info, False), DbLoader.LastMessage)
         Assert.Equal({"East", "West"}, parameter.Values.Select(Function(v) v.Key).OrderBy(Function(k) k))
-
-        Dim rows = Function(region As String)
-                       info("p_region") = region
-                       Dim arr(,) As Object = Nothing
-                       Assert.True(DbLoader.LoadDataToArray(info, arr), DbLoader.LastMessage)
-                       Return arr.GetLength(1) - 1
-                   End Function
-        Assert.Equal(2, rows("West"))
-        Assert.Equal(1, rows("East"))
     End Sub
 
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
-    Public Sub LoadsTheDefaultQueryListAndAFieldsValueList(server As String)
+    Public Sub LoadsTheDefaultQueryList(server As String)
         CreateObjects(server)
         Dim objects As New List(Of IDbObjectInfo)
         Assert.True(DbLoader.LoadObjects(NewInfo(server, "dl_orders").Connection, "(Default)", objects, "en"), DbLoader.LastMessage)
@@ -122,18 +156,12 @@ Public Class DataLoadDbTests
         Assert.Equal("VIEW", west.ObjectType.TypeName)
         Assert.Equal("West orders", west.TranslatedName)
         Assert.Contains(objects, Function(o) o.ObjectName = "dl_orders_of")
-
-        Dim info = NewInfo(server, "dl_orders")
-        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
-        Dim region = info.GetFieldByName("region")
-        Assert.True(DbLoader.LoadFieldValues(info, region, False), DbLoader.LastMessage)
-        Assert.Equal({"East", "West"}, region.Values.Select(Function(v) v.Value))
     End Sub
 
     <Theory>
-    <InlineData("PostgreSQL")>
-    <InlineData("MariaDB")>
-    Public Sub SavesAndLoadsATableFormat(server As String)
+    <InlineData("PostgreSQL", "public")>
+    <InlineData("MariaDB", "savetodb")>
+    Public Sub SavesAndLoadsATableFormat(server As String, schema As String)
         CreateObjects(server)
         Dim connection = NewInfo(server, "dl_orders").Connection
         Assert.True(DbLoader.SaveTableFormat(connection, "dl_orders", "<table a=''x''/>"), DbLoader.LastMessage)
@@ -142,27 +170,23 @@ Public Class DataLoadDbTests
         Assert.Equal("<table a='x'/>", xml)
         Dim objects As New List(Of String)
         Assert.True(DbLoader.LoadObjectsWithTableFormats(connection, objects))
-        Assert.Contains(Schema(server) & ".dl_orders", objects)
+        Assert.Contains(schema & ".dl_orders", objects)
     End Sub
 
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
-    Public Sub AFailureLeavesItsMessage(server As String)
+    Public Sub AFailureLeavesItsMessageAndABatchRunsWhole(server As String)
         CreateObjects(server)
         Assert.False(DbLoader.LoadObjectInformation(NewInfo(server, "dl_missing")))
         Assert.Contains("dl_missing", DbLoader.LastMessage)
 
         Dim info = NewInfo(server, "dl_orders")
-        info.ObjectType.TypeName = "QUERY"
-        info.ObjectCode = "SELECT no_such_column FROM dl_orders"
-        Dim arr(,) As Object = Nothing
-        Assert.False(DbLoader.LoadDataToArray(info, arr))
-        Assert.Contains("no_such_column", DbLoader.LastMessage)
-        Assert.Equal(DbExecuteStatus.Failed, DbLoader.LastStatus)
         Assert.False(DbLoader.ExecuteBatchCommands(info.Connection, {"INSERT INTO dl_orders (region) VALUES ('North')", "INSERT INTO dl_orders (region) VALUES (NULL)"}))
+        Assert.Equal(DbExecuteStatus.Failed, DbLoader.LastStatus)
+        info.ObjectType.TypeName = "QUERY"
         info.ObjectCode = "SELECT count(*) FROM dl_orders WHERE region = 'North'"
-        info.ResetCommandText()
+        Dim arr(,) As Object = Nothing
         Assert.True(DbLoader.LoadDataToArray(info, arr), DbLoader.LastMessage)
         Assert.Equal(0.0, arr(0, 1))
     End Sub
