@@ -13,6 +13,10 @@ Imports SaveToDB
 Public Class DataLoadDbTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
+    ''' <summary>
+    ''' One Excel for all tests, as the add-in knows workbooks by name.
+    ''' </summary>
+    Private Shared ReadOnly Excel As New Application
 
     Shared Sub New()
         ' As DbApp.Startup wires them.
@@ -65,7 +69,7 @@ Public Class DataLoadDbTests
     End Sub
 
     Private Shared Function NewInfo(server As String, queryObject As String, Optional wb As Workbook = Nothing) As DbConnectedObjectInfo
-        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(If(wb, New Application().Workbooks.Add())))
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(If(wb, Excel.Workbooks.Add())))
         info.Connection.ExcelConnectionString = ConnectionText(server)
         info.QueryObject = queryObject
         Return info
@@ -76,7 +80,7 @@ Public Class DataLoadDbTests
     <InlineData("MariaDB")>
     Public Sub InsertsAndReloadsConnectedTablesInASheet(server As String)
         CreateObjects(server)
-        Dim ws As Worksheet = CType(New Application().Workbooks.Add().Worksheets(1), Worksheet)
+        Dim ws As Worksheet = CType(Excel.Workbooks.Add().Worksheets(1), Worksheet)
         Dim insert = Function(queryObject As String, address As String)
                          Dim info = NewInfo(server, queryObject, CType(ws.Parent, Workbook))
                          Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
@@ -110,6 +114,28 @@ Public Class DataLoadDbTests
         Assert.False(DbDataTable.ReloadQuery(view, True, False, Nothing))
         Assert.Contains("dl_west", DbLoader.LastMessage)
         Assert.Equal(before, ws.Range("G2:H4").Value)
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub KeepsLoadedMetadataInTheWorkbook(server As String)
+        CreateObjects(server)
+        Dim wb = Excel.Workbooks.Add()
+        DbSheets.Insert(wb)
+        Galtario.ExcelEvents.ExcelEvents.LoadWorkbooksAtStartup(Excel)
+        Dim info = NewInfo(server, "dl_orders", wb)
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+
+        Dim stored = NewInfo(server, "dl_orders", wb)
+        stored.AutoLoad = True
+        Assert.Equal({"id", "region", "amount"}, stored.Fields.Select(Function(f) f.Name))
+        Assert.True(stored.Fields(0).IsPrimaryKey)
+        Assert.Equal("Amount (USD)", stored.Fields(2).TranslatedName)
+        Assert.Single(stored.Handlers)
+        Dim configurations As New List(Of Object)
+        DbConfigurationInfo.LoadConfigurations(wb, configurations)
+        Assert.Equal({"Event handlers", "Fields"}, configurations.Cast(Of DbConfigurationInfo)().Select(Function(c) c.Configuration).OrderBy(Function(c) c))
     End Sub
 
     <Theory>

@@ -57,8 +57,8 @@ Namespace SaveToDB
         End Sub
 
         ''' <summary>
-        ''' The provider of a workbook table on that kind of server and server; the SQL Server OLE
-        ''' DB provider when there is none.
+        ''' The provider of a workbook table on that kind of server and server; else the ODBC
+        ''' provider of PostgreSQL or MariaDB, or the SQL Server OLE DB provider.
         ''' </summary>
         Friend Shared Function FindProvider(ByVal wb As Excel.Workbook, ByVal serverType As DbServerType, ByVal server As String) As DbProvider
             For Each sd In DbListObjects.GetListObjects(wb)
@@ -67,7 +67,14 @@ Namespace SaveToDB
                     Return sd.Connection.Provider
                 End If
             Next
-            Return DbProviders.SqlServerOleDbProvider
+            Select Case serverType
+                Case DbServerType.PostgreSQL
+                    Return DbProviders.PostgreSqlOdbcProvider
+                Case DbServerType.MySQL
+                    Return DbProviders.MariaDbOdbcProvider
+                Case Else
+                    Return DbProviders.SqlServerOleDbProvider
+            End Select
         End Function
 
         ''' <summary>
