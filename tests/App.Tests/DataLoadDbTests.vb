@@ -1,0 +1,194 @@
+Imports System.Data.Odbc
+Imports System.IO
+Imports Galtario.Data
+Imports Microsoft.Office.Interop.Excel
+Imports SaveToDB
+
+''' <summary>
+''' Loading against PostgreSQL and MariaDB: connected tables inserted and reloaded through
+''' DbDataTable, metadata and configuration, query lists, value lists, table formats and failures.
+''' Each test creates its objects (dl_*) and the configuration schema from the shipped scripts.
+''' </summary>
+<Collection("Database")>
+Public Class DataLoadDbTests
+
+    Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
+
+    Shared Sub New()
+        ' As DbApp.Startup wires them.
+        DbConnectedObjectInfo.StorageLoadFields = AddressOf DbSaver.LoadFields
+        DbConnectedObjectInfo.StorageLoadParameters = AddressOf DbSaver.LoadParameters
+    End Sub
+
+    Private Shared Function ConnectionText(server As String) As String
+        Return If(server = "PostgreSQL",
+            "ODBC;DRIVER={PostgreSQL Unicode};SERVER=" & Host & ";PORT=5432;DATABASE=savetodb;UID=savetodb;PWD=savetodb;",
+            "ODBC;DRIVER={MariaDB Unicode};SERVER=" & Host & ";PORT=3306;DATABASE=savetodb;UID=savetodb;PWD=savetodb;")
+    End Function
+
+    ''' <summary>
+    ''' Runs the configuration script, then the statements.
+    ''' </summary>
+    Private Shared Sub Run(server As String, ParamArray statements() As String)
+        Dim script = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", If(server = "PostgreSQL", "postgresql.sql", "mysql.sql")))
+        Using db As New OdbcConnection(ConnectionText(server).Substring(5))
+            db.Open()
+            For Each statement In script.Split(";"c).Concat(statements)
+                If String.IsNullOrWhiteSpace(statement) Then Continue For
+                Using command As New OdbcCommand(statement, db)
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        DbLoader.ClearCache()
+    End Sub
+
+    Private Shared Sub CreateObjects(server As String)
+        Dim pg = server = "PostgreSQL"
+        Dim s = If(pg, "'public'", "'savetodb'")
+        Run(server,
+            "DROP VIEW IF EXISTS dl_west",
+            "DROP TABLE IF EXISTS dl_orders",
+            "CREATE TABLE dl_orders (id " & If(pg, "serial", "int AUTO_INCREMENT") & " PRIMARY KEY, region varchar(20) NOT NULL, amount decimal(10,2))",
+            "INSERT INTO dl_orders (region, amount) VALUES ('East', 10.5), ('West', 20), ('West', 30)",
+            "CREATE VIEW dl_west AS SELECT id, amount FROM dl_orders WHERE region = 'West'",
+            If(pg, "DROP FUNCTION IF EXISTS dl_orders_of(varchar)", "DROP PROCEDURE IF EXISTS dl_orders_of"),
+            If(pg, "CREATE FUNCTION dl_orders_of(p_region varchar) RETURNS TABLE (id int, amount numeric) AS $$ SELECT id, amount FROM dl_orders WHERE region = p_region $$ LANGUAGE sql",
+                   "CREATE PROCEDURE dl_orders_of(IN p_region varchar(20)) SELECT id, amount FROM dl_orders WHERE region = p_region"),
+            "DELETE FROM xls.handlers WHERE TABLE_NAME LIKE 'dl%'",
+            "DELETE FROM xls.translations WHERE TABLE_NAME LIKE 'dl%'",
+            "INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_SCHEMA, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET) VALUES" &
+                " (" & s & ", 'dl_orders', NULL, 'Actions', " & s & ", 'dl_west', NULL, NULL, '_popup')," &
+                " (" & s & ", 'dl_orders_of', 'p_region', 'ParameterValues', NULL, NULL, 'CODE', 'SELECT DISTINCT region FROM dl_orders', NULL)",
+            "INSERT INTO xls.translations (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, LANGUAGE_NAME, TRANSLATED_NAME) VALUES" &
+                " (" & s & ", 'dl_orders', 'amount', 'en', 'Amount (USD)'), (" & s & ", 'dl_west', NULL, 'en', 'West orders')")
+    End Sub
+
+    Private Shared Function NewInfo(server As String, queryObject As String, Optional wb As Workbook = Nothing) As DbConnectedObjectInfo
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(If(wb, New Application().Workbooks.Add())))
+        info.Connection.ExcelConnectionString = ConnectionText(server)
+        info.QueryObject = queryObject
+        Return info
+    End Function
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub InsertsAndReloadsConnectedTablesInASheet(server As String)
+        CreateObjects(server)
+        Dim ws As Worksheet = CType(New Application().Workbooks.Add().Worksheets(1), Worksheet)
+        Dim insert = Function(queryObject As String, address As String)
+                         Dim info = NewInfo(server, queryObject, CType(ws.Parent, Workbook))
+                         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+                         Dim message As String = Nothing
+                         Dim sd = DbDataTable.InsertListObject(ws, address, info, False, Nothing, message)
+                         Assert.True(sd IsNot Nothing, message)
+                         Return sd
+                     End Function
+
+        Dim table = insert("dl_orders", "B2")
+        Assert.Equal(3, table.ListObject.ListRows.Count)
+        Assert.Equal("region", ws.Range("C2").Value)
+        Dim region = table.GetFieldByName("region")
+        Assert.True(DbLoader.LoadFieldValues(table, region, False), DbLoader.LastMessage)
+        Assert.Equal({"East", "West"}, region.Values.Select(Function(v) v.Value))
+
+        Dim routine = insert("dl_orders_of", "K2")
+        Dim reloadWith = Function(value As String)
+                             routine("p_region") = value
+                             Dim message As String = Nothing
+                             Assert.True(DbDataTable.ReloadQuery(routine, False, False, message), message)
+                             Return routine.ListObject.ListRows.Count
+                         End Function
+        Assert.Equal(2, reloadWith("West"))
+        Assert.Equal(1, reloadWith("East"))
+
+        Dim view = insert("dl_west", "G2")
+        Assert.Equal(2, view.ListObject.ListRows.Count)
+        Run(server, "DROP VIEW dl_west")
+        Dim before = ws.Range("G2:H4").Value
+        Assert.False(DbDataTable.ReloadQuery(view, True, False, Nothing))
+        Assert.Contains("dl_west", DbLoader.LastMessage)
+        Assert.Equal(before, ws.Range("G2:H4").Value)
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub LoadsFieldsKeysHandlersAndTranslationsOfATable(server As String)
+        CreateObjects(server)
+        Dim info = NewInfo(server, "dl_orders")
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+
+        Assert.Equal("TABLE", info.ObjectType.TypeName)
+        Assert.Equal({"id", "region", "amount"}, info.Fields.Select(Function(f) f.Name))
+        Assert.True(info.Fields(0).IsPrimaryKey AndAlso info.Fields(0).IsIdentity)
+        Assert.False(info.Fields(1).IsNullable)
+        Assert.Equal("Amount (USD)", info.Fields(2).TranslatedName)
+        Dim handler = Assert.Single(info.Handlers)
+        Assert.Equal("VIEW", handler.HandlerType.TypeName)
+        Assert.Equal("West orders", handler.TranslatedHandlerName)
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL", "FUNCTION")>
+    <InlineData("MariaDB", "PROCEDURE")>
+    Public Sub LoadsRoutineParametersWithTheirValueList(server As String, typeName As String)
+        CreateObjects(server)
+        Dim info = NewInfo(server, "dl_orders_of")
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Assert.Equal(typeName, info.ObjectType.TypeName)
+        Dim parameter = Assert.Single(info.Parameters, Function(p) p.IsInputParameter)
+        Assert.Equal("p_region", parameter.Name)
+
+        Assert.True(DbLoader.LoadValues(info, False), DbLoader.LastMessage)
+        Assert.Equal({"East", "West"}, parameter.Values.Select(Function(v) v.Key).OrderBy(Function(k) k))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub LoadsTheDefaultQueryList(server As String)
+        CreateObjects(server)
+        Dim objects As New List(Of IDbObjectInfo)
+        Assert.True(DbLoader.LoadObjects(NewInfo(server, "dl_orders").Connection, "(Default)", objects, "en"), DbLoader.LastMessage)
+        Dim west = objects.Single(Function(o) o.ObjectName = "dl_west")
+        Assert.Equal("VIEW", west.ObjectType.TypeName)
+        Assert.Equal("West orders", west.TranslatedName)
+        Assert.Contains(objects, Function(o) o.ObjectName = "dl_orders_of")
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL", "public")>
+    <InlineData("MariaDB", "savetodb")>
+    Public Sub SavesAndLoadsATableFormat(server As String, schema As String)
+        CreateObjects(server)
+        Dim connection = NewInfo(server, "dl_orders").Connection
+        Assert.True(DbLoader.SaveTableFormat(connection, "dl_orders", "<table a=''x''/>"), DbLoader.LastMessage)
+        Dim xml As String = Nothing
+        Assert.True(DbLoader.LoadTableFormat(connection, "dl_orders", xml), DbLoader.LastMessage)
+        Assert.Equal("<table a='x'/>", xml)
+        Dim objects As New List(Of String)
+        Assert.True(DbLoader.LoadObjectsWithTableFormats(connection, objects))
+        Assert.Contains(schema & ".dl_orders", objects)
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub AFailureLeavesItsMessageAndABatchRunsWhole(server As String)
+        CreateObjects(server)
+        Assert.False(DbLoader.LoadObjectInformation(NewInfo(server, "dl_missing")))
+        Assert.Contains("dl_missing", DbLoader.LastMessage)
+
+        Dim info = NewInfo(server, "dl_orders")
+        Assert.False(DbLoader.ExecuteBatchCommands(info.Connection, {"INSERT INTO dl_orders (region) VALUES ('North')", "INSERT INTO dl_orders (region) VALUES (NULL)"}))
+        Assert.Equal(DbExecuteStatus.Failed, DbLoader.LastStatus)
+        info.ObjectType.TypeName = "QUERY"
+        info.ObjectCode = "SELECT count(*) FROM dl_orders WHERE region = 'North'"
+        Dim arr(,) As Object = Nothing
+        Assert.True(DbLoader.LoadDataToArray(info, arr), DbLoader.LastMessage)
+        Assert.Equal(0.0, arr(0, 1))
+    End Sub
+
+End Class
