@@ -1,0 +1,228 @@
+Imports System.Data.Common
+Imports System.Globalization
+Imports System.Text
+Imports SaveToDB
+
+Namespace Galtario.Data
+
+    ''' <summary>
+    ''' One SQL statement built by a query builder, held twice: as command text with ? markers and
+    ''' its values (what is executed), and as text with the values written as literals (what is
+    ''' shown, logged to the SQL debug sheet and exported). Statements handed out as text are
+    ''' registered, so that DbLoader can execute such text with the values as parameters.
+    ''' </summary>
+    Friend NotInheritable Class DbQueryCommand
+
+        Private ReadOnly _Server As DbServer
+        Private ReadOnly _CommandText As New StringBuilder()
+        Private ReadOnly _Text As New StringBuilder()
+        Private ReadOnly _Values As New List(Of Object)()
+
+        Friend Sub New(server As DbServer)
+            _Server = server
+        End Sub
+
+#Region " Properties "
+
+        ''' <summary>
+        ''' The statement with ? markers.
+        ''' </summary>
+        Friend ReadOnly Property CommandText As String
+            Get
+                Return _CommandText.ToString()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The values of the ? markers, in order; Nothing stands for NULL.
+        ''' </summary>
+        Friend ReadOnly Property Values As IList(Of Object)
+            Get
+                Return _Values
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The statement with literal values, without the closing semicolon.
+        ''' </summary>
+        Friend ReadOnly Property Text As String
+            Get
+                Return _Text.ToString()
+            End Get
+        End Property
+
+#End Region
+
+#Region " Build "
+
+        ''' <summary>
+        ''' Appends SQL text that holds no values.
+        ''' </summary>
+        Friend Function Append(sql As String) As DbQueryCommand
+            _CommandText.Append(sql)
+            _Text.Append(sql)
+            Return Me
+        End Function
+
+        ''' <summary>
+        ''' Appends a column name, quoted where the server needs it.
+        ''' </summary>
+        Friend Function AppendName(name As String) As DbQueryCommand
+            Return Append(_Server.QuoteName(name))
+        End Function
+
+        ''' <summary>
+        ''' Appends a value as a parameter, converted to the field's Excel type when it has one.
+        ''' </summary>
+        Friend Function AppendValue(value As Object, field As DbFieldBaseInfo) As DbQueryCommand
+            value = ToParameterValue(value, field)
+            _CommandText.Append("?")
+            _Text.Append(_Server.DataTypes.ExcelValueToSqlValue(value, If(field Is Nothing, Nothing, field.DataTypeProperties),
+                                                                field Is Nothing OrElse field.IsNullable))
+            _Values.Add(value)
+            Return Me
+        End Function
+
+        ''' <summary>
+        ''' Appends "name = value", or "name IS NULL" for a missing value.
+        ''' </summary>
+        Friend Function AppendCondition(name As String, value As Object, field As DbFieldBaseInfo) As DbQueryCommand
+            AppendName(name)
+            If IsNullValue(value) Then Return Append(" IS NULL")
+            Return Append(" = ").AppendValue(value, field)
+        End Function
+
+        ''' <summary>
+        ''' Appends the markers, literals and values of another command.
+        ''' </summary>
+        Friend Function AppendCommand(command As DbQueryCommand) As DbQueryCommand
+            _CommandText.Append(command._CommandText)
+            _Text.Append(command._Text)
+            _Values.AddRange(command._Values)
+            Return Me
+        End Function
+
+        Friend Shared Function IsNullValue(value As Object) As Boolean
+            Return value Is Nothing OrElse TypeOf value Is DBNull
+        End Function
+
+#End Region
+
+#Region " Values "
+
+        ''' <summary>
+        ''' Converts an Excel value to the .NET type of the field's Excel type: numbers, booleans
+        ''' and dates from cell values or from their text, Excel date numbers to dates, anything to
+        ''' text for text fields. A value that does not convert is passed on as it is, and the
+        ''' server reports it.
+        ''' </summary>
+        Private Shared Function ToParameterValue(value As Object, field As DbFieldBaseInfo) As Object
+            If IsNullValue(value) Then Return Nothing
+            If field Is Nothing OrElse field.DataTypeProperties Is Nothing Then Return value
+            Dim excelType = field.DataTypeProperties.ExcelType
+            Try
+                Select Case excelType
+                    Case DbExcelType.Text, DbExcelType.UniqueString, DbExcelType.Guid
+                        Return Convert.ToString(value, CultureInfo.InvariantCulture)
+                    Case Else
+                        If TypeOf value Is String Then Return DbDataTypes.RibbonValueToExcelValue(CStr(value), excelType)
+                End Select
+                Select Case excelType
+                    Case DbExcelType.Integer
+                        Return Convert.ToInt64(value, CultureInfo.InvariantCulture)
+                    Case DbExcelType.DecimalNumber, DbExcelType.Currency
+                        Return Convert.ToDecimal(value, CultureInfo.InvariantCulture)
+                    Case DbExcelType.Double
+                        Return Convert.ToDouble(value, CultureInfo.InvariantCulture)
+                    Case DbExcelType.Boolean
+                        Return Convert.ToBoolean(value, CultureInfo.InvariantCulture)
+                    Case DbExcelType.Date, DbExcelType.DateTime
+                        If TypeOf value Is Double Then Return DateTime.FromOADate(CDbl(value))
+                    Case DbExcelType.Time
+                        If TypeOf value Is Double Then Return TimeSpan.FromDays(CDbl(value))
+                        If TypeOf value Is DateTime Then Return CDate(value).TimeOfDay
+                End Select
+            Catch ex As InvalidCastException
+            Catch ex As OverflowException
+            End Try
+            Return value
+        End Function
+
+#End Region
+
+#Region " Execute "
+
+        ''' <summary>
+        ''' Creates the command with its parameters on an open connection.
+        ''' </summary>
+        Friend Function CreateCommand(connection As DbConnection) As DbCommand
+            Dim command = connection.CreateCommand()
+            command.CommandText = CommandText
+            For Each value In _Values
+                Dim parameter = command.CreateParameter()
+                parameter.Value = If(value, DBNull.Value)
+                command.Parameters.Add(parameter)
+            Next
+            Return command
+        End Function
+
+        Private Shared ReadOnly _Registered As New Dictionary(Of String, DbQueryCommand)(StringComparer.Ordinal)
+        Private Shared ReadOnly _RegisteredOrder As New Queue(Of String)()
+        Private Shared _RegisteredMaxLength As Integer
+
+        ''' <summary>
+        ''' The number of statements kept for FindCommands; the oldest go first.
+        ''' </summary>
+        Private Const RegisteredLimit As Integer = 100000
+
+        ''' <summary>
+        ''' Returns the text of the statement with its closing semicolon, and keeps the statement
+        ''' for FindCommands.
+        ''' </summary>
+        Friend Function Register() As String
+            Dim key = Text & ";"
+            SyncLock _Registered
+                If Not _Registered.ContainsKey(key) Then _RegisteredOrder.Enqueue(key)
+                _Registered(key) = Me
+                _RegisteredMaxLength = Math.Max(_RegisteredMaxLength, key.Length)
+                While _RegisteredOrder.Count > RegisteredLimit
+                    _Registered.Remove(_RegisteredOrder.Dequeue())
+                End While
+            End SyncLock
+            Return key
+        End Function
+
+        ''' <summary>
+        ''' Splits SQL text made of registered statements, in any order and separated by white
+        ''' space, into those statements. Returns Nothing when any part of the text is not a
+        ''' registered statement; such text runs as it is.
+        ''' </summary>
+        Friend Shared Function FindCommands(query As String) As IList(Of DbQueryCommand)
+            If String.IsNullOrEmpty(query) Then Return Nothing
+            Dim commands As New List(Of DbQueryCommand)()
+            Dim position = 0
+            SyncLock _Registered
+                Do
+                    While position < query.Length AndAlso Char.IsWhiteSpace(query(position))
+                        position += 1
+                    End While
+                    If position >= query.Length Then Exit Do
+                    Dim command As DbQueryCommand = Nothing
+                    Dim semicolon = query.IndexOf(";"c, position)
+                    While semicolon >= 0 AndAlso semicolon - position < _RegisteredMaxLength
+                        If _Registered.TryGetValue(query.Substring(position, semicolon - position + 1), command) Then Exit While
+                        semicolon = query.IndexOf(";"c, semicolon + 1)
+                    End While
+                    If command Is Nothing Then Return Nothing
+                    commands.Add(command)
+                    position = semicolon + 1
+                Loop
+            End SyncLock
+            Return If(commands.Count = 0, Nothing, commands)
+        End Function
+
+#End Region
+
+    End Class
+
+End Namespace
