@@ -13,8 +13,8 @@ Public Class WizardTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
 
-    Private Shared Function Execute(driver As String, sql As String) As Object
-        Using db As New OdbcConnection("DRIVER={" & driver & "};SERVER=" & Host & ";DATABASE=savetodb;UID=savetodb;PWD=savetodb")
+    Private Shared Function Execute(driver As String, sql As String, Optional database As String = "savetodb") As Object
+        Using db As New OdbcConnection("DRIVER={" & driver & "};SERVER=" & Host & ";DATABASE=" & database & ";UID=savetodb;PWD=savetodb")
             db.Open()
             Dim result As Object = Nothing
             For Each statement In sql.Split(";"c)
@@ -48,8 +48,9 @@ Public Class WizardTests
     End Function
 
     ''' <summary>
-    ''' Runs the wizard; the steps drive its dialog once it shows, and message boxes are closed. A
-    ''' step that leaves the dialog open fails the test with the dialog's message.
+    ''' Runs the wizard; the steps drive its dialog once it shows, the parameter dialog is accepted
+    ''' and message boxes are closed (forms of this thread only). A step that leaves the dialog open
+    ''' fails the test with the dialog's message.
     ''' </summary>
     Private Shared Function RunWizard(ws As Worksheet, mode As ConnectDialogMode, steps As Action(Of FormConnect)) As Boolean
         Dim failure As String = Nothing
@@ -58,7 +59,11 @@ Public Class WizardTests
             Sub()
                 For Each form In WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
                     Dim wizard = TryCast(form, FormConnect)
-                    If wizard Is Nothing Then
+                    If Not form.Visible OrElse form.InvokeRequired Then
+                        Continue For
+                    ElseIf TypeOf form Is FormParameters Then
+                        DirectCast(form, FormParameters).ButtonOK.PerformClick()
+                    ElseIf wizard Is Nothing Then
                         form.Close()
                     ElseIf Not driven Then
                         driven = True
@@ -132,10 +137,14 @@ Public Class WizardTests
 
     <Fact>
     Public Sub ChangesConnectionOfTables()
-        Execute("MariaDB Unicode", "CREATE DATABASE IF NOT EXISTS savetodb_wizard; DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, 'Apple');" &
-            "DROP TABLE IF EXISTS savetodb_wizard.wz_items; CREATE TABLE savetodb_wizard.wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO savetodb_wizard.wz_items VALUES (1, 'Quince')")
+        Const Table = "DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, '{0}')"
+        If CLng(Execute("PostgreSQL Unicode", "SELECT COUNT(*) FROM pg_database WHERE datname = 'savetodb_wizard'")) = 0 Then
+            Execute("PostgreSQL Unicode", "CREATE DATABASE savetodb_wizard")
+        End If
+        Execute("PostgreSQL Unicode", String.Format(Table, "Apple"))
+        Execute("PostgreSQL Unicode", String.Format(Table, "Quince"), "savetodb_wizard")
         Dim ws = NewSheet({"x"}, {1})
-        InsertTable(ws, "MySQL", "savetodb.wz_items")
+        InsertTable(ws, "PostgreSQL", "public.wz_items")
         Assert.True(RunWizard(ws, ConnectDialogMode.SetupServers,
             Sub(wizard)
                 wizard.ButtonNext.PerformClick()
