@@ -9,6 +9,7 @@ Imports SaveToDB.Forms
 ''' The connection wizard as the ribbon runs it (DbConnectionWizard), its dialog driven through its
 ''' own controls while it is open: insert a table, publish a table, change the connection.
 ''' </summary>
+<Collection("Database")>
 Public Class WizardTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")

@@ -218,20 +218,20 @@ Friend Class FormConnect
         Return Nothing
     End Function
 
-    Friend Sub GoNext()
+    Private Sub GoNext()
         Dim page = NextPage(_Page)
         If page Is Nothing OrElse Not LeavePage(_Page) OrElse Not EnterPage(page) Then Return
         _PreviousPages.Push(_Page)
         ShowPage(page)
     End Sub
 
-    Friend Sub GoBack()
+    Private Sub GoBack()
         If _PreviousPages.Count = 0 Then Return
         LabelMessage.Text = Nothing
         ShowPage(_PreviousPages.Pop())
     End Sub
 
-    Friend Sub Finish()
+    Private Sub Finish()
         If NextPage(_Page) IsNot Nothing OrElse Not LeavePage(_Page) Then Return
         If CheckBoxEnableAddIn.Visible Then ConnectionData.EnableAddIn = CheckBoxEnableAddIn.Checked
         DialogResult = DialogResult.OK
