@@ -9,7 +9,7 @@ Namespace Galtario.Data
     ''' One SQL statement built by a query builder, held twice: as command text with ? markers and
     ''' its values (what is executed), and as text with the values written as literals (what is
     ''' shown, logged to the SQL debug sheet and exported). Statements handed out as text are
-    ''' registered, so that DbLoader can execute such text with the values as parameters.
+    ''' registered, so that ExecuteNonQuery runs such text with the values as parameters.
     ''' </summary>
     Friend NotInheritable Class DbQueryCommand
 
@@ -17,6 +17,11 @@ Namespace Galtario.Data
         Private ReadOnly _CommandText As New StringBuilder()
         Private ReadOnly _Text As New StringBuilder()
         Private ReadOnly _Values As New List(Of Object)()
+        ''' <summary>
+        ''' Which values are dates of date fields, passed as DbType.Date: PostgreSQL finds a
+        ''' routine by its argument types.
+        ''' </summary>
+        Private ReadOnly _IsDate As New List(Of Boolean)()
 
         Friend Sub New(server As DbServer)
             _Server = server
@@ -30,15 +35,6 @@ Namespace Galtario.Data
         Friend ReadOnly Property CommandText As String
             Get
                 Return _CommandText.ToString()
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' The values of the ? markers, in order; Nothing stands for NULL.
-        ''' </summary>
-        Friend ReadOnly Property Values As IList(Of Object)
-            Get
-                Return _Values
             End Get
         End Property
 
@@ -75,11 +71,12 @@ Namespace Galtario.Data
         ''' Appends a value as a parameter, converted to the field's Excel type when it has one.
         ''' </summary>
         Friend Function AppendValue(value As Object, field As DbFieldBaseInfo) As DbQueryCommand
-            value = ToParameterValue(value, field)
+            Dim properties = If(field Is Nothing, Nothing, field.DataTypeProperties)
+            value = ToParameterValue(value, properties)
             _CommandText.Append("?")
-            _Text.Append(_Server.DataTypes.ExcelValueToSqlValue(value, If(field Is Nothing, Nothing, field.DataTypeProperties),
-                                                                field Is Nothing OrElse field.IsNullable))
+            _Text.Append(_Server.DataTypes.ExcelValueToSqlValue(value, properties, field Is Nothing OrElse field.IsNullable))
             _Values.Add(value)
+            _IsDate.Add(TypeOf value Is DateTime AndAlso properties IsNot Nothing AndAlso properties.ExcelType = DbExcelType.Date)
             Return Me
         End Function
 
@@ -99,6 +96,7 @@ Namespace Galtario.Data
             _CommandText.Append(command._CommandText)
             _Text.Append(command._Text)
             _Values.AddRange(command._Values)
+            _IsDate.AddRange(command._IsDate)
             Return Me
         End Function
 
@@ -111,15 +109,15 @@ Namespace Galtario.Data
 #Region " Values "
 
         ''' <summary>
-        ''' Converts an Excel value to the .NET type of the field's Excel type: numbers, booleans
+        ''' Converts an Excel value to the .NET type of the field's data type: numbers, booleans
         ''' and dates from cell values or from their text, Excel date numbers to dates, anything to
         ''' text for text fields. A value that does not convert is passed on as it is, and the
         ''' server reports it.
         ''' </summary>
-        Private Shared Function ToParameterValue(value As Object, field As DbFieldBaseInfo) As Object
+        Private Shared Function ToParameterValue(value As Object, properties As DbDataTypeProperties) As Object
             If IsNullValue(value) Then Return Nothing
-            If field Is Nothing OrElse field.DataTypeProperties Is Nothing Then Return value
-            Dim excelType = field.DataTypeProperties.ExcelType
+            If properties Is Nothing Then Return value
+            Dim excelType = properties.ExcelType
             Try
                 Select Case excelType
                     Case DbExcelType.Text, DbExcelType.UniqueString, DbExcelType.Guid
@@ -129,7 +127,15 @@ Namespace Galtario.Data
                 End Select
                 Select Case excelType
                     Case DbExcelType.Integer
-                        Return Convert.ToInt64(value, CultureInfo.InvariantCulture)
+                        Dim number = Convert.ToInt64(value, CultureInfo.InvariantCulture)
+                        Select Case properties.DataType
+                            Case "bigint", "int8", "bigserial"
+                                Return number
+                            Case "smallint", "int2", "smallserial", "tinyint"
+                                Return Convert.ToInt16(number)
+                            Case Else
+                                Return Convert.ToInt32(number)
+                        End Select
                     Case DbExcelType.DecimalNumber, DbExcelType.Currency
                         Return Convert.ToDecimal(value, CultureInfo.InvariantCulture)
                     Case DbExcelType.Double
@@ -153,18 +159,33 @@ Namespace Galtario.Data
 #Region " Execute "
 
         ''' <summary>
-        ''' Creates the command with its parameters on an open connection.
+        ''' Runs SQL text on an open connection. Text made of registered statements runs them one
+        ''' by one, with their values as parameters, in one transaction; other text runs as it is.
         ''' </summary>
-        Friend Function CreateCommand(connection As DbConnection) As DbCommand
-            Dim command = connection.CreateCommand()
-            command.CommandText = CommandText
-            For Each value In _Values
-                Dim parameter = command.CreateParameter()
-                parameter.Value = If(value, DBNull.Value)
-                command.Parameters.Add(parameter)
-            Next
-            Return command
-        End Function
+        Friend Shared Sub ExecuteNonQuery(connection As DbConnection, query As String)
+            Dim commands = FindCommands(query)
+            If commands Is Nothing Then
+                Using command = DbSqlConnect.CreateCommand(connection, query)
+                    command.ExecuteNonQuery()
+                End Using
+                Return
+            End If
+            Using transaction = connection.BeginTransaction()
+                For Each statement In commands
+                    Using command = DbSqlConnect.CreateCommand(connection, statement.CommandText)
+                        command.Transaction = transaction
+                        For i = 0 To statement._Values.Count - 1
+                            Dim parameter = command.CreateParameter()
+                            parameter.Value = If(statement._Values(i), DBNull.Value)
+                            If statement._IsDate(i) Then parameter.DbType = DbType.Date
+                            command.Parameters.Add(parameter)
+                        Next
+                        command.ExecuteNonQuery()
+                    End Using
+                Next
+                transaction.Commit()
+            End Using
+        End Sub
 
         Private Shared ReadOnly _Registered As New Dictionary(Of String, DbQueryCommand)(StringComparer.Ordinal)
         Private Shared ReadOnly _RegisteredOrder As New Queue(Of String)()
@@ -197,7 +218,7 @@ Namespace Galtario.Data
         ''' space, into those statements. Returns Nothing when any part of the text is not a
         ''' registered statement; such text runs as it is.
         ''' </summary>
-        Friend Shared Function FindCommands(query As String) As IList(Of DbQueryCommand)
+        Private Shared Function FindCommands(query As String) As IList(Of DbQueryCommand)
             If String.IsNullOrEmpty(query) Then Return Nothing
             Dim commands As New List(Of DbQueryCommand)()
             Dim position = 0

@@ -225,10 +225,10 @@ Partial Friend NotInheritable Class ExcelTableFormat
             Dim xNode As XmlNode = root.ChildNodes.Item(i)
             ' Every child needs name, property, type and value attributes. A missing one makes
             ' .Value throw here, with no handler.
-            Dim oCol As String = xNode.Attributes.Item("name").Value
-            Dim oProp As String = xNode.Attributes.Item("property").Value
-            Dim typeAsString As String = xNode.Attributes.Item("type").Value
-            Dim value As Object = xNode.Attributes.Item("value").Value
+            Dim oCol As String = xNode.Attributes.ItemOf("name").Value
+            Dim oProp As String = xNode.Attributes.ItemOf("property").Value
+            Dim typeAsString As String = xNode.Attributes.ItemOf("type").Value
+            Dim value As Object = xNode.Attributes.ItemOf("value").Value
 
             ' "System." is stripped, so "Double" and "System.Double" are both accepted.
             ' LoadFormatXML writes the short form.
@@ -274,20 +274,20 @@ Partial Friend NotInheritable Class ExcelTableFormat
 
         For i As Integer = 0 To childCount - 1
             Dim xNode As XmlNode = root.ChildNodes.Item(i)
-            Dim oCol As String = xNode.Attributes.Item("name").Value
-            Dim oProp As String = xNode.Attributes.Item("property").Value
-            Dim typeAsString As String = xNode.Attributes.Item("type").Value
+            Dim oCol As String = xNode.Attributes.ItemOf("name").Value
+            Dim oProp As String = xNode.Attributes.ItemOf("property").Value
+            Dim typeAsString As String = xNode.Attributes.ItemOf("type").Value
             Dim value As Object
 
             ' DateTime is not listed here, unlike in SaveFormatXML, so DateTime rows are reported
             ' and skipped.
             Select Case typeAsString.Replace("System.", "")
                 Case "String"
-                    value = xNode.Attributes.Item("value").Value
+                    value = xNode.Attributes.ItemOf("value").Value
                 Case "Double"
-                    value = Double.Parse(xNode.Attributes.Item("value").Value, CultureInfo.InvariantCulture)
+                    value = Double.Parse(xNode.Attributes.ItemOf("value").Value, CultureInfo.InvariantCulture)
                 Case "Boolean"
-                    value = CBool(xNode.Attributes.Item("value").Value)
+                    value = CBool(xNode.Attributes.ItemOf("value").Value)
                 Case Else
                     If invalidList.IndexOf(typeAsString, StringComparison.OrdinalIgnoreCase) < 0 Then
                         invalidList &= " " & typeAsString

@@ -1,0 +1,235 @@
+Imports System.Data.Odbc
+Imports System.Globalization
+Imports System.IO
+Imports System.Reflection
+Imports Galtario.ExcelEvents
+Imports Microsoft.Office.Interop.Excel
+Imports SaveToDB
+Imports WinForms = System.Windows.Forms
+
+''' <summary>
+''' Saving and export against PostgreSQL and MariaDB: a table (ds_items) is inserted into a sheet
+''' through DbDataTable, edited there as a user does, and saved through DbDataTable, DbListObject
+''' and DbChangeCache, or exported through DbSaveAs.
+''' </summary>
+<Collection("Database")>
+Public Class DataSaveTests
+
+    Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
+
+    Shared Sub New()
+        ' As DbApp.Startup wires them.
+        DbConnectedObjectInfo.StorageLoadFields = AddressOf DbSaver.LoadFields
+        DbConnectedObjectInfo.StorageLoadParameters = AddressOf DbSaver.LoadParameters
+    End Sub
+
+    Private Shared Function ConnectionText(server As String) As String
+        Return If(server = "PostgreSQL",
+            "ODBC;DRIVER={PostgreSQL Unicode};SERVER=" & Host & ";PORT=5432;DATABASE=savetodb;UID=savetodb;PWD=savetodb;",
+            "ODBC;DRIVER={MariaDB Unicode};SERVER=" & Host & ";PORT=3306;DATABASE=savetodb;UID=savetodb;PWD=savetodb;")
+    End Function
+
+    ''' <summary>
+    ''' Runs the configuration script and the statements, then returns the rows of ds_items as
+    ''' "id,name,qty;…".
+    ''' </summary>
+    Private Shared Function Run(server As String, ParamArray statements() As String) As String
+        Dim script = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", If(server = "PostgreSQL", "postgresql.sql", "mysql.sql")))
+        Using db As New OdbcConnection(ConnectionText(server).Substring(5))
+            db.Open()
+            For Each statement In script.Split(";"c).Concat(statements)
+                If String.IsNullOrWhiteSpace(statement) Then Continue For
+                Using command As New OdbcCommand(statement, db)
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+            DbLoader.ClearCache()
+            Dim rows As New List(Of String)
+            Using command As New OdbcCommand("SELECT id, name, qty FROM ds_items ORDER BY id", db), reader = command.ExecuteReader()
+                While reader.Read()
+                    rows.Add(reader.GetValue(0) & "," & reader.GetValue(1) & "," & reader.GetValue(2))
+                End While
+            End Using
+            Return String.Join(";", rows)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Creates ds_items with the rows 1,a,1;2,b,2;3,c,3 and its save procedures, sets the given
+    ''' INSERT_PROCEDURE, UPDATE_PROCEDURE and DELETE_PROCEDURE, and inserts the table into a new
+    ''' workbook that has the add-in enabled.
+    ''' </summary>
+    Private Shared Function InsertTable(server As String, ParamArray procedures() As String) As DbListObject
+        Dim pg = server = "PostgreSQL"
+        Run(server, "DROP TABLE IF EXISTS ds_items",
+            "CREATE TABLE ds_items (id " & If(pg, "serial", "int AUTO_INCREMENT") & " PRIMARY KEY, name varchar(20) NOT NULL, qty int)",
+            "INSERT INTO ds_items (name, qty) VALUES ('a', 1), ('b', 2), ('c', 3)",
+            "DROP PROCEDURE IF EXISTS ds_items_insert", "DROP PROCEDURE IF EXISTS ds_items_update",
+            If(pg, "CREATE PROCEDURE ds_items_insert(name varchar, qty int) LANGUAGE sql AS $$ INSERT INTO ds_items (name, qty) VALUES ($1, $2) $$",
+                   "CREATE PROCEDURE ds_items_insert(name varchar(20), qty int) INSERT INTO ds_items (name, qty) VALUES (name, qty)"),
+            If(pg, "CREATE PROCEDURE ds_items_update(id int, name varchar, qty int) LANGUAGE sql AS $$ UPDATE ds_items SET name = $2, qty = $3 WHERE ds_items.id = $1 $$",
+                   "CREATE PROCEDURE ds_items_update(id int, name varchar(20), qty int) UPDATE ds_items SET ds_items.name = name, ds_items.qty = qty WHERE ds_items.id = id"),
+            "DELETE FROM xls.objects WHERE TABLE_NAME = 'ds_items'", "DELETE FROM xls.formats WHERE TABLE_NAME = 'ds_items'")
+        If procedures.Length > 0 Then
+            Run(server, "INSERT INTO xls.objects (TABLE_SCHEMA, TABLE_NAME, TABLE_TYPE, INSERT_PROCEDURE, UPDATE_PROCEDURE, DELETE_PROCEDURE) VALUES (" &
+                If(pg, "'public'", "'savetodb'") & ", 'ds_items', 'TABLE', " & String.Join(", ", procedures.Select(Function(p) "'" & p.Replace("'", "''") & "'")) & ")")
+        End If
+
+        Dim app As New Application()
+        ExcelEvents.Startup(app)
+        Dim wb = app.Workbooks.Add()
+        ' The add-in keys its state by workbook name, and each test's Excel starts at Book1.
+        wb.SaveAs(Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid().ToString("N") & ".xlsx"))
+        ExcelEvents.LoadWorkbooksAtStartup(app)
+        DbSheets.Insert(wb)
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(wb))
+        info.Connection.ExcelConnectionString = ConnectionText(server)
+        info.QueryObject = "ds_items"
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim sd = DbDataTable.InsertListObject(CType(wb.Worksheets(1), Worksheet), "B2", info, False, Nothing, message)
+        Assert.True(sd IsNot Nothing AndAlso sd.IsEditable, message)
+        Return sd
+    End Function
+
+    ''' <summary>
+    ''' Renames b to it's, deletes c and adds d, as a user does in the sheet.
+    ''' </summary>
+    Private Shared Sub EditTable(sd As DbListObject)
+        Dim lo = sd.ListObject
+        Dim cell = lo.DataBodyRange.Cells(2, 3)
+        cell.Value = "it's"
+        DbChangeCache.Update(lo, cell)
+        lo.ListRows(3).Delete()
+        Dim added = lo.ListRows.Add().Range
+        added.Cells(1, 3).Value = "d"
+        added.Cells(1, 4).Value = 4.0
+        DbChangeCache.Update(lo, added)
+    End Sub
+
+    Private Const Edited As String = "1,a,1;2,it's,2;4,d,4"
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub SavesAChangedCellAnAddedRowAndADeletedRow(server As String)
+        Dim sd = InsertTable(server)
+        EditTable(sd)
+        Dim message As String = Nothing
+        Assert.True(DbDataTable.SaveChanges(sd, True, False, message), message)
+        Assert.Equal(Edited, Run(server))
+
+        Dim values = CType(sd.ListObject.DataBodyRange.Value, Object(,))
+        Assert.Equal(Edited, String.Join(";", Enumerable.Range(1, values.GetUpperBound(0)).OrderBy(Function(r) CDbl(values(r, 2))).
+            Select(Function(r) String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", values(r, 2), values(r, 3), values(r, 4)))))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub SavesThroughProceduresAndSqlCode(server As String)
+        Dim sd = InsertTable(server, "ds_items_insert", "ds_items_update", "DELETE FROM ds_items WHERE id = @id")
+        EditTable(sd)
+        Dim message As String = Nothing
+        Assert.True(DbDataTable.SaveChanges(sd, True, False, message), message)
+        Assert.Equal(Edited, Run(server))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub MergesTheTableRowsIntoTheTable(server As String)
+        Dim sd = InsertTable(server)
+        EditTable(sd)
+        Dim message As String = Nothing
+        Assert.True(DbDataTable.SaveChanges(sd, True, True, message), message)
+        Assert.Equal("1,a,1;2,it's,2;3,c,3;4,d,4", Run(server))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub SqlDebugLogsTheShownSqlAndSavingTheLogRunsIt(server As String)
+        Dim sd = InsertTable(server)
+        EditTable(sd)
+        DbSheets.SqlDebugEnabled(sd.Workbook) = True
+        Dim shown = sd.GetSaveChangesSQL(DbNamedCells.GetContextValues(sd.Worksheet), False)
+        Dim message As String = Nothing
+        Assert.True(DbDataTable.SaveChanges(sd, True, False, message), message)
+        Assert.Equal("1,a,1;2,b,2;3,c,3", Run(server))
+
+        Dim log = CType(sd.Workbook.Worksheets("SaveToDB_SQLDebug"), Worksheet)
+        Assert.Equal(shown, String.Concat(CType(log.Range("D3:D5").Value, Object(,)).Cast(Of Object).Select(Function(sql) sql & vbCrLf)))
+        DbCache.SaveToDb(log)
+        Assert.Equal({"Yes", "Yes", "Yes"}, CType(log.Range("E3:E5").Value, Object(,)).Cast(Of Object))
+        Assert.Equal(Edited, Run(server))
+    End Sub
+
+    ''' <summary>
+    ''' Exports the table as a user does through Save Table Data As, choosing the file type whose
+    ''' description holds the given words, and returns the text of the file.
+    ''' </summary>
+    Private Shared Function ExportTable(sd As DbListObject, ParamArray fileType() As String) As String
+        Dim fileName = Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid().ToString("N"))
+        Dim timer As New WinForms.Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                For Each form In WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
+                    Dim dialog = TryCast(form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(form), WinForms.FileDialog)
+                    If dialog Is Nothing Then Continue For
+                    timer.Stop()
+                    Dim control = Function(name As String) GetType(WinForms.FileDialog).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)
+                    Dim types = CType(control("fileTypeComboBox"), WinForms.ComboBox)
+                    types.SelectedIndex = Enumerable.Range(0, types.Items.Count).First(Function(i) fileType.All(Function(word) types.Items(i).ToString().Contains(word)))
+                    CType(control("fileNameComboBox"), WinForms.ComboBox).Text = fileName
+                    CType(control("openSaveButton"), WinForms.Button).PerformClick()
+                Next
+            End Sub
+        timer.Start()
+        DbSaveAs.SaveTableDataAs(sd)
+        Return File.ReadAllText(Directory.GetFiles(Path.GetTempPath(), Path.GetFileName(fileName) & "*").Single())
+    End Function
+
+    <Fact>
+    Public Sub ExportsTheTableAsCsvAndHtmlWithoutTheHiddenRowNumbers()
+        Dim sd = InsertTable("PostgreSQL")
+        Assert.Equal("id;name;qty" & vbCrLf & "1;a;1" & vbCrLf & "2;b;2" & vbCrLf & "3;c;3" & vbCrLf,
+                     ExportTable(sd, "CSV", "UTF-8", "Semicolon"))
+        Dim html = ExportTable(sd, "Web Page")
+        Assert.Contains("<title>ds_items</title>", html)
+        Assert.Contains("<tr><td>1</td><td>a</td><td>1</td></tr>", html)
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub ExportsAnInsertScriptThatRestoresTheTable(server As String)
+        Dim script = ExportTable(InsertTable(server), "INSERT", "with Identities")
+        Assert.Equal("1,a,1;2,b,2;3,c,3", Run(server, {"DELETE FROM ds_items"}.Concat(script.Split(";"c)).ToArray()))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub RestoresATableFormatFromTheWorkbookAndTheDatabase(server As String)
+        Dim sd = InsertTable(server)
+        Dim qty = sd.ListObject.ListColumns(4).DataBodyRange
+        qty.NumberFormat = "0.00"
+        Dim formats As New List(Of Forms.DbTableFormatInfo)
+        Forms.DbTableFormatInfo.Load(sd.Workbook, formats)
+        Dim format = formats.Single(Function(f) f.ListObject IsNot Nothing AndAlso f.ListObject.Name = sd.ListObject.Name)
+
+        format.SaveInWorkbook()
+        qty.NumberFormat = "General"
+        format.LoadFromWorkbook()
+        Assert.Equal("0.00", qty.NumberFormat)
+
+        Assert.True(format.SaveInDatabase(False), DbLoader.LastMessage)
+        format.ClearInWorkbook()
+        qty.NumberFormat = "General"
+        Assert.True(format.LoadFromDatabase(), DbLoader.LastMessage)
+        format.LoadFromWorkbook()
+        Assert.Equal("0.00", qty.NumberFormat)
+    End Sub
+
+End Class
