@@ -14,7 +14,7 @@ Namespace Galtario.Data
 
         ''' <summary>
         ''' Selects the fields that are not skipped (* when none is) and filters by the fields that
-        ''' have a non-empty value: SELECT * FROM t WHERE "a" = 1 AND "b" = 'x'.
+        ''' have a non-empty value: SELECT * FROM t WHERE a = 1 AND b = 'x'.
         ''' </summary>
         Friend Shared Function SelectQuery(server As DbServer, queryObject As String, fields As IList(Of DbFieldInfo),
                                            values As IDictionary(Of String, Object)) As String

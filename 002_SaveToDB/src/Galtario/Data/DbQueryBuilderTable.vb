@@ -14,7 +14,7 @@ Namespace Galtario.Data
         Protected ReadOnly _Fields As IList(Of DbFieldInfo)
         Protected ReadOnly _FieldColumns As IDictionary(Of String, Integer)
         Private ReadOnly _LoadedFieldColumns As IDictionary(Of String, Integer)
-        Protected ReadOnly _ContextValues As IDictionary(Of String, Object)
+        Private ReadOnly _ContextValues As IDictionary(Of String, Object)
         Private ReadOnly _InsertIdentity As Boolean
 
         ''' <param name="fieldColumns">Field name to column of the table array.</param>
@@ -94,7 +94,7 @@ Namespace Galtario.Data
                 Append(")").Append(separator).Append("VALUES (").AppendCommand(values).Append(")")
         End Function
 
-        Protected Overridable Function TryGetFieldValue(data As Object(,), row As Integer, name As String, ByRef value As Object) As Boolean
+        Protected Function TryGetFieldValue(data As Object(,), row As Integer, name As String, ByRef value As Object) As Boolean
             Dim column As Integer
             If _FieldColumns.TryGetValue(name, column) Then
                 value = GetValue(data, row, column)
@@ -125,7 +125,7 @@ Namespace Galtario.Data
         ''' The primary key fields among the given columns, else the identity fields, else every
         ''' field there that is not computed.
         ''' </summary>
-        Protected Shared Function GetKeyFields(fields As IList(Of DbFieldInfo), columns As IDictionary(Of String, Integer)) As IList(Of DbFieldInfo)
+        Private Shared Function GetKeyFields(fields As IList(Of DbFieldInfo), columns As IDictionary(Of String, Integer)) As IList(Of DbFieldInfo)
             Dim present = fields.Where(Function(f) columns.ContainsKey(f.Name)).ToList()
             Dim keys = present.Where(Function(f) f.IsPrimaryKey).ToList()
             If keys.Count = 0 Then keys = present.Where(Function(f) f.IsIdentity).ToList()

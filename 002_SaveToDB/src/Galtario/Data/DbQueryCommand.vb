@@ -122,9 +122,9 @@ Namespace Galtario.Data
                 Select Case excelType
                     Case DbExcelType.Text, DbExcelType.UniqueString, DbExcelType.Guid
                         Return Convert.ToString(value, CultureInfo.InvariantCulture)
-                    Case Else
-                        If TypeOf value Is String Then Return DbDataTypes.RibbonValueToExcelValue(CStr(value), excelType)
                 End Select
+                If TypeOf value Is String Then value = DbDataTypes.RibbonValueToExcelValue(CStr(value), excelType)
+                If value Is Nothing Then Return Nothing
                 Select Case excelType
                     Case DbExcelType.Integer
                         Dim number = Convert.ToInt64(value, CultureInfo.InvariantCulture)
