@@ -166,10 +166,11 @@ Public Class DataSaveTests
     End Sub
 
     ''' <summary>
-    ''' Exports the table as a user does through Save Table Data As, choosing the file type whose
-    ''' description holds the given words, and returns the text of the file.
+    ''' Exports the table as a user does through Save Table Data As, or its query's data through
+    ''' Save Query Data As, choosing the file type whose description holds the given words, and
+    ''' returns the text of the file.
     ''' </summary>
-    Private Shared Function ExportTable(sd As DbListObject, ParamArray fileType() As String) As String
+    Private Shared Function ExportTable(sd As DbListObject, queryData As Boolean, ParamArray fileType() As String) As String
         Dim fileName = Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid().ToString("N"))
         Dim timer As New WinForms.Timer With {.Interval = 100}
         AddHandler timer.Tick,
@@ -186,25 +187,34 @@ Public Class DataSaveTests
                 Next
             End Sub
         timer.Start()
-        DbSaveAs.SaveTableDataAs(sd)
-        Return File.ReadAllText(Directory.GetFiles(Path.GetTempPath(), Path.GetFileName(fileName) & "*").Single())
+        If queryData Then
+            DbSaveAs.SaveQueryDataAs(sd, Nothing)
+        Else
+            DbSaveAs.SaveTableDataAs(sd)
+        End If
+        fileName = Directory.GetFiles(Path.GetTempPath(), Path.GetFileName(fileName) & "*").Single()
+        Dim text = File.ReadAllText(fileName)
+        File.Delete(fileName)
+        Return text
     End Function
 
     <Fact>
-    Public Sub ExportsTheTableAsCsvAndHtmlWithoutTheHiddenRowNumbers()
+    Public Sub ExportsTheTableAndItsQueryDataAsCsvAndHtmlWithoutTheHiddenRowNumbers()
         Dim sd = InsertTable("PostgreSQL")
-        Assert.Equal("id;name;qty" & vbCrLf & "1;a;1" & vbCrLf & "2;b;2" & vbCrLf & "3;c;3" & vbCrLf,
-                     ExportTable(sd, "CSV", "UTF-8", "Semicolon"))
-        Dim html = ExportTable(sd, "Web Page")
+        Dim csv = ExportTable(sd, False, "CSV", "UTF-8", "Semicolon")
+        Assert.Equal("id;name;qty" & vbCrLf & "1;a;1" & vbCrLf & "2;b;2" & vbCrLf & "3;c;3" & vbCrLf, csv)
+        Assert.Equal(csv, ExportTable(sd, True, "CSV", "UTF-8", "Semicolon"))
+        Dim html = ExportTable(sd, False, "Web Page")
         Assert.Contains("<title>ds_items</title>", html)
         Assert.Contains("<tr><td>1</td><td>a</td><td>1</td></tr>", html)
+        Assert.Equal(html, ExportTable(sd, True, "Web Page"))
     End Sub
 
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
     Public Sub ExportsAnInsertScriptThatRestoresTheTable(server As String)
-        Dim script = ExportTable(InsertTable(server), "INSERT", "with Identities")
+        Dim script = ExportTable(InsertTable(server), False, "INSERT", "with Identities")
         Assert.Equal("1,a,1;2,b,2;3,c,3", Run(server, {"DELETE FROM ds_items"}.Concat(script.Split(";"c)).ToArray()))
     End Sub
 
