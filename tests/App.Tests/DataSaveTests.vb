@@ -141,6 +141,16 @@ Public Class DataSaveTests
     Public Sub MergesTheTableRowsIntoTheTable(server As String)
         Dim sd = InsertTable(server)
         EditTable(sd)
+        Dim singleLine = AppReg.DbRegistry.GenerateSingleLineSQL
+        Try
+            For Each setting In {True, False}
+                AppReg.DbRegistry.GenerateSingleLineSQL = setting
+                Dim sql = sd.GetSaveChangesSQL(DbNamedCells.GetContextValues(sd.Worksheet), True)
+                Assert.Equal(If(setting, 3, 9), sql.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+            Next
+        Finally
+            AppReg.DbRegistry.GenerateSingleLineSQL = singleLine
+        End Try
         Dim message As String = Nothing
         Assert.True(DbDataTable.SaveChanges(sd, True, True, message), message)
         Assert.Equal("1,a,1;2,it's,2;3,c,3;4,d,4", Run(server))
