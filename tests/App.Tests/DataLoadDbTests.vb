@@ -92,7 +92,7 @@ Public Class DataLoadDbTests
 
         Dim table = insert("dl_orders", "B2")
         Assert.Equal(3, table.ListObject.ListRows.Count)
-        Assert.Equal("region", ws.Range("C2").Value)
+        Assert.Equal({"_RowNum", "id", "region"}, CType(ws.Range("B2:D2").Value, Object(,)).Cast(Of Object))
         Dim region = table.GetFieldByName("region")
         Assert.True(DbLoader.LoadFieldValues(table, region, False), DbLoader.LastMessage)
         Assert.Equal({"East", "West"}, region.Values.Select(Function(v) v.Value))
@@ -110,10 +110,10 @@ Public Class DataLoadDbTests
         Dim view = insert("dl_west", "G2")
         Assert.Equal(2, view.ListObject.ListRows.Count)
         Run(server, "DROP VIEW dl_west")
-        Dim before = ws.Range("G2:H4").Value
+        Dim before = ws.Range("G2:I4").Value
         Assert.False(DbDataTable.ReloadQuery(view, True, False, Nothing))
         Assert.Contains("dl_west", DbLoader.LastMessage)
-        Assert.Equal(before, ws.Range("G2:H4").Value)
+        Assert.Equal(before, ws.Range("G2:I4").Value)
     End Sub
 
     <Theory>

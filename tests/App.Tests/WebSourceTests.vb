@@ -4,15 +4,34 @@ Imports SaveToDB
 Imports Stubs.WebService
 
 ''' <summary>
-''' Tables from web and text sources, inserted and saved as the add-in's automation object does
-''' it (AddInUtilities), against the web service stand-in.
+''' Tables from web and text sources, inserted and saved through the add-in's automation object
+''' (AddInUtilities) with the add-in started as ThisAddIn starts it, against the web service stand-in.
 ''' </summary>
+<Collection("Database")>
 Public Class WebSourceTests
+    Implements IDisposable
 
-    Private Shared Function NewSheet() As Worksheet
-        Dim app As New Application()
-        ExcelApp.DbApp.Application = app
-        Return CType(app.Workbooks.Add().Worksheets(1), Worksheet)
+    Private ReadOnly App As New Application()
+    Private ReadOnly AddIn As New ThisAddIn(App)
+    Private ReadOnly Utilities As AddInUtilities
+
+    Public Sub New()
+        AddIn.OnStartup()
+        Utilities = CType(AddIn.GetAutomationObject(), AddInUtilities)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each wb As Workbook In App.Workbooks.Cast(Of Workbook).ToArray()
+            wb.Close(False)
+        Next
+        AddIn.OnShutdown()
+    End Sub
+
+    ''' <summary>The first sheet of a new workbook that has the add-in enabled.</summary>
+    Private Function NewSheet() As Worksheet
+        Dim wb = App.Workbooks.Add()
+        DbSheets.Insert(wb)
+        Return CType(wb.Worksheets(1), Worksheet)
     End Function
 
     ''' <summary>The column of the table's values under the header, as text.</summary>
@@ -25,8 +44,7 @@ Public Class WebSourceTests
     Public Sub InsertsTableFromJsonUrl()
         Using service As New WebService()
             Dim ws = NewSheet()
-            Dim utilities As New AddInUtilities()
-            Assert.True(utilities.InsertConnectedListObject(ws.Range("B3"), Nothing, service.Url & "/json/products", "HTTP"), utilities.LastResultMessage)
+            Assert.True(Utilities.InsertConnectedListObject(ws.Range("B3"), Nothing, service.Url & "/json/products", "HTTP"), Utilities.LastResultMessage)
             Assert.Equal("Apple|Pear|Plum", ColumnValues(ws.ListObjects(1), "Name"))
         End Using
     End Sub
@@ -37,8 +55,7 @@ Public Class WebSourceTests
         File.WriteAllLines(fileName, {"ID;Name;Price", "1;""Apple; red"";1.5", "2;Pear;2"})
         Try
             Dim ws = NewSheet()
-            Dim utilities As New AddInUtilities()
-            Assert.True(utilities.InsertConnectedListObject(ws.Range("B3"), fileName, fileName, "TEXT"), utilities.LastResultMessage)
+            Assert.True(Utilities.InsertConnectedListObject(ws.Range("B3"), fileName, fileName, "TEXT"), Utilities.LastResultMessage)
             Assert.Equal("Apple; red|Pear", ColumnValues(ws.ListObjects(1), "Name"))
             Assert.Equal("1.5|2", ColumnValues(ws.ListObjects(1), "Price"))
         Finally
@@ -52,8 +69,7 @@ Public Class WebSourceTests
     Public Sub ODataChangesAndNewRowsAreSaved(version As String)
         Using service As New WebService()
             Dim ws = NewSheet()
-            Dim utilities As New AddInUtilities()
-            Assert.True(utilities.InsertConnectedListObject(ws.Range("B3"), "URL;" & service.Url & "/odata" & version, "Products", "ENTITYSET"), utilities.LastResultMessage)
+            Assert.True(Utilities.InsertConnectedListObject(ws.Range("B3"), "URL;" & service.Url & "/odata" & version, "Products", "ENTITYSET"), Utilities.LastResultMessage)
             Dim lo = ws.ListObjects(1)
 
             Dim changed = CType(lo.DataBodyRange.Cells(1, lo.ListColumns("Name").Index), Range)
@@ -64,7 +80,7 @@ Public Class WebSourceTests
             CType(added.Cells(1, lo.ListColumns("Price").Index), Range).Value = 4.0
             DbChangeCache.Update(lo, added)
 
-            Assert.True(utilities.Save(lo), utilities.LastResultMessage)
+            Assert.True(Utilities.Save(lo), Utilities.LastResultMessage)
             Assert.Equal({"Quince", "Pear", "Plum", "Kiwi"}, service.Products(version).Select(Function(p) CStr(p("Name"))))
             Assert.Equal(4.0, CDbl(service.Products(version)(3)("Price")))
         End Using

@@ -77,7 +77,7 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
                 Select Case _Mode
                     Case 1 : Return New Range(_Sheet, a.R1 + i - 1, a.C1, a.R1 + i - 1, a.C2)
-                    Case 2 : Return New Range(_Sheet, a.R1, a.C1 + i - 1, a.R2, a.C1 + i - 1)
+                    Case 2 : Return New Range(_Sheet, {New Area(a.R1, a.C1 + i - 1, a.R2, a.C1 + i - 1)}, 2)
                 End Select
                 Return CellAt(a.R1 + (i - 1) \ a.Columns, a.C1 + (i - 1) Mod a.Columns)
             End Get
@@ -571,12 +571,14 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Pastes the copied range: all, values (-4163), formats (-4122) or values and number formats (12).</summary>
+        ''' <summary>Pastes the copied range: all, values (-4163), formats (-4122) or values and number formats (12); the pasted block is selected.</summary>
         Public Function PasteSpecial(Optional Paste As XlPasteType = Nothing, Optional Operation As XlPasteSpecialOperation = Nothing, Optional SkipBlanks As Object = Nothing, Optional Transpose As Object = Nothing) As Object
             Dim source As Range = App._Clipboard
             If source Is Nothing Then Throw Fail("PasteSpecial method of Range class failed")
             Dim kind As Integer = If(Paste = 0, -4104, CInt(Paste))
-            source.CopyTo(Me, kind <> -4122, kind <> -4163, Flag(Transpose, False), kind = 12)
+            Dim transposed As Boolean = Flag(Transpose, False), a As Area = source.First
+            source.CopyTo(Me, kind <> -4122, kind <> -4163, transposed, kind = 12)
+            _Sheet.SelectRange(Resize(If(transposed, a.Columns, a.Rows), If(transposed, a.Rows, a.Columns)), CellAt(Row, Column))
             Return True
         End Function
 
@@ -654,10 +656,10 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Hidden rows, or hidden columns for whole columns; DBNull when mixed.</summary>
+        ''' <summary>Hidden rows, or hidden columns for whole columns or a column of Columns; DBNull when mixed.</summary>
         Public Property Hidden As Object
             Get
-                Dim columns As Boolean = _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
+                Dim columns As Boolean = _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
                 Dim hiddenCount As Integer = 0, total As Integer = 0
                 For Each a As Area In _Areas
                     For i As Integer = If(columns, a.C1, a.R1) To If(columns, a.C2, a.R2)
@@ -670,7 +672,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return DBNull.Value
             End Get
             Set(value As Object)
-                Dim columns As Boolean = _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
+                Dim columns As Boolean = _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
                 For Each a As Area In _Areas
                     For i As Integer = If(columns, a.C1, a.R1) To If(columns, a.C2, a.R2)
                         _Sheet.SetLineStyle(i, Not columns, "Hidden", If(CBool(value), CObj(True), Nothing))

@@ -13,10 +13,20 @@ Namespace Galtario.Data
         Public Property ObjectSchema As String Implements IDbObjectInfo.ObjectSchema
         Public Property ObjectName As String Implements IDbObjectInfo.ObjectName
         Public ReadOnly Property ObjectType As New DbObjectType Implements IDbObjectInfo.ObjectType
+        Private _ObjectCode As String
         ''' <summary>
-        ''' SQL code, URL or file text of code, web and text objects.
+        ''' SQL code, URL or file text of code, web and text objects; a change calls QueryObjectChanged.
         ''' </summary>
         Public Property ObjectCode As String Implements IDbObjectInfo.ObjectCode
+            Get
+                Return _ObjectCode
+            End Get
+            Set(ByVal value As String)
+                If String.Equals(value, _ObjectCode, StringComparison.Ordinal) Then Return
+                _ObjectCode = value
+                QueryObjectChanged()
+            End Set
+        End Property
         Public Property InsertProcedure As String Implements IDbObjectInfo.InsertProcedure
         Public Property UpdateProcedure As String Implements IDbObjectInfo.UpdateProcedure
         Public Property DeleteProcedure As String Implements IDbObjectInfo.DeleteProcedure
@@ -84,7 +94,7 @@ Namespace Galtario.Data
         End Sub
 
         ''' <summary>
-        ''' Called after SetQueryObject changes the schema or name.
+        ''' Called after SetQueryObject changes the schema or name, or after ObjectCode changes.
         ''' </summary>
         Protected Overridable Sub QueryObjectChanged()
         End Sub
