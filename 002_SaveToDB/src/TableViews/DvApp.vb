@@ -165,6 +165,7 @@ Friend NotInheritable Class DvApp
         If rows Is Nothing Then Exit Sub
 
         Dim formulas As Object = rows.Formula
+        Dim address As String = rows.Address
         Dim enableEvents As Boolean = app.EnableEvents
         app.EnableEvents = False
         Try
@@ -172,8 +173,8 @@ Friend NotInheritable Class DvApp
         Finally
             app.EnableEvents = enableEvents
         End Try
-        ' The copied rows now stand above the original ones, in the cells the insert freed.
-        CType(rows.Offset(-rows.Rows.Count, 0), Excel.Range).Formula = formulas
+        ' The copies go into the cells the insert freed, above the original rows.
+        target.Worksheet.Range(address).Formula = formulas
     End Sub
 
     ''' <summary>Opens a new window of the active workbook on the given side of the active one.</summary>

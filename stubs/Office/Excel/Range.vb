@@ -77,7 +77,7 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
                 Select Case _Mode
                     Case 1 : Return New Range(_Sheet, a.R1 + i - 1, a.C1, a.R1 + i - 1, a.C2)
-                    Case 2 : Return New Range(_Sheet, a.R1, a.C1 + i - 1, a.R2, a.C1 + i - 1)
+                    Case 2 : Return New Range(_Sheet, {New Area(a.R1, a.C1 + i - 1, a.R2, a.C1 + i - 1)}, 2)
                 End Select
                 Return CellAt(a.R1 + (i - 1) \ a.Columns, a.C1 + (i - 1) Mod a.Columns)
             End Get
@@ -295,7 +295,7 @@ Namespace Microsoft.Office.Interop.Excel
                         Next
                     Case 2
                         For c As Integer = a.C1 To a.C2
-                            Yield New Range(_Sheet, a.R1, c, a.R2, c)
+                            Yield New Range(_Sheet, {New Area(a.R1, c, a.R2, c)}, 2)
                         Next
                     Case Else
                         For r As Integer = a.R1 To a.R2
@@ -654,10 +654,10 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Hidden rows, or hidden columns for whole columns; DBNull when mixed.</summary>
+        ''' <summary>Hidden rows, or hidden columns for whole columns or an item of Columns; DBNull when mixed.</summary>
         Public Property Hidden As Object
             Get
-                Dim columns As Boolean = _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
+                Dim columns As Boolean = _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
                 Dim hiddenCount As Integer = 0, total As Integer = 0
                 For Each a As Area In _Areas
                     For i As Integer = If(columns, a.C1, a.R1) To If(columns, a.C2, a.R2)
@@ -670,7 +670,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return DBNull.Value
             End Get
             Set(value As Object)
-                Dim columns As Boolean = _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
+                Dim columns As Boolean = _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
                 For Each a As Area In _Areas
                     For i As Integer = If(columns, a.C1, a.R1) To If(columns, a.C2, a.R2)
                         _Sheet.SetLineStyle(i, Not columns, "Hidden", If(CBool(value), CObj(True), Nothing))

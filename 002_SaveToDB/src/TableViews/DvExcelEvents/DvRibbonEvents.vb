@@ -44,6 +44,29 @@ Namespace TableViews.DvExcelEvents
                 AddHandler .ButtonAddWindowTop.Click, AddressOf ButtonAddWindow_Click
                 AddHandler .ButtonAddWindowBottom.Click, AddressOf ButtonAddWindow_Click
                 AddHandler .ButtonArrangeWindows.Click, AddressOf ButtonArrangeWindows_Click
+
+                ' All option check boxes share one handler, which picks the option from the control ID.
+                AddHandler .CheckBoxShowTableViewsAtDataTab.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxShowTableViewsAtViewTab.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxShowTableViewsAtDesignTab.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxShowTableViewsUrlMenu.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxShowTableViewsContextMenu.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxAutoActivateTableRelatedWindows.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxAutoArrangeWindows.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxAutoHideTaskbarMdiWindows.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxDoubleClickCalendar.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxAutoFilterRow.Click, AddressOf CheckBoxOption_Click
+                AddHandler .CheckBoxAutoOpenLastFile.Click, AddressOf CheckBoxOption_Click
+
+                ' The form and page buttons share two handlers, which pick the form or page from the control ID.
+                AddHandler .ButtonTableViewsRateProduct.Click, AddressOf ButtonRunForm_Click
+                AddHandler .ButtonTableViewsRecommend.Click, AddressOf ButtonRunForm_Click
+                AddHandler .ButtonTableViewsAbout.Click, AddressOf ButtonRunForm_Click
+                AddHandler .ButtonTableViewsOnlineHelp.Click, AddressOf ButtonRunPage_Click
+                AddHandler .ButtonTableViewsSupport.Click, AddressOf ButtonRunPage_Click
+                AddHandler .ButtonTableViewsVisitWebsite.Click, AddressOf ButtonRunPage_Click
+                AddHandler .ButtonTableViewsRateAtPinpoint.Click, AddressOf ButtonRunPage_Click
+                AddHandler .ButtonTableViewsCheckUpdates.Click, AddressOf ButtonRunPage_Click
             End With
 
         End Sub

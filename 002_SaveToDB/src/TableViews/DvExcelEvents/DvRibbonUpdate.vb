@@ -35,6 +35,19 @@ Public NotInheritable Class DvRibbonUpdate
             .GroupData.Visible = DvOptions.ShowGroupAtDataTab OrElse .IsTableViews()
             .GroupView.Visible = DvOptions.ShowGroupAtViewTab
             .GroupDesign.Visible = DvOptions.ShowGroupAtDesignTab
+
+            ' The option check boxes show the stored options.
+            .CheckBoxShowTableViewsAtDataTab.Pressed = DvOptions.ShowGroupAtDataTab
+            .CheckBoxShowTableViewsAtViewTab.Pressed = DvOptions.ShowGroupAtViewTab
+            .CheckBoxShowTableViewsAtDesignTab.Pressed = DvOptions.ShowGroupAtDesignTab
+            .CheckBoxShowTableViewsUrlMenu.Pressed = DvOptions.ShowUrlMenu
+            .CheckBoxShowTableViewsContextMenu.Pressed = DvOptions.ShowContextMenu
+            .CheckBoxAutoActivateTableRelatedWindows.Pressed = DvOptions.AutoActivateTableRelatedWindows
+            .CheckBoxAutoArrangeWindows.Pressed = DvOptions.AutoArrangeWindows
+            .CheckBoxAutoHideTaskbarMdiWindows.Pressed = DvOptions.AutoHideTaskbarMdiWindows
+            .CheckBoxDoubleClickCalendar.Pressed = DvOptions.ShowDoubleClickCalendar
+            .CheckBoxAutoFilterRow.Pressed = DvOptions.AutoFilterRow
+            .CheckBoxAutoOpenLastFile.Pressed = DvOptions.AutoOpenLastFile
         End With
     End Sub
 

@@ -1,0 +1,183 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports Microsoft.Office.Interop.Excel
+Imports SaveToDB
+Imports TableViews
+Imports TableViews.DvExcelEvents
+Imports TableViews.Forms
+
+''' <summary>
+''' The TableViews jobs as a user meets them, with the add-in started as ThisAddIn starts it: the
+''' ribbon's TableViews controls, the organizer's view operations, the calendar and the auto-filter
+''' row. Each test opens its own workbook file, so no other test's workbook state is seen.
+''' </summary>
+<Collection("Database")>
+Public Class TableViewsTests
+    Implements IDisposable
+
+    Private App As Microsoft.Office.Interop.Excel.Application
+    Private AddIn As ThisAddIn
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If AddIn Is Nothing Then Return
+        For Each wb As Workbook In App.Workbooks.Cast(Of Workbook).ToArray()
+            wb.Close(False)
+        Next
+        AddIn.OnShutdown()
+    End Sub
+
+    ''' <summary>A new workbook file with table Orders (Name, Qty, Day), its header on the given row.</summary>
+    Private Shared Function TableFile(Optional headerRow As Integer = 1) As String
+        Dim ws As Worksheet = CType(New Microsoft.Office.Interop.Excel.Application().Workbooks.Add().Worksheets(1), Worksheet)
+        Dim rows As Object(,) = {{"Name", "Qty", "Day"}, {"a", 1.0, #1/3/2024#}, {"b", 2.0, #1/1/2024#}, {"c", 3.0, #1/4/2024#}, {"b", 4.0, #1/2/2024#}}
+        Dim range As Range = ws.Cells(headerRow, 1).Resize(5, 3)
+        range.Value = rows
+        range.Columns(3).NumberFormat = "yyyy-mm-dd"
+        ws.ListObjects.Add(XlListObjectSourceType.xlSrcRange, range, , XlYesNoGuess.xlYes).Name = "Orders"
+        Dim file As String = Path.Combine(Path.GetTempPath(), "TableViews" & Guid.NewGuid().ToString("N") & ".xlsx")
+        CType(ws.Parent, Workbook).SaveAs(file)
+        Return file
+    End Function
+
+    ''' <summary>Starts Excel with the add-in and opens a table file.</summary>
+    Private Function OpenTable(Optional headerRow As Integer = 1) As ListObject
+        App = New Microsoft.Office.Interop.Excel.Application()
+        AddIn = New ThisAddIn(App)
+        AddIn.OnStartup()
+        Return CType(App.Workbooks.Open(TableFile(headerRow)).Worksheets(1), Worksheet).ListObjects(1)
+    End Function
+
+    Private Shared Function Column(lo As ListObject, index As Integer) As Object()
+        Return lo.ListColumns(index).DataBodyRange.Cells.Cast(Of Range).Select(Function(c) c.Value).ToArray()
+    End Function
+
+    Private Shared Function VisibleNames(lo As ListObject) As String()
+        Return lo.ListColumns(1).DataBodyRange.Cells.Cast(Of Range).Where(Function(c) Not CBool(c.EntireRow.Hidden)).Select(Function(c) CStr(c.Value)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub OptionCheckBoxShowsItsOptionAndAClickChangesIt()
+        ' Reading the option first loads the stored options.
+        If Not DvOptions.AutoFilterRow Then DvOptions.AutoFilterRow = True
+        Dim output As New StringWriter()
+
+        Dim failures As Integer = ExcelHost.Host.Run(New StringReader("ribbon" & vbLf & "click CheckBoxAutoFilterRow" & vbLf & "ribbon" & vbLf & "quit"), output)
+
+        Assert.True(failures = 0, output.ToString())
+        Dim shown As String() = Regex.Matches(output.ToString(), "CheckBoxAutoFilterRow ""[^""]*"" \[(.)\]").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+        Assert.Equal({"x", " "}, shown)
+        Assert.False(DvOptions.AutoFilterRow)
+    End Sub
+
+    <Fact>
+    Public Sub CopyAndInsertRowsCopiesTheSelectedTableRows()
+        Dim output As New StringWriter()
+
+        Dim failures As Integer = ExcelHost.Host.Run(New StringReader("workbook open " & TableFile() & vbLf & "select B3:C4" & vbLf & "click ButtonCopyAndInsertRows3" & vbLf & "print" & vbLf & "quit"), output)
+
+        Assert.True(failures = 0, output.ToString())
+        Assert.Matches("(?m)^2\ta\t1\t.*\n3\tb\t2\t.*\n4\tc\t3\t.*\n5\tb\t2\t.*\n6\tc\t3\t.*\n7\tb\t4\t", output.ToString())
+        Assert.Contains("table Orders A1:C7", output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ViewBringsBackHiddenColumnFilterAndSortThatShowAllCleared()
+        Dim lo As ListObject = OpenTable()
+        Dim ribbon As RibbonTableViews = AddIn.Ribbon
+        lo.ListColumns(2).Range.EntireColumn.Hidden = True
+        lo.Range.AutoFilter(1, "b")
+        lo.Sort.SortFields.Add(lo.ListColumns(3).Range, , XlSortOrder.xlDescending)
+        lo.Sort.Apply()
+        ' The ribbon's Save asks for the view's name in a modal dialog.
+        DvApp.SaveView(New DvListObject(lo), "Late b")
+
+        ribbon.ButtonShowAll.DoClick()
+        Assert.False(CBool(lo.ListColumns(2).Range.EntireColumn.Hidden))
+        Assert.Equal({"c", "a", "b", "b"}, VisibleNames(lo))
+        lo.Sort.SortFields.Clear()
+        lo.Sort.SortFields.Add(lo.ListColumns(2).Range, , XlSortOrder.xlAscending)
+        lo.Sort.Apply()
+
+        ribbon.DropDownTableView.DoSelectionChanged(ribbon.DropDownTableView.Items.FindIndex(Function(i) i.Label = "Late b"))
+        Assert.True(CBool(lo.ListColumns(2).Range.EntireColumn.Hidden))
+        Assert.Equal({"b", "b"}, VisibleNames(lo))
+        Assert.Equal({3.0, 1.0, 4.0, 2.0}, Column(lo, 2))
+    End Sub
+
+    <Fact>
+    Public Sub OrganizerRenamesReordersAndDeletesViews()
+        Dim lo As ListObject = OpenTable()
+        Dim wb As Workbook = CType(lo.Parent, Worksheet).Parent
+        Dim table As New DvListObject(lo)
+        lo.ListColumns(2).Range.EntireColumn.Hidden = True
+        DvApp.SaveView(table, "A")
+        lo.ListColumns(2).Range.EntireColumn.Hidden = False
+        DvApp.SaveView(table, "B")
+        DvApp.SaveView(table, "C")
+        Dim listName As String = DvApp.GetListName(table)
+        Dim views As IList(Of String) = DvApp.GetViews(wb, listName)
+
+        ' As FormTableViews' Rename, Up and Delete buttons do.
+        DvApp.RenameView(wb, listName, "A", "A2")
+        views(0) = "A2"
+        DvApp.SetViews(wb, listName, views)
+        views.Remove("C")
+        views.Insert(1, "C")
+        DvApp.SetViews(wb, listName, views)
+        views.Remove("B")
+        DvApp.DeleteView(wb, listName, "B")
+        DvApp.SetViews(wb, listName, views)
+
+        DvApp.ReloadWorkbook(wb)
+        Assert.Equal({listName}, DvApp.GetListNames(wb))
+        Assert.Equal({"A2", "C"}, DvApp.GetViews(wb, listName))
+        DvApp.LoadView(table, "A2")
+        Assert.True(CBool(lo.ListColumns(2).Range.EntireColumn.Hidden))
+    End Sub
+
+    <Fact>
+    Public Sub AddWindowSplitsTheActiveWindowAndArrangeKeepsThemApart()
+        Dim lo As ListObject = OpenTable()
+        Dim wb As Workbook = CType(lo.Parent, Worksheet).Parent
+        Dim ribbon As RibbonTableViews = AddIn.Ribbon
+        Dim first As Window = wb.Windows(1)
+        first.WindowState = XlWindowState.xlNormal
+
+        ribbon.ButtonAddWindowRight.DoClick()
+        Dim second As Window = wb.Windows(2)
+        Assert.Equal(first.Top, second.Top)
+        Assert.True(second.Left >= first.Left + first.Width)
+
+        second.Left = first.Left + first.Width / 2
+        ribbon.ButtonArrangeWindows.DoClick()
+        Assert.True(second.Left >= first.Left + first.Width)
+    End Sub
+
+    <Fact>
+    Public Sub CalendarOpensOnDoubleClickOfADateCellAndClosesOnAMove()
+        Dim lo As ListObject = OpenTable()
+        DvOptions.ShowDoubleClickCalendar = True
+        Dim cell As Range = lo.ListColumns(3).DataBodyRange.Cells(2)
+
+        Assert.False(App.RaiseSheetBeforeDoubleClick(lo.Parent, lo.ListColumns(1).DataBodyRange.Cells(2)))
+        Assert.True(App.RaiseSheetBeforeDoubleClick(lo.Parent, cell))
+        Assert.Equal(#1/1/2024#, System.Windows.Forms.Application.OpenForms.OfType(Of FormCalendar).Single().CellDate)
+
+        cell.Offset(1, 0).Select()
+        Assert.Empty(System.Windows.Forms.Application.OpenForms.OfType(Of FormCalendar))
+    End Sub
+
+    <Fact>
+    Public Sub AutoFilterRowFiltersTheTable()
+        Dim lo As ListObject = OpenTable(headerRow:=2)
+        DvOptions.AutoFilterRow = True
+        Dim ws As Worksheet = lo.Parent
+
+        App.TypeValue(ws.Range("A1"), "b")
+        Assert.Equal({"b", "b"}, VisibleNames(lo))
+
+        App.TypeValue(ws.Range("A1"), "")
+        Assert.Equal({"a", "b", "c", "b"}, VisibleNames(lo))
+    End Sub
+
+End Class
