@@ -105,8 +105,9 @@ Public Class TableViewsTests
     End Sub
 
     <Fact>
-    Public Sub OrganizerRenamesReordersAndDeletesViews()
+    Public Sub ViewsRenamedReorderedAndDeletedAsTheOrganizerDoesShowInTheContextMenu()
         Dim lo As ListObject = OpenTable()
+        DvOptions.ShowContextMenu = True
         Dim wb As Workbook = CType(lo.Parent, Worksheet).Parent
         Dim table As New DvListObject(lo)
         lo.ListColumns(2).Range.EntireColumn.Hidden = True
@@ -130,8 +131,12 @@ Public Class TableViewsTests
 
         DvApp.ReloadWorkbook(wb)
         Assert.Equal({listName}, DvApp.GetListNames(wb))
-        Assert.Equal({"A2", "C"}, DvApp.GetViews(wb, listName))
-        DvApp.LoadView(table, "A2")
+        ' The table's context menu lists the views; choosing one loads it.
+        lo.DataBodyRange.Cells(1, 1).Select()
+        App.RaiseSheetBeforeRightClick(lo.Parent, lo.DataBodyRange.Cells(1, 1))
+        Dim items = App.CommandBars("List Range Popup").Controls.Cast(Of Microsoft.Office.Core.CommandBarControl).Where(Function(c) If(c.Tag, "").StartsWith("TableViews_View:")).ToList()
+        Assert.Equal({"A2", "C"}, items.Select(Function(c) c.Caption))
+        items(0).Execute()
         Assert.True(CBool(lo.ListColumns(2).Range.EntireColumn.Hidden))
     End Sub
 

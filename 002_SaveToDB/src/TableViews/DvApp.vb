@@ -251,18 +251,22 @@ Friend NotInheritable Class DvApp
     End Sub
 
     ''' <summary>
-    ''' Adds the TableViews items to the cell's context menu: the views of the table under the
-    ''' cell, and Open URL for a cell holding a web address.
+    ''' Adds the TableViews items to the context menu Excel shows for the cell (of a table, a pivot
+    ''' table or a plain cell): the views of the table under the cell, and Open URL for a cell
+    ''' holding a web address.
     ''' </summary>
     Friend Shared Sub RightClick(ByVal sh As Object, ByVal target As Excel.Range, ByRef cancel As Boolean,
                                  ByVal handler As Office._CommandBarButtonEvents_ClickEventHandler)
-        Dim menu As Office.CommandBar = target.Application.CommandBars("Cell")
-        For Each ctl As Office.CommandBarControl In menu.Controls
-            If ctl.Tag IsNot Nothing AndAlso ctl.Tag.StartsWith("TableViews_", StringComparison.Ordinal) Then ctl.Delete()
+        For Each name As String In {"Cell", "List Range Popup", "PivotTable Context Menu"}
+            For Each ctl As Office.CommandBarControl In target.Application.CommandBars(name).Controls
+                If ctl.Tag IsNot Nothing AndAlso ctl.Tag.StartsWith("TableViews_", StringComparison.Ordinal) Then ctl.Delete()
+            Next
         Next
+        Dim table As New DvListObject(target)
+        Dim menu As Office.CommandBar = target.Application.CommandBars(If(table.ListObject IsNot Nothing, "List Range Popup", If(table.PivotTable IsNot Nothing, "PivotTable Context Menu", "Cell")))
 
         If DvOptions.ShowContextMenu Then
-            Dim views As IList(Of String) = GetViews(New DvListObject(target))
+            Dim views As IList(Of String) = GetViews(table)
             Dim first As Boolean = True
             For Each view As String In views
                 AddMenuButton(menu, view, ViewTagPrefix & view, first, handler)
