@@ -2,6 +2,8 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Xunit.Abstractions
 
+' The add-in's start sets shared state (ribbon, event handlers), so tests that start it run one at a time.
+<Collection("Database")>
 Public Class HostTests
 
     Private ReadOnly Log As ITestOutputHelper

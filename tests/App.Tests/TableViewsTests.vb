@@ -9,7 +9,8 @@ Imports TableViews.Forms
 ''' <summary>
 ''' The TableViews jobs as a user meets them, with the add-in started as ThisAddIn starts it: the
 ''' ribbon's TableViews controls, the organizer's view operations, the calendar and the auto-filter
-''' row. Each test opens its own workbook file, so no other test's workbook state is seen.
+''' row. Each test opens its own workbook file, so no other test's workbook state is seen; the
+''' add-in's start sets shared state, so the tests join the collection of the others that start it.
 ''' </summary>
 <Collection("Database")>
 Public Class TableViewsTests
