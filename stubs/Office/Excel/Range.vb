@@ -295,7 +295,7 @@ Namespace Microsoft.Office.Interop.Excel
                         Next
                     Case 2
                         For c As Integer = a.C1 To a.C2
-                            Yield New Range(_Sheet, a.R1, c, a.R2, c)
+                            Yield New Range(_Sheet, {New Area(a.R1, c, a.R2, c)}, 2)
                         Next
                     Case Else
                         For r As Integer = a.R1 To a.R2
@@ -656,7 +656,7 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Hidden rows, or hidden columns for whole columns or a column of Columns; DBNull when mixed.</summary>
+        ''' <summary>Hidden rows, or hidden columns for whole columns or an item of Columns; DBNull when mixed.</summary>
         Public Property Hidden As Object
             Get
                 Dim columns As Boolean = _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
