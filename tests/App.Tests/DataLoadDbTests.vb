@@ -6,7 +6,7 @@ Imports SaveToDB
 
 ''' <summary>
 ''' Loading against PostgreSQL and MariaDB: connected tables inserted and reloaded through
-''' DbDataTable, metadata and configuration, query lists, value lists, table formats and failures.
+''' DbDataTable, metadata and configuration, query lists, value lists and failures.
 ''' Each test creates its objects (dl_*) and the configuration schema from the shipped scripts.
 ''' </summary>
 <Collection("Database")>
@@ -14,7 +14,7 @@ Public Class DataLoadDbTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
     ''' <summary>
-    ''' One Excel for all tests, as the add-in knows workbooks by name.
+    ''' One Excel for all tests.
     ''' </summary>
     Private Shared ReadOnly Excel As New Application
 
@@ -69,7 +69,7 @@ Public Class DataLoadDbTests
     End Sub
 
     Private Shared Function NewInfo(server As String, queryObject As String, Optional wb As Workbook = Nothing) As DbConnectedObjectInfo
-        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(If(wb, Excel.Workbooks.Add())))
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(If(wb, DataTestWorkbook.AddSaved(Excel))))
         info.Connection.ExcelConnectionString = ConnectionText(server)
         info.QueryObject = queryObject
         Return info
@@ -80,7 +80,7 @@ Public Class DataLoadDbTests
     <InlineData("MariaDB")>
     Public Sub InsertsAndReloadsConnectedTablesInASheet(server As String)
         CreateObjects(server)
-        Dim ws As Worksheet = CType(Excel.Workbooks.Add().Worksheets(1), Worksheet)
+        Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
         Dim insert = Function(queryObject As String, address As String)
                          Dim info = NewInfo(server, queryObject, CType(ws.Parent, Workbook))
                          Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
@@ -119,41 +119,47 @@ Public Class DataLoadDbTests
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
-    Public Sub KeepsLoadedMetadataInTheWorkbook(server As String)
+    Public Sub InsertsAndReloadsAConnectedPivotTable(server As String)
         CreateObjects(server)
-        Dim wb = Excel.Workbooks.Add()
-        DbSheets.Insert(wb)
-        Galtario.ExcelEvents.ExcelEvents.LoadWorkbooksAtStartup(Excel)
-        Dim info = NewInfo(server, "dl_orders", wb)
+        Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
+        Dim info = NewInfo(server, "dl_orders", CType(ws.Parent, Workbook))
+        info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
-
-        Dim stored = NewInfo(server, "dl_orders", wb)
-        stored.AutoLoad = True
-        Assert.Equal({"id", "region", "amount"}, stored.Fields.Select(Function(f) f.Name))
-        Assert.True(stored.Fields(0).IsPrimaryKey)
-        Assert.Equal("Amount (USD)", stored.Fields(2).TranslatedName)
-        Assert.Single(stored.Handlers)
-        Dim configurations As New List(Of Object)
-        DbConfigurationInfo.LoadConfigurations(wb, configurations)
-        Assert.Equal({"Event handlers", "Fields"}, configurations.Cast(Of DbConfigurationInfo)().Select(Function(c) c.Configuration).OrderBy(Function(c) c))
+        Dim message As String = Nothing
+        Dim sd = DbDataTable.InsertListObject(ws, "B2", info, False, Nothing, message)
+        Assert.True(sd IsNot Nothing AndAlso sd.IsPivotTable, message)
+        Assert.Same(sd.PivotTable, ws.PivotTables(1))
+        Assert.Contains("dl_orders", CStr(sd.PivotTable.PivotCache.CommandText))
+        Assert.True(DbDataTable.ReloadQuery(sd, False, False, message), message)
     End Sub
 
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
-    Public Sub LoadsFieldsKeysHandlersAndTranslationsOfATable(server As String)
+    Public Sub LoadsATablesMetadataAndKeepsItInTheWorkbook(server As String)
         CreateObjects(server)
-        Dim info = NewInfo(server, "dl_orders")
+        Dim wb = DataTestWorkbook.AddSaved(Excel)
+        DbSheets.Insert(wb)
+        Galtario.ExcelEvents.ExcelEvents.LoadWorkbooksAtStartup(Excel)
+        Dim info = NewInfo(server, "dl_orders", wb)
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
-
         Assert.Equal("TABLE", info.ObjectType.TypeName)
-        Assert.Equal({"id", "region", "amount"}, info.Fields.Select(Function(f) f.Name))
-        Assert.True(info.Fields(0).IsPrimaryKey AndAlso info.Fields(0).IsIdentity)
         Assert.False(info.Fields(1).IsNullable)
-        Assert.Equal("Amount (USD)", info.Fields(2).TranslatedName)
         Dim handler = Assert.Single(info.Handlers)
         Assert.Equal("VIEW", handler.HandlerType.TypeName)
         Assert.Equal("West orders", handler.TranslatedHandlerName)
+
+        Dim stored = NewInfo(server, "dl_orders", wb)
+        stored.AutoLoad = True
+        For Each loaded In {info, stored}
+            Assert.Equal({"id", "region", "amount"}, loaded.Fields.Select(Function(f) f.Name))
+            Assert.True(loaded.Fields(0).IsPrimaryKey AndAlso loaded.Fields(0).IsIdentity)
+            Assert.Equal("Amount (USD)", loaded.Fields(2).TranslatedName)
+            Assert.Single(loaded.Handlers)
+        Next
+        Dim configurations As New List(Of Object)
+        DbConfigurationInfo.LoadConfigurations(wb, configurations)
+        Assert.Equal({"Event handlers", "Fields"}, configurations.Cast(Of DbConfigurationInfo)().Select(Function(c) c.Configuration).OrderBy(Function(c) c))
     End Sub
 
     <Theory>
@@ -182,21 +188,6 @@ Public Class DataLoadDbTests
         Assert.Equal("VIEW", west.ObjectType.TypeName)
         Assert.Equal("West orders", west.TranslatedName)
         Assert.Contains(objects, Function(o) o.ObjectName = "dl_orders_of")
-    End Sub
-
-    <Theory>
-    <InlineData("PostgreSQL", "public")>
-    <InlineData("MariaDB", "savetodb")>
-    Public Sub SavesAndLoadsATableFormat(server As String, schema As String)
-        CreateObjects(server)
-        Dim connection = NewInfo(server, "dl_orders").Connection
-        Assert.True(DbLoader.SaveTableFormat(connection, "dl_orders", "<table a=''x''/>"), DbLoader.LastMessage)
-        Dim xml As String = Nothing
-        Assert.True(DbLoader.LoadTableFormat(connection, "dl_orders", xml), DbLoader.LastMessage)
-        Assert.Equal("<table a='x'/>", xml)
-        Dim objects As New List(Of String)
-        Assert.True(DbLoader.LoadObjectsWithTableFormats(connection, objects))
-        Assert.Contains(schema & ".dl_orders", objects)
     End Sub
 
     <Theory>

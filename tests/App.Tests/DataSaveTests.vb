@@ -61,6 +61,7 @@ Public Class DataSaveTests
     ''' </summary>
     Private Shared Function InsertTable(server As String, ParamArray procedures() As String) As DbListObject
         Dim pg = server = "PostgreSQL"
+        Dim schema = If(pg, "public", "savetodb")
         Run(server, "DROP TABLE IF EXISTS ds_items",
             "CREATE TABLE ds_items (id " & If(pg, "serial", "int AUTO_INCREMENT") & " PRIMARY KEY, name varchar(20) NOT NULL, qty int)",
             "INSERT INTO ds_items (name, qty) VALUES ('a', 1), ('b', 2), ('c', 3)",
@@ -72,19 +73,17 @@ Public Class DataSaveTests
             "DELETE FROM xls.objects WHERE TABLE_NAME = 'ds_items'", "DELETE FROM xls.formats WHERE TABLE_NAME = 'ds_items'")
         If procedures.Length > 0 Then
             Run(server, "INSERT INTO xls.objects (TABLE_SCHEMA, TABLE_NAME, TABLE_TYPE, INSERT_PROCEDURE, UPDATE_PROCEDURE, DELETE_PROCEDURE) VALUES (" &
-                If(pg, "'public'", "'savetodb'") & ", 'ds_items', 'TABLE', " & String.Join(", ", procedures.Select(Function(p) "'" & p.Replace("'", "''") & "'")) & ")")
+                "'" & schema & "', 'ds_items', 'TABLE', " & String.Join(", ", procedures.Select(Function(p) "'" & p.Replace("'", "''") & "'")) & ")")
         End If
 
         Dim app As New Application()
         ExcelEvents.Startup(app)
-        Dim wb = app.Workbooks.Add()
-        ' The add-in keys its state by workbook name, and each test's Excel starts at Book1.
-        wb.SaveAs(Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid().ToString("N") & ".xlsx"))
+        Dim wb = DataTestWorkbook.AddSaved(app)
         ExcelEvents.LoadWorkbooksAtStartup(app)
         DbSheets.Insert(wb)
         Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(wb))
         info.Connection.ExcelConnectionString = ConnectionText(server)
-        info.QueryObject = "ds_items"
+        info.QueryObject = schema & ".ds_items"
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
         Dim message As String = Nothing
         Dim sd = DbDataTable.InsertListObject(CType(wb.Worksheets(1), Worksheet), "B2", info, False, Nothing, message)
@@ -215,7 +214,7 @@ Public Class DataSaveTests
         Assert.Equal("id;name;qty" & vbCrLf & "1;a;1" & vbCrLf & "2;b;2" & vbCrLf & "3;c;3" & vbCrLf, csv)
         Assert.Equal(csv, ExportTable(sd, True, "CSV", "UTF-8", "Semicolon"))
         Dim html = ExportTable(sd, False, "Web Page")
-        Assert.Contains("<title>ds_items</title>", html)
+        Assert.Contains("<title>public.ds_items</title>", html)
         Assert.Contains("<tr><td>1</td><td>a</td><td>1</td></tr>", html)
         Assert.Equal(html, ExportTable(sd, True, "Web Page"))
     End Sub
@@ -235,9 +234,12 @@ Public Class DataSaveTests
         Dim sd = InsertTable(server)
         Dim qty = sd.ListObject.ListColumns(4).DataBodyRange
         qty.NumberFormat = "0.00"
-        Dim formats As New List(Of Forms.DbTableFormatInfo)
-        Forms.DbTableFormatInfo.Load(sd.Workbook, formats)
-        Dim format = formats.Single(Function(f) f.ListObject IsNot Nothing AndAlso f.ListObject.Name = sd.ListObject.Name)
+        Dim listed = Function()
+                         Dim formats As New List(Of Forms.DbTableFormatInfo)
+                         Forms.DbTableFormatInfo.Load(sd.Workbook, formats)
+                         Return formats.Single(Function(f) f.ListObject IsNot Nothing AndAlso f.ListObject.Name = sd.ListObject.Name)
+                     End Function
+        Dim format = listed()
 
         format.SaveInWorkbook()
         qty.NumberFormat = "General"
@@ -246,6 +248,7 @@ Public Class DataSaveTests
 
         Assert.True(format.SaveInDatabase(False), DbLoader.LastMessage)
         format.ClearInWorkbook()
+        Assert.True(listed().SavedInDB)
         qty.NumberFormat = "General"
         Assert.True(format.LoadFromDatabase(), DbLoader.LastMessage)
         format.LoadFromWorkbook()

@@ -29,7 +29,7 @@ Public Class WebSourceTests
 
     ''' <summary>The first sheet of a new workbook that has the add-in enabled.</summary>
     Private Function NewSheet() As Worksheet
-        Dim wb = App.Workbooks.Add()
+        Dim wb = DataTestWorkbook.AddSaved(App)
         DbSheets.Insert(wb)
         Return CType(wb.Worksheets(1), Worksheet)
     End Function

@@ -11,7 +11,19 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property CommandType As XlCmdType
 
+        Private _Connection As Object
+
+        ''' <summary>"ODBC;…" or "OLEDB;…", set as one text or as pieces and read as one text; it also sets QueryType.</summary>
         Public Property Connection As Object
+            Get
+                Return _Connection
+            End Get
+            Set(value As Object)
+                _Connection = If(TypeOf value Is Array, String.Concat(CType(value, Array).Cast(Of Object)), value)
+                If CStr(_Connection).StartsWith("ODBC;", StringComparison.OrdinalIgnoreCase) Then QueryType = XlQueryType.xlODBCQuery
+                If CStr(_Connection).StartsWith("OLEDB;", StringComparison.OrdinalIgnoreCase) Then QueryType = XlQueryType.xlOLEDBQuery
+            End Set
+        End Property
 
         ''' <summary>Places a pivot table at the destination cell and lists it in the sheet's PivotTables.</summary>
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing, Optional ReadData As Object = Nothing, Optional DefaultVersion As Object = Nothing) As PivotTable
