@@ -117,19 +117,27 @@ Public Class DataLoadDbTests
     End Sub
 
     <Theory>
-    <InlineData("PostgreSQL")>
-    <InlineData("MariaDB")>
-    Public Sub InsertsAndReloadsAConnectedPivotTable(server As String)
+    <InlineData("PostgreSQL", False)>
+    <InlineData("MariaDB", False)>
+    <InlineData("PostgreSQL", True)>
+    Public Sub InsertsAndReloadsAConnectedPivotTable(server As String, notUseQueryTable As Boolean)
         CreateObjects(server)
         Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
         Dim info = NewInfo(server, "dl_orders", CType(ws.Parent, Workbook))
         info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
+        info.NotUseQueryTable = notUseQueryTable
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
         Dim message As String = Nothing
         Dim sd = DbDataTable.InsertListObject(ws, "B2", info, False, Nothing, message)
         Assert.True(sd IsNot Nothing AndAlso sd.IsPivotTable, message)
         Assert.Same(sd.PivotTable, ws.PivotTables(1))
-        Assert.Contains("dl_orders", CStr(sd.PivotTable.PivotCache.CommandText))
+        If notUseQueryTable Then
+            ' The loaded rows reach the pivot cache through an ADO recordset.
+            Dim rs = CType(sd.PivotTable.PivotCache.Recordset, ADODB.Recordset)
+            Assert.Equal(3, rs.Rows.Count)
+        Else
+            Assert.Contains("dl_orders", CStr(sd.PivotTable.PivotCache.CommandText))
+        End If
         Assert.True(DbDataTable.ReloadQuery(sd, False, False, message), message)
     End Sub
 
