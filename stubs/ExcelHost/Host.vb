@@ -22,23 +22,26 @@ type <cell> <value|=formula>   type into a cell of the active sheet (the add-in'
 select <range>                 select a range of the active sheet
 doubleclick <cell>             double-click a cell
 rightclick <cell> [caption]    right-click a cell: list its context menu, or choose the item with the caption
+refresh                        refresh the query of the table at the active cell, as Data > Refresh does
+answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells)
 sheet add [name] | rename <name> | delete [name] | activate <name>
 workbook new | open <file> | save [file] | close | activate <name>
 macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does
-print                          the active sheet's used range, its tables and the workbook's names
+print                          the active sheet's used range without hidden rows, its tables and the workbook's names
 help                           this list
-quit                           shut the add-in down and exit
+quit                           close the workbooks without saving, shut the add-in down and exit
 Arguments are written as in a formula: ""text"", numbers, TRUE/FALSE, cell references; ranges, tables,
-sheets and workbooks by address or name."
+sheets and workbooks by address or name. A message box the add-in shows is printed and its default button pressed."
 
         Private ReadOnly _Output As TextWriter
-        Private ReadOnly _Application As New Excel.Application()
+        Private ReadOnly _Application As Excel.Application
         Private ReadOnly _Functions As New SaveToDB.XLFunctions()
         Private _AddIn As Microsoft.Office.Tools.AddInBase
         Private _Ribbon As HostRibbon
 
-        Private Sub New(output As TextWriter)
+        Private Sub New(output As TextWriter, application As Excel.Application)
             _Output = output
+            _Application = If(application, New Excel.Application())
         End Sub
 
         <STAThread>
@@ -47,9 +50,10 @@ sheets and workbooks by address or name."
         End Sub
 
         ''' <summary>Starts Excel with the add-in, does the commands read from input until quit or the end
-        ''' of input, and shuts the add-in down. Returns the number of commands that failed.</summary>
-        Public Shared Function Run(input As TextReader, output As TextWriter) As Integer
-            Dim host As New Host(output)
+        ''' of input, and shuts the add-in down. Returns the number of commands that failed. An application
+        ''' given is Excel started with the workbooks it has open.</summary>
+        Public Shared Function Run(input As TextReader, output As TextWriter, Optional application As Excel.Application = Nothing) As Integer
+            Dim host As New Host(output, application)
             Dim failures As Integer = host.Start()
             ' Lines are read on another thread so that forms the add-in leaves open keep working between commands.
             Dim lines As New BlockingCollection(Of String)
@@ -63,18 +67,26 @@ sheets and workbooks by address or name."
                     lines.CompleteAdding()
                 End Sub) With {.IsBackground = True}
             reader.Start()
-            Do Until lines.IsCompleted
-                Dim line As String = Nothing
-                If lines.TryTake(line, 50) Then
-                    Try
-                        If Not host.Execute(line) Then Exit Do
-                    Catch ex As Exception
-                        failures += host.Report(ex)
-                    End Try
-                End If
-                If System.Windows.Forms.Application.OpenForms.Count > 0 Then System.Windows.Forms.Application.DoEvents()
-            Loop
+            Using watcher As New System.Windows.Forms.Timer With {.Interval = 100}
+                AddHandler watcher.Tick, Sub() host.AnswerMessageBoxes()
+                watcher.Start()
+                Do Until lines.IsCompleted
+                    Dim line As String = Nothing
+                    If lines.TryTake(line, 50) Then
+                        Try
+                            If Not host.Execute(line) Then Exit Do
+                        Catch ex As Exception
+                            failures += host.Report(ex)
+                        End Try
+                    End If
+                    If System.Windows.Forms.Application.OpenForms.Count > 0 Then System.Windows.Forms.Application.DoEvents()
+                Loop
+            End Using
             Try
+                ' Excel closes its workbooks (without saving here) before it shuts the add-ins down.
+                For Each book As Excel.Workbook In host._Application.Workbooks.Cast(Of Excel.Workbook).ToArray()
+                    book.Close(False)
+                Next
                 host._AddIn?.OnShutdown()
                 host._Functions.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, Nothing)
             Catch ex As Exception
@@ -82,6 +94,17 @@ sheets and workbooks by address or name."
             End Try
             Return failures
         End Function
+
+        ''' <summary>Prints each message box the add-in shows and presses its default button, as a user reading it
+        ''' presses Enter. (Mono's message box form keeps its text in the field msgbox_text.)</summary>
+        Private Sub AnswerMessageBoxes()
+            For Each box As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToArray()
+                Dim text As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                If text Is Nothing OrElse box.AcceptButton Is Nothing Then Continue For
+                _Output.WriteLine("message: " & String.Join(" ", CStr(text.GetValue(box)).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)))
+                box.AcceptButton.PerformClick()
+            Next
+        End Sub
 
         ''' <summary>Prints an error (the one inside a reflected call) and counts it.</summary>
         Private Function Report(ex As Exception) As Integer
@@ -94,7 +117,7 @@ sheets and workbooks by address or name."
 
 #Region "Start"
         ''' <summary>Loads the add-in as the VSTO runtime does, connects the worksheet functions, loads the
-        ''' ribbon and opens a blank workbook. Returns the number of steps that failed.</summary>
+        ''' ribbon and opens a blank workbook if none is open. Returns the number of steps that failed.</summary>
         Private Function Start() As Integer
             Dim failures As Integer = 0
             Dim ribbonObject As Object = Nothing
@@ -118,7 +141,7 @@ sheets and workbooks by address or name."
             Catch ex As Exception
                 failures += Report(ex)
             End Try
-            _Application.Workbooks.Add()
+            If _Application.Workbooks.Count = 0 Then _Application.Workbooks.Add()
             Return failures
         End Function
 #End Region
@@ -141,6 +164,8 @@ sheets and workbooks by address or name."
                 Case "select" : ActiveSheet.Range(rest).Select()
                 Case "doubleclick" : DoubleClick(ActiveSheet.Range(rest))
                 Case "rightclick" : RightClick(ActiveSheet.Range(FirstWord(rest, argument)), argument)
+                Case "refresh" : RefreshTable()
+                Case "answer" : _Application.InputBoxAnswer = rest
                 Case "sheet" : SheetCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
                 Case "workbook" : WorkbookCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
                 Case "macro" : Macro(FirstWord(rest, argument), argument)
@@ -183,6 +208,13 @@ sheets and workbooks by address or name."
             Else
                 target.Value = method.Invoke(_Functions, Arguments(method, formula.Groups(2).Value))
             End If
+        End Sub
+
+        ''' <summary>Refreshes the query of the table at the active cell, as Data > Refresh does.</summary>
+        Private Sub RefreshTable()
+            Dim table As Excel.ListObject = _Application.ActiveCell.ListObject
+            If table?.QueryTable Is Nothing Then Throw New InvalidOperationException("the active cell is not in a table with a query")
+            table.QueryTable.Refresh(False)
         End Sub
 
         ''' <summary>Selects the cell and double-clicks it.</summary>
@@ -271,6 +303,7 @@ sheets and workbooks by address or name."
             _Output.WriteLine(book.Name & " [" & sheet.Name & "] " & used.Address(False, False) & "; sheets: " & String.Join(", ", book.Sheets.Cast(Of Object).Select(Function(s) CStr(s.Name))))
             For r As Integer = 1 To used.Rows.Count
                 Dim row As Integer = r
+                If CBool(sheet.Rows(used.Row + row - 1).Hidden) Then Continue For
                 _Output.WriteLine(String.Join(ControlChars.Tab, {CStr(used.Row + row - 1)}.Concat(Enumerable.Range(1, used.Columns.Count).Select(Function(c) CStr(used.Cells(row, c).Text)))))
             Next
             For Each table As Excel.ListObject In sheet.ListObjects

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Xunit.Abstractions
 
+<Collection("Database")>
 Public Class HostTests
 
     Private ReadOnly Log As ITestOutputHelper

@@ -139,6 +139,7 @@ Partial Friend Class DbListObject
         HasDatabaseQueryTableCurrent = HasDatabaseQueryTable
         If HasDatabaseQueryTableCurrent Then
             Dim qt As QueryTable = lo.QueryTable
+            QueryTable = qt
             Dim connString As String = qt.Connection.ToString
             CommandText = CStr(qt.CommandText)
             ' The query table may hold a protected password; Connection keeps the plain one.
@@ -269,6 +270,7 @@ Partial Friend Class DbListObject
 
     Friend Sub UpdateListObjectData(lo As ListObject)
         _ListObject = lo
+        If HasDatabaseQueryTable Then QueryTable = lo.QueryTable
         LastListObjectName = lo.Name
         _LastAddress = lo.Range.Address
         LastSheetName = Worksheet.Name
@@ -1094,7 +1096,7 @@ Partial Friend Class DbListObject
     ''' Refreshes started by the add-in itself (IsMyUpdating) skip both the pending-changes check
     ''' and the connection preparation.
     ''' </summary>
-    Friend Sub QueryTable_BeforeRefresh(ByRef Cancel As Boolean)
+    Friend Sub QueryTable_BeforeRefresh(ByRef Cancel As Boolean) Handles QueryTable.BeforeRefresh
         IsTableUpdating = True
 
         If Not IsMyUpdating Then
@@ -1109,7 +1111,7 @@ Partial Friend Class DbListObject
         End If
     End Sub
 
-    Friend Sub QueryTable_AfterRefresh(Success As Boolean)
+    Friend Sub QueryTable_AfterRefresh(Success As Boolean) Handles QueryTable.AfterRefresh
         IsTableUpdating = False
 
         ' Only a successful refresh started outside the add-in finishes the connection handling.

@@ -70,6 +70,10 @@ Friend NotInheritable Class ThisAddIn
         ExcelEvents.LoadWorkbooksAtStartup(Application)
         DbRibbonUpdate.UpdateRibbonStartupInfo()
         DvRibbonUpdate.ReloadOptions()
+        ' The licence check turned the workbook features off until it knew the trial's state; the
+        ' ribbon now shows the workbook that was open before the start.
+        DbRibbonUpdate.UpdateRibbon()
+        DvRibbonUpdate.UpdateRibbon()
     End Sub
 
     Private Sub ThisAddIn_Shutdown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shutdown

@@ -246,9 +246,16 @@ Namespace Microsoft.Office.Interop.Excel
 #End Region
 
 #Region "Dialogs, macros and undo"
-        ''' <summary>No one answers here: returns False, as Cancel does.</summary>
+        ''' <summary>What the user answers the next InputBox: the text typed, for Type 8 a range address.</summary>
+        Public Property InputBoxAnswer As String
+
+        ''' <summary>Returns InputBoxAnswer once (a Range for Type 8); without one, False, as Cancel does.</summary>
         Public Function InputBox(Prompt As String, Optional Title As Object = Nothing, Optional [Default] As Object = Nothing, Optional Left As Object = Nothing, Optional Top As Object = Nothing, Optional HelpFile As Object = Nothing, Optional HelpContextID As Object = Nothing, Optional [Type] As Object = Nothing) As Object
-            Return False
+            Dim answer As String = InputBoxAnswer
+            InputBoxAnswer = Nothing
+            If answer Is Nothing Then Return False
+            If Not IsMissing([Type]) AndAlso CInt([Type]) = 8 Then Return Range(answer)
+            Return answer
         End Function
 
         Public Function Run(Optional Macro As Object = Nothing, Optional Arg1 As Object = Nothing, Optional Arg2 As Object = Nothing, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing, Optional Arg10 As Object = Nothing, Optional Arg11 As Object = Nothing, Optional Arg12 As Object = Nothing, Optional Arg13 As Object = Nothing, Optional Arg14 As Object = Nothing, Optional Arg15 As Object = Nothing, Optional Arg16 As Object = Nothing, Optional Arg17 As Object = Nothing, Optional Arg18 As Object = Nothing, Optional Arg19 As Object = Nothing, Optional Arg20 As Object = Nothing, Optional Arg21 As Object = Nothing, Optional Arg22 As Object = Nothing, Optional Arg23 As Object = Nothing, Optional Arg24 As Object = Nothing, Optional Arg25 As Object = Nothing, Optional Arg26 As Object = Nothing, Optional Arg27 As Object = Nothing, Optional Arg28 As Object = Nothing, Optional Arg29 As Object = Nothing, Optional Arg30 As Object = Nothing) As Object

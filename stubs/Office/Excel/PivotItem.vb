@@ -9,6 +9,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Name As String
 
         Public Sub Delete()
+            CType(Parent.PivotItems(), PivotItems).Items.Remove(Me)
         End Sub
 
         Public Property IsCalculated As Boolean

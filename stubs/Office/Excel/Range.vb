@@ -14,6 +14,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly _Areas As List(Of Area)
         ''' <summary>0: cells, 1: rows, 2: columns.</summary>
         Friend ReadOnly _Mode As Integer
+        ''' <summary>A column taken from Columns(n): Hidden hides the column, as in Excel.</summary>
+        Friend _IsColumn As Boolean
 
         Friend Sub New(sheet As Worksheet, areas As IEnumerable(Of Area), Optional mode As Integer = 0)
             _Sheet = sheet
@@ -77,7 +79,7 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
                 Select Case _Mode
                     Case 1 : Return New Range(_Sheet, a.R1 + i - 1, a.C1, a.R1 + i - 1, a.C2)
-                    Case 2 : Return New Range(_Sheet, a.R1, a.C1 + i - 1, a.R2, a.C1 + i - 1)
+                    Case 2 : Return New Range(_Sheet, a.R1, a.C1 + i - 1, a.R2, a.C1 + i - 1) With {._IsColumn = True}
                 End Select
                 Return CellAt(a.R1 + (i - 1) \ a.Columns, a.C1 + (i - 1) Mod a.Columns)
             End Get
@@ -654,10 +656,10 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Hidden rows, or hidden columns for whole columns; DBNull when mixed.</summary>
+        ''' <summary>Hidden rows, or hidden columns for whole columns and those from Columns; DBNull when mixed.</summary>
         Public Property Hidden As Object
             Get
-                Dim columns As Boolean = _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
+                Dim columns As Boolean = _IsColumn OrElse _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
                 Dim hiddenCount As Integer = 0, total As Integer = 0
                 For Each a As Area In _Areas
                     For i As Integer = If(columns, a.C1, a.R1) To If(columns, a.C2, a.R2)
@@ -670,7 +672,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return DBNull.Value
             End Get
             Set(value As Object)
-                Dim columns As Boolean = _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
+                Dim columns As Boolean = _IsColumn OrElse _Mode = 2 OrElse _Areas.All(Function(a) a.EntireColumns AndAlso Not a.EntireRows)
                 For Each a As Area In _Areas
                     For i As Integer = If(columns, a.C1, a.R1) To If(columns, a.C2, a.R2)
                         _Sheet.SetLineStyle(i, Not columns, "Hidden", If(CBool(value), CObj(True), Nothing))

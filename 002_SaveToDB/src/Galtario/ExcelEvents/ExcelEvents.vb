@@ -119,9 +119,14 @@ Friend NotInheritable Class ExcelEvents
 		AddHandler app.WorkbookPivotTableCloseConnection, AddressOf Application_WorkbookPivotTableCloseConnection
 	End Sub
 
+	''' <summary>
+	''' Reports the workbooks closed since the last event (Excel closes its workbooks before it shuts
+	''' the add-ins down), detaches the handlers and forgets the workbooks, as a new start expects.
+	''' </summary>
 	Friend Shared Sub Shutdown()
 		Dim app As Excel.Application = _Application
 		If app Is Nothing Then Exit Sub
+		CheckWorkbookClose(app)
 		RemoveHandler app.WindowDeactivate, AddressOf Application_WindowDeactivate
 		RemoveHandler app.WindowActivate, AddressOf Application_WindowActivate
 		RemoveHandler app.WindowResize, AddressOf Application_WindowResize
@@ -139,6 +144,8 @@ Friend NotInheritable Class ExcelEvents
 		RemoveHandler app.SheetPivotTableUpdate, AddressOf Application_SheetPivotTableUpdate
 		RemoveHandler app.WorkbookPivotTableOpenConnection, AddressOf Application_WorkbookPivotTableOpenConnection
 		RemoveHandler app.WorkbookPivotTableCloseConnection, AddressOf Application_WorkbookPivotTableCloseConnection
+		SheetsList.Clear()
+		DeactivatedWorkbookName = Nothing
 		_Application = Nothing
 	End Sub
 
