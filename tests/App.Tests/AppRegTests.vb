@@ -10,6 +10,7 @@ Imports Galtario.Helpers
 ''' FormAbout read them, and the add-in's .reg texts. Each test starts without an install date or
 ''' product code; the values found before are put back afterwards.
 ''' </summary>
+<Collection("Database")>
 Public Class AppRegTests
     Implements IDisposable
 

@@ -2,14 +2,19 @@ Imports System.Data.Odbc
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
+Imports Microsoft.Win32
+Imports SaveToDB.AppReg
+Imports Excel = Microsoft.Office.Interop.Excel
 
 ''' <summary>
 ''' The add-in as ExcelHost starts it, with a table of st_items (PostgreSQL) inserted through the
 ''' automation object: ribbon clicks, cell edits and Excel's own refresh reach the add-in's handlers,
-''' and the ribbon jobs DbApp brings in do their work.
+''' and the ribbon jobs DbApp brings in do their work. Each test starts with the full ribbon and no
+''' template folder; the values found before are put back afterwards.
 ''' </summary>
 <Collection("Database")>
 Public Class StartTests
+    Implements IDisposable
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
     Private Shared ReadOnly ConnectionText As String = "ODBC;DRIVER={PostgreSQL Unicode};SERVER=" & Host & ";PORT=5432;DATABASE=savetodb;UID=savetodb;PWD=savetodb;"
@@ -34,8 +39,28 @@ Public Class StartTests
         SaveToDB.DbLoader.ClearCache()
     End Sub
 
+    Private Shared ReadOnly TestedValues As String() = {"HideAdvancedMenuItems", "TemplatePath"}
+    Private ReadOnly _SavedValues As New Dictionary(Of String, Object)
+
+    Public Sub New()
+        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
+            For Each name In TestedValues
+                _SavedValues(name) = key.GetValue(name)
+                key.DeleteValue(name, False)
+            Next
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
+            For Each name In TestedValues
+                If _SavedValues(name) Is Nothing Then key.DeleteValue(name, False) Else key.SetValue(name, _SavedValues(name))
+            Next
+        End Using
+    End Sub
+
     ''' <summary>Starts the host (on the Excel given, with its workbooks), does the commands and quits; returns what the host printed.</summary>
-    Private Shared Function RunHost(commands As IEnumerable(Of String), Optional excel As Microsoft.Office.Interop.Excel.Application = Nothing) As String
+    Private Shared Function RunHost(commands As IEnumerable(Of String), Optional excel As Excel.Application = Nothing) As String
         Dim output As New StringWriter()
         Dim failures As Integer = ExcelHost.Host.Run(New StringReader(String.Join(vbLf, commands.Concat({"quit"}))), output, excel)
         Assert.True(failures = 0, output.ToString())
@@ -51,40 +76,47 @@ Public Class StartTests
                         "select B2"}.Concat(commands))
     End Function
 
-    ''' <summary>The rows each print shows, as "row: cells".</summary>
-    Private Shared Function Prints(output As String) As String()()
+    ''' <summary>Per print, its lines that match the pattern: the first group, tabs as spaces.</summary>
+    Private Shared Function Prints(output As String, pattern As String) As String()()
         Return Regex.Split(output, "(?m)^\S+ \[.+?\] ").Skip(1).
-            Select(Function(print) Regex.Matches(print, "(?m)^(\d+)\t(.*?)\r?$").Cast(Of Match).Select(Function(m) m.Groups(1).Value & ": " & m.Groups(2).Value.Replace(vbTab, " ")).ToArray()).ToArray()
+            Select(Function(print) Regex.Matches(print, "(?m)^" & pattern & "\r?$").Cast(Of Match).Select(Function(m) m.Groups(1).Value.Replace(vbTab, " ")).ToArray()).ToArray()
     End Function
 
-    <Fact>
-    Public Sub RibbonClickCellEditAndExcelRefreshReachTheAddIn()
-        Dim output = Run("type B1 title", "click ButtonDbLoad", "print", "refresh", "print")
+    ''' <summary>A row a print shows: its number, then each cell's text.</summary>
+    Private Const RowLine As String = "(\d+\t.*?)"
+    ''' <summary>A name a print shows, with what it refers to.</summary>
+    Private Const NameLine As String = "name (.*?)"
 
-        Dim prints = StartTests.Prints(output)
-        Assert.Equal("1: id name Quantity", prints(0)(0))
-        Assert.Equal("1: id name Quantity", prints(1)(0))
+    ''' <summary>
+    ''' The header typed over is put back by the reload the ribbon starts; Excel's own refresh writes the
+    ''' field name qty, which the add-in's AfterRefresh translates back.
+    ''' </summary>
+    <Fact>
+    Public Sub ReloadAndExcelRefreshReachTheAddIn()
+        Dim output = Run("type C1 amount", "click ButtonDbLoad", "print", "refresh", "print")
+
+        Assert.Equal({"1 id name Quantity", "1 id name Quantity"}, Prints(output, RowLine).Select(Function(rows) rows(0)))
     End Sub
 
     <Theory>
-    <InlineData("ButtonFilterChangedRows", "2")>
-    <InlineData("ButtonFilterNewAndChangedRows", "2")>
-    <InlineData("ButtonFilterNewRows", "")>
-    <InlineData("ButtonFilterClear", "2 3")>
+    <InlineData("ButtonFilterChangedRows", "1 2")>
+    <InlineData("ButtonFilterNewAndChangedRows", "1 2")>
+    <InlineData("ButtonFilterNewRows", "1")>
+    <InlineData("ButtonFilterClear", "1 2 3")>
     Public Sub EditedRowIsMarkedAndTheFiltersShowIt(button As String, visibleRows As String)
         Dim output = Run("type C2 7", "click " & button, "print")
 
-        Assert.Equal(visibleRows, String.Join(" ", Prints(output).Last().Skip(1).Select(Function(r) r.Substring(0, r.IndexOf(":"c)))))
+        Assert.Equal(visibleRows, String.Join(" ", Prints(output, RowLine).Single().Select(Function(row) row.Split(" "c)(0))))
     End Sub
 
+    ''' <summary>Fields at F1 (the input box's default): a value typed there goes to the cursor row, and
+    ''' selecting another row shows that row.</summary>
     <Fact>
     Public Sub FormFieldsFollowTheCursorRowAndWriteBack()
         Dim output = Run("answer F1", "click ButtonAddFormFields", "type G1 plum", "select B3", "print", "click ButtonRemoveFormFields", "print")
 
-        Dim prints = StartTests.Prints(output)
-        Assert.Equal({"1: id name Quantity   name pear", "2: 1 plum 1   Quantity 2"}, prints(0).Take(2))
-        Assert.Contains("name Sheet1!field_Sheet1_Table1_name =Sheet1!$G$1", output)
-        Assert.DoesNotContain("field_", output.Substring(output.LastIndexOf("[Sheet1]", StringComparison.Ordinal)))
+        Assert.Equal({"1 id name Quantity   name pear", "2 1 plum 1   Quantity 2"}, Prints(output, RowLine)(0).Take(2))
+        Assert.Equal({"Sheet1!field_Sheet1_Table1_name =Sheet1!$G$1 Sheet1!field_Sheet1_Table1_qty =Sheet1!$G$2", ""}, Prints(output, NameLine).Select(Function(names) String.Join(" ", names)))
     End Sub
 
     <Fact>
@@ -92,27 +124,65 @@ Public Class StartTests
         Dim output = Run("click ButtonAddTableCursor", "print", "click ButtonRemoveTableCursor", "print",
                          "click ButtonAddTableCursor", "sheet delete SaveToDB_Cursors", "print", "click ButtonCleanNamedCells", "print")
 
-        Dim names = Regex.Split(output, "(?m)^\S+ \[.+?\] ").Skip(1).Select(Function(print) String.Join(" ", Regex.Matches(print, "(?m)^name (.*?)\r?$").Cast(Of Match).Select(Function(m) m.Groups(1).Value))).ToArray()
-        Assert.Equal({"CursorRow_Sheet1_Table1 =SaveToDB_Cursors!$A$2", "", "CursorRow_Sheet1_Table1 =#REF!", ""}, names)
+        Assert.Equal({"CursorRow_Sheet1_Table1 =SaveToDB_Cursors!$A$2", "", "CursorRow_Sheet1_Table1 =#REF!", ""}, Prints(output, NameLine).Select(Function(names) String.Join(" ", names)))
     End Sub
 
+    ''' <summary>The workbook is open before the add-in starts, as when Excel opens a file.</summary>
     <Fact>
     Public Sub CleanPivotItemsDeletesItemsWithoutRecords()
-        Dim app As New Microsoft.Office.Interop.Excel.Application()
+        Dim app As New Excel.Application()
         Dim book = app.Workbooks.Add()
-        Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = book.Worksheets(1)
+        Dim sheet As Excel.Worksheet = book.Worksheets(1)
         sheet.Range("A1").Value = "name"
         sheet.Range("A2").Value = "apple"
-        Dim pivot = book.PivotCaches().Create(Microsoft.Office.Interop.Excel.XlPivotTableSourceType.xlDatabase, "Sheet1!A1:A2").CreatePivotTable("Sheet1!C1", "Pivot1")
-        Dim field As Microsoft.Office.Interop.Excel.PivotField = pivot.PivotFields("name")
-        field.Orientation = Microsoft.Office.Interop.Excel.XlPivotFieldOrientation.xlRowField
+        Dim pivot = book.PivotCaches().Create(Excel.XlPivotTableSourceType.xlDatabase, "Sheet1!A1:A2").CreatePivotTable("Sheet1!C1", "Pivot1")
+        Dim field As Excel.PivotField = pivot.PivotFields("name")
+        field.Orientation = Excel.XlPivotFieldOrientation.xlRowField
         ' As a refresh leaves them: apple has a record, pear was deleted from the source.
-        CType(field.PivotItems(), Microsoft.Office.Interop.Excel.PivotItems).Add("pear")
-        CType(field.PivotItems("apple"), Microsoft.Office.Interop.Excel.PivotItem).RecordCount = 1
+        CType(field.PivotItems(), Excel.PivotItems).Add("pear")
+        CType(field.PivotItems("apple"), Excel.PivotItem).RecordCount = 1
 
         RunHost({"click ButtonCleanPivotItems"}, app)
 
-        Assert.Equal({"apple"}, CType(field.PivotItems(), Microsoft.Office.Interop.Excel.PivotItems).Cast(Of Microsoft.Office.Interop.Excel.PivotItem).Select(Function(item) item.Name))
+        Assert.Equal({"apple"}, CType(field.PivotItems(), Excel.PivotItems).Cast(Of Excel.PivotItem).Select(Function(item) item.Name))
+    End Sub
+
+    ''' <summary>The registration tool is not installed: its button fails with the add-in's message.</summary>
+    <Fact>
+    Public Sub TemplateOpensAsNewWorkbookAndMissingToolFailsWithMessage()
+        Dim folder = Path.Combine(Path.GetTempPath(), "StartTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(folder, "Sales"))
+        Dim template = New Excel.Application().Workbooks.Add()
+        CType(template.Worksheets(1), Excel.Worksheet).Range("A1").Value = "Order"
+        template.SaveAs(Path.Combine(folder, "Sales", "Orders.xlsx"))
+        DbRegistry.TemplatePath = folder
+        Try
+            Dim output = RunHost({"choose MenuWorkbookTemplates Sales > Orders.xlsx", "print", "click ButtonRegisterProduct"})
+
+            Assert.Equal({"1 Order"}, Prints(output, RowLine).Single())
+            Assert.Contains("message: RegisterProduct.exe ", output)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub HideAdvancedMenuItemsHidesThemUntilUnchecked()
+        Dim output = Run("click CheckBoxHideAdvancedMenuItems", "ribbon", "click CheckBoxHideAdvancedMenuItems", "ribbon")
+
+        Dim states = Regex.Matches(output, "(?m)^ *\w+ (?:CheckBoxHideAdvancedMenuItems|ButtonDbSaveSQL) .*?\r?$").Cast(Of Match).Select(Function(m) m.Value.Trim().Replace(" disabled", "").Replace(" *", ""))
+        Assert.Equal({"button ButtonDbSaveSQL ""Show Save SQL"" hidden", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [x]",
+                      "button ButtonDbSaveSQL ""Show Save SQL""", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [ ]"}, states)
+    End Sub
+
+    <Fact>
+    Public Sub WorkbookInfoListsTheLoadedConfiguration()
+        Run("click ButtonWorkbookInfo")
+
+        Using info = System.Windows.Forms.Application.OpenForms.OfType(Of SaveToDB.Forms.FormWorkbookInfo)().Single()
+            Dim rows = info.TableConfigurations.Rows.Cast(Of DataGridViewRow).Select(Function(row) String.Join(" | ", row.Cells.Cast(Of DataGridViewCell).Select(Function(cell) cell.FormattedValue)))
+            Assert.Equal({"PostgreSQL." & Host & " | savetodb | savetodb | Fields | public.st_items"}, rows)
+        End Using
     End Sub
 
 End Class
