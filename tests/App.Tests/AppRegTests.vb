@@ -15,24 +15,10 @@ Public Class AppRegTests
     Implements IDisposable
 
     Private Const KeyName As String = "HKEY_CURRENT_USER\" & DbRegistry.SubKeyName
-    Private Shared ReadOnly TestedValues As String() = {"InstallDate", "ProductCode"}
-    Private ReadOnly _SavedValues As New Dictionary(Of String, Object)
-
-    Public Sub New()
-        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
-            For Each name In TestedValues
-                _SavedValues(name) = key.GetValue(name)
-                key.DeleteValue(name, False)
-            Next
-        End Using
-    End Sub
+    Private ReadOnly _TestedValues As New RegistryValues("InstallDate", "ProductCode")
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
-            For Each name In TestedValues
-                If _SavedValues(name) Is Nothing Then key.DeleteValue(name, False) Else key.SetValue(name, _SavedValues(name))
-            Next
-        End Using
+        _TestedValues.Dispose()
     End Sub
 
     ''' <summary>What UpdateRibbonInfo reads: the ribbon is switched off when days left is 0.</summary>

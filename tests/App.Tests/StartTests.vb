@@ -2,7 +2,6 @@ Imports System.Data.Odbc
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
-Imports Microsoft.Win32
 Imports SaveToDB.AppReg
 Imports Excel = Microsoft.Office.Interop.Excel
 
@@ -39,24 +38,10 @@ Public Class StartTests
         SaveToDB.DbLoader.ClearCache()
     End Sub
 
-    Private Shared ReadOnly TestedValues As String() = {"HideAdvancedMenuItems", "TemplatePath"}
-    Private ReadOnly _SavedValues As New Dictionary(Of String, Object)
-
-    Public Sub New()
-        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
-            For Each name In TestedValues
-                _SavedValues(name) = key.GetValue(name)
-                key.DeleteValue(name, False)
-            Next
-        End Using
-    End Sub
+    Private ReadOnly _TestedValues As New RegistryValues("HideAdvancedMenuItems", "TemplatePath")
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Using key = Registry.CurrentUser.CreateSubKey(DbRegistry.SubKeyName)
-            For Each name In TestedValues
-                If _SavedValues(name) Is Nothing Then key.DeleteValue(name, False) Else key.SetValue(name, _SavedValues(name))
-            Next
-        End Using
+        _TestedValues.Dispose()
     End Sub
 
     ''' <summary>Starts the host (on the Excel given, with its workbooks), does the commands and quits; returns what the host printed.</summary>
@@ -73,7 +58,7 @@ Public Class StartTests
     Private Shared Function Run(ParamArray commands As String()) As String
         Return RunHost({"macro InsertAddInSheets",
                         "macro InsertConnectedListObject A1, """ & ConnectionText & """, ""public.st_items"", ""TABLE""",
-                        "select B2"}.Concat(commands))
+                        "select C2"}.Concat(commands))
     End Function
 
     ''' <summary>Per print, its lines that match the pattern: the first group, tabs as spaces.</summary>
@@ -93,9 +78,9 @@ Public Class StartTests
     ''' </summary>
     <Fact>
     Public Sub ReloadAndExcelRefreshReachTheAddIn()
-        Dim output = Run("type C1 amount", "click ButtonDbLoad", "print", "refresh", "print")
+        Dim output = Run("type D1 amount", "click ButtonDbLoad", "print", "refresh", "print")
 
-        Assert.Equal({"1 id name Quantity", "1 id name Quantity"}, Prints(output, RowLine).Select(Function(rows) rows(0)))
+        Assert.Equal({"1 _RowNum id name Quantity", "1 _RowNum id name Quantity"}, Prints(output, RowLine).Select(Function(rows) rows(0)))
     End Sub
 
     <Theory>
@@ -104,19 +89,20 @@ Public Class StartTests
     <InlineData("ButtonFilterNewRows", "1")>
     <InlineData("ButtonFilterClear", "1 2 3")>
     Public Sub EditedRowIsMarkedAndTheFiltersShowIt(button As String, visibleRows As String)
-        Dim output = Run("type C2 7", "click " & button, "print")
+        Dim output = Run("type D2 7", "click " & button, "print")
 
         Assert.Equal(visibleRows, String.Join(" ", Prints(output, RowLine).Single().Select(Function(row) row.Split(" "c)(0))))
     End Sub
 
-    ''' <summary>Fields at F1 (the input box's default): a value typed there goes to the cursor row, and
+    ''' <summary>Fields at F1 (answering the input box): a value typed there goes to the cursor row, and
     ''' selecting another row shows that row.</summary>
     <Fact>
     Public Sub FormFieldsFollowTheCursorRowAndWriteBack()
-        Dim output = Run("answer F1", "click ButtonAddFormFields", "type G1 plum", "select B3", "print", "click ButtonRemoveFormFields", "print")
+        Dim output = Run("answer F1", "click ButtonAddFormFields", "type G2 plum", "select C3", "print", "click ButtonRemoveFormFields", "print")
 
-        Assert.Equal({"1 id name Quantity   name pear", "2 1 plum 1   Quantity 2"}, Prints(output, RowLine)(0).Take(2))
-        Assert.Equal({"Sheet1!field_Sheet1_Table1_name =Sheet1!$G$1 Sheet1!field_Sheet1_Table1_qty =Sheet1!$G$2", ""}, Prints(output, NameLine).Select(Function(names) String.Join(" ", names)))
+        Assert.Equal({"1 _RowNum id name Quantity  id 2", "2 0 1 plum 1  name pear", "3 1 2 pear 2  Quantity 2"}, Prints(output, RowLine)(0))
+        Assert.Equal({"Sheet1!field_Sheet1_Table1_id =Sheet1!$G$1 Sheet1!field_Sheet1_Table1_name =Sheet1!$G$2 Sheet1!field_Sheet1_Table1_qty =Sheet1!$G$3", ""},
+                     Prints(output, NameLine).Select(Function(names) String.Join(" ", names)))
     End Sub
 
     <Fact>

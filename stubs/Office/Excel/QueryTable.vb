@@ -7,8 +7,9 @@ Imports System.Runtime.InteropServices
 Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The query behind a table: Refresh runs CommandText over the "ODBC;…" connection with
-    ''' System.Data.Odbc and writes the header and rows into the table. "OLEDB;…" fails, as Excel does
-    ''' where the provider is not installed.</summary>
+    ''' System.Data.Odbc and writes the header and rows into the table, after a first "_RowNum" column
+    ''' numbered from 0 when RowNumbers is True. "OLEDB;…" fails, as Excel does where the provider is
+    ''' not installed.</summary>
     Public Class QueryTable
         Friend _Table As ListObject
         Private _Connection As Object
@@ -105,6 +106,12 @@ Namespace Microsoft.Office.Interop.Excel
                                 reader.GetValues(values)
                                 result.Rows.Add(values)
                             Loop
+                            If RowNumbers Then
+                                result.Columns.Add("_RowNum", GetType(Object)).SetOrdinal(0)
+                                For r As Integer = 0 To result.Rows.Count - 1
+                                    result.Rows(r)(0) = r
+                                Next
+                            End If
                             Return result
                         End Using
                     End Using
