@@ -24,10 +24,10 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property CommandType As XlCmdType = XlCmdType.xlCmdSql
 
-        ''' <summary>"ODBC;…" or "OLEDB;…", as one text or as pieces; it also sets QueryType.</summary>
+        ''' <summary>"ODBC;…" or "OLEDB;…", set as one text or as pieces and read as one text; it also sets QueryType.</summary>
         Public Property Connection As Object
             Get
-                Return _Connection
+                Return Joined(_Connection)
             End Get
             Set(value As Object)
                 _Connection = value

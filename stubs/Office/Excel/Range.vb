@@ -571,12 +571,14 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Pastes the copied range: all, values (-4163), formats (-4122) or values and number formats (12).</summary>
+        ''' <summary>Pastes the copied range: all, values (-4163), formats (-4122) or values and number formats (12); the pasted block is selected.</summary>
         Public Function PasteSpecial(Optional Paste As XlPasteType = Nothing, Optional Operation As XlPasteSpecialOperation = Nothing, Optional SkipBlanks As Object = Nothing, Optional Transpose As Object = Nothing) As Object
             Dim source As Range = App._Clipboard
             If source Is Nothing Then Throw Fail("PasteSpecial method of Range class failed")
             Dim kind As Integer = If(Paste = 0, -4104, CInt(Paste))
-            source.CopyTo(Me, kind <> -4122, kind <> -4163, Flag(Transpose, False), kind = 12)
+            Dim transposed As Boolean = Flag(Transpose, False), a As Area = source.First
+            source.CopyTo(Me, kind <> -4122, kind <> -4163, transposed, kind = 12)
+            _Sheet.SelectRange(Resize(If(transposed, a.Columns, a.Rows), If(transposed, a.Rows, a.Columns)), CellAt(Row, Column))
             Return True
         End Function
 
