@@ -1,5 +1,6 @@
 Imports Galtario.Data
 
+<Collection("Database")>
 Public Class DataConnectionTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
