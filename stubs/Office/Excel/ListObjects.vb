@@ -17,7 +17,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>A table over a range (headers from its first row, or added above it for xlNo), or an
         ''' empty query table at Destination for an "ODBC;…"/"OLEDB;…" connection, filled by its Refresh.</summary>
         Public Function Add(Optional SourceType As XlListObjectSourceType = Nothing, Optional Source As Object = Nothing, Optional LinkSource As Object = Nothing, Optional XlListObjectHasHeaders As XlYesNoGuess = Nothing, Optional Destination As Object = Nothing) As ListObject
-            If SourceType = XlListObjectSourceType.xlSrcExternal AndAlso (TypeOf Source Is String OrElse TypeOf Source Is Array) Then
+            If (SourceType = XlListObjectSourceType.xlSrcExternal OrElse SourceType = XlListObjectSourceType.xlSrcQuery) AndAlso (TypeOf Source Is String OrElse TypeOf Source Is Array) Then
                 Dim cell As Range = CType(Destination, Range)
                 Dim lo As ListObject = Create(_Sheet, New Area(cell.Row, cell.Column, cell.Row + 1, cell.Column), False, Nothing)
                 lo._IsEmpty = True

@@ -12,7 +12,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Function Item(Index As Object) As Shape
-            Return Nothing
+            Return CType(ItemAt(Index), Shape)
         End Function
 
         Friend ReadOnly Items As New List(Of Object)
