@@ -231,7 +231,8 @@ sheets and workbooks by address or name. A message box the add-in shows is print
                 Return
             End If
             Dim items As New List(Of KeyValuePair(Of String, Microsoft.Office.Core.CommandBarControl))
-            AddMenuItems(_Application.CommandBars(If(target.ListObject Is Nothing, "Cell", "List Range Popup")).Controls, "", items)
+            Dim inPivotTable As Boolean = CType(target.Worksheet.PivotTables(), Excel.PivotTables).Cast(Of Excel.PivotTable).Any(Function(pt) _Application.Intersect(target, pt.TableRange2) IsNot Nothing)
+            AddMenuItems(_Application.CommandBars(If(inPivotTable, "PivotTable Context Menu", If(target.ListObject Is Nothing, "Cell", "List Range Popup"))).Controls, "", items)
             If caption = "" Then
                 For Each item In items
                     _Output.WriteLine("  " & item.Key)

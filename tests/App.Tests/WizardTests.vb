@@ -54,6 +54,16 @@ Public Class WizardTests
     ''' fails the test with the dialog's message.
     ''' </summary>
     Private Shared Function RunWizard(ws As Worksheet, mode As ConnectDialogMode, steps As Action(Of FormConnect)) As Boolean
+        Dim result As Boolean
+        DriveWizard(Sub() result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode), steps)
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Starts the wizard as start does (the wizard call, or a ribbon click that makes it) and
+    ''' drives it as RunWizard does.
+    ''' </summary>
+    Friend Shared Sub DriveWizard(start As Action, steps As Action(Of FormConnect))
         Dim failure As String = Nothing
         Dim driven = False
         Dim handler As EventHandler =
@@ -80,18 +90,17 @@ Public Class WizardTests
             End Sub
         AddHandler WinForms.Application.Idle, handler
         Try
-            Dim result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode)
+            start()
             Assert.True(failure Is Nothing, failure)
-            Return result
         Finally
             RemoveHandler WinForms.Application.Idle, handler
         End Try
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The provider, server and database steps, each followed by Next.
     ''' </summary>
-    Private Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
+    Friend Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
         wizard.ComboBoxProvider.SelectedIndex = wizard.ComboBoxProvider.FindString(provider)
         wizard.ButtonNext.PerformClick()
         wizard.ComboBoxServer.Text = Host

@@ -48,6 +48,7 @@ Namespace Microsoft.Office.Interop.Excel
             undo._Action = AddressOf Me.Undo
             CommandBars("Worksheet Menu Bar").Controls.Add(Id:=18).Caption = "&Duplicate"
             CommandBars("Cell").Controls.Add(Id:=3125)._Action = Sub() CType(Selection, Range)?.ClearContents()
+            CommandBars("PivotTable Context Menu").Controls.Add(Id:=459).Caption = "&Refresh"
         End Sub
 
 #Region "State"
@@ -294,6 +295,9 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Raises SheetBeforeRightClick as a right-click on Target does; returns Cancel.</summary>
         Public Function RaiseSheetBeforeRightClick(Sh As Object, Target As Range) As Boolean
             Dim cancel As Boolean = False
+            ' Excel cannot refresh a pivot table whose cache holds a recordset: its menu's Refresh is disabled.
+            Dim pivot As PivotTable = Target._Sheet._PivotTables.Items.Cast(Of PivotTable).FirstOrDefault(Function(pt) Intersect(Target, pt.TableRange2) IsNot Nothing)
+            CommandBars("PivotTable Context Menu").FindControl(Id:=459).Enabled = pivot Is Nothing OrElse pivot.PivotCache().Recordset Is Nothing
             If EnableEvents Then RaiseEvent SheetBeforeRightClick(Sh, Target, cancel)
             Return cancel
         End Function

@@ -52,7 +52,17 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
+        ''' <summary>The calculation of the column's totals cell, kept by the table under the column's name.</summary>
         Public Property TotalsCalculation As XlTotalsCalculation
+            Get
+                Dim result As XlTotalsCalculation
+                _Table._TotalsCalculations.TryGetValue(Name, result)
+                Return result
+            End Get
+            Set(value As XlTotalsCalculation)
+                _Table._TotalsCalculations(Name) = value
+            End Set
+        End Property
     End Class
 
 End Namespace

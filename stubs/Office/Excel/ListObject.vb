@@ -10,6 +10,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>True while the table has no data rows: the row below the header is the insert row.</summary>
         Friend _IsEmpty As Boolean
         Friend _ShowTotals As Boolean
+        Friend ReadOnly _TotalsCalculations As New Dictionary(Of String, XlTotalsCalculation)(StringComparer.OrdinalIgnoreCase)
         Friend _QueryTable As QueryTable
         Friend _SourceType As XlListObjectSourceType = XlListObjectSourceType.xlSrcRange
         Private _AutoFilter As AutoFilter

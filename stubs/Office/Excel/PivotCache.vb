@@ -32,7 +32,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim name As String = If(IsMissing(TableName), Nothing, CStr(TableName))
             If String.IsNullOrEmpty(name) Then name = "PivotTable" & (sheet._PivotTables.Count + 1)
             Dim result As New PivotTable With {._Sheet = sheet, .Name = name, .CacheIndex = Index, .TableRange1 = cell.Cells(1, 1), .TableRange2 = cell.Cells(1, 1)}
-            Dim source As Range = If(TypeOf SourceData Is Range, CType(SourceData, Range), If(TypeOf SourceData Is String, sheet.Resolve(CStr(SourceData)), Nothing))
+            Dim source As Range = SourceRange(sheet)
             If source IsNot Nothing Then
                 Dim a As Area = source.First
                 For column As Integer = a.C1 To a.C2
@@ -47,6 +47,15 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             sheet._PivotTables.Items.Add(result)
             Return result
+        End Function
+
+        ''' <summary>The source range: a range, an address, or a table's name standing for the whole table with its header row.</summary>
+        Friend Function SourceRange(sheet As Worksheet) As Range
+            If TypeOf SourceData Is Range Then Return CType(SourceData, Range)
+            If Not TypeOf SourceData Is String Then Return Nothing
+            Dim table As ListObject = _Workbook.FindTable(CStr(SourceData))
+            If table IsNot Nothing Then Return table.Range
+            Return sheet.Resolve(CStr(SourceData))
         End Function
 
         Public Property Index As Integer

@@ -27,7 +27,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property BaseItem As Object
 
-        Public Property Calculation As XlPivotFieldCalculation
+        Public Property Calculation As XlPivotFieldCalculation = XlPivotFieldCalculation.xlNoAdditionalCalculation
 
         Public Property Caption As String
 

@@ -6,6 +6,8 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class PivotTable
         Friend _Sheet As Worksheet
         Friend ReadOnly _Fields As New PivotFields
+        ''' <summary>The cells the last layout wrote, by cell key, with what each shows.</summary>
+        Friend ReadOnly _Cells As New Dictionary(Of Long, PivotCell)
 
         ''' <summary>The fields of one orientation (all but hidden ones for VisibleFields), or one of them.</summary>
         Private Function Fields(index As Object, keep As Func(Of PivotField, Boolean)) As Object
@@ -91,11 +93,51 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property PivotRowAxis As New PivotAxis With {.PivotLines = New PivotLines}
 
-        ''' <summary>Raises SheetPivotTableUpdate, as a refresh does.</summary>
+        ''' <summary>Lays the table out again from its source range and raises SheetPivotTableUpdate, as a refresh does.</summary>
         Public Function RefreshTable() As Boolean
+            Layout()
             _Sheet.Application.RaiseSheetPivotTableUpdate(_Sheet, Me)
             Return True
         End Function
+
+        ''' <summary>Lays the table out at its first cell from a source range, in compact form: a header row, a row
+        ''' per visible item of the first row field with the sum of each data field, and a grand total row.
+        ''' Each cell written keeps its PivotCell.</summary>
+        Private Sub Layout()
+            Dim source As Range = PivotCache().SourceRange(_Sheet)
+            Dim rowField As PivotField = CType(RowFields, PivotFields).Items.Cast(Of PivotField).FirstOrDefault()
+            If source Is Nothing OrElse rowField Is Nothing Then Return
+            Dim valueFields As List(Of PivotField) = CType(DataFields, PivotFields).Items.Cast(Of PivotField).ToList()
+            Dim items As List(Of PivotItem) = CType(rowField.PivotItems(), PivotItems).Items.Cast(Of PivotItem).Where(Function(i) i.Visible).ToList()
+            Dim a As Area = source.First
+            Dim column = Function(name As String) Enumerable.Range(a.C1, a.Columns).First(Function(c) String.Equals(FormatText(source._Sheet.CellValue(a.R1, c, 0), "General"), name, StringComparison.OrdinalIgnoreCase))
+            Dim sum = Function(field As PivotField, item As PivotItem) Enumerable.Range(a.R1 + 1, a.Rows - 1).
+                Where(Function(r) item Is Nothing OrElse FormatText(source._Sheet.CellValue(r, column(rowField.SourceName), 0), "General") = item.Name).
+                Select(Function(r) source._Sheet.CellValue(r, column(field.SourceName), 0)).OfType(Of Double).Sum()
+            Dim top As Area = TableRange1.First
+            _Sheet.ClearArea({top}, True, False)
+            _Cells.Clear()
+            _Sheet.SetContent(top.R1, top.C1, "Row Labels", 0)
+            For Each field As PivotField In valueFields
+                _Sheet.SetContent(top.R1, top.C1 + 1 + valueFields.IndexOf(field), If(field.Caption, "Sum of " & field.SourceName), 0)
+            Next
+            For row As Integer = 0 To items.Count
+                Dim item As PivotItem = If(row < items.Count, items(row), Nothing)
+                Dim r As Integer = top.R1 + 1 + row
+                _Sheet.SetContent(r, top.C1, If(item Is Nothing, "Grand Total", item.Name), 0)
+                For Each field As PivotField In valueFields
+                    Dim c As Integer = top.C1 + 1 + valueFields.IndexOf(field)
+                    Dim cell As New PivotCell With {.PivotCellType = If(item Is Nothing, XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellValue),
+                        .DataField = field, .PivotField = field, .Range = New Range(_Sheet, r, c, r, c), .ColumnItems = New PivotItemList, .RowItems = New PivotItemList}
+                    If item IsNot Nothing Then cell.RowItems.Items.Add(item)
+                    _Sheet.SetContent(r, c, sum(field, item), 0)
+                    _Cells(r * KeyBase + c) = cell
+                Next
+            Next
+            TableRange1 = New Range(_Sheet, top.R1, top.C1, top.R1 + 1 + items.Count, top.C1 + valueFields.Count)
+            TableRange2 = TableRange1
+            DataBodyRange = If(valueFields.Count = 0, Nothing, New Range(_Sheet, top.R1 + 1, top.C1 + 1, top.R1 + 1 + items.Count, top.C1 + valueFields.Count))
+        End Sub
 
         Public Sub RowAxisLayout(RowLayout As XlLayoutRowType)
         End Sub

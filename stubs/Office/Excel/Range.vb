@@ -255,7 +255,18 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
+        ''' <summary>What the first cell shows of a pivot table laid out over it; Nothing outside pivot tables.</summary>
         Public Property PivotCell As PivotCell
+            Get
+                Dim result As PivotCell = Nothing
+                For Each table As PivotTable In _Sheet._PivotTables
+                    If table._Cells.TryGetValue(First.R1 * KeyBase + First.C1, result) Then Return result
+                Next
+                Return Nothing
+            End Get
+            Set(value As PivotCell)
+            End Set
+        End Property
 
         Public Property DirectDependents As Range
 

@@ -388,6 +388,8 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
                 If item.IsUnused Then Grid.Remove(key)
             Next
+            ' Clearing formats removes the conditional formats that lie within the cleared cells.
+            If formats Then FormatConditionList.RemoveAll(Function(fc) areas.Any(Function(a) a.Intersects(fc._Area) AndAlso a.Intersection(fc._Area).Equals(fc._Area)))
         End Sub
 #End Region
 
