@@ -26,12 +26,12 @@ refresh                        refresh the query of the table at the active cell
 answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells)
 sheet add [name] | rename <name> | delete [name] | activate <name>
 workbook new | open <file> | save [file] | close | activate <name>
-macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does
-print                          the active sheet's used range without hidden rows, its tables and the workbook's names
+macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does (Options.<member>: its options)
+print                          the active sheet's used range without hidden rows, its tables and pivot tables, the workbook's names and sheets
 help                           this list
 quit                           close the workbooks without saving, shut the add-in down and exit
 Arguments are written as in a formula: ""text"", numbers, TRUE/FALSE, cell references; ranges, tables,
-sheets and workbooks by address or name. A message box the add-in shows is printed and its default button pressed."
+pivot tables, sheets and workbooks by address or name. A message box the add-in shows is printed and its default button pressed."
 
         Private ReadOnly _Output As TextWriter
         Private ReadOnly _Application As Excel.Application
@@ -284,6 +284,11 @@ sheets and workbooks by address or name. A message box the add-in shows is print
         ''' <summary>Calls a method of the add-in's automation object by name, as a macro does, and prints the result.</summary>
         Private Sub Macro(name As String, text As String)
             Dim utilities As Object = _Application.COMAddIns("SaveToDB").Object
+            ' Options.Member: a member of the options object the automation object hands out.
+            If name.StartsWith("Options.", StringComparison.OrdinalIgnoreCase) Then
+                utilities = utilities.Options
+                name = name.Substring(8)
+            End If
             Dim count As Integer = SplitArguments(text).Count
             Dim method As MethodInfo = utilities.GetType().GetMethods().FirstOrDefault(Function(m) String.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase) AndAlso m.GetParameters().Length >= count)
             If method Is Nothing Then Throw New MissingMethodException(utilities.GetType().FullName, name)
@@ -295,12 +300,12 @@ sheets and workbooks by address or name. A message box the add-in shows is print
             Return If(value Is Nothing, "(nothing)", Convert.ToString(value, CultureInfo.InvariantCulture))
         End Function
 
-        ''' <summary>The active sheet's used range (row number, then each cell's text), tables and the workbook's names.</summary>
+        ''' <summary>The active sheet's used range (row number, then each cell's text), tables, pivot tables and the workbook's names.</summary>
         Private Sub PrintSheet()
             Dim sheet As Excel.Worksheet = ActiveSheet
             Dim book As Excel.Workbook = sheet.Parent
             Dim used As Excel.Range = sheet.UsedRange
-            _Output.WriteLine(book.Name & " [" & sheet.Name & "] " & used.Address(False, False) & "; sheets: " & String.Join(", ", book.Sheets.Cast(Of Object).Select(Function(s) CStr(s.Name))))
+            _Output.WriteLine(book.Name & " [" & sheet.Name & "] " & used.Address(False, False) & "; sheets: " & String.Join(", ", book.Sheets.Cast(Of Object).Select(Function(s) CStr(s.Name) & If(CInt(s.Visible) = Excel.XlSheetVisibility.xlSheetVisible, "", " (hidden)"))))
             For r As Integer = 1 To used.Rows.Count
                 Dim row As Integer = r
                 If CBool(sheet.Rows(used.Row + row - 1).Hidden) Then Continue For
@@ -308,6 +313,9 @@ sheets and workbooks by address or name. A message box the add-in shows is print
             Next
             For Each table As Excel.ListObject In sheet.ListObjects
                 _Output.WriteLine("table " & table.Name & " " & table.Range.Address(False, False))
+            Next
+            For Each pivot As Excel.PivotTable In CType(sheet.PivotTables(), Excel.PivotTables)
+                _Output.WriteLine("pivot " & pivot.Name & " " & pivot.TableRange2.Address(False, False))
             Next
             For Each name As Excel.Name In book.Names
                 _Output.WriteLine("name " & name.Name & " " & CStr(name.RefersTo))
@@ -349,6 +357,7 @@ sheets and workbooks by address or name. A message box the add-in shows is print
             Dim text As String = If(quoted, token.Substring(1, token.Length - 2).Replace("""""", """"), token)
             If type Is GetType(Excel.Range) Then Return ActiveSheet.Range(text)
             If type Is GetType(Excel.ListObject) Then Return ActiveSheet.ListObjects(text)
+            If type Is GetType(Excel.PivotTable) Then Return ActiveSheet.PivotTables(text)
             If type Is GetType(Excel.Worksheet) Then Return ActiveSheet.Parent.Sheets(text)
             If type Is GetType(Excel.Workbook) Then Return _Application.Workbooks(text)
             Dim value As Object = text
@@ -362,7 +371,7 @@ sheets and workbooks by address or name. A message box the add-in shows is print
             Else
                 value = ActiveSheet.Range(text).Value
             End If
-            Return If(type Is GetType(Object), value, Convert.ChangeType(value, type, CultureInfo.InvariantCulture))
+            Return If(type Is GetType(Object), value, Convert.ChangeType(value, If(Nullable.GetUnderlyingType(type), type), CultureInfo.InvariantCulture))
         End Function
 #End Region
 

@@ -49,11 +49,20 @@ Public Class WizardTests
     End Function
 
     ''' <summary>
-    ''' Runs the wizard; the steps drive its dialog once it shows, the parameter dialog is accepted
-    ''' and message boxes are closed (forms of this thread only). A step that leaves the dialog open
-    ''' fails the test with the dialog's message.
+    ''' Runs the wizard; the steps drive its dialog once it shows.
     ''' </summary>
     Private Shared Function RunWizard(ws As Worksheet, mode As ConnectDialogMode, steps As Action(Of FormConnect)) As Boolean
+        Dim result = False
+        DriveWizard(steps, Sub() result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode))
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Does the work that opens the wizard; the steps drive its dialog once it shows, the parameter
+    ''' dialog is accepted and message boxes are closed (forms of this thread only). A step that
+    ''' leaves the dialog open fails the test with the dialog's message.
+    ''' </summary>
+    Friend Shared Sub DriveWizard(steps As Action(Of FormConnect), work As Action)
         Dim failure As String = Nothing
         Dim driven = False
         Dim handler As EventHandler =
@@ -80,18 +89,17 @@ Public Class WizardTests
             End Sub
         AddHandler WinForms.Application.Idle, handler
         Try
-            Dim result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode)
+            work()
             Assert.True(failure Is Nothing, failure)
-            Return result
         Finally
             RemoveHandler WinForms.Application.Idle, handler
         End Try
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The provider, server and database steps, each followed by Next.
     ''' </summary>
-    Private Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
+    Friend Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
         wizard.ComboBoxProvider.SelectedIndex = wizard.ComboBoxProvider.FindString(provider)
         wizard.ButtonNext.PerformClick()
         wizard.ComboBoxServer.Text = Host

@@ -159,7 +159,7 @@ Public Class AddInOptions
 
     Public Property DefaultDataLanguage() As String Implements ISaveToDBOptions.DefaultDataLanguage
         Get
-            Return DbRegistry.DisplayLanguage
+            Return DbRegistry.DataLanguage
         End Get
         Set(ByVal value As String)
             ' An empty string or "No translation", in any letter case, clears the default data

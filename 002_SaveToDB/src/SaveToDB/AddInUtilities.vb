@@ -1091,8 +1091,9 @@ Namespace SaveToDB
             End If
             ' Cursor rows are 1-based. When UpdateCursorRow refuses the row, the method returns
             ' False but leaves LastResultMessage as "ok". That lets a script loop until False
-            ' without treating the end of the table as an error.
-            If Not dbListObj.UpdateCursorRow(1) Then
+            ' without treating the end of the table as an error. UpdateCursorRow also returns False
+            ' when the move reloads no detail table, so the cursor row tells a refusal.
+            If Not dbListObj.UpdateCursorRow(1) AndAlso dbListObj.CursorRow <> 1 Then
                 Return LastBadResult(ResultOk)
             End If
             DbExcelEvents.DbRibbonUpdate.UpdateRibbon()
@@ -1109,7 +1110,7 @@ Namespace SaveToDB
             ' An empty table has no DataBodyRange, so the move fails before UpdateCursorRow is
             ' called. Otherwise the last row is the ListRows count; with 10 data rows the cursor
             ' goes to row 10.
-            If dbListObj.ListObject.DataBodyRange Is Nothing OrElse Not dbListObj.UpdateCursorRow(dbListObj.ListObject.ListRows.Count) Then
+            If dbListObj.ListObject.DataBodyRange Is Nothing OrElse (Not dbListObj.UpdateCursorRow(dbListObj.ListObject.ListRows.Count) AndAlso dbListObj.CursorRow <> dbListObj.ListObject.ListRows.Count) Then
                 Return LastBadResult(ResultOk)
             End If
             DbExcelEvents.DbRibbonUpdate.UpdateRibbon()
@@ -1126,7 +1127,8 @@ Namespace SaveToDB
             ' The target is the current row plus one; from row 3 the cursor goes to row 4. Past
             ' the last row UpdateCursorRow returns False, and that result is passed on as in
             ' MoveFirst.
-            If Not dbListObj.UpdateCursorRow(dbListObj.CursorRow + 1) Then
+            Dim row As Integer = dbListObj.CursorRow + 1
+            If Not dbListObj.UpdateCursorRow(row) AndAlso dbListObj.CursorRow <> row Then
                 Return LastBadResult(ResultOk)
             End If
             DbExcelEvents.DbRibbonUpdate.UpdateRibbon()
@@ -1141,7 +1143,8 @@ Namespace SaveToDB
                 Return LastBadResult(LocalizationManager.GetString(ListObjectNotFound))
             End If
             ' From row 1 this asks for row 0, which UpdateCursorRow is left to refuse.
-            If Not dbListObj.UpdateCursorRow(dbListObj.CursorRow - 1) Then
+            Dim row As Integer = dbListObj.CursorRow - 1
+            If Not dbListObj.UpdateCursorRow(row) AndAlso dbListObj.CursorRow <> row Then
                 Return LastBadResult(ResultOk)
             End If
             DbExcelEvents.DbRibbonUpdate.UpdateRibbon()

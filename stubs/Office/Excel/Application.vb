@@ -48,6 +48,7 @@ Namespace Microsoft.Office.Interop.Excel
             undo._Action = AddressOf Me.Undo
             CommandBars("Worksheet Menu Bar").Controls.Add(Id:=18).Caption = "&Duplicate"
             CommandBars("Cell").Controls.Add(Id:=3125)._Action = Sub() CType(Selection, Range)?.ClearContents()
+            CommandBars("Worksheet Menu Bar").Controls.Add(Id:=873)._Action = Sub() CType(Selection, Range)?.ClearContents()
         End Sub
 
 #Region "State"
