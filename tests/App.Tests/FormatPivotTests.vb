@@ -234,22 +234,24 @@ Public Class FormatPivotTests
         lo.ListColumns("qty").DataBodyRange.NumberFormat = "0.000"
         ws.Range("C3").Select()
 
-        WizardTests.DriveWizard(Sub() AddIn.Ribbon.ButtonMergeToDB.DoClick(),
+        WizardTests.DriveWizard(
             Sub(wizard)
                 WizardTests.Connect(wizard, "PostgreSQL", "savetodb")
                 wizard.ListBoxObjects.SelectedIndex = wizard.ListBoxObjects.FindString("public.fp_items (TABLE)")
                 wizard.ButtonNext.PerformClick()
                 wizard.ButtonFinish.PerformClick()
-            End Sub)
+            End Sub,
+            Sub() AddIn.Ribbon.ButtonMergeToDB.DoClick())
         AddIn.Ribbon.ButtonDbSaveByMerge.DoClick()
         Assert.Equal("apple 1, pear 20, plum 30", Query("SELECT string_agg(name || ' ' || qty, ', ' ORDER BY id) FROM fp_items"))
 
-        WizardTests.DriveWizard(Sub() AddIn.Ribbon.ButtonPublishToDB.DoClick(),
+        WizardTests.DriveWizard(
             Sub(wizard)
                 WizardTests.Connect(wizard, "PostgreSQL", "savetodb")
                 wizard.TextBoxTableName.Text = "fp_published"
                 wizard.ButtonFinish.PerformClick()
-            End Sub)
+            End Sub,
+            Sub() AddIn.Ribbon.ButtonPublishToDB.DoClick())
         Dim copy = CType(App.ActiveSheet, Worksheet).ListObjects(1)
         Assert.Equal({"20.000", "30.000"}, copy.ListColumns("qty").DataBodyRange.Cells.Cast(Of Range).Select(Function(c) CStr(c.Text)))
     End Sub

@@ -49,21 +49,20 @@ Public Class WizardTests
     End Function
 
     ''' <summary>
-    ''' Runs the wizard; the steps drive its dialog once it shows, the parameter dialog is accepted
-    ''' and message boxes are closed (forms of this thread only). A step that leaves the dialog open
-    ''' fails the test with the dialog's message.
+    ''' Runs the wizard; the steps drive its dialog once it shows.
     ''' </summary>
     Private Shared Function RunWizard(ws As Worksheet, mode As ConnectDialogMode, steps As Action(Of FormConnect)) As Boolean
-        Dim result As Boolean
-        DriveWizard(Sub() result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode), steps)
+        Dim result = False
+        DriveWizard(steps, Sub() result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode))
         Return result
     End Function
 
     ''' <summary>
-    ''' Starts the wizard as start does (the wizard call, or a ribbon click that makes it) and
-    ''' drives it as RunWizard does.
+    ''' Does the work that opens the wizard; the steps drive its dialog once it shows, the parameter
+    ''' dialog is accepted and message boxes are closed (forms of this thread only). A step that
+    ''' leaves the dialog open fails the test with the dialog's message.
     ''' </summary>
-    Friend Shared Sub DriveWizard(start As Action, steps As Action(Of FormConnect))
+    Friend Shared Sub DriveWizard(steps As Action(Of FormConnect), work As Action)
         Dim failure As String = Nothing
         Dim driven = False
         Dim handler As EventHandler =
@@ -90,7 +89,7 @@ Public Class WizardTests
             End Sub
         AddHandler WinForms.Application.Idle, handler
         Try
-            start()
+            work()
             Assert.True(failure Is Nothing, failure)
         Finally
             RemoveHandler WinForms.Application.Idle, handler
