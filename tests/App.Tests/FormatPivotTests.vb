@@ -1,4 +1,3 @@
-Imports System.Data.Odbc
 Imports System.IO
 Imports Microsoft.Office.Interop.Excel
 Imports SaveToDB
@@ -26,8 +25,14 @@ Public Class FormatPivotTests
     Private ReadOnly CsvFile As String = Path.Combine(Path.GetTempPath(), "fp-" & Guid.NewGuid().ToString("N") & ".csv")
     Private AddIn As ThisAddIn
 
-    ''' <summary>fp_items with apple 1 and pear 2, and no saved format.</summary>
+    ''' <summary>
+    ''' fp_items with apple 1 and pear 2, and no saved format. The add-in's state of other tests'
+    ''' workbooks is dropped: their names (Book1, …) are the names this Excel gives new workbooks.
+    ''' </summary>
     Public Sub New()
+        For Each stale In DbApplication.GetDbWorkbooks()
+            DbApplication.WorkbookRemove(stale.Workbook.Name)
+        Next
         Query("DROP TABLE IF EXISTS fp_items; CREATE TABLE fp_items (id serial PRIMARY KEY, name varchar(20) NOT NULL, qty int);" &
               "INSERT INTO fp_items (name, qty) VALUES ('apple', 1), ('pear', 2); DELETE FROM xls.formats WHERE TABLE_NAME = 'fp_items'")
         DbLoader.ClearCache()
@@ -42,18 +47,8 @@ Public Class FormatPivotTests
         AddIn.OnShutdown()
     End Sub
 
-    ''' <summary>Runs the statements; returns the last one's first value.</summary>
     Private Shared Function Query(sql As String) As Object
-        Using db As New OdbcConnection(ConnectionText.Substring(5))
-            db.Open()
-            Dim result As Object = Nothing
-            For Each statement In sql.Split(";"c).Where(Function(s) Not String.IsNullOrWhiteSpace(s))
-                Using command As New OdbcCommand(statement, db)
-                    result = command.ExecuteScalar()
-                End Using
-            Next
-            Return result
-        End Using
+        Return WizardTests.Execute("PostgreSQL Unicode", sql)
     End Function
 
     ''' <summary>The first sheet of a new workbook that has the add-in (started) enabled.</summary>

@@ -14,11 +14,12 @@ Public Class WizardTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
 
-    Private Shared Function Execute(driver As String, sql As String, Optional database As String = "savetodb") As Object
+    ''' <summary>Runs the statements; returns the last one's first value.</summary>
+    Friend Shared Function Execute(driver As String, sql As String, Optional database As String = "savetodb") As Object
         Using db As New OdbcConnection("DRIVER={" & driver & "};SERVER=" & Host & ";DATABASE=" & database & ";UID=savetodb;PWD=savetodb")
             db.Open()
             Dim result As Object = Nothing
-            For Each statement In sql.Split(";"c)
+            For Each statement In sql.Split(";"c).Where(Function(s) Not String.IsNullOrWhiteSpace(s))
                 Using command As New OdbcCommand(statement, db)
                     result = command.ExecuteScalar()
                 End Using
