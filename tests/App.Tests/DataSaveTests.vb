@@ -180,7 +180,7 @@ Public Class DataSaveTests
     ''' returns the text of the file.
     ''' </summary>
     Private Shared Function ExportTable(sd As DbListObject, queryData As Boolean, ParamArray fileType() As String) As String
-        Dim fileName = Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid().ToString("N"))
+        Dim fileName = Path.Combine(DataTestWorkbook.Folder, "ds_" & Guid.NewGuid().ToString("N"))
         Dim timer As New WinForms.Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
@@ -201,7 +201,7 @@ Public Class DataSaveTests
         Else
             DbSaveAs.SaveTableDataAs(sd)
         End If
-        fileName = Directory.GetFiles(Path.GetTempPath(), Path.GetFileName(fileName) & "*").Single()
+        fileName = Directory.GetFiles(DataTestWorkbook.Folder, Path.GetFileName(fileName) & "*").Single()
         Dim text = File.ReadAllText(fileName)
         File.Delete(fileName)
         Return text
