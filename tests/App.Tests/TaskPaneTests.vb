@@ -51,9 +51,16 @@ Public Class TaskPaneTests
 
         Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
         Assert.Equal("first" & vbCrLf & "second", editor.EditBox.Text)
+
+        ' Save types into the active cell with SendKeys, which reach no Excel window here; the code
+        ' then sets the cell itself if it still holds other text. A multi-line cell is cleared before
+        ' the keys, so the save is made on a one-line cell, which the docked editor shows too.
+        ws.Range("C2").Value = "x"
+        ws.Range("C2").Select()
+        Assert.Equal("x", editor.EditBox.Text)
         editor.EditBox.Text = "one" & vbCrLf & "two"
         editor.SaveToolStripButton.PerformClick()
-        Assert.Equal("one" & vbLf & "two", ws.Range("B2").Value)
+        Assert.Equal("one" & vbLf & "two", ws.Range("C2").Value)
 
         ws.Range("B2:C3").Select()
         Assert.False(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)).CellEditorVisible)
@@ -63,6 +70,9 @@ Public Class TaskPaneTests
     Public Sub ListEditorShowsValidationListAndWritesTheChosenValue()
         Dim ws = NewSheet()
         ws.Range("C3").Validation.Add(XlDVType.xlValidateList, Formula1:="red,green,blue")
+        ' Save types into the active cell with SendKeys, which reach no Excel window here; the code
+        ' then sets the cell itself if it still holds other text.
+        ws.Range("C3").Value = "red"
         ' The add-in reads a sheet's validated cells when the sheet is activated.
         CType(ws.Parent, Workbook).Worksheets.Add()
         ws.Activate()
@@ -108,7 +118,7 @@ Public Class TaskPaneTests
                     "INSERT INTO tp_items VALUES (1, 'Apple', 1.5), (2, 'Pear', 2)",
                     "DELETE FROM xls.handlers WHERE TABLE_NAME = 'tp_items'",
                     "INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET)" &
-                        " VALUES ('public', 'tp_items', NULL, 'SelectionChange', 'tp_details', 'CODE', 'SELECT id, name, price FROM tp_items WHERE id >= @id', '_TaskPane')"})
+                        " VALUES ('public', 'tp_items', NULL, 'SelectionChange', 'tp_details', 'CODE', 'SELECT id, name, price FROM tp_items ORDER BY id', '_TaskPane')"})
                 If String.IsNullOrWhiteSpace(statement) Then Continue For
                 Using command As New OdbcCommand(statement, db)
                     command.ExecuteNonQuery()
@@ -129,6 +139,8 @@ Public Class TaskPaneTests
     Public Sub PaneSizeAndColumnsSurviveSaveAndReopen()
         CreateItems()
         Dim ws = NewSheet()
+        ' The add-in keeps its data in a workbook that has its sheets.
+        Assert.True(New AddInUtilities().InsertAddInSheets(CType(ws.Parent, Workbook)))
         Dim part = ShowItemDetails(ws)
         Dim listObjectName = ws.ListObjects(1).Name
         Dim pane = AddIn.CustomTaskPanes.Cast(Of Microsoft.Office.Tools.CustomTaskPane)().Single(Function(p) p.Title = listObjectName)

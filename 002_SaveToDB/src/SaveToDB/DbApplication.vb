@@ -13,10 +13,14 @@ Friend NotInheritable Class DbApplication
 
     ''' <summary>
     ''' On a miss, entries of workbooks no longer open are dropped first, then this one is added.
+    ''' The entry of a closed workbook of the same name is a miss.
     ''' </summary>
     Friend Shared Function GetDbWorkbook(ByVal wb As Excel.Workbook) As DbWorkbook
         Dim dbWb As DbWorkbook = Nothing
-        If DbWorkbooks.TryGetValue(wb.Name, dbWb) Then Return dbWb
+        If DbWorkbooks.TryGetValue(wb.Name, dbWb) Then
+            If dbWb.Workbook Is wb Then Return dbWb
+            WorkbookRemove(wb.Name)
+        End If
 
         Dim lookup As New Generic.HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each w As Excel.Workbook In wb.Application.Workbooks

@@ -7,7 +7,7 @@ Imports ClosedXML.Excel
 Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>Keeps sheets (with visibility), values, formulas, number formats, hidden rows and columns,
-    ''' column widths, tables and names.</summary>
+    ''' column widths, tables with their queries, and names.</summary>
     Friend Module WorkbookFile
 
         Friend Sub Save(wb As Workbook, file As String)
@@ -45,6 +45,8 @@ Namespace Microsoft.Office.Interop.Excel
                     For Each lo As ListObject In sheet._ListObjects
                         Dim table As IXLTable = xs.Range(lo._Area.R1, lo._Area.C1, lo._Area.R2, lo._Area.C2).CreateTable(lo._Name)
                         table.ShowTotalsRow = lo._ShowTotals
+                        Dim query As QueryTable = lo._QueryTable
+                        If query IsNot Nothing Then book.CustomProperties.Add(QueryPrefix & lo._Name, String.Join(vbLf, Joined(query.Connection), CInt(query.CommandType), Joined(query.CommandText)))
                     Next
                 Next
                 For Each n As Name In wb.NameList
@@ -94,6 +96,11 @@ Namespace Microsoft.Office.Interop.Excel
                         Dim lo As ListObject = sheet._ListObjects.Create(sheet, New Area(first.RowNumber, first.ColumnNumber, last.RowNumber, last.ColumnNumber), False, table.Name)
                         lo._ShowTotals = table.ShowTotalsRow
                         lo._IsEmpty = lo._Area.Rows = 2 AndAlso sheet.KeysIn(New Area(first.RowNumber + 1, first.ColumnNumber, first.RowNumber + 1, last.ColumnNumber), True).Count = 0
+                        Dim query As IXLCustomProperty = book.CustomProperties.FirstOrDefault(Function(p) p.Name = QueryPrefix & table.Name)
+                        If query Is Nothing Then Continue For
+                        Dim parts As String() = query.GetValue(Of String)().Split({vbLf}, 3, StringSplitOptions.None)
+                        lo._SourceType = XlListObjectSourceType.xlSrcQuery
+                        lo._QueryTable = New QueryTable With {._Table = lo, .Connection = parts(0), .CommandType = CType(CInt(parts(1)), XlCmdType), .CommandText = parts(2)}
                     Next
                 Next
                 For Each named As IXLNamedRange In book.NamedRanges
@@ -106,6 +113,15 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
             End Using
         End Sub
+
+        ''' <summary>A table's query is kept in a custom property named with this prefix and the table's
+        ''' name: its connection, command type and command text, one a line.</summary>
+        Private Const QueryPrefix As String = "QueryTable "
+
+        Private Function Joined(value As Object) As String
+            If TypeOf value Is Array Then Return String.Concat(CType(value, Array).Cast(Of Object))
+            Return CStr(value)
+        End Function
 
         Private Function MakeName(wb As Workbook, scope As Worksheet, named As IXLNamedRange) As Name
             Dim result As New Name With {._Workbook = wb, ._Scope = scope, ._Name = named.Name}
