@@ -9,12 +9,13 @@ Imports SaveToDB.Forms
 ''' The connection wizard as the ribbon runs it (DbConnectionWizard), its dialog driven through its
 ''' own controls while it is open: insert a table, publish a table, change the connection.
 ''' </summary>
+<Collection("Database")>
 Public Class WizardTests
 
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
 
-    Private Shared Function Execute(driver As String, sql As String) As Object
-        Using db As New OdbcConnection("DRIVER={" & driver & "};SERVER=" & Host & ";DATABASE=savetodb;UID=savetodb;PWD=savetodb")
+    Private Shared Function Execute(driver As String, sql As String, Optional database As String = "savetodb") As Object
+        Using db As New OdbcConnection("DRIVER={" & driver & "};SERVER=" & Host & ";DATABASE=" & database & ";UID=savetodb;PWD=savetodb")
             db.Open()
             Dim result As Object = Nothing
             For Each statement In sql.Split(";"c)
@@ -48,17 +49,31 @@ Public Class WizardTests
     End Function
 
     ''' <summary>
-    ''' Runs the wizard; the steps drive its dialog once it shows, and message boxes are closed. A
-    ''' step that leaves the dialog open fails the test with the dialog's message.
+    ''' Runs the wizard; the steps drive its dialog once it shows.
     ''' </summary>
     Private Shared Function RunWizard(ws As Worksheet, mode As ConnectDialogMode, steps As Action(Of FormConnect)) As Boolean
+        Dim result = False
+        DriveWizard(steps, Sub() result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode))
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Does the work that opens the wizard; the steps drive its dialog once it shows, the parameter
+    ''' dialog is accepted and message boxes are closed (forms of this thread only). A step that
+    ''' leaves the dialog open fails the test with the dialog's message.
+    ''' </summary>
+    Friend Shared Sub DriveWizard(steps As Action(Of FormConnect), work As Action)
         Dim failure As String = Nothing
         Dim driven = False
         Dim handler As EventHandler =
             Sub()
                 For Each form In WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
                     Dim wizard = TryCast(form, FormConnect)
-                    If wizard Is Nothing Then
+                    If Not form.Visible OrElse form.InvokeRequired Then
+                        Continue For
+                    ElseIf TypeOf form Is FormParameters Then
+                        DirectCast(form, FormParameters).ButtonOK.PerformClick()
+                    ElseIf wizard Is Nothing Then
                         form.Close()
                     ElseIf Not driven Then
                         driven = True
@@ -74,18 +89,17 @@ Public Class WizardTests
             End Sub
         AddHandler WinForms.Application.Idle, handler
         Try
-            Dim result = DbConnectionWizard.RunConnectionWizard(ws.Application, mode)
+            work()
             Assert.True(failure Is Nothing, failure)
-            Return result
         Finally
             RemoveHandler WinForms.Application.Idle, handler
         End Try
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The provider, server and database steps, each followed by Next.
     ''' </summary>
-    Private Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
+    Friend Shared Sub Connect(wizard As FormConnect, provider As String, database As String)
         wizard.ComboBoxProvider.SelectedIndex = wizard.ComboBoxProvider.FindString(provider)
         wizard.ButtonNext.PerformClick()
         wizard.ComboBoxServer.Text = Host
@@ -132,10 +146,14 @@ Public Class WizardTests
 
     <Fact>
     Public Sub ChangesConnectionOfTables()
-        Execute("MariaDB Unicode", "CREATE DATABASE IF NOT EXISTS savetodb_wizard; DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, 'Apple');" &
-            "DROP TABLE IF EXISTS savetodb_wizard.wz_items; CREATE TABLE savetodb_wizard.wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO savetodb_wizard.wz_items VALUES (1, 'Quince')")
+        Const Table = "DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, '{0}')"
+        If CLng(Execute("PostgreSQL Unicode", "SELECT COUNT(*) FROM pg_database WHERE datname = 'savetodb_wizard'")) = 0 Then
+            Execute("PostgreSQL Unicode", "CREATE DATABASE savetodb_wizard")
+        End If
+        Execute("PostgreSQL Unicode", String.Format(Table, "Apple"))
+        Execute("PostgreSQL Unicode", String.Format(Table, "Quince"), "savetodb_wizard")
         Dim ws = NewSheet({"x"}, {1})
-        InsertTable(ws, "MySQL", "savetodb.wz_items")
+        InsertTable(ws, "PostgreSQL", "public.wz_items")
         Assert.True(RunWizard(ws, ConnectDialogMode.SetupServers,
             Sub(wizard)
                 wizard.ButtonNext.PerformClick()
