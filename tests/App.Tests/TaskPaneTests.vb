@@ -118,7 +118,7 @@ Public Class TaskPaneTests
                     "INSERT INTO tp_items VALUES (1, 'Apple', 1.5), (2, 'Pear', 2)",
                     "DELETE FROM xls.handlers WHERE TABLE_NAME = 'tp_items'",
                     "INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET)" &
-                        " VALUES ('public', 'tp_items', NULL, 'SelectionChange', 'tp_details', 'CODE', 'SELECT id, name, price FROM tp_items ORDER BY id', '_TaskPane')"})
+                        " VALUES ('public', 'tp_items', NULL, 'SelectionChange', 'tp_details', 'CODE', 'SELECT id, name, price FROM tp_items WHERE id >= @id', '_TaskPane')"})
                 If String.IsNullOrWhiteSpace(statement) Then Continue For
                 Using command As New OdbcCommand(statement, db)
                     command.ExecuteNonQuery()

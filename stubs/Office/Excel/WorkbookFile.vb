@@ -46,7 +46,7 @@ Namespace Microsoft.Office.Interop.Excel
                         Dim table As IXLTable = xs.Range(lo._Area.R1, lo._Area.C1, lo._Area.R2, lo._Area.C2).CreateTable(lo._Name)
                         table.ShowTotalsRow = lo._ShowTotals
                         Dim query As QueryTable = lo._QueryTable
-                        If query IsNot Nothing Then book.CustomProperties.Add(QueryPrefix & lo._Name, String.Join(vbLf, Joined(query.Connection), CInt(query.CommandType), Joined(query.CommandText)))
+                        If query IsNot Nothing Then book.CustomProperties.Add(QueryPrefix & lo._Name, String.Join(vbLf, query.Connection, CInt(query.CommandType), query.CommandText))
                     Next
                 Next
                 For Each n As Name In wb.NameList
@@ -117,11 +117,6 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>A table's query is kept in a custom property named with this prefix and the table's
         ''' name: its connection, command type and command text, one a line.</summary>
         Private Const QueryPrefix As String = "QueryTable "
-
-        Private Function Joined(value As Object) As String
-            If TypeOf value Is Array Then Return String.Concat(CType(value, Array).Cast(Of Object))
-            Return CStr(value)
-        End Function
 
         Private Function MakeName(wb As Workbook, scope As Worksheet, named As IXLNamedRange) As Name
             Dim result As New Name With {._Workbook = wb, ._Scope = scope, ._Name = named.Name}
