@@ -1,7 +1,8 @@
 Imports Galtario.ExcelCore
 Imports Microsoft.Office.Interop.Excel
 
-''' <summary>UndoStack keeps shared state, so its cases run in one class.</summary>
+''' <summary>UndoStack keeps shared state, so its cases run in one class, and in the add-in's collection: its start sets UndoStack.Application.</summary>
+<Collection("Database")>
 Public Class UndoStackTests
 
     ''' <summary>Types each value into A1, A2… as its own undo step, telling UndoStack whose step it was.</summary>

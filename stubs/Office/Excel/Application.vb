@@ -48,6 +48,40 @@ Namespace Microsoft.Office.Interop.Excel
             undo._Action = AddressOf Me.Undo
             CommandBars("Worksheet Menu Bar").Controls.Add(Id:=18).Caption = "&Duplicate"
             CommandBars("Cell").Controls.Add(Id:=3125)._Action = Sub() CType(Selection, Range)?.ClearContents()
+            CommandBars("Worksheet Menu Bar").Controls.Add(Id:=873)._Action = Sub() CType(Selection, Range)?.ClearContents()
+            ' The table context menu: copy, paste, and insert or delete the active cell's table row.
+            Dim tableMenu As CommandBarControls = CommandBars("List Range Popup").Controls
+            Dim copy As CommandBarControl = tableMenu.Add(Id:=19)
+            copy.Caption = "&Copy"
+            copy._Action = Sub() CType(Selection, Range).Copy()
+            Dim paste As CommandBarControl = tableMenu.Add(Id:=22)
+            paste.Caption = "&Paste"
+            paste._Action = Sub()
+                                ' Out of copy mode, the text another program put on the clipboard is pasted.
+                                If CutCopyMode = 0 Then TypeValue(ActiveCell, Global.System.Windows.Forms.Clipboard.GetText()) Else ActiveCell.PasteSpecial()
+                            End Sub
+            Dim insert As CommandBarPopup = CType(tableMenu.Add(MsoControlType.msoControlPopup), CommandBarPopup)
+            insert.Caption = "&Insert"
+            Dim rowAbove As CommandBarControl = insert.Controls.Add()
+            rowAbove.Caption = "Table Rows &Above"
+            rowAbove._Action = Sub()
+                                   Dim table As ListObject = ActiveCell.ListObject
+                                   Dim index As Integer = ActiveCell.Row - table.Range.Row
+                                   UndoSteps.Add(New KeyValuePair(Of String, Action)("Insert Table Rows", Sub() table.ListRows(index).Delete()))
+                                   Dim added As Range = table.ListRows.Add(index).Range
+                                   added._Sheet.Changed(added)
+                               End Sub
+            Dim delete As CommandBarPopup = CType(tableMenu.Add(MsoControlType.msoControlPopup), CommandBarPopup)
+            delete.Caption = "&Delete"
+            Dim tableRow As CommandBarControl = delete.Controls.Add()
+            tableRow.Caption = "Table &Rows"
+            tableRow._Action = Sub()
+                                   Dim table As ListObject = ActiveCell.ListObject
+                                   Dim index As Integer = ActiveCell.Row - table.Range.Row
+                                   Dim values As Object = table.ListRows(index).Range.Formula
+                                   UndoSteps.Add(New KeyValuePair(Of String, Action)("Delete Table Rows", Sub() table.ListRows.Add(index).Range.Formula = values))
+                                   table.ListRows(index).Delete()
+                               End Sub
         End Sub
 
 #Region "State"
@@ -267,11 +301,12 @@ Namespace Microsoft.Office.Interop.Excel
             Return body(args.Where(Function(a) Not IsMissing(a)).ToArray())
         End Function
 
-        ''' <summary>What a user's typing does: writes the cell as a formula, keeps an undo step and raises SheetChange.</summary>
+        ''' <summary>What a user's typing does: keeps an undo step (listed already when SheetChange comes),
+        ''' writes the cell as a formula and raises SheetChange.</summary>
         Public Sub TypeValue(Target As Range, Value As Object)
             Dim before As Object = Target.Formula
-            Target.Formula = Value
             UndoSteps.Add(New KeyValuePair(Of String, Action)("Typing '" & CStr(Value) & "' in " & Target.Address(False, False), Sub() Target.Formula = before))
+            Target.Formula = Value
         End Sub
 
         ''' <summary>Undoes the user's last step.</summary>
