@@ -24,7 +24,7 @@ doubleclick <cell>             double-click a cell
 rightclick <cell> [caption]    right-click a cell: list its context menu, or choose the item with the caption
 refresh                        refresh the query of the table at the active cell, as Data > Refresh does
 answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells)
-sheet add [name] | rename <name> | delete [name] | activate <name>
+sheet add [name] | rename <name> | delete [name] | activate <name> | copy
 workbook new | open <file> | save [file] | close | activate <name>
 macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does
 print                          the active sheet's used range without hidden rows, its tables and the workbook's names
@@ -265,7 +265,8 @@ sheets and workbooks by address or name. A message box the add-in shows is print
                 Case "rename" : ActiveSheet.Name = name
                 Case "delete" : CType(If(name = "", ActiveSheet, book.Sheets(name)), Excel.Worksheet).Delete()
                 Case "activate" : CType(book.Sheets(name), Excel.Worksheet).Activate()
-                Case Else : Throw New ArgumentException("sheet add [name] | rename <name> | delete [name] | activate <name>")
+                Case "copy" : ActiveSheet.Copy(After:=ActiveSheet)
+                Case Else : Throw New ArgumentException("sheet add [name] | rename <name> | delete [name] | activate <name> | copy")
             End Select
         End Sub
 

@@ -66,6 +66,8 @@ Friend NotInheritable Class ThisAddIn
         ExcelHook.SetupHook()
         Global.TableViews.Windows.DvWindowManager.Startup(Application)
         UndoStack.Application = Application
+        ' Undo steps made before the start (or left from an earlier start) are not the add-in's.
+        UndoStack.UpdateLastUndoList(False)
 
         ExcelEvents.LoadWorkbooksAtStartup(Application)
         DbRibbonUpdate.UpdateRibbonStartupInfo()

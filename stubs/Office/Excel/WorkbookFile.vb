@@ -7,8 +7,11 @@ Imports ClosedXML.Excel
 Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>Keeps sheets (with visibility), values, formulas, number formats, hidden rows and columns,
-    ''' column widths, tables and names.</summary>
+    ''' column widths, tables (a query table's connection, command and row numbers as a custom document
+    ''' property, where Excel keeps its connection parts) and names.</summary>
     Friend Module WorkbookFile
+
+        Private Const QueryTableKey As String = "QueryTable "
 
         Friend Sub Save(wb As Workbook, file As String)
             Using book As New XLWorkbook()
@@ -45,6 +48,8 @@ Namespace Microsoft.Office.Interop.Excel
                     For Each lo As ListObject In sheet._ListObjects
                         Dim table As IXLTable = xs.Range(lo._Area.R1, lo._Area.C1, lo._Area.R2, lo._Area.C2).CreateTable(lo._Name)
                         table.ShowTotalsRow = lo._ShowTotals
+                        Dim qt As QueryTable = lo._QueryTable
+                        If qt IsNot Nothing Then book.CustomProperties.Add(QueryTableKey & lo._Name, String.Join(vbLf, CStr(qt.Connection), String.Concat(If(TryCast(qt.CommandText, Array), {qt.CommandText}).Cast(Of Object)), CInt(qt.CommandType), qt.RowNumbers))
                     Next
                 Next
                 For Each n As Name In wb.NameList
@@ -94,6 +99,12 @@ Namespace Microsoft.Office.Interop.Excel
                         Dim lo As ListObject = sheet._ListObjects.Create(sheet, New Area(first.RowNumber, first.ColumnNumber, last.RowNumber, last.ColumnNumber), False, table.Name)
                         lo._ShowTotals = table.ShowTotalsRow
                         lo._IsEmpty = lo._Area.Rows = 2 AndAlso sheet.KeysIn(New Area(first.RowNumber + 1, first.ColumnNumber, first.RowNumber + 1, last.ColumnNumber), True).Count = 0
+                        Dim query As IXLCustomProperty = book.CustomProperties.FirstOrDefault(Function(p) p.Name = QueryTableKey & table.Name)
+                        If query IsNot Nothing Then
+                            Dim parts As String() = CStr(query.Value).Split(CChar(vbLf))
+                            lo._SourceType = XlListObjectSourceType.xlSrcQuery
+                            lo._QueryTable = New QueryTable With {._Table = lo, .Connection = parts(0), .CommandText = parts(1), .CommandType = CType(CInt(parts(2)), XlCmdType), .RowNumbers = CBool(parts(3))}
+                        End If
                     Next
                 Next
                 For Each named As IXLNamedRange In book.NamedRanges

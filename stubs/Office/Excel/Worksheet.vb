@@ -126,7 +126,7 @@ Namespace Microsoft.Office.Interop.Excel
             End If
         End Sub
 
-        ''' <summary>Copies the sheet before or after another one, or into a new workbook, and activates the copy.</summary>
+        ''' <summary>Copies the sheet (tables with their queries) before or after another one, or into a new workbook, and activates the copy.</summary>
         Public Sub Copy(Optional Before As Object = Nothing, Optional After As Object = Nothing)
             Dim target As Workbook
             Dim position As Integer
@@ -155,6 +155,11 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim tableCopy As ListObject = copy._ListObjects.Create(copy, lo._Area, Nothing, target.UniqueTableName(lo._Name))
                 tableCopy._IsEmpty = lo._IsEmpty
                 tableCopy._ShowTotals = lo._ShowTotals
+                Dim qt As QueryTable = lo._QueryTable
+                If qt IsNot Nothing Then
+                    tableCopy._SourceType = lo._SourceType
+                    tableCopy._QueryTable = New QueryTable With {._Table = tableCopy, .Connection = qt.Connection, .CommandText = qt.CommandText, .CommandType = qt.CommandType, .RowNumbers = qt.RowNumbers}
+                End If
             Next
             For Each n As Name In _Workbook.NameList.Where(Function(x) x._Scope Is Me).ToList()
                 target.NameList.Add(New Name With {._Workbook = target, ._Scope = copy, ._Name = n._Name, ._Sheet = If(n._Sheet Is Me, copy, n._Sheet), ._Areas = n._Areas, ._Formula = n._Formula})
