@@ -203,4 +203,35 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>A table renamed keeps its configuration under the new name, and deleting its sheet
+    ''' rows removes the table and its configuration (the add-in started as ThisAddIn starts it, the
+    ''' table reloaded as a macro does).</summary>
+    <Fact>
+    Public Sub RenamedAndDeletedTablesAreNoticed()
+        Prepare()
+        Dim app As New Excel.Application()
+        Dim addIn As New SaveToDB.ThisAddIn(app)
+        addIn.OnStartup()
+        Try
+            Dim wb As Excel.Workbook = app.Workbooks.Add()
+            Dim ws As Excel.Worksheet = wb.Worksheets(1)
+            Dim utilities As New SaveToDB.AddInUtilities()
+            utilities.InsertAddInSheets(wb)
+            Assert.True(utilities.InsertConnectedListObject(ws.Range("A1"), ConnectionText, "public.ev_items", "TABLE"), utilities.LastResultMessage)
+            Dim listed = Function() Galtario.ExcelStorage.WorkbookAsDB.LoadArray(wb, "SaveToDB_Data", "ListObjects")
+
+            ws.ListObjects(1).Name = "Items"
+            Assert.True(utilities.Load(ws.ListObjects("Items")), utilities.LastResultMessage)
+            Assert.Equal("Items", listed()(1, 1))
+            ws.Range("1:3").Delete()
+
+            Assert.Null(listed())
+        Finally
+            For Each wb As Excel.Workbook In app.Workbooks.Cast(Of Excel.Workbook).ToArray()
+                wb.Close(False)
+            Next
+            addIn.OnShutdown()
+        End Try
+    End Sub
+
 End Class
