@@ -57,11 +57,19 @@ Public Class EventJobsTests
     ''' "ev_items_of|") of the routine, as "COLUMN_NAME|EVENT_NAME|HANDLER_NAME|HANDLER_TYPE|HANDLER_CODE|TARGET_WORKSHEET";
     ''' an empty part is NULL.</summary>
     Private Shared Sub Prepare(ParamArray handlers As String())
-        Execute({"TRUNCATE ev_items RESTART IDENTITY",
-                 "INSERT INTO ev_items (name, qty, cat_id) VALUES ('apple', 1, 1), ('pear', 2, 2)",
-                 "DELETE FROM xls.handlers WHERE TABLE_NAME LIKE 'ev_%'"}.Concat(handlers.Select(Function(handler) _
-                 "INSERT INTO xls.handlers (TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET, EDIT_PARAMETERS, TABLE_SCHEMA) VALUES (" &
-                 String.Join(", ", If(handler.StartsWith("ev_items_of|"), handler, "ev_items|" & handler).Split("|"c).Select(Function(part) If(part = "", "NULL", "'" & part.Replace("'", "''") & "'"))) & ", false, 'public')")).ToArray())
+        Execute("TRUNCATE ev_items RESTART IDENTITY",
+                "INSERT INTO ev_items (name, qty, cat_id) VALUES ('apple', 1, 1), ('pear', 2, 2)",
+                "DELETE FROM xls.handlers WHERE TABLE_NAME LIKE 'ev_%'")
+        Using db As New OdbcConnection(ConnectionText.Substring(5)), command As New OdbcCommand("INSERT INTO xls.handlers (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, EVENT_NAME, HANDLER_NAME, HANDLER_TYPE, HANDLER_CODE, TARGET_WORKSHEET, EDIT_PARAMETERS) VALUES ('public', ?, ?, ?, ?, ?, ?, ?, false)", db)
+            db.Open()
+            For Each handler In handlers
+                command.Parameters.Clear()
+                For Each part In If(handler.StartsWith("ev_items_of|"), handler, "ev_items|" & handler).Split("|"c)
+                    command.Parameters.AddWithValue("", If(part = "", CObj(DBNull.Value), part))
+                Next
+                command.ExecuteNonQuery()
+            Next
+        End Using
     End Sub
 
     ''' <summary>Starts the host (on the Excel given), enables the add-in in the active workbook, inserts

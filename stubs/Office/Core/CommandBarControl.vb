@@ -2,7 +2,7 @@
 
 Namespace Microsoft.Office.Core
 
-    ''' <summary>A control of a command bar. Built-in ones (Undo 128, Clear Contents 3125 and 873) run their
+    ''' <summary>A control of a command bar. Built-in ones (Undo 128, Clear Contents 3125 and 873, and the table menu's Copy, Paste and row items) run their
     ''' command on Execute; Undo lists the undo steps, newest first.</summary>
     Public Class CommandBarControl
         Friend _Parent As CommandBarControls

@@ -64,24 +64,28 @@ Namespace Microsoft.Office.Interop.Excel
             insert.Caption = "&Insert"
             Dim rowAbove As CommandBarControl = insert.Controls.Add()
             rowAbove.Caption = "Table Rows &Above"
-            rowAbove._Action = Sub()
-                                   Dim table As ListObject = ActiveCell.ListObject
-                                   Dim index As Integer = ActiveCell.Row - table.Range.Row
-                                   UndoSteps.Add(New KeyValuePair(Of String, Action)("Insert Table Rows", Sub() table.ListRows(index).Delete()))
-                                   Dim added As Range = table.ListRows.Add(index).Range
-                                   added._Sheet.Changed(added)
-                               End Sub
+            rowAbove._Action = Sub() EditTableRow(True)
             Dim delete As CommandBarPopup = CType(tableMenu.Add(MsoControlType.msoControlPopup), CommandBarPopup)
             delete.Caption = "&Delete"
             Dim tableRow As CommandBarControl = delete.Controls.Add()
             tableRow.Caption = "Table &Rows"
-            tableRow._Action = Sub()
-                                   Dim table As ListObject = ActiveCell.ListObject
-                                   Dim index As Integer = ActiveCell.Row - table.Range.Row
-                                   Dim values As Object = table.ListRows(index).Range.Formula
-                                   UndoSteps.Add(New KeyValuePair(Of String, Action)("Delete Table Rows", Sub() table.ListRows.Add(index).Range.Formula = values))
-                                   table.ListRows(index).Delete()
-                               End Sub
+            tableRow._Action = Sub() EditTableRow(False)
+        End Sub
+
+        ''' <summary>Inserts a table row above the active cell's row (raising SheetChange for it), or deletes
+        ''' that row, keeping an undo step.</summary>
+        Private Sub EditTableRow(insert As Boolean)
+            Dim table As ListObject = ActiveCell.ListObject
+            Dim index As Integer = ActiveCell.Row - table.Range.Row
+            If insert Then
+                UndoSteps.Add(New KeyValuePair(Of String, Action)("Insert Table Rows", Sub() table.ListRows(index).Delete()))
+                Dim added As Range = table.ListRows.Add(index).Range
+                added._Sheet.Changed(added)
+            Else
+                Dim values As Object = table.ListRows(index).Range.Formula
+                UndoSteps.Add(New KeyValuePair(Of String, Action)("Delete Table Rows", Sub() table.ListRows.Add(index).Range.Formula = values))
+                table.ListRows(index).Delete()
+            End If
         End Sub
 
 #Region "State"
