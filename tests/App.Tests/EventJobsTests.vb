@@ -211,34 +211,60 @@ Public Class EventJobsTests
         End Try
     End Sub
 
-    ''' <summary>A table renamed keeps its configuration under the new name, and deleting its sheet
-    ''' rows removes the table and its configuration (the add-in started as ThisAddIn starts it, the
-    ''' table reloaded as a macro does).</summary>
-    <Fact>
-    Public Sub RenamedAndDeletedTablesAreNoticed()
-        Prepare()
+    ''' <summary>Starts the add-in as ThisAddIn starts it, inserts ev_items at A1 of a new workbook
+    ''' through the automation object, does the steps and shuts the add-in down.</summary>
+    Private Shared Sub WithAddIn(steps As Action(Of Excel.Worksheet, SaveToDB.AddInUtilities))
         Dim app As New Excel.Application()
         Dim addIn As New SaveToDB.ThisAddIn(app)
         addIn.OnStartup()
         Try
-            Dim wb As Excel.Workbook = app.Workbooks.Add()
-            Dim ws As Excel.Worksheet = wb.Worksheets(1)
+            Dim ws As Excel.Worksheet = app.Workbooks.Add().Worksheets(1)
             Dim utilities As New SaveToDB.AddInUtilities()
-            utilities.InsertAddInSheets(wb)
+            utilities.InsertAddInSheets(ws.Parent)
             Assert.True(utilities.InsertConnectedListObject(ws.Range("A1"), ConnectionText, "public.ev_items", "TABLE"), utilities.LastResultMessage)
-            Dim listed = Function() Galtario.ExcelStorage.WorkbookAsDB.LoadArray(wb, "SaveToDB_Data", "ListObjects")
-
-            ws.ListObjects(1).Name = "Items"
-            Assert.True(utilities.Load(ws.ListObjects("Items")), utilities.LastResultMessage)
-            Assert.Equal("Items", listed()(1, 1))
-            ws.Range("1:3").Delete()
-
-            Assert.Null(listed())
+            steps(ws, utilities)
         Finally
             For Each wb As Excel.Workbook In app.Workbooks.Cast(Of Excel.Workbook).ToArray()
                 wb.Close(False)
             Next
             addIn.OnShutdown()
+        End Try
+    End Sub
+
+    ''' <summary>A table renamed keeps its configuration under the new name, and deleting its sheet
+    ''' rows removes the table and its configuration.</summary>
+    <Fact>
+    Public Sub RenamedAndDeletedTablesAreNoticed()
+        Prepare()
+        WithAddIn(
+            Sub(ws, utilities)
+                Dim listed = Function() Galtario.ExcelStorage.WorkbookAsDB.LoadArray(ws.Parent, "SaveToDB_Data", "ListObjects")
+
+                ws.ListObjects(1).Name = "Items"
+                Assert.True(utilities.Load(ws.ListObjects("Items")), utilities.LastResultMessage)
+                Assert.Equal("Items", listed()(1, 1))
+                ws.Range("1:3").Delete()
+
+                Assert.Null(listed())
+            End Sub)
+    End Sub
+
+    ''' <summary>The list editor offers the category names of a SelectionList handler.</summary>
+    <Fact>
+    Public Sub ListEditorOffersTheSelectionList()
+        Prepare("cat_id|SelectionList|ev_cats|TABLE||")
+        Dim shown As Boolean = TableViews.DvOptions.ShowListEditor
+        TableViews.DvOptions.ShowListEditor = True
+        Try
+            WithAddIn(
+                Sub(ws, utilities)
+                    ws.Range("E3").Select()
+
+                    Dim pane = SaveToDB.DbApplication.GetDbWorkbook(ws.Parent).CommonTaskPanes(SaveToDB.DbWorkbook.CommonTaskPane.ListEditor)
+                    Assert.Equal({"fruit", "veg"}, pane.Control.Controls.OfType(Of SaveToDB.TaskPartListEditor)().Single().Items.Cast(Of Object))
+                End Sub)
+        Finally
+            TableViews.DvOptions.ShowListEditor = shown
         End Try
     End Sub
 

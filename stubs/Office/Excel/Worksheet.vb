@@ -193,7 +193,8 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>An address ("A1", "A1:B2", "A1,C3", "Sheet!A1"), a name, a table name, or the box of two cells.</summary>
+        ''' <summary>An address ("A1", "A1:B2", "A1,C3", "Sheet!A1"), a name, a table name, a table column
+        ''' ("Table[Column]"), =INDIRECT("…") of one of these, or the box of two cells.</summary>
         Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
             Get
                 Dim first As Range = If(TypeOf Cell1 Is Range, CType(Cell1, Range), Resolve(CStr(Cell1)))
@@ -230,9 +231,13 @@ Namespace Microsoft.Office.Interop.Excel
             If areas IsNot Nothing Then Return New Range(target, areas)
             Dim n As Name = _Workbook.FindName(text.TrimStart("="c), Sheet)
             If n IsNot Nothing Then Return n.Target
+            ' =INDIRECT("reference"), and a table column as Table[Column].
+            Dim reference As Global.System.Text.RegularExpressions.Match = Global.System.Text.RegularExpressions.Regex.Match(text.TrimStart("="c), "^INDIRECT\(""(.+)""\)$|^([^\[]+)\[([^\]]+)\]$", Global.System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If reference.Groups(1).Success Then Return Resolve(reference.Groups(1).Value)
             For Each ws As Worksheet In _Workbook.SheetList
                 For Each lo As ListObject In ws._ListObjects
                     If String.Equals(lo._Name, text, StringComparison.OrdinalIgnoreCase) Then Return If(lo.DataBodyRange, lo.HeaderRowRange)
+                    If String.Equals(lo._Name, reference.Groups(2).Value, StringComparison.OrdinalIgnoreCase) Then Return CType(lo.ListColumns(reference.Groups(3).Value), ListColumn).DataBodyRange
                 Next
             Next
             Return Nothing
