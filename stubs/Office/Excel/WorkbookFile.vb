@@ -49,7 +49,7 @@ Namespace Microsoft.Office.Interop.Excel
                         Dim table As IXLTable = xs.Range(lo._Area.R1, lo._Area.C1, lo._Area.R2, lo._Area.C2).CreateTable(lo._Name)
                         table.ShowTotalsRow = lo._ShowTotals
                         Dim qt As QueryTable = lo._QueryTable
-                        If qt IsNot Nothing Then book.CustomProperties.Add(QueryTableKey & lo._Name, String.Join(vbLf, CStr(qt.Connection), String.Concat(If(TryCast(qt.CommandText, Array), {qt.CommandText}).Cast(Of Object)), CInt(qt.CommandType), qt.RowNumbers))
+                        If qt IsNot Nothing Then book.CustomProperties.Add(QueryTableKey & lo._Name, String.Join(vbLf, CStr(qt.Connection), CInt(qt.CommandType), qt.RowNumbers, String.Concat(If(TryCast(qt.CommandText, Array), {qt.CommandText}).Cast(Of Object))))
                     Next
                 Next
                 For Each n As Name In wb.NameList
@@ -101,9 +101,9 @@ Namespace Microsoft.Office.Interop.Excel
                         lo._IsEmpty = lo._Area.Rows = 2 AndAlso sheet.KeysIn(New Area(first.RowNumber + 1, first.ColumnNumber, first.RowNumber + 1, last.ColumnNumber), True).Count = 0
                         Dim query As IXLCustomProperty = book.CustomProperties.FirstOrDefault(Function(p) p.Name = QueryTableKey & table.Name)
                         If query IsNot Nothing Then
-                            Dim parts As String() = CStr(query.Value).Split(CChar(vbLf))
+                            Dim parts As String() = CStr(query.Value).Split({CChar(vbLf)}, 4)
                             lo._SourceType = XlListObjectSourceType.xlSrcQuery
-                            lo._QueryTable = New QueryTable With {._Table = lo, .Connection = parts(0), .CommandText = parts(1), .CommandType = CType(CInt(parts(2)), XlCmdType), .RowNumbers = CBool(parts(3))}
+                            lo._QueryTable = New QueryTable With {._Table = lo, .Connection = parts(0), .CommandType = CType(CInt(parts(1)), XlCmdType), .RowNumbers = CBool(parts(2)), .CommandText = parts(3)}
                         End If
                     Next
                 Next
