@@ -7,8 +7,11 @@ Imports ClosedXML.Excel
 Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>Keeps sheets (with visibility), values, formulas, number formats, hidden rows and columns,
-    ''' column widths, tables with their queries, and names.</summary>
+    ''' column widths, tables (a query table's connection, command and row numbers as a custom document
+    ''' property, where Excel keeps its connection parts) and names.</summary>
     Friend Module WorkbookFile
+
+        Private Const QueryTableKey As String = "QueryTable "
 
         Friend Sub Save(wb As Workbook, file As String)
             Using book As New XLWorkbook()
@@ -45,8 +48,8 @@ Namespace Microsoft.Office.Interop.Excel
                     For Each lo As ListObject In sheet._ListObjects
                         Dim table As IXLTable = xs.Range(lo._Area.R1, lo._Area.C1, lo._Area.R2, lo._Area.C2).CreateTable(lo._Name)
                         table.ShowTotalsRow = lo._ShowTotals
-                        Dim query As QueryTable = lo._QueryTable
-                        If query IsNot Nothing Then book.CustomProperties.Add(QueryPrefix & lo._Name, String.Join(vbLf, query.Connection, CInt(query.CommandType), query.CommandText))
+                        Dim qt As QueryTable = lo._QueryTable
+                        If qt IsNot Nothing Then book.CustomProperties.Add(QueryTableKey & lo._Name, String.Join(vbLf, CStr(qt.Connection), CInt(qt.CommandType), qt.RowNumbers, String.Concat(If(TryCast(qt.CommandText, Array), {qt.CommandText}).Cast(Of Object))))
                     Next
                 Next
                 For Each n As Name In wb.NameList
@@ -96,11 +99,12 @@ Namespace Microsoft.Office.Interop.Excel
                         Dim lo As ListObject = sheet._ListObjects.Create(sheet, New Area(first.RowNumber, first.ColumnNumber, last.RowNumber, last.ColumnNumber), False, table.Name)
                         lo._ShowTotals = table.ShowTotalsRow
                         lo._IsEmpty = lo._Area.Rows = 2 AndAlso sheet.KeysIn(New Area(first.RowNumber + 1, first.ColumnNumber, first.RowNumber + 1, last.ColumnNumber), True).Count = 0
-                        Dim query As IXLCustomProperty = book.CustomProperties.FirstOrDefault(Function(p) p.Name = QueryPrefix & table.Name)
-                        If query Is Nothing Then Continue For
-                        Dim parts As String() = query.GetValue(Of String)().Split({vbLf}, 3, StringSplitOptions.None)
-                        lo._SourceType = XlListObjectSourceType.xlSrcQuery
-                        lo._QueryTable = New QueryTable With {._Table = lo, .Connection = parts(0), .CommandType = CType(CInt(parts(1)), XlCmdType), .CommandText = parts(2)}
+                        Dim query As IXLCustomProperty = book.CustomProperties.FirstOrDefault(Function(p) p.Name = QueryTableKey & table.Name)
+                        If query IsNot Nothing Then
+                            Dim parts As String() = CStr(query.Value).Split({CChar(vbLf)}, 4)
+                            lo._SourceType = XlListObjectSourceType.xlSrcQuery
+                            lo._QueryTable = New QueryTable With {._Table = lo, .Connection = parts(0), .CommandType = CType(CInt(parts(1)), XlCmdType), .RowNumbers = CBool(parts(2)), .CommandText = parts(3)}
+                        End If
                     Next
                 Next
                 For Each named As IXLNamedRange In book.NamedRanges
@@ -113,10 +117,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
             End Using
         End Sub
-
-        ''' <summary>A table's query is kept in a custom property named with this prefix and the table's
-        ''' name: its connection, command type and command text, one a line.</summary>
-        Private Const QueryPrefix As String = "QueryTable "
 
         Private Function MakeName(wb As Workbook, scope As Worksheet, named As IXLNamedRange) As Name
             Dim result As New Name With {._Workbook = wb, ._Scope = scope, ._Name = named.Name}
