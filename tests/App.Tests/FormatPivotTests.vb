@@ -25,14 +25,8 @@ Public Class FormatPivotTests
     Private ReadOnly CsvFile As String = Path.Combine(Path.GetTempPath(), "fp-" & Guid.NewGuid().ToString("N") & ".csv")
     Private AddIn As ThisAddIn
 
-    ''' <summary>
-    ''' fp_items with apple 1 and pear 2, and no saved format. The add-in's state of other tests'
-    ''' workbooks is dropped: their names (Book1, …) are the names this Excel gives new workbooks.
-    ''' </summary>
+    ''' <summary>fp_items with apple 1 and pear 2, and no saved format.</summary>
     Public Sub New()
-        For Each stale In DbApplication.GetDbWorkbooks()
-            DbApplication.WorkbookRemove(stale.Workbook.Name)
-        Next
         Query("DROP TABLE IF EXISTS fp_items; CREATE TABLE fp_items (id serial PRIMARY KEY, name varchar(20) NOT NULL, qty int);" &
               "INSERT INTO fp_items (name, qty) VALUES ('apple', 1), ('pear', 2); DELETE FROM xls.formats WHERE TABLE_NAME = 'fp_items'")
         DbLoader.ClearCache()
@@ -115,7 +109,6 @@ Public Class FormatPivotTests
     <Fact>
     Public Sub TableFormatsClearedAppliedAndKeptInTheDatabase()
         Dim lo = InsertTable("TABLE")
-        Dim name = lo.ListColumns("name").DataBodyRange
         Dim qty = lo.ListColumns("qty").DataBodyRange
         Dim listed = Function(table As ListObject)
                          Dim formats As New List(Of Forms.DbTableFormatInfo)
