@@ -181,26 +181,34 @@ Public Class DataSaveTests
     ''' </summary>
     Private Shared Function ExportTable(sd As DbListObject, queryData As Boolean, ParamArray fileType() As String) As String
         Dim fileName = Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid().ToString("N"))
-        Dim timer As New WinForms.Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                For Each form In WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
-                    Dim dialog = TryCast(form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(form), WinForms.FileDialog)
-                    If dialog Is Nothing Then Continue For
-                    timer.Stop()
-                    Dim control = Function(name As String) GetType(WinForms.FileDialog).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)
-                    Dim types = CType(control("fileTypeComboBox"), WinForms.ComboBox)
-                    types.SelectedIndex = Enumerable.Range(0, types.Items.Count).First(Function(i) fileType.All(Function(word) types.Items(i).ToString().Contains(word)))
-                    CType(control("fileNameComboBox"), WinForms.ComboBox).Text = fileName
-                    CType(control("openSaveButton"), WinForms.Button).PerformClick()
-                Next
-            End Sub
-        timer.Start()
-        If queryData Then
-            DbSaveAs.SaveQueryDataAs(sd, Nothing)
-        Else
-            DbSaveAs.SaveTableDataAs(sd)
-        End If
+        ' Mono's save dialog now and then closes by itself before it can be answered; the export is
+        ' then asked for again.
+        Dim answered As Boolean = False
+        For attempt As Integer = 1 To 5
+            Using timer As New WinForms.Timer With {.Interval = 100}
+                AddHandler timer.Tick,
+                    Sub()
+                        For Each form In WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
+                            Dim dialog = TryCast(form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(form), WinForms.FileDialog)
+                            If dialog Is Nothing OrElse Not form.Visible Then Continue For
+                            timer.Stop()
+                            answered = True
+                            Dim control = Function(name As String) GetType(WinForms.FileDialog).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)
+                            Dim types = CType(control("fileTypeComboBox"), WinForms.ComboBox)
+                            types.SelectedIndex = Enumerable.Range(0, types.Items.Count).First(Function(i) fileType.All(Function(word) types.Items(i).ToString().Contains(word)))
+                            CType(control("fileNameComboBox"), WinForms.ComboBox).Text = fileName
+                            CType(control("openSaveButton"), WinForms.Button).PerformClick()
+                        Next
+                    End Sub
+                timer.Start()
+                If queryData Then
+                    DbSaveAs.SaveQueryDataAs(sd, Nothing)
+                Else
+                    DbSaveAs.SaveTableDataAs(sd)
+                End If
+            End Using
+            If answered Then Exit For
+        Next
         fileName = Directory.GetFiles(Path.GetTempPath(), Path.GetFileName(fileName) & "*").Single()
         Dim text = File.ReadAllText(fileName)
         File.Delete(fileName)
