@@ -4,7 +4,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The areas of a range, each as a Range.</summary>
     Public Class Areas
-        Implements IEnumerable
+        Inherits ItemList
 
         Default Public ReadOnly Property Item(Index As Integer) As Range
             Get
@@ -17,16 +17,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Items.Count
             End Get
         End Property
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

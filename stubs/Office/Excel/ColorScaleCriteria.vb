@@ -3,7 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class ColorScaleCriteria
-        Implements IEnumerable
+        Inherits ItemList
 
         Default Public ReadOnly Property _Default(Index As Object) As ColorScaleCriterion
             Get
@@ -16,16 +16,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Items.Count
             End Get
         End Property
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

@@ -3,7 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class PivotCaches
-        Implements IEnumerable
+        Inherits ItemList
 
         Friend _Workbook As Workbook
 
@@ -22,16 +22,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Item(Index As Object) As PivotCache
             Return CType(ItemAt(Index), PivotCache)
-        End Function
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
         End Function
     End Class
 

@@ -3,7 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class PivotFields
-        Implements IEnumerable
+        Inherits ItemList
 
         Public ReadOnly Property Count As Integer
             Get
@@ -13,16 +13,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Item(Index As Object) As Object
             Return ItemAt(Index)
-        End Function
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
         End Function
     End Class
 

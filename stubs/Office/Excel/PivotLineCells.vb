@@ -3,7 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class PivotLineCells
-        Implements IEnumerable
+        Inherits ItemList
 
         Default Public ReadOnly Property _Default(Index As Object) As PivotCell
             Get
@@ -22,16 +22,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return ItemAt(Index)
             End Get
         End Property
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

@@ -3,17 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class PivotLines
-        Implements IEnumerable
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
+        Inherits ItemList
     End Class
 
 End Namespace

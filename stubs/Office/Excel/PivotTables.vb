@@ -4,7 +4,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The pivot tables of a worksheet.</summary>
     Public Class PivotTables
-        Implements IEnumerable
+        Inherits ItemList
 
         Friend _Sheet As Worksheet
 
@@ -16,16 +16,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Item(Index As Object) As PivotTable
             Return CType(ItemAt(Index), PivotTable)
-        End Function
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
         End Function
     End Class
 

@@ -3,7 +3,7 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class SortFields
-        Implements IEnumerable
+        Inherits ItemList
 
         Public Function Add(Key As Range, Optional SortOn As Object = Nothing, Optional Order As Object = Nothing, Optional CustomOrder As Object = Nothing, Optional DataOption As Object = Nothing) As SortField
             Dim result As New SortField With {.Key = Key, .Order = If(IsMissing(Order), XlSortOrder.xlAscending, CType(Order, XlSortOrder))}
@@ -22,16 +22,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Items.Count
             End Get
         End Property
-
-        Friend ReadOnly Items As New List(Of Object)
-
-        Friend Function ItemAt(index As Object) As Object
-            Return FindItem(Items, index)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
     End Class
 
 End Namespace
