@@ -1,5 +1,4 @@
 Imports System.Data
-Imports System.Data.Odbc
 Imports System.IO
 Imports WinForms = System.Windows.Forms
 Imports Galtario.ConnectionWizard
@@ -29,19 +28,8 @@ Public Class FormsTests
 
     ''' <summary>Starts the add-in and inserts fm_items at A1 of a new workbook.</summary>
     Public Sub New()
-        Dim script = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "postgresql.sql"))
-        Using db As New OdbcConnection(ConnectionText.Substring(5))
-            db.Open()
-            For Each statement In script.Split(";"c).Concat({
-                    "DROP TABLE IF EXISTS fm_items",
-                    "CREATE TABLE fm_items (id int PRIMARY KEY, name varchar(20))",
-                    "INSERT INTO fm_items VALUES (1, 'apple'), (2, 'pear')"})
-                If String.IsNullOrWhiteSpace(statement) Then Continue For
-                Using command As New OdbcCommand(statement, db)
-                    command.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        WizardTests.Execute("PostgreSQL Unicode", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "postgresql.sql")) &
+            ";DROP TABLE IF EXISTS fm_items;CREATE TABLE fm_items (id int PRIMARY KEY, name varchar(20));INSERT INTO fm_items VALUES (1, 'apple'), (2, 'pear')")
         DbLoader.ClearCache()
         AddIn.OnStartup()
         Book = App.Workbooks.Add()
