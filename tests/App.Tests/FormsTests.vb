@@ -145,4 +145,26 @@ Public Class FormsTests
         Assert.True(failure Is Nothing, failure?.ToString())
     End Sub
 
+    ''' <summary>Started as Excel in a language with no translation file: OK saves the interface language English.</summary>
+    <Fact>
+    Public Sub OptionsOkUnderALanguageWithoutTranslationSavesEnglish()
+        Dim culture = Threading.Thread.CurrentThread.CurrentUICulture
+        Using New RegistryValues("DisplayLanguage")
+            Try
+                AddIn.OnShutdown()
+                Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("de-DE")
+                AddIn.OnStartup()
+                Using form = NewForm("FormOptions")
+                    form.Show()
+                    CType(form, FormOptions).ButtonOK.PerformClick()
+
+                    Assert.False(form.Visible)
+                    Assert.Equal("en", AppReg.DbRegistry.DisplayLanguage)
+                End Using
+            Finally
+                Threading.Thread.CurrentThread.CurrentUICulture = culture
+            End Try
+        End Using
+    End Sub
+
 End Class

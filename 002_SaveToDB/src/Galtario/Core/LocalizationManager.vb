@@ -42,14 +42,15 @@ Friend NotInheritable Class LocalizationManager
     ''' <summary>
     ''' Makes culture the interface culture and reads its translations for prefix. Translations
     ''' read before for the same culture (another prefix) are kept. The file of the culture's
-    ''' language (SaveToDB-ru.txt for ru-RU) serves when the culture has none of its own.
+    ''' language (SaveToDB-ru.txt for ru-RU) serves when the culture has none of its own; with
+    ''' neither, the interface culture is English, whose strings are shown.
     ''' </summary>
     Friend Shared Sub Load(prefix As String, culture As CultureInfo)
         If Not culture.Equals(_CultureInfo) Then _Strings.Clear()
         _CultureInfo = culture
         Dim fileName = {culture.Name, culture.TwoLetterISOLanguageName}.
             Select(Function(name) Path.Combine(AddInFolder, prefix & name & ".txt")).FirstOrDefault(AddressOf File.Exists)
-        If fileName Is Nothing Then Return
+        If fileName Is Nothing Then _CultureInfo = New CultureInfo("en") : Return
         For Each line In File.ReadAllLines(fileName)
             Dim i = line.IndexOf("="c)
             If i > 0 Then _Strings(line.Substring(0, i)) = line.Substring(i + 1)
