@@ -38,7 +38,7 @@ Public Class StartTests
         SaveToDB.DbLoader.ClearCache()
     End Sub
 
-    Private ReadOnly _TestedValues As New RegistryValues("HideAdvancedMenuItems", "TemplatePath")
+    Private ReadOnly _TestedValues As New RegistryValues("HideAdvancedMenuItems", "TemplatePath", "ShowCellEditor")
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _TestedValues.Dispose()
@@ -159,6 +159,19 @@ Public Class StartTests
         Dim states = Regex.Matches(output, "(?m)^ *\w+ (?:CheckBoxHideAdvancedMenuItems|ButtonDbSaveSQL) .*?\r?$").Cast(Of Match).Select(Function(m) m.Value.Trim().Replace(" disabled", "").Replace(" *", ""))
         Assert.Equal({"button ButtonDbSaveSQL ""Show Save SQL"" hidden", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [x]",
                       "button ButtonDbSaveSQL ""Show Save SQL""", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [ ]"}, states)
+    End Sub
+
+    ''' <summary>Show Cell Editor turned off is stored when the add-in shuts down, for the next start.</summary>
+    <Fact>
+    Public Sub ShowCellEditorTurnedOffIsKeptForTheNextStart()
+        TableViews.DvOptions.ShowCellEditor = True
+        Try
+            RunHost({"click CheckBoxShowCellEditor"})
+
+            Assert.False(CBool(DbRegistry.GetValue("ShowCellEditor", True)))
+        Finally
+            TableViews.DvOptions.ShowCellEditor = True
+        End Try
     End Sub
 
     <Fact>

@@ -83,6 +83,7 @@ Friend NotInheritable Class ThisAddIn
         ExcelEvents.Shutdown()
         DvExcelEvents.Shutdown()
         DbExcelEvents.DbExcelEvents.Shutdown()
+        TableViews.DvOptions.SaveOptions()
         UndoStack.Application = Nothing
     End Sub
 
