@@ -161,6 +161,15 @@ Public Class StartTests
                       "button ButtonDbSaveSQL ""Show Save SQL""", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [ ]"}, states)
     End Sub
 
+    ''' <summary>On a blank sheet the simple ribbon still offers Connect to Database and Options; the trial notice is a button.</summary>
+    <Fact>
+    Public Sub HideAdvancedMenuItemsOnABlankSheetKeepsConnectAndOptions()
+        Dim output = RunHost({"click CheckBoxHideAdvancedMenuItems", "ribbon", "click CheckBoxHideAdvancedMenuItems"})
+
+        Assert.Matches("group \w+ ""Wizards""\r?\n\s+button ButtonConnectToDB2 ", output)
+        Assert.Contains("button LabelCopyrightInfo3 ", output)
+    End Sub
+
     ''' <summary>Show Cell Editor turned off is stored when the add-in shuts down, for the next start.</summary>
     <Fact>
     Public Sub ShowCellEditorTurnedOffIsKeptForTheNextStart()
