@@ -150,6 +150,13 @@ Public Class AutomationTests
         Assert.Matches("Start Workbook Options\t*\r?\n12\tde-DE\tTRUE\t", output)
     End Sub
 
+    <Fact>
+    Public Sub RemoveAddInSheetsRemovesThem()
+        Dim output = RunHost({"macro RemoveAddInSheets", "print"})
+
+        Assert.Matches("(?m)^True\r?\n.*; sheets: Sheet1\r?$", output)
+    End Sub
+
     ''' <summary>The host with the add-in, the ribbon's connection wizard driven to the PostgreSQL
     ''' database (and to the object given) when a command opens it.</summary>
     Private Shared Function RunHostWithWizard(database As String, queryObject As String, ParamArray commands As String()) As String

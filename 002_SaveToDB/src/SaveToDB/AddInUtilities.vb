@@ -1176,7 +1176,7 @@ Namespace SaveToDB
                 Return LastBadResult(LocalizationManager.GetString(ActiveWorkbookIsNothing))
             End If
             Try
-                DbSheets.Show(Workbook) = True
+                DbSheets.Remove(Workbook)
             Catch ex As COMException
                 Return LastBadResult(ex.Message)
             End Try
