@@ -142,6 +142,23 @@ Public Class TableViewsTests
     End Sub
 
     <Fact>
+    Public Sub OrganizerDeletesTheLastViewAndStaysOpen()
+        Dim lo As ListObject = OpenTable()
+        Dim table As New DvListObject(lo)
+        For Each name In {"A", "B", "C"}
+            DvApp.SaveView(table, name)
+        Next
+        Using form As New FormTableViews With {.Workbook = CType(lo.Parent, Worksheet).Parent, .ListObject = table}
+            form.Show()
+            form.ListBoxViews.SelectedIndex = 2
+
+            form.ButtonDelete.PerformClick()
+            Assert.Equal({"A", "B"}, form.ListBoxViews.Items.Cast(Of String))
+            Assert.Equal("B", form.ListBoxViews.SelectedItem)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AddWindowSplitsTheActiveWindowAndArrangeKeepsThemApart()
         Dim lo As ListObject = OpenTable()
         Dim wb As Workbook = CType(lo.Parent, Worksheet).Parent

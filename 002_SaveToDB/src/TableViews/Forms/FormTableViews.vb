@@ -43,10 +43,10 @@ Friend Class FormTableViews
 
     Private Sub UpdateListBoxViews()
         RemoveHandler Me.ListBoxViews.SelectedIndexChanged, AddressOf ListBoxViews_SelectedIndexChanged
-        ' The list box is bound to the same list instance, which was edited in place. Clearing
-        ' DataSource first forces it to read the items again.
+        ' The list was edited in place. The list box is bound to a copy of it, as Mono's list box
+        ' bound again to the same list keeps its old position, past the end of a shorter list.
         Me.ListBoxViews.DataSource = Nothing
-        Me.ListBoxViews.DataSource = Me.ViewsList
+        Me.ListBoxViews.DataSource = New List(Of String)(Me.ViewsList)
         AddHandler Me.ListBoxViews.SelectedIndexChanged, AddressOf ListBoxViews_SelectedIndexChanged
     End Sub
 
