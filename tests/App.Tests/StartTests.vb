@@ -152,6 +152,22 @@ Public Class StartTests
         End Try
     End Sub
 
+    ''' <summary>A template path set through Options, twice, lists its templates once, in a menu shown at once.</summary>
+    <Fact>
+    Public Sub TemplatePathSetTwiceListsItsTemplatesOnce()
+        Dim folder = Path.Combine(Path.GetTempPath(), "StartTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(folder, "Sales"))
+        File.WriteAllText(Path.Combine(folder, "Sales", "Orders.xlsx"), "")
+        Try
+            Dim setPath = "macro Options.set_TemplatePath """ & folder & """"
+            Dim output = RunHost({setPath, setPath, "choose MenuWorkbookTemplates"})
+
+            Assert.Single(Regex.Matches(output, "Sales > Orders.xlsx"))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub HideAdvancedMenuItemsHidesThemUntilUnchecked()
         Dim output = Run("click CheckBoxHideAdvancedMenuItems", "ribbon", "click CheckBoxHideAdvancedMenuItems", "ribbon")

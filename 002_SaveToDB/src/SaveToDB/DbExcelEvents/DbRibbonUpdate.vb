@@ -410,6 +410,7 @@ Namespace SaveToDB.DbExcelEvents
         Friend Shared Sub UpdateWorkbookTemplates()
             Dim assemblyFolder = Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly.CodeBase).LocalPath)
             Dim templatePath = DbRegistry.TemplatePath
+            MyRibbon.MenuWorkbookTemplates.Items.Clear()
             ' A template path from the registry replaces the default Templates folder. The two
             ' sibling folders below are scanned in either case.
             If String.IsNullOrEmpty(templatePath) Then templatePath = assemblyFolder & "\Templates"
@@ -423,9 +424,11 @@ Namespace SaveToDB.DbExcelEvents
             ProcessWorkbookTemplateFolder(templatePath)
 
             ' Entries from all scanned folders share one menu, which is hidden when none were
-            ' found.
+            ' found and shown in the full ribbon otherwise.
             If MyRibbon.MenuWorkbookTemplates.Items.Count = 0 Then
                 MyRibbon.MenuWorkbookTemplates.Visible = False
+            Else
+                MyRibbon.MenuWorkbookTemplates.Visible = IsFullRibbon
             End If
         End Sub
 
