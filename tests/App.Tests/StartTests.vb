@@ -38,7 +38,7 @@ Public Class StartTests
         SaveToDB.DbLoader.ClearCache()
     End Sub
 
-    Private ReadOnly _TestedValues As New RegistryValues("HideAdvancedMenuItems", "TemplatePath")
+    Private ReadOnly _TestedValues As New RegistryValues("HideAdvancedMenuItems", "TemplatePath", "ShowCellEditor")
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _TestedValues.Dispose()
@@ -152,6 +152,22 @@ Public Class StartTests
         End Try
     End Sub
 
+    ''' <summary>A template path set through Options, twice, lists its templates once, in a menu shown at once.</summary>
+    <Fact>
+    Public Sub TemplatePathSetTwiceListsItsTemplatesOnce()
+        Dim folder = Path.Combine(Path.GetTempPath(), "StartTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(folder, "Sales"))
+        File.WriteAllText(Path.Combine(folder, "Sales", "Orders.xlsx"), "")
+        Try
+            Dim setPath = "macro Options.set_TemplatePath """ & folder & """"
+            Dim output = RunHost({setPath, setPath, "choose MenuWorkbookTemplates"})
+
+            Assert.Single(Regex.Matches(output, "Sales > Orders.xlsx"))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub HideAdvancedMenuItemsHidesThemUntilUnchecked()
         Dim output = Run("click CheckBoxHideAdvancedMenuItems", "ribbon", "click CheckBoxHideAdvancedMenuItems", "ribbon")
@@ -159,6 +175,28 @@ Public Class StartTests
         Dim states = Regex.Matches(output, "(?m)^ *\w+ (?:CheckBoxHideAdvancedMenuItems|ButtonDbSaveSQL) .*?\r?$").Cast(Of Match).Select(Function(m) m.Value.Trim().Replace(" disabled", "").Replace(" *", ""))
         Assert.Equal({"button ButtonDbSaveSQL ""Show Save SQL"" hidden", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [x]",
                       "button ButtonDbSaveSQL ""Show Save SQL""", "checkBox CheckBoxHideAdvancedMenuItems ""Hide Advanced Menu Items"" [ ]"}, states)
+    End Sub
+
+    ''' <summary>On a blank sheet the simple ribbon still offers Connect to Database and Options; the trial notice is a button.</summary>
+    <Fact>
+    Public Sub HideAdvancedMenuItemsOnABlankSheetKeepsConnectAndOptions()
+        Dim output = RunHost({"click CheckBoxHideAdvancedMenuItems", "ribbon", "click CheckBoxHideAdvancedMenuItems"})
+
+        Assert.Matches("group \w+ ""Wizards""\r?\n\s+button ButtonConnectToDB2 ", output)
+        Assert.Contains("button LabelCopyrightInfo3 ", output)
+    End Sub
+
+    ''' <summary>Show Cell Editor turned off is stored when the add-in shuts down, for the next start.</summary>
+    <Fact>
+    Public Sub ShowCellEditorTurnedOffIsKeptForTheNextStart()
+        TableViews.DvOptions.ShowCellEditor = True
+        Try
+            RunHost({"click CheckBoxShowCellEditor"})
+
+            Assert.False(CBool(DbRegistry.GetValue("ShowCellEditor", True)))
+        Finally
+            TableViews.DvOptions.ShowCellEditor = True
+        End Try
     End Sub
 
     <Fact>
