@@ -67,6 +67,20 @@ Public Class TaskPaneTests
     End Sub
 
     <Fact>
+    Public Sub CellEditorShowsInAWindowOfItsOwnWhileVisible()
+        Dim ws = NewSheet()
+        App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+        ws.Range("B2").Select()
+
+        Dim window = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor).FindForm()
+        Assert.True(window IsNot Nothing AndAlso window.Visible)
+        Assert.Equal("Cell Editor", window.Text)
+
+        ws.Range("B2:C3").Select()
+        Assert.False(window.Visible)
+    End Sub
+
+    <Fact>
     Public Sub ListEditorShowsValidationListAndWritesTheChosenValue()
         Dim ws = NewSheet()
         ws.Range("C3").Validation.Add(XlDVType.xlValidateList, Formula1:="red,green,blue")

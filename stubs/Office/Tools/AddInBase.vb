@@ -48,11 +48,13 @@ Namespace Microsoft.Office.Tools
 
         Public Function Add(control As System.Windows.Forms.UserControl, title As String) As CustomTaskPane
             Dim pane As New CustomTaskPane() With {.Control = control, .Title = title, .Width = control.Width, .Height = control.Height}
+            pane.CreateWindow()
             Items.Add(pane)
             Return pane
         End Function
 
         Public Function Remove(pane As CustomTaskPane) As Boolean
+            pane.CloseWindow()
             Return Items.Remove(pane)
         End Function
 
@@ -69,6 +71,7 @@ Namespace Microsoft.Office.Tools
         End Property
 
         Public Sub Clear()
+            Items.ForEach(Sub(pane) pane.CloseWindow())
             Items.Clear()
         End Sub
 
