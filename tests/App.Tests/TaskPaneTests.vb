@@ -52,15 +52,17 @@ Public Class TaskPaneTests
         Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
         Assert.Equal("first" & vbCrLf & "second", editor.EditBox.Text)
 
-        ' Save types into the active cell with SendKeys, which reach no Excel window here; the code
-        ' then sets the cell itself if it still holds other text. A multi-line cell is cleared before
-        ' the keys, so the save is made on a one-line cell, which the docked editor shows too.
-        ws.Range("C2").Value = "x"
-        ws.Range("C2").Select()
-        Assert.Equal("x", editor.EditBox.Text)
+        ' Save types into the active cell with SendKeys, through Excel's window: on the multi-line
+        ' cell, and on a numeric one, which the docked editor shows too.
         editor.EditBox.Text = "one" & vbCrLf & "two"
         editor.SaveToolStripButton.PerformClick()
-        Assert.Equal("one" & vbLf & "two", ws.Range("C2").Value)
+        Assert.Equal("one" & vbLf & "two", ws.Range("B2").Value)
+        App.TypeValue(ws.Range("C2"), "5")
+        ws.Range("C2").Select()
+        Assert.Equal("5", editor.EditBox.Text)
+        editor.EditBox.Text = "7"
+        editor.SaveToolStripButton.PerformClick()
+        Assert.Equal(7.0, ws.Range("C2").Value)
 
         ws.Range("B2:C3").Select()
         Assert.False(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)).CellEditorVisible)
@@ -84,8 +86,6 @@ Public Class TaskPaneTests
     Public Sub ListEditorShowsValidationListAndWritesTheChosenValue()
         Dim ws = NewSheet()
         ws.Range("C3").Validation.Add(XlDVType.xlValidateList, Formula1:="red,green,blue")
-        ' Save types into the active cell with SendKeys, which reach no Excel window here; the code
-        ' then sets the cell itself if it still holds other text.
         ws.Range("C3").Value = "red"
         ' The add-in reads a sheet's validated cells when the sheet is activated.
         CType(ws.Parent, Workbook).Worksheets.Add()

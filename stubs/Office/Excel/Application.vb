@@ -108,7 +108,22 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property CutCopyMode As XlCutCopyMode
 
-        Public Property Hwnd As Integer
+        Private _Window As ApplicationWindow
+
+        Shared Sub New()
+            ApplicationWindow.MapSendKeys()
+        End Sub
+
+        ''' <summary>Excel's main window, shown when first asked for: it takes the keys sent to Excel into the active cell.</summary>
+        Public ReadOnly Property Hwnd As Integer
+            Get
+                If _Window Is Nothing OrElse _Window.IsDisposed Then
+                    _Window = New ApplicationWindow(Me)
+                    _Window.Show()
+                End If
+                Return _Window.Handle.ToInt32()
+            End Get
+        End Property
 
         Public Property Path As String = AppDomain.CurrentDomain.BaseDirectory
 

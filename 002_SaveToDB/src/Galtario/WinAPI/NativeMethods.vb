@@ -4,7 +4,8 @@ Imports System.Text
 Namespace Galtario.WinAPI
 ''' <summary>
 ''' The Win32 calls the add-in makes. Where user32 cannot be reached (Mono on Linux), each call
-''' returns what Windows returns when nothing is found, so the callers go on.
+''' returns what Windows returns when nothing is found, so the callers go on; SetForegroundWindow
+''' activates a window of this process.
 ''' </summary>
 Friend NotInheritable Class NativeMethods
     Private Sub New()
@@ -148,11 +149,16 @@ Friend NotInheritable Class NativeMethods
         End Try
     End Function
 
+    ''' <summary>Brings the window to the front. Without user32, a window of this process is activated and
+    ''' takes the keyboard focus.</summary>
     Friend Shared Function SetForegroundWindow(ByVal hWnd As IntPtr) As Boolean
         Try
             Return NativeSetForegroundWindow(hWnd)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-            Return False
+            Dim window As Form = TryCast(Control.FromHandle(hWnd), Form)
+            If window Is Nothing Then Return False
+            window.Activate()
+            Return window.Focus()
         End Try
     End Function
 
