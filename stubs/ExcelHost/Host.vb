@@ -79,7 +79,8 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
                             failures += host.Report(ex)
                         End Try
                     End If
-                    If System.Windows.Forms.Application.OpenForms.Count > 0 Then System.Windows.Forms.Application.DoEvents()
+                    ' Excel's message loop always runs: results the add-in shows later appear, closed forms go.
+                    System.Windows.Forms.Application.DoEvents()
                 Loop
             End Using
             Try

@@ -149,6 +149,47 @@ Public Class TaskPaneTests
         Assert.Equal({"Apple", "Pear"}, part.Data.Rows.Cast(Of DataRow).Select(Function(row) CStr(row("name"))))
     End Sub
 
+    ''' <summary>Typed commands, the last one typed once the condition holds (at most 20 s later), as a user
+    ''' waits to see a result; Met tells whether it held.</summary>
+    Private NotInheritable Class WaitingInput
+        Inherits TextReader
+        Private ReadOnly Lines As Queue(Of String)
+        Private ReadOnly Condition As Func(Of Boolean)
+        Friend Met As Boolean
+
+        Friend Sub New(lines As IEnumerable(Of String), condition As Func(Of Boolean))
+            Me.Lines = New Queue(Of String)(lines)
+            Me.Condition = condition
+        End Sub
+
+        Public Overrides Function ReadLine() As String
+            If Lines.Count = 1 Then Met = Threading.SpinWait.SpinUntil(Condition, 20000)
+            Return If(Lines.Count = 0, Nothing, Lines.Dequeue())
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' In ExcelHost, with no form open, the handler's table loaded in the background shows in its
+    ''' pane while the user waits between commands.
+    ''' </summary>
+    <Fact>
+    Public Sub HandlerResultShowsInTheHostBetweenCommands()
+        CreateItems()
+        ' Read on the host's input thread while the host works: a change under way reads as not yet.
+        Dim shown = Function()
+                        Try
+                            Return TaskPaneManager.CustomTaskPanes.Cast(Of Microsoft.Office.Tools.CustomTaskPane)().Any(Function(p) p.Visible AndAlso p.Control.Controls.OfType(Of TaskPartTable)().Any(Function(part) part.Data IsNot Nothing))
+                        Catch ex As Exception
+                            Return False
+                        End Try
+                    End Function
+        Dim input As New WaitingInput({"macro InsertConnectedListObject B2, """ & ConnectionText & """, ""tp_items"", ""TABLE""", "select B3", "quit"}, shown)
+        Dim output As New StringWriter()
+
+        Assert.Equal(0, ExcelHost.Host.Run(input, output))
+        Assert.True(input.Met, output.ToString())
+    End Sub
+
     <Fact>
     Public Sub PaneSizeAndColumnsSurviveSaveAndReopen()
         CreateItems()
