@@ -23,7 +23,8 @@ select <range>                 select a range of the active sheet
 doubleclick <cell>             double-click a cell
 rightclick <cell> [caption]    right-click a cell: list its context menu, or choose the item with the caption
 refresh                        refresh the query of the table at the active cell, as Data > Refresh does
-answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells)
+answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells),
+                               or its next message box (a button's caption: Yes, No, Cancel)
 sheet add [name] | rename <name> | delete [name] | activate <name> | copy
 workbook new | open <file> | save [file] | close | activate <name>
 macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does (Options.<member>: its options)
@@ -31,7 +32,7 @@ print                          the active sheet's used range without hidden rows
 help                           this list
 quit                           close the workbooks without saving, shut the add-in down and exit
 Arguments are written as in a formula: ""text"", numbers, TRUE/FALSE, cell references; ranges, tables,
-pivot tables, sheets and workbooks by address or name. A message box the add-in shows is printed and its default button pressed."
+pivot tables, sheets and workbooks by address or name. A message box the add-in shows is printed and its default button (or the one answered) pressed."
 
         Private ReadOnly _Output As TextWriter
         Private ReadOnly _Application As Excel.Application
@@ -96,14 +97,17 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
             Return failures
         End Function
 
-        ''' <summary>Prints each message box the add-in shows and presses its default button, as a user reading it
-        ''' presses Enter. (Mono's message box form keeps its text in the field msgbox_text.)</summary>
+        ''' <summary>Prints each message box the add-in shows and presses the button answer names, or else its
+        ''' default button, as a user reading it presses Enter. (Mono's message box form keeps its text in the
+        ''' field msgbox_text and focuses its default button.)</summary>
         Private Sub AnswerMessageBoxes()
             For Each box As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToArray()
                 Dim text As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
                 If text Is Nothing OrElse box.AcceptButton Is Nothing Then Continue For
                 _Output.WriteLine("message: " & String.Join(" ", CStr(text.GetValue(box)).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)))
-                box.AcceptButton.PerformClick()
+                Dim answered As System.Windows.Forms.Button = box.Controls.OfType(Of System.Windows.Forms.Button).FirstOrDefault(Function(b) String.Equals(b.Text.Replace("&", ""), _Application.InputBoxAnswer, StringComparison.OrdinalIgnoreCase))
+                If answered IsNot Nothing Then _Application.InputBoxAnswer = Nothing
+                CType(If(answered, If(TryCast(box.ActiveControl, System.Windows.Forms.Button), box.AcceptButton)), System.Windows.Forms.IButtonControl).PerformClick()
             Next
         End Sub
 

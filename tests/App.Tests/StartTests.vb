@@ -94,6 +94,20 @@ Public Class StartTests
         Assert.Equal(visibleRows, String.Join(" ", Prints(output, RowLine).Single().Select(Function(row) row.Split(" "c)(0))))
     End Sub
 
+    ''' <summary>Excel's refresh of an edited table asks to save the changes first; answered No, the
+    ''' table is loaded again without saving.</summary>
+    <Fact>
+    Public Sub SaveQuestionAnsweredNoReloadsWithoutSaving()
+        Dim output = Run("type D2 7", "answer No", "refresh", "print")
+
+        Assert.Contains("message: Do you want to save the changes", output)
+        Assert.Equal("2 0 1 apple 1", Prints(output, RowLine).Single()(1))
+        Using db As New OdbcConnection(ConnectionText.Substring(5)), command As New OdbcCommand("SELECT qty FROM st_items WHERE name = 'apple'", db)
+            db.Open()
+            Assert.Equal(1, CInt(command.ExecuteScalar()))
+        End Using
+    End Sub
+
     ''' <summary>Fields at F1 (answering the input box): a value typed there goes to the cursor row, and
     ''' selecting another row shows that row.</summary>
     <Fact>
