@@ -28,6 +28,10 @@ answer <text>                  what to answer the add-in's next input box (a ran
 sheet add [name] | rename <name> | delete [name] | activate <name> | copy
 workbook new | open <file> | save [file] | close | activate <name>
 macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does (Options.<member>: its options)
+table <range>                  make an Excel table of a range whose first row holds the headers (Insert > Table)
+pivot <source> <cell> <row field> <data field>
+                               make a pivot table of a range or table at a cell, with a row field and the sum of a
+                               data field (Insert > PivotTable)
 print                          the active sheet's used range without hidden rows, its tables and pivot tables, the workbook's names and sheets
 help                           this list
 quit                           close the workbooks without saving, shut the add-in down and exit
@@ -174,6 +178,8 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
                 Case "sheet" : SheetCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
                 Case "workbook" : WorkbookCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
                 Case "macro" : Macro(FirstWord(rest, argument), argument)
+                Case "table" : ActiveSheet.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, ActiveSheet.Range(rest), , Excel.XlYesNoGuess.xlYes)
+                Case "pivot" : Pivot(rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
                 Case "print" : PrintSheet()
                 Case Else : Throw New ArgumentException("unknown command '" & command & "'; type help")
             End Select
@@ -213,6 +219,18 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
             Else
                 target.Value = method.Invoke(_Functions, Arguments(method, formula.Groups(2).Value))
             End If
+        End Sub
+
+        ''' <summary>Makes a pivot table of a range or table at a cell, with a row field and the sum of a data field,
+        ''' as Insert > PivotTable does; its cache keeps a table by name and a range as a sheet address.</summary>
+        Private Sub Pivot(words As String())
+            If words.Length <> 4 Then Throw New ArgumentException("pivot <source> <cell> <row field> <data field>")
+            Dim source As Excel.Range = ActiveSheet.Range(words(0))
+            Dim data As String = If(String.Equals(source.ListObject?.Name, words(0), StringComparison.OrdinalIgnoreCase), words(0), source.Worksheet.Name & "!" & source.Address())
+            Dim table As Excel.PivotTable = CType(ActiveSheet.Parent, Excel.Workbook).PivotCaches().Create(Excel.XlPivotTableSourceType.xlDatabase, data).CreatePivotTable(_Application.Range(words(1)))
+            CType(table.PivotFields(words(2)), Excel.PivotField).Orientation = Excel.XlPivotFieldOrientation.xlRowField
+            table.AddDataField(table.PivotFields(words(3)), "Sum of " & words(3), Excel.XlConsolidationFunction.xlSum)
+            table.RefreshTable()
         End Sub
 
         ''' <summary>Refreshes the query of the table at the active cell, as Data > Refresh does.</summary>

@@ -245,6 +245,34 @@ Public Class FormatPivotTests
     End Sub
 
     ''' <summary>
+    ''' In ExcelHost, typed cells made an Excel table are published through the ribbon's wizard, and a
+    ''' pivot of the table made at a cell drills down to pear's rows on a double-click.
+    ''' </summary>
+    <Fact>
+    Public Sub TypedTableIsPublishedAndItsPivotDrillsDown()
+        Query("DROP TABLE IF EXISTS fp_typed")
+        Dim output As New StringWriter()
+        Dim showDoubleClickPivot = TableViews.DvOptions.ShowDoubleClickPivot
+        Try
+            TableViews.DvOptions.ShowDoubleClickPivot = True
+            WizardTests.DriveWizard(
+                Sub(wizard)
+                    WizardTests.Connect(wizard, "PostgreSQL", "savetodb")
+                    wizard.TextBoxTableName.Text = "fp_typed"
+                    wizard.ButtonFinish.PerformClick()
+                End Sub,
+                Sub() Assert.Equal(0, ExcelHost.Host.Run(New StringReader(String.Join(vbLf,
+                    "macro InsertAddInSheets", "type B2 name", "type C2 qty", "type B3 pear", "type C3 2", "type B4 plum", "type C4 3", "type B5 pear", "type C5 4",
+                    "table B2:C5", "select B3", "click ButtonPublishToDB", "sheet activate Sheet1", "sheet add Pivot", "pivot Table1 A3 name qty", "doubleclick B4", "print", "quit")), output)))
+        Finally
+            TableViews.DvOptions.ShowDoubleClickPivot = showDoubleClickPivot
+        End Try
+
+        Assert.Equal("pear 2, plum 3, pear 4", Query("SELECT string_agg(name || ' ' || qty, ', ' ORDER BY qty) FROM fp_typed"))
+        Assert.Matches("\[Sheet1\] .*\r?\n2\tname\tqty\r?\n3\tpear\t2\r?\n5\tpear\t4\r?\n", output.ToString())
+    End Sub
+
+    ''' <summary>
     ''' With SQL debug on (as the options' Enable button sets it), Save writes the statement to the
     ''' debug sheet instead of the database; Save on that sheet runs it.
     ''' </summary>
