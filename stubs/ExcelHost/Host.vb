@@ -23,15 +23,20 @@ select <range>                 select a range of the active sheet
 doubleclick <cell>             double-click a cell
 rightclick <cell> [caption]    right-click a cell: list its context menu, or choose the item with the caption
 refresh                        refresh the query of the table at the active cell, as Data > Refresh does
-answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells)
+answer <text>                  what to answer the add-in's next input box (a range address where it asks for cells),
+                               or its next message box (a button's caption: Yes, No, Cancel)
 sheet add [name] | rename <name> | delete [name] | activate <name> | copy
 workbook new | open <file> | save [file] | close | activate <name>
 macro <method> [arg, ...]      call Application.COMAddIns(""SaveToDB"").Object as a macro does (Options.<member>: its options)
+table <range>                  make an Excel table of a range whose first row holds the headers (Insert > Table)
+pivot <source> <cell> <row field> <data field>
+                               make a pivot table of a range or table at a cell, with a row field and the sum of a
+                               data field (Insert > PivotTable)
 print                          the active sheet's used range without hidden rows, its tables and pivot tables, the workbook's names and sheets
 help                           this list
 quit                           close the workbooks without saving, shut the add-in down and exit
 Arguments are written as in a formula: ""text"", numbers, TRUE/FALSE, cell references; ranges, tables,
-pivot tables, sheets and workbooks by address or name. A message box the add-in shows is printed and its default button pressed."
+pivot tables, sheets and workbooks by address or name. A message box the add-in shows is printed and its default button (or the one answered) pressed."
 
         Private ReadOnly _Output As TextWriter
         Private ReadOnly _Application As Excel.Application
@@ -79,7 +84,8 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
                             failures += host.Report(ex)
                         End Try
                     End If
-                    If System.Windows.Forms.Application.OpenForms.Count > 0 Then System.Windows.Forms.Application.DoEvents()
+                    ' Excel's message loop always runs: results the add-in shows later appear, closed forms go.
+                    System.Windows.Forms.Application.DoEvents()
                 Loop
             End Using
             Try
@@ -95,14 +101,17 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
             Return failures
         End Function
 
-        ''' <summary>Prints each message box the add-in shows and presses its default button, as a user reading it
-        ''' presses Enter. (Mono's message box form keeps its text in the field msgbox_text.)</summary>
+        ''' <summary>Prints each message box the add-in shows and presses the button answer names, or else its
+        ''' default button, as a user reading it presses Enter. (Mono's message box form keeps its text in the
+        ''' field msgbox_text and focuses its default button.)</summary>
         Private Sub AnswerMessageBoxes()
             For Each box As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToArray()
                 Dim text As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
                 If text Is Nothing OrElse box.AcceptButton Is Nothing Then Continue For
                 _Output.WriteLine("message: " & String.Join(" ", CStr(text.GetValue(box)).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)))
-                box.AcceptButton.PerformClick()
+                Dim answered As System.Windows.Forms.Button = box.Controls.OfType(Of System.Windows.Forms.Button).FirstOrDefault(Function(b) String.Equals(b.Text.Replace("&", ""), _Application.InputBoxAnswer, StringComparison.OrdinalIgnoreCase))
+                If answered IsNot Nothing Then _Application.InputBoxAnswer = Nothing
+                CType(If(answered, If(TryCast(box.ActiveControl, System.Windows.Forms.Button), box.AcceptButton)), System.Windows.Forms.IButtonControl).PerformClick()
             Next
         End Sub
 
@@ -169,6 +178,8 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
                 Case "sheet" : SheetCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
                 Case "workbook" : WorkbookCommand(FirstWord(rest, argument).ToLowerInvariant(), argument)
                 Case "macro" : Macro(FirstWord(rest, argument), argument)
+                Case "table" : ActiveSheet.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, ActiveSheet.Range(rest), , Excel.XlYesNoGuess.xlYes)
+                Case "pivot" : Pivot(rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
                 Case "print" : PrintSheet()
                 Case Else : Throw New ArgumentException("unknown command '" & command & "'; type help")
             End Select
@@ -208,6 +219,18 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
             Else
                 target.Value = method.Invoke(_Functions, Arguments(method, formula.Groups(2).Value))
             End If
+        End Sub
+
+        ''' <summary>Makes a pivot table of a range or table at a cell, with a row field and the sum of a data field,
+        ''' as Insert > PivotTable does; its cache keeps a table by name and a range as a sheet address.</summary>
+        Private Sub Pivot(words As String())
+            If words.Length <> 4 Then Throw New ArgumentException("pivot <source> <cell> <row field> <data field>")
+            Dim source As Excel.Range = ActiveSheet.Range(words(0))
+            Dim data As String = If(String.Equals(source.ListObject?.Name, words(0), StringComparison.OrdinalIgnoreCase), words(0), source.Worksheet.Name & "!" & source.Address())
+            Dim table As Excel.PivotTable = CType(ActiveSheet.Parent, Excel.Workbook).PivotCaches().Create(Excel.XlPivotTableSourceType.xlDatabase, data).CreatePivotTable(_Application.Range(words(1)))
+            CType(table.PivotFields(words(2)), Excel.PivotField).Orientation = Excel.XlPivotFieldOrientation.xlRowField
+            table.AddDataField(table.PivotFields(words(3)), "Sum of " & words(3), Excel.XlConsolidationFunction.xlSum)
+            table.RefreshTable()
         End Sub
 
         ''' <summary>Refreshes the query of the table at the active cell, as Data > Refresh does.</summary>

@@ -52,26 +52,40 @@ Public Class TaskPaneTests
         Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
         Assert.Equal("first" & vbCrLf & "second", editor.EditBox.Text)
 
-        ' Save types into the active cell with SendKeys, which reach no Excel window here; the code
-        ' then sets the cell itself if it still holds other text. A multi-line cell is cleared before
-        ' the keys, so the save is made on a one-line cell, which the docked editor shows too.
-        ws.Range("C2").Value = "x"
-        ws.Range("C2").Select()
-        Assert.Equal("x", editor.EditBox.Text)
+        ' Save types into the active cell with SendKeys, through Excel's window: on the multi-line
+        ' cell, and on a numeric one, which the docked editor shows too.
         editor.EditBox.Text = "one" & vbCrLf & "two"
         editor.SaveToolStripButton.PerformClick()
-        Assert.Equal("one" & vbLf & "two", ws.Range("C2").Value)
+        Assert.Equal("one" & vbLf & "two", ws.Range("B2").Value)
+        App.TypeValue(ws.Range("C2"), "5")
+        ws.Range("C2").Select()
+        Assert.Equal("5", editor.EditBox.Text)
+        editor.EditBox.Text = "7"
+        editor.SaveToolStripButton.PerformClick()
+        Assert.Equal(7.0, ws.Range("C2").Value)
 
         ws.Range("B2:C3").Select()
         Assert.False(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)).CellEditorVisible)
     End Sub
 
     <Fact>
+    Public Sub CellEditorShowsInAWindowOfItsOwnWhileVisible()
+        Dim ws = NewSheet()
+        App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+        ws.Range("B2").Select()
+
+        Dim window = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor).FindForm()
+        Assert.True(window IsNot Nothing AndAlso window.Visible)
+        Assert.Equal("Cell Editor", window.Text)
+
+        ws.Range("B2:C3").Select()
+        Assert.False(window.Visible)
+    End Sub
+
+    <Fact>
     Public Sub ListEditorShowsValidationListAndWritesTheChosenValue()
         Dim ws = NewSheet()
         ws.Range("C3").Validation.Add(XlDVType.xlValidateList, Formula1:="red,green,blue")
-        ' Save types into the active cell with SendKeys, which reach no Excel window here; the code
-        ' then sets the cell itself if it still holds other text.
         ws.Range("C3").Value = "red"
         ' The add-in reads a sheet's validated cells when the sheet is activated.
         CType(ws.Parent, Workbook).Worksheets.Add()
@@ -133,6 +147,47 @@ Public Class TaskPaneTests
         CreateItems()
         Dim part = ShowItemDetails(NewSheet())
         Assert.Equal({"Apple", "Pear"}, part.Data.Rows.Cast(Of DataRow).Select(Function(row) CStr(row("name"))))
+    End Sub
+
+    ''' <summary>Typed commands, the last one typed once the condition holds (at most 20 s later), as a user
+    ''' waits to see a result; Met tells whether it held.</summary>
+    Private NotInheritable Class WaitingInput
+        Inherits TextReader
+        Private ReadOnly Lines As Queue(Of String)
+        Private ReadOnly Condition As Func(Of Boolean)
+        Friend Met As Boolean
+
+        Friend Sub New(lines As IEnumerable(Of String), condition As Func(Of Boolean))
+            Me.Lines = New Queue(Of String)(lines)
+            Me.Condition = condition
+        End Sub
+
+        Public Overrides Function ReadLine() As String
+            If Lines.Count = 1 Then Met = Threading.SpinWait.SpinUntil(Condition, 20000)
+            Return If(Lines.Count = 0, Nothing, Lines.Dequeue())
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' In ExcelHost, with no form open, the handler's table loaded in the background shows in its
+    ''' pane while the user waits between commands.
+    ''' </summary>
+    <Fact>
+    Public Sub HandlerResultShowsInTheHostBetweenCommands()
+        CreateItems()
+        ' Read on the host's input thread while the host works: a change under way reads as not yet.
+        Dim shown = Function()
+                        Try
+                            Return TaskPaneManager.CustomTaskPanes.Cast(Of Microsoft.Office.Tools.CustomTaskPane)().Any(Function(p) p.Visible AndAlso p.Control.Controls.OfType(Of TaskPartTable)().Any(Function(part) part.Data IsNot Nothing))
+                        Catch ex As Exception
+                            Return False
+                        End Try
+                    End Function
+        Dim input As New WaitingInput({"macro InsertConnectedListObject B2, """ & ConnectionText & """, ""tp_items"", ""TABLE""", "select B3", "quit"}, shown)
+        Dim output As New StringWriter()
+
+        Assert.Equal(0, ExcelHost.Host.Run(input, output))
+        Assert.True(input.Met, output.ToString())
     End Sub
 
     <Fact>
