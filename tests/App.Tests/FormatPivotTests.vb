@@ -103,8 +103,8 @@ Public Class FormatPivotTests
 
     ''' <summary>
     ''' The table formats dialog's operations on a table of fp_items: its default format (qty's type
-    ''' rule, name's required-value highlight) cleared and applied again; a format kept in the
-    ''' database comes with the next insert of the table, until it is cleared there.
+    ''' rule and none on name, name's required-value highlight) cleared and applied again; a format
+    ''' kept in the database comes with the next insert of the table, until it is cleared there.
     ''' </summary>
     <Fact>
     Public Sub TableFormatsClearedAppliedAndKeptInTheDatabase()
@@ -117,24 +117,24 @@ Public Class FormatPivotTests
                      End Function
         Dim format = listed(lo)
         Dim shown = Function(table As ListObject) String.Join(" ", table.ListColumns("qty").DataBodyRange.NumberFormat, table.ListColumns("qty").DataBodyRange.Validation.Type,
-                                                              table.ListColumns("name").DataBodyRange.FormatConditions.Count, table.ShowTotals)
+                                                              table.ListColumns("name").DataBodyRange.Validation.Type, table.ListColumns("name").DataBodyRange.FormatConditions.Count, table.ShowTotals)
 
-        Assert.Equal("General 1 1 False", shown(lo))
+        Assert.Equal("General 1 0 1 False", shown(lo))
         format.ClearTableFormat()
-        Assert.Equal("General 0 0 False", shown(lo))
+        Assert.Equal("General 0 0 0 False", shown(lo))
         format.ApplyDefaultFormat()
-        Assert.Equal("General 1 1 False", shown(lo))
+        Assert.Equal("General 1 0 1 False", shown(lo))
 
         qty.NumberFormat = "0.00"
         lo.ShowTotals = True
         format.SaveInWorkbook()
         Assert.True(format.SaveInDatabase(False), DbLoader.LastMessage)
         Dim copy = InsertTable("TABLE")
-        Assert.Equal("0.00 1 1 True", shown(copy))
+        Assert.Equal("0.00 1 0 1 True", shown(copy))
 
         Assert.True(format.ClearInDatabase(), DbLoader.LastMessage)
         Assert.False(listed(copy).SavedInDB)
-        Assert.Equal("General 1 1 False", shown(InsertTable("TABLE")))
+        Assert.Equal("General 1 0 1 False", shown(InsertTable("TABLE")))
     End Sub
 
     ''' <summary>

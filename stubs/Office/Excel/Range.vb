@@ -823,10 +823,12 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>The first cell's validation, or a new one that Add attaches to the range's cells.</summary>
+        ''' <summary>The first cell's validation, for this range's cells only, or a new one that Add
+        ''' attaches to them.</summary>
         Public Property Validation As Validation
             Get
-                Return If(_Sheet.GetCell(First.R1, First.C1)?.Validation, New Validation With {._Owner = Me})
+                Dim rule As Validation = _Sheet.GetCell(First.R1, First.C1)?.Validation
+                Return If(rule Is Nothing, New Validation With {._Owner = Me}, rule.CopyFor(Me))
             End Get
             Set(value As Validation)
             End Set

@@ -2,9 +2,21 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
-    ''' <summary>A data validation rule, shared by the cells Add gives it to.</summary>
+    ''' <summary>A data validation rule, shared by the cells Add gives it to until a range of them takes
+    ''' its own copy.</summary>
     Public Class Validation
         Friend _Owner As Range
+
+        ''' <summary>A copy of the rule that the owner's cells holding it hold from now on, so that what is
+        ''' done to it acts on these cells only.</summary>
+        Friend Function CopyFor(owner As Range) As Validation
+            Dim copy As Validation = CType(MemberwiseClone(), Validation)
+            copy._Owner = owner
+            For Each key As Long In owner._Sheet.KeysIn(owner._Areas, False)
+                If owner._Sheet.Grid(key).Validation Is Me Then owner._Sheet.Grid(key).Validation = copy
+            Next
+            Return copy
+        End Function
 
         Public Sub Add([Type] As XlDVType, Optional AlertStyle As Object = Nothing, Optional [Operator] As Object = Nothing, Optional Formula1 As Object = Nothing, Optional Formula2 As Object = Nothing)
             Me.Type = [Type]
