@@ -70,15 +70,19 @@ Public Class TableViewsTests
         Assert.False(DvOptions.AutoFilterRow)
     End Sub
 
+    ''' <summary>The copies keep an error value (shown by its name) and dates, on which the calendar opens.</summary>
     <Fact>
     Public Sub CopyAndInsertRowsCopiesTheSelectedTableRows()
+        DvOptions.ShowDoubleClickCalendar = True
         Dim output As New StringWriter()
 
-        Dim failures As Integer = ExcelHost.Host.Run(New StringReader("workbook open " & TableFile() & vbLf & "select B3:C4" & vbLf & "click ButtonCopyAndInsertRows3" & vbLf & "print" & vbLf & "quit"), output)
+        Dim failures As Integer = ExcelHost.Host.Run(New StringReader(String.Join(vbLf, "workbook open " & TableFile(), "type B3 =OptionCode(""AAPL"", ""2015-06-19"", ""CALL"", -1)",
+                                                                                  "select B3:C4", "click ButtonCopyAndInsertRows3", "print", "doubleclick C3", "select A1", "quit")), output)
 
         Assert.True(failures = 0, output.ToString())
-        Assert.Matches("(?m)^2\ta\t1\t.*\n3\tb\t2\t.*\n4\tc\t3\t.*\n5\tb\t2\t.*\n6\tc\t3\t.*\n7\tb\t4\t", output.ToString())
+        Assert.Matches("(?m)^2\ta\t1\t.*\n3\tb\t#VALUE!\t.*\n4\tc\t3\t.*\n5\tb\t#VALUE!\t.*\n6\tc\t3\t.*\n7\tb\t4\t", output.ToString())
         Assert.Contains("table Orders A1:C7", output.ToString())
+        Assert.Contains("double-click handled by the add-in", output.ToString())
     End Sub
 
     <Fact>

@@ -220,7 +220,8 @@ Namespace Microsoft.Office.Interop.Excel
 
 #Region "Values"
         ''' <summary>Converts a written value the way Excel stores it: numbers as Double, "" as empty,
-        ''' text that reads as a number as a number unless the cell is formatted as text.</summary>
+        ''' text that reads as a number or a date (ISO, or the application's M/d/yyyy form, as Formula
+        ''' reads dates) as one unless the cell is formatted as text.</summary>
         Friend Function ToStored(value As Object, numberFormat As String) As Object
             If value Is Nothing OrElse TypeOf value Is DBNull OrElse TypeOf value Is Global.System.Reflection.Missing Then Return Nothing
             Select Case Type.GetTypeCode(value.GetType())
@@ -234,7 +235,7 @@ Namespace Microsoft.Office.Interop.Excel
                     If String.Equals(s, "TRUE", StringComparison.OrdinalIgnoreCase) Then Return True
                     If String.Equals(s, "FALSE", StringComparison.OrdinalIgnoreCase) Then Return False
                     Dim dt As Date
-                    If Date.TryParseExact(s, {"yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then Return dt
+                    If Date.TryParseExact(s, {"yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss", "M/d/yyyy", "M/d/yyyy H:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then Return dt
                     Return s
                 Case TypeCode.Boolean, TypeCode.DateTime, TypeCode.Double
                     Return value
@@ -276,6 +277,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Function FormatText(value As Object, numberFormat As String) As String
             If value Is Nothing Then Return ""
             If TypeOf value Is ErrorWrapper Then Return ErrorText(CType(value, ErrorWrapper).ErrorCode)
+            ' An error as Value hands it out (numbers are Doubles).
+            If TypeOf value Is Integer Then Return ErrorText(CInt(value))
             If TypeOf value Is Boolean Then Return If(CBool(value), "TRUE", "FALSE")
             If TypeOf value Is String Then Return CStr(value)
             Dim format As String = If(String.IsNullOrEmpty(numberFormat) OrElse numberFormat = "@", "General", numberFormat)
