@@ -248,11 +248,15 @@ Public Class DataSaveTests
                          Return formats.Single(Function(f) f.ListObject IsNot Nothing AndAlso f.ListObject.Name = sd.ListObject.Name)
                      End Function
         Dim format = listed()
+        Dim sheets = Function() String.Join(" ", sd.Workbook.Worksheets.Cast(Of Worksheet).Select(Function(sheet) sheet.Name))
+        Dim sheetsBefore = sheets()
 
         format.SaveInWorkbook()
         qty.NumberFormat = "General"
         format.LoadFromWorkbook()
         Assert.Equal("0.00", qty.NumberFormat)
+        ' The restore ran to its end, which deletes the sheet it adapts name's highlight formula on.
+        Assert.Equal(sheetsBefore, sheets())
 
         Assert.True(format.SaveInDatabase(False), DbLoader.LastMessage)
         format.ClearInWorkbook()

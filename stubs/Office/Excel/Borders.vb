@@ -2,14 +2,18 @@
 
 Namespace Microsoft.Office.Interop.Excel
 
+    ''' <summary>The borders of a range's cells, or the borders a format condition keeps.</summary>
     Public Class Borders
         Implements IEnumerable
 
         Friend _Owner As Range
+        Private ReadOnly _Own As New Dictionary(Of Integer, Border)
 
         Default Public ReadOnly Property _Default(Index As XlBordersIndex) As Border
             Get
-                Return New Border With {._Owner = _Owner, ._Index = Index}
+                If _Owner IsNot Nothing Then Return New Border With {._Owner = _Owner, ._Index = Index}
+                If Not _Own.ContainsKey(Index) Then _Own(Index) = New Border With {._Index = Index}
+                Return _Own(Index)
             End Get
         End Property
 

@@ -16,6 +16,12 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Items.Count
             End Get
         End Property
+
+        Public ReadOnly Property Item(Index As Object) As ColorScaleCriterion
+            Get
+                Return ItemAt(Index)
+            End Get
+        End Property
     End Class
 
 End Namespace

@@ -3,6 +3,13 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class ColorScaleCriterion
+
+        Public Property FormatColor As New FormatColor
+
+        Public Property [Type] As XlConditionValueTypes
+
+        Public Property Value As Object
+
     End Class
 
 End Namespace

@@ -51,6 +51,33 @@ Namespace Microsoft.Office.Interop.Excel
                 [Set]("Color", value)
             End Set
         End Property
+
+        Public Property ColorIndex As Object
+            Get
+                Return [Get]("ColorIndex", XlColorIndex.xlColorIndexAutomatic)
+            End Get
+            Set(value As Object)
+                [Set]("ColorIndex", value)
+            End Set
+        End Property
+
+        Public Property ThemeColor As Object
+            Get
+                Return [Get]("ThemeColor", Nothing)
+            End Get
+            Set(value As Object)
+                [Set]("ThemeColor", value)
+            End Set
+        End Property
+
+        Public Property TintAndShade As Object
+            Get
+                Return [Get]("TintAndShade", 0.0)
+            End Get
+            Set(value As Object)
+                [Set]("TintAndShade", value)
+            End Set
+        End Property
     End Class
 
 End Namespace

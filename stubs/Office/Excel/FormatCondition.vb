@@ -23,6 +23,10 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Font As New Font
 
+        Public Property Borders As New Borders
+
+        Public Property NumberFormat As Object
+
         Public Property StopIfTrue As Boolean
 
         Public ReadOnly Property AppliesTo As Range

@@ -25,7 +25,11 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function AddColorScale(ColorScaleType As Integer) As Object
-            Return Place(New FormatCondition, XlFormatConditionType.xlColorScale)
+            Dim result As New ColorScale
+            For i As Integer = 1 To ColorScaleType
+                result.ColorScaleCriteria.Items.Add(New ColorScaleCriterion)
+            Next
+            Return Place(result, XlFormatConditionType.xlColorScale)
         End Function
 
         Public Function AddDatabar() As Object

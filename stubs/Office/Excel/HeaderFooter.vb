@@ -3,6 +3,9 @@
 Namespace Microsoft.Office.Interop.Excel
 
     Public Class HeaderFooter
+
+        Public Property Text As String
+
     End Class
 
 End Namespace

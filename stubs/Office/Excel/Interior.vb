@@ -60,6 +60,42 @@ Namespace Microsoft.Office.Interop.Excel
                 [Set]("TintAndShade", value)
             End Set
         End Property
+
+        Public Property Pattern As Object
+            Get
+                Return [Get]("Pattern", XlPattern.xlPatternNone)
+            End Get
+            Set(value As Object)
+                [Set]("Pattern", value)
+            End Set
+        End Property
+
+        Public Property PatternColor As Object
+            Get
+                Return [Get]("PatternColor", 0.0)
+            End Get
+            Set(value As Object)
+                [Set]("PatternColor", value)
+            End Set
+        End Property
+
+        Public Property PatternThemeColor As Object
+            Get
+                Return [Get]("PatternThemeColor", Nothing)
+            End Get
+            Set(value As Object)
+                [Set]("PatternThemeColor", value)
+            End Set
+        End Property
+
+        Public Property PatternTintAndShade As Object
+            Get
+                Return [Get]("PatternTintAndShade", 0.0)
+            End Get
+            Set(value As Object)
+                [Set]("PatternTintAndShade", value)
+            End Set
+        End Property
     End Class
 
 End Namespace

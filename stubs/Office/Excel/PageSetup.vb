@@ -4,6 +4,10 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class PageSetup
 
+        Public Property EvenPage As New Page
+
+        Public Property FirstPage As New Page
+
         Public Property FitToPagesTall As Object
 
         Public Property FitToPagesWide As Object
