@@ -94,6 +94,14 @@ Public Class StartTests
         Assert.Equal(visibleRows, String.Join(" ", Prints(output, RowLine).Single().Select(Function(row) row.Split(" "c)(0))))
     End Sub
 
+    ''' <summary>A name typed just below the table makes a new row of it, which Save inserts.</summary>
+    <Fact>
+    Public Sub RowTypedBelowTheTableIsSaved()
+        Dim output = Run("type C4 plum", "macro GetSaveSQL")
+
+        Assert.Contains(vbLf & "INSERT INTO public.st_items (name) VALUES ('plum');", output)
+    End Sub
+
     ''' <summary>Fields at F1 (answering the input box): a value typed there goes to the cursor row, and
     ''' selecting another row shows that row.</summary>
     <Fact>

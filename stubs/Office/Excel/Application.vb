@@ -307,10 +307,18 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>What a user's typing does: keeps an undo step (listed already when SheetChange comes),
-        ''' writes the cell as a formula and raises SheetChange.</summary>
+        ''' takes a value typed just below or right of a table into the table (AutoExpand), writes the
+        ''' cell as a formula and raises SheetChange.</summary>
         Public Sub TypeValue(Target As Range, Value As Object)
             Dim before As Object = Target.Formula
             UndoSteps.Add(New KeyValuePair(Of String, Action)("Typing '" & CStr(Value) & "' in " & Target.Address(False, False), Sub() Target.Formula = before))
+            If CStr(Value) <> "" Then
+                For Each table As ListObject In Target._Sheet.ListObjects
+                    Dim a As Area = table._Area
+                    If Target.Row = a.R2 + 1 AndAlso Target.Column >= a.C1 AndAlso Target.Column <= a.C2 Then table.Resize(table.Range.Resize(a.Rows + 1))
+                    If Target.Column = a.C2 + 1 AndAlso Target.Row >= a.R1 AndAlso Target.Row <= a.R2 Then table.Resize(table.Range.Resize(, a.Columns + 1))
+                Next
+            End If
             Target.Formula = Value
         End Sub
 
