@@ -150,9 +150,9 @@ Public Class AutomationTests
         Assert.Matches("Start Workbook Options\t*\r?\n12\tde-DE\tTRUE\t", output)
     End Sub
 
-    ''' <summary>The host with the add-in, the ribbon's connection wizard driven to the PostgreSQL
-    ''' database (and to the object given) when a command opens it.</summary>
-    Private Shared Function RunHostWithWizard(database As String, queryObject As String, ParamArray commands As String()) As String
+    ''' <summary>The host with the add-in (on the Excel given), the ribbon's connection wizard driven to
+    ''' the PostgreSQL database (and to the object given) when a command opens it.</summary>
+    Private Shared Function RunHostWithWizard(excel As Excel.Application, database As String, queryObject As String, ParamArray commands As String()) As String
         Dim output As String = Nothing
         WizardTests.DriveWizard(
             Sub(wizard)
@@ -160,7 +160,7 @@ Public Class AutomationTests
                 If queryObject IsNot Nothing Then wizard.ListBoxObjects.SelectedIndex = wizard.ListBoxObjects.FindString(queryObject)
                 wizard.ButtonFinish.PerformClick()
             End Sub,
-            Sub() output = RunHost(commands))
+            Sub() output = RunHost(commands, excel))
         Return output
     End Function
 
@@ -171,7 +171,7 @@ Public Class AutomationTests
         If Query("savetodb", "SELECT COUNT(*) FROM pg_database WHERE datname = 'savetodb_framework'") = "0" Then Query("savetodb", "CREATE DATABASE savetodb_framework")
         Query("savetodb_framework", ConfigurationScript.Concat({"DELETE FROM xls.objects", "DELETE FROM xls.handlers", "DELETE FROM xls.translations", "DELETE FROM xls.formats"}).ToArray())
 
-        Dim output = RunHostWithWizard("savetodb_framework", Nothing, "click ButtonMakeFrameworkWorkbook",
+        Dim output = RunHostWithWizard(Nothing, "savetodb_framework", Nothing, "click ButtonMakeFrameworkWorkbook",
             "sheet activate objects", "print", "sheet activate handlers", "print", "sheet activate translations", "print", "sheet activate formats", "print")
 
         Assert.Equal({"objects_Table1 B6", "handlers_Table1 B6", "translations_Table1 B6", "formats_Table1 B6"},
@@ -181,10 +181,26 @@ Public Class AutomationTests
     ''' <summary>A pivot table the wizard connects is reloaded and saved through the automation object.</summary>
     <Fact>
     Public Sub ConnectedPivotTableLoadsAndSaves()
-        Dim output = RunHostWithWizard("savetodb", "public.au_items (TABLE)", "answer A3", "click ButtonConnectPivotToDB", "print",
+        Dim output = RunHostWithWizard(Nothing, "savetodb", "public.au_items (TABLE)", "answer A3", "click ButtonConnectPivotToDB", "print",
             "macro LoadPivotTable Sheet1_PivotTable1", "macro SavePivotTable Sheet1_PivotTable1", "macro get_LastResultMessage")
 
         Assert.Contains("pivot Sheet1_PivotTable1 A3" & vbLf & "True" & vbLf & "True" & vbLf & "ok" & vbLf, output.Replace(vbCr, ""))
+    End Sub
+
+    ''' <summary>The pivot the wizard connects reads its query: with category as its row field and the
+    ''' sum of qty, it shows each category's total.</summary>
+    <Fact>
+    Public Sub ConnectedPivotTableShowsTheQuerysData()
+        Dim app As New Excel.Application()
+        Dim sheet As Excel.Worksheet = app.Workbooks.Add().Worksheets(1)
+
+        RunHostWithWizard(app, "savetodb", "public.au_items (TABLE)", "answer A3", "click ButtonConnectPivotToDB")
+
+        Dim pivot As Excel.PivotTable = sheet.PivotTables(1)
+        CType(pivot.PivotFields("category"), Excel.PivotField).Orientation = Excel.XlPivotFieldOrientation.xlRowField
+        pivot.AddDataField(pivot.PivotFields("qty"))
+        pivot.RefreshTable()
+        Assert.Equal({"fruit 3", "veg 3", "Grand Total 6"}, Enumerable.Range(4, 3).Select(Function(r) sheet.Cells(r, 1).Text & " " & sheet.Cells(r, 2).Text))
     End Sub
 
 End Class

@@ -121,20 +121,19 @@ Public Class StartTests
         Assert.Equal({"CursorRow_Sheet1_Table1 =SaveToDB_Cursors!$A$2", "", "CursorRow_Sheet1_Table1 =#REF!", ""}, Prints(output, NameLine).Select(Function(names) String.Join(" ", names)))
     End Sub
 
-    ''' <summary>The workbook is open before the add-in starts, as when Excel opens a file.</summary>
+    ''' <summary>The workbook is open before the add-in starts, as when Excel opens a file; pear's row is
+    ''' gone from the pivot's source table, so the refreshed pivot has no record of pear.</summary>
     <Fact>
     Public Sub CleanPivotItemsDeletesItemsWithoutRecords()
         Dim app As New Excel.Application()
         Dim book = app.Workbooks.Add()
         Dim sheet As Excel.Worksheet = book.Worksheets(1)
-        sheet.Range("A1").Value = "name"
-        sheet.Range("A2").Value = "apple"
-        Dim pivot = book.PivotCaches().Create(Excel.XlPivotTableSourceType.xlDatabase, "Sheet1!A1:A2").CreatePivotTable("Sheet1!C1", "Pivot1")
+        sheet.Range("A1:A3").Value = New Object(,) {{"name"}, {"apple"}, {"pear"}}
+        Dim table = sheet.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, sheet.Range("A1:A3"), , Excel.XlYesNoGuess.xlYes)
+        Dim pivot = book.PivotCaches().Create(Excel.XlPivotTableSourceType.xlDatabase, table.Name).CreatePivotTable("Sheet1!C1", "Pivot1")
         Dim field As Excel.PivotField = pivot.PivotFields("name")
         field.Orientation = Excel.XlPivotFieldOrientation.xlRowField
-        ' As a refresh leaves them: apple has a record, pear was deleted from the source.
-        CType(field.PivotItems(), Excel.PivotItems).Add("pear")
-        CType(field.PivotItems("apple"), Excel.PivotItem).RecordCount = 1
+        table.ListRows(2).Delete()
 
         RunHost({"click ButtonCleanPivotItems"}, app)
 

@@ -1,9 +1,12 @@
 ' Stand-in for Excel's primary interop assembly (Microsoft.Office.Interop.Excel): the PivotCache object, with the members the add-in calls.
 
+Imports System.Data
+
 Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>A pivot cache: it keeps its source and places pivot tables, whose fields (and items)
-    ''' come from the header row (and values) of a range source.</summary>
+    ''' come from the header row (and values) of a range source, or the columns (and rows) of an ODBC
+    ''' query.</summary>
     Public Class PivotCache
         Friend _Workbook As Workbook
 
@@ -25,28 +28,48 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>Places a pivot table at the destination cell and lists it in the sheet's PivotTables.</summary>
+        ''' <summary>Places a pivot table at the destination cell, with a field per column of the source,
+        ''' and lists it in the sheet's PivotTables.</summary>
         Public Function CreatePivotTable(TableDestination As Object, Optional TableName As Object = Nothing, Optional ReadData As Object = Nothing, Optional DefaultVersion As Object = Nothing) As PivotTable
             Dim cell As Range = If(TypeOf TableDestination Is Range, CType(TableDestination, Range), CType(_Workbook._Application.Range(TableDestination), Range))
             Dim sheet As Worksheet = cell._Sheet
             Dim name As String = If(IsMissing(TableName), Nothing, CStr(TableName))
             If String.IsNullOrEmpty(name) Then name = "PivotTable" & (sheet._PivotTables.Count + 1)
             Dim result As New PivotTable With {._Sheet = sheet, .Name = name, .CacheIndex = Index, .TableRange1 = cell.Cells(1, 1), .TableRange2 = cell.Cells(1, 1)}
-            Dim source As Range = SourceRange(sheet)
-            If source IsNot Nothing Then
-                Dim a As Area = source.First
-                For column As Integer = a.C1 To a.C2
-                    Dim c As Integer = column
-                    Dim field As New PivotField With {._Table = result, .Name = FormatText(source._Sheet.CellValue(a.R1, c, 0), "General")}
-                    field.SourceName = field.Name
-                    For Each text As String In Enumerable.Range(a.R1 + 1, Math.Max(0, a.Rows - 1)).Select(Function(r) FormatText(source._Sheet.CellValue(r, c, 0), "General")).Distinct()
-                        CType(field.PivotItems(), PivotItems).Add(text)
-                    Next
-                    result._Fields.Items.Add(field)
+            Dim data As DataTable = Records(sheet)
+            If data IsNot Nothing Then
+                For Each column As DataColumn In data.Columns
+                    result._Fields.Items.Add(New PivotField With {._Table = result, .Name = column.ColumnName, .SourceName = column.ColumnName})
                 Next
+                result.UpdateItems(data)
             End If
             sheet._PivotTables.Items.Add(result)
             Return result
+        End Function
+
+        ''' <summary>The source's rows under its field names: a range's header row and values, or what
+        ''' CommandText returns over an "ODBC;…" connection, run as QueryTable.Refresh runs it; Nothing
+        ''' for other sources.</summary>
+        Friend Function Records(sheet As Worksheet) As DataTable
+            If CStr(_Connection)?.StartsWith("ODBC;", StringComparison.OrdinalIgnoreCase) Then
+                Dim result As DataTable = New QueryTable With {.Connection = _Connection, .CommandText = CommandText, .CommandType = CommandType}.Query()
+                For Each row As DataRow In result.Rows
+                    row.ItemArray = row.ItemArray.Select(Function(v) ToStored(v, "@")).ToArray()
+                Next
+                Return result
+            End If
+            Dim source As Range = SourceRange(sheet)
+            If source Is Nothing Then Return Nothing
+            Dim a As Area = source.First
+            Dim table As New DataTable
+            For c As Integer = a.C1 To a.C2
+                table.Columns.Add(FormatText(source._Sheet.CellValue(a.R1, c, 0), "General"), GetType(Object))
+            Next
+            For r As Integer = a.R1 + 1 To a.R2
+                Dim row As Integer = r
+                table.Rows.Add(Enumerable.Range(a.C1, a.Columns).Select(Function(c) source._Sheet.CellValue(row, c, 0)).ToArray())
+            Next
+            Return table
         End Function
 
         ''' <summary>The source range: a range, an address, or a table's name standing for the whole table with its header row.</summary>

@@ -1,5 +1,7 @@
 ' Stand-in for Excel's primary interop assembly (Microsoft.Office.Interop.Excel): the PivotTable object, with the members the add-in calls.
 
+Imports System.Data
+
 Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>A pivot table placed on a sheet: its cache, its fields by orientation, and what is set.</summary>
@@ -93,27 +95,50 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property PivotRowAxis As New PivotAxis With {.PivotLines = New PivotLines}
 
-        ''' <summary>Lays the table out again from its source range and raises SheetPivotTableUpdate, as a refresh does.</summary>
+        ''' <summary>Rebuilds the items from the source and lays the table out again, then raises
+        ''' SheetPivotTableUpdate, as a refresh does.</summary>
         Public Function RefreshTable() As Boolean
-            Layout()
+            Dim data As DataTable = PivotCache().Records(_Sheet)
+            If data IsNot Nothing Then
+                UpdateItems(data)
+                Layout(data)
+            End If
             _Sheet.Application.RaiseSheetPivotTableUpdate(_Sheet, Me)
             Return True
         End Function
 
-        ''' <summary>Lays the table out at its first cell from a source range, in compact form: a header row, a row
-        ''' per visible item of the first row field with the sum of each data field, and a grand total row.
-        ''' Each cell written keeps its PivotCell.</summary>
-        Private Sub Layout()
-            Dim source As Range = PivotCache().SourceRange(_Sheet)
+        ''' <summary>The text a source value shows as an item.</summary>
+        Private Shared Function ItemName(value As Object) As String
+            Return FormatText(If(TypeOf value Is DBNull, Nothing, value), "General")
+        End Function
+
+        ''' <summary>Adds an item for each new value of a field's column and sets each item's RecordCount
+        ''' to its number of rows (0 when they are gone).</summary>
+        Friend Sub UpdateItems(data As DataTable)
+            For Each field As PivotField In _Fields.Items
+                If Not data.Columns.Contains(field.SourceName) Then Continue For
+                Dim names As List(Of String) = data.Rows.Cast(Of DataRow).Select(Function(row) ItemName(row(field.SourceName))).ToList()
+                Dim items As PivotItems = CType(field.PivotItems(), PivotItems)
+                For Each name As String In names.Distinct()
+                    If Not items.Items.Cast(Of PivotItem).Any(Function(i) i.Name = name) Then items.Add(name)
+                Next
+                For Each item As PivotItem In items.Items
+                    item.RecordCount = names.Where(Function(n) n = item.Name).Count()
+                Next
+            Next
+        End Sub
+
+        ''' <summary>Lays the table out at its first cell from the source rows, in compact form: a header
+        ''' row, a row per visible item with records of the first row field with the sum of each data
+        ''' field, and a grand total row. Each cell written keeps its PivotCell.</summary>
+        Private Sub Layout(data As DataTable)
             Dim rowField As PivotField = CType(RowFields, PivotFields).Items.Cast(Of PivotField).FirstOrDefault()
-            If source Is Nothing OrElse rowField Is Nothing Then Return
+            If rowField Is Nothing Then Return
             Dim valueFields As List(Of PivotField) = CType(DataFields, PivotFields).Items.Cast(Of PivotField).ToList()
-            Dim items As List(Of PivotItem) = CType(rowField.PivotItems(), PivotItems).Items.Cast(Of PivotItem).Where(Function(i) i.Visible).ToList()
-            Dim a As Area = source.First
-            Dim column = Function(name As String) Enumerable.Range(a.C1, a.Columns).First(Function(c) String.Equals(FormatText(source._Sheet.CellValue(a.R1, c, 0), "General"), name, StringComparison.OrdinalIgnoreCase))
-            Dim sum = Function(field As PivotField, item As PivotItem) Enumerable.Range(a.R1 + 1, a.Rows - 1).
-                Where(Function(r) item Is Nothing OrElse FormatText(source._Sheet.CellValue(r, column(rowField.SourceName), 0), "General") = item.Name).
-                Select(Function(r) source._Sheet.CellValue(r, column(field.SourceName), 0)).OfType(Of Double).Sum()
+            Dim items As List(Of PivotItem) = CType(rowField.PivotItems(), PivotItems).Items.Cast(Of PivotItem).Where(Function(i) i.Visible AndAlso i.RecordCount > 0).ToList()
+            Dim sum = Function(field As PivotField, item As PivotItem) data.Rows.Cast(Of DataRow).
+                Where(Function(row) item Is Nothing OrElse ItemName(row(rowField.SourceName)) = item.Name).
+                Select(Function(row) row(field.SourceName)).OfType(Of Double).Sum()
             Dim top As Area = TableRange1.First
             _Sheet.ClearArea({top}, True, False)
             _Cells.Clear()

@@ -86,7 +86,7 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        Private Function Query() As DataTable
+        Friend Function Query() As DataTable
             Dim text As String = ConnectionText
             If text.StartsWith("OLEDB;", StringComparison.OrdinalIgnoreCase) Then Throw New COMException("The OLE DB provider of this connection is not registered on this machine.", ExcelError)
             If Not text.StartsWith("ODBC;", StringComparison.OrdinalIgnoreCase) Then Throw Fail("The connection is not valid: " & text)
