@@ -57,7 +57,7 @@ Public Class DataLoadDbTests
             "INSERT INTO dl_orders (region, amount) VALUES ('East', 10.5), ('West', 20), ('West', 30)",
             "CREATE VIEW dl_west AS SELECT id, amount FROM dl_orders WHERE region = 'West'",
             If(pg, "DROP FUNCTION IF EXISTS dl_orders_of(varchar)", "DROP PROCEDURE IF EXISTS dl_orders_of"),
-            If(pg, "CREATE FUNCTION dl_orders_of(p_region varchar) RETURNS TABLE (id int, amount numeric) AS $$ SELECT id, amount FROM dl_orders WHERE region = p_region $$ LANGUAGE sql",
+            If(pg, "CREATE FUNCTION dl_orders_of(p_region varchar) RETURNS TABLE (id int, amount numeric, p_region varchar) AS $$ SELECT id, amount, region FROM dl_orders WHERE region = $1 $$ LANGUAGE sql",
                    "CREATE PROCEDURE dl_orders_of(IN p_region varchar(20)) SELECT id, amount FROM dl_orders WHERE region = p_region"),
             "DELETE FROM xls.handlers WHERE TABLE_NAME LIKE 'dl%'",
             "DELETE FROM xls.translations WHERE TABLE_NAME LIKE 'dl%'",
@@ -170,19 +170,30 @@ Public Class DataLoadDbTests
         Assert.Equal({"Event handlers", "Fields"}, configurations.Cast(Of DbConfigurationInfo)().Select(Function(c) c.Configuration).OrderBy(Function(c) c))
     End Sub
 
+    ''' <summary>
+    ''' The value list of a parameter (on PostgreSQL also named as a column) is loaded with the
+    ''' routine's information, and read back from the workbook as the ribbon's drop-down reads it.
+    ''' </summary>
     <Theory>
     <InlineData("PostgreSQL", "FUNCTION")>
     <InlineData("MariaDB", "PROCEDURE")>
-    Public Sub LoadsRoutineParametersWithTheirValueList(server As String, typeName As String)
+    Public Sub LoadsRoutineParametersWithTheirValueListAndKeepsItInTheWorkbook(server As String, typeName As String)
         CreateObjects(server)
-        Dim info = NewInfo(server, "dl_orders_of")
+        Dim wb = DataTestWorkbook.AddSaved(Excel)
+        DbSheets.Insert(wb)
+        Galtario.ExcelEvents.ExcelEvents.LoadWorkbooksAtStartup(Excel)
+        Dim info = NewInfo(server, "dl_orders_of", wb)
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
         Assert.Equal(typeName, info.ObjectType.TypeName)
-        Dim parameter = Assert.Single(info.Parameters, Function(p) p.IsInputParameter)
-        Assert.Equal("p_region", parameter.Name)
+        info.SaveValues()
 
-        Assert.True(DbLoader.LoadValues(info, False), DbLoader.LastMessage)
-        Assert.Equal({"East", "West"}, parameter.Values.Select(Function(v) v.Key).OrderBy(Function(k) k))
+        Dim stored = NewInfo(server, "dl_orders_of", wb)
+        stored.AutoLoad = True
+        For Each loaded In {info, stored}
+            Dim parameter = Assert.Single(loaded.Parameters, Function(p) p.IsInputParameter)
+            Assert.Equal("p_region", parameter.Name)
+            Assert.Equal({"East", "West"}, parameter.Values.Select(Function(v) v.Key).OrderBy(Function(k) k))
+        Next
     End Sub
 
     <Theory>

@@ -1649,6 +1649,7 @@ Namespace SaveToDB
 
                     For Each Parameter In _Parameters
                         Parameter.ConnectionInfo = Me
+                        DbSaver.LoadValues(Me, Parameter, Parameter.DefaultValue, Parameter.Values)
                     Next
 
                 End If

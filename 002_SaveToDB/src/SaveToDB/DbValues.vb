@@ -11,11 +11,12 @@ Namespace SaveToDB
         End Sub
 
         ''' <summary>
-        ''' Stores the list and default value of each parameter or field that has one, and drops the
-        ''' stored list of one that has none left.
+        ''' Stores the list and default value of each input parameter or field that has one, and
+        ''' drops the stored list of one that has none left.
         ''' </summary>
         Friend Shared Sub Save(ByVal info As DbConnectedObjectInfo)
             For Each field In info.CommandFields
+                If Not field.IsInputParameter Then Continue For
                 If field.Values.Count > 0 OrElse field.DefaultValue IsNot Nothing Then
                     DbSaver.SaveValues(info, field, field.DefaultValue, field.Values)
                 ElseIf DbSaver.HasValues(info, field) Then
