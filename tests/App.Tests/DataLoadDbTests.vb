@@ -196,6 +196,24 @@ Public Class DataLoadDbTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' Reload Table Fully keeps a routine's parameter that is also named as one of its columns.
+    ''' </summary>
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub ReloadsARoutineFullyWithAParameterNamedAsItsColumn(server As String)
+        CreateObjects(server)
+        Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
+        Dim info = NewInfo(server, "dl_orders_of", CType(ws.Parent, Workbook))
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim routine = DbDataTable.InsertListObject(ws, "B2", info, False, Nothing, message)
+        routine("p_region") = "West"
+        Assert.True(DbDataTable.ReloadQuery(routine, True, False, message), message)
+        Assert.Equal(2, routine.ListObject.ListRows.Count)
+    End Sub
+
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
