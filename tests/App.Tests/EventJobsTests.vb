@@ -13,16 +13,19 @@ Public Class EventJobsTests
     Private Shared ReadOnly Host As String = If(Environment.GetEnvironmentVariable("SAVETODB_TEST_HOST"), "127.0.0.1")
     Private Shared ReadOnly ConnectionText As String = "ODBC;DRIVER={PostgreSQL Unicode};SERVER=" & Host & ";PORT=5432;DATABASE=savetodb;UID=savetodb;PWD=savetodb;"
 
-    ''' <summary>The configuration schema, ev_items, ev_cats and the function ev_items_of(p_cat).</summary>
+    ''' <summary>The configuration schema, ev_items, ev_cats, the function ev_items_of(p_cat) and the
+    ''' procedure ev_items_set(id, qty).</summary>
     Shared Sub New()
         Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "postgresql.sql")).Split(";"c).Concat({
             "DROP FUNCTION IF EXISTS ev_items_of(int)",
+            "DROP PROCEDURE IF EXISTS ev_items_set(int, int)",
             "DROP TABLE IF EXISTS ev_items",
             "CREATE TABLE ev_items (id serial PRIMARY KEY, name varchar(20), qty int, cat_id int)",
             "DROP TABLE IF EXISTS ev_cats",
             "CREATE TABLE ev_cats (id int PRIMARY KEY, name varchar(20))",
             "INSERT INTO ev_cats VALUES (1, 'fruit'), (2, 'veg')",
             "CREATE FUNCTION ev_items_of(p_cat int) RETURNS TABLE (id int, name varchar, qty int, cat_id int) AS $$ SELECT id, name, qty, cat_id FROM ev_items WHERE cat_id = p_cat $$ LANGUAGE sql",
+            "CREATE PROCEDURE ev_items_set(id int, qty int) LANGUAGE sql AS $$ UPDATE ev_items SET qty = $2 * 10 WHERE ev_items.id = $1 $$",
             "DELETE FROM xls.translations WHERE TABLE_NAME LIKE 'ev_%'"}).ToArray())
     End Sub
 
@@ -138,6 +141,17 @@ Public Class EventJobsTests
         Dim output = Run(commands.Split(";"c))
 
         Assert.Equal({"qty 2"}, Messages(output))
+    End Sub
+
+    ''' <summary>An Actions handler naming a procedure runs it with the active row's values as its
+    ''' parameters, by name.</summary>
+    <Fact>
+    Public Sub ProcedureHandlerTakesTheRowValues()
+        Prepare("|Actions|ev_items_set|PROCEDURE||_None")
+
+        Run({"select D3", "choose MenuActions ev_items_set"})
+
+        Assert.Equal({"1 apple 1 1", "2 pear 20 2"}, Items())
     End Sub
 
     ''' <summary>Handlers that act on cell edits: Change runs its SQL (and its header gets a comment),
