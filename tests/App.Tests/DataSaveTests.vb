@@ -123,6 +123,24 @@ Public Class DataSaveTests
             Select(Function(r) String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", values(r, 2), values(r, 3), values(r, 4)))))
     End Sub
 
+    ''' <summary>
+    ''' A value the column's type can't take goes to the server as it is, and the save fails with
+    ''' the server's message.
+    ''' </summary>
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MariaDB")>
+    Public Sub AValueTheColumnCannotTakeFailsWithTheServersMessage(server As String)
+        Dim sd = InsertTable(server)
+        Dim cell = sd.ListObject.DataBodyRange.Cells(1, 4)
+        cell.Value = "abc"
+        DbChangeCache.Update(sd.ListObject, cell)
+        Dim message As String = Nothing
+        Assert.False(DbDataTable.SaveChanges(sd, True, False, message))
+        Assert.Contains("abc", message)
+        Assert.Equal("1,a,1;2,b,2;3,c,3", Run(server))
+    End Sub
+
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>

@@ -74,7 +74,12 @@ Namespace Galtario.Data
             Dim properties = If(field Is Nothing, Nothing, field.DataTypeProperties)
             value = ToParameterValue(value, properties)
             _CommandText.Append("?")
-            _Text.Append(_Server.DataTypes.ExcelValueToSqlValue(value, properties, field Is Nothing OrElse field.IsNullable))
+            Try
+                _Text.Append(_Server.DataTypes.ExcelValueToSqlValue(value, properties, field Is Nothing OrElse field.IsNullable))
+            Catch ex As InvalidCastException
+                ' A value that does not convert is passed on as it is: shown as text.
+                _Text.Append(_Server.DataTypes.ExcelValueToSqlValue(value, Nothing, True))
+            End Try
             _Values.Add(value)
             _IsDate.Add(TypeOf value Is DateTime AndAlso properties IsNot Nothing AndAlso properties.ExcelType = DbExcelType.Date)
             Return Me
