@@ -86,4 +86,20 @@ Public Class WebSourceTests
         End Using
     End Sub
 
+    ''' <summary>Text in an OData table's integer key column makes the save fail with its message.</summary>
+    <Fact>
+    Public Sub ODataValueOfTheWrongTypeFailsTheSave()
+        Using service As New WebService()
+            Dim ws = NewSheet()
+            Assert.True(Utilities.InsertConnectedListObject(ws.Range("B3"), "URL;" & service.Url & "/odata4", "Products", "ENTITYSET"), Utilities.LastResultMessage)
+            Dim lo = ws.ListObjects(1)
+            Dim changed = CType(lo.DataBodyRange.Cells(1, lo.ListColumns("ID").Index), Range)
+            changed.Value = "abc"
+            DbChangeCache.Update(lo, changed)
+
+            Assert.False(Utilities.Save(lo))
+            Assert.Contains("ID: ", Utilities.LastResultMessage)
+        End Using
+    End Sub
+
 End Class

@@ -30,6 +30,8 @@ Friend MustInherit Class ODataQueryBuilderTable
     Private ReadOnly _LoadedFieldColumns As IDictionary(Of String, Integer)
     Private ReadOnly _BatchMode As Boolean
     Private ReadOnly _Requests As New List(Of ODataRequest)
+    ''' <summary>Why a value does not convert to its Edm type; Execute reports it.</summary>
+    Private _ValueError As String
 
     ''' <summary>The Edm type names of the entity's properties.</summary>
     Private ReadOnly PropertyTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -130,7 +132,13 @@ Friend MustInherit Class ODataQueryBuilderTable
         For Each pair In PropertyTypes
             Dim column As Integer
             If skipped.Contains(pair.Key) OrElse Not _FieldColumns.TryGetValue(pair.Key, column) Then Continue For
-            Dim value = FormatValue(pair.Value, GetCell(data, row, column))
+            Dim value As Object
+            Try
+                value = FormatValue(pair.Value, GetCell(data, row, column))
+            Catch e As Exception When TypeOf e Is FormatException OrElse TypeOf e Is OverflowException
+                _ValueError = pair.Key & ": " & e.Message
+                Continue For
+            End Try
             If KeyNames.Contains(pair.Key) AndAlso (Not isInsert OrElse value Is Nothing) Then Continue For
             entity(pair.Key) = value
         Next
@@ -171,10 +179,11 @@ Friend MustInherit Class ODataQueryBuilderTable
 
     ''' <summary>
     ''' Sends the requests: as one $batch change set in batch mode, else one by one up to the first
-    ''' failure. Returns True when the service took every change; otherwise DbLoader.LastMessage
-    ''' tells why.
+    ''' failure. Returns True when the service took every change; otherwise (or when a value does
+    ''' not convert to its type) DbLoader.LastMessage tells why.
     ''' </summary>
     Friend Function Execute() As Boolean
+        If _ValueError IsNot Nothing Then Return Failed(_ServiceUrl & "/" & _EntitySetName, _ValueError)
         Dim status As Integer
         Try
             If _BatchMode Then
