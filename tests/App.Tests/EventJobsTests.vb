@@ -156,7 +156,7 @@ Public Class EventJobsTests
 
     ''' <summary>Handlers that act on cell edits: Change runs its SQL (and its header gets a comment),
     ''' DoNotChange and ProtectRows undo the edit, FormulaValue fills its column, DoNotSave keeps its
-    ''' column out of the save, Formula puts its formula into the column.</summary>
+    ''' column out of the save, Formula puts its formula (R1C1 or a table reference) into the column.</summary>
     <Theory>
     <InlineData("qty|Change|Save qty|CODE|UPDATE ev_items SET qty = @qty * 100 WHERE id = @id|", "type D2 5", "", "1 apple 5 1", "1 apple 500 1")>
     <InlineData("qty|DoNotChange||ATTRIBUTE||", "type D2 5", "Do not change columns: qty", "1 apple 1 1", "1 apple 1 1")>
@@ -164,6 +164,7 @@ Public Class EventJobsTests
     <InlineData("name|FormulaValue||ATTRIBUTE|=username()|", "type D2 5", "", "1 savetodb 5 1", "1 apple 1 1")>
     <InlineData("name|DoNotSave||ATTRIBUTE||", "type C2 plum;type D2 5;click ButtonDbSave", "", "1 apple 5 1", "1 apple 5 1")>
     <InlineData("qty|Formula||ATTRIBUTE|=ROUND(RC[-2]*10,0)|", "", "", "1 apple 10 1", "1 apple 1 1")>
+    <InlineData("qty|Formula||ATTRIBUTE|=[@name]&""!""|", "", "", "1 apple apple! 1", "1 apple 1 1")>
     Public Sub EditHandlerActsOnTheEdit(handler As String, commands As String, message As String, sheetRow As String, databaseRow As String)
         Prepare(handler)
         Dim app As New Excel.Application()

@@ -366,6 +366,7 @@ Namespace Microsoft.Office.Interop.Excel
         Private ReadOnly LocalReference As New Regex("(?<![A-Za-z0-9_.\]!'])(\$?)([A-Z]{1,3})(\$?)(\d+)(?![A-Za-z0-9_(!])")
         Private ReadOnly CellReference As New Regex("(?<![A-Za-z0-9_.\]])(?:(?:'[^']+'|[A-Za-z_][A-Za-z0-9_.]*)!)?\$?[A-Z]{1,3}\$?\d+(?::\$?[A-Z]{1,3}\$?\d+)?(?![A-Za-z0-9_(!])")
         Private ReadOnly R1C1Reference As New Regex("(?<![A-Za-z0-9_.])R(\[-?\d+\]|\d*)C(\[-?\d+\]|\d*)(?![A-Za-z0-9_(!])")
+        Private ReadOnly ThisRowReference As New Regex("\[@(?:\[([^\]]+)\]|([^\[\]]+))\]")
 
         ''' <summary>Rewrites the references outside string literals.</summary>
         Private Function RewriteReferences(formula As String, pattern As Regex, evaluator As MatchEvaluator) As String
@@ -411,10 +412,23 @@ Namespace Microsoft.Office.Interop.Excel
             Return If(absolute, "$", "") & If(isColumn, ColumnName(n), CStr(n))
         End Function
 
+        ''' <summary>Rewrites a table's references to the same row, [@Column] and [@[Column name]], in a cell
+        ''' of the table as the cells of its row.</summary>
+        Private Function FromThisRow(formula As String, sheet As Worksheet, row As Integer, column As Integer) As String
+            Dim table As ListObject = sheet._ListObjects.Cast(Of ListObject).FirstOrDefault(Function(lo) lo._Area.Contains(row, column))
+            If table Is Nothing Then Return formula
+            Return RewriteReferences(formula, ThisRowReference,
+                Function(m As Match)
+                    Dim header As ListColumn = table.ListColumns.Items.Cast(Of ListColumn).FirstOrDefault(Function(lc) String.Equals(lc.Name, m.Groups(1).Value & m.Groups(2).Value, StringComparison.OrdinalIgnoreCase))
+                    Return If(header Is Nothing, "#REF!", ColumnName(header.Range.Column) & row)
+                End Function)
+        End Function
+
         ''' <summary>Evaluates a literal, a reference or a name, or an expression over literals and single
-        ''' cells (ClosedXML's calculation engine); what it cannot evaluate reads as empty.</summary>
-        Friend Function Evaluate(formula As String, sheet As Worksheet, depth As Integer) As Object
-            Dim text As String = formula.TrimStart("="c).Trim()
+        ''' cells (ClosedXML's calculation engine), in a table cell (row, column) its references to the same row;
+        ''' what it cannot evaluate reads as empty.</summary>
+        Friend Function Evaluate(formula As String, sheet As Worksheet, depth As Integer, Optional row As Integer = 0, Optional column As Integer = 0) As Object
+            Dim text As String = FromThisRow(formula, sheet, row, column).TrimStart("="c).Trim()
             If depth > 20 OrElse text = "" Then Return Nothing
             If text.Length >= 2 AndAlso text.StartsWith("""", StringComparison.Ordinal) AndAlso text.EndsWith("""", StringComparison.Ordinal) Then Return text.Substring(1, text.Length - 2).Replace("""""", """")
             Dim d As Double

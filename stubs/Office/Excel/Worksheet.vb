@@ -325,7 +325,7 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Function CellValue(r As Integer, c As Integer, depth As Integer) As Object
             Dim item As Cell = GetCell(r, c)
             If item Is Nothing Then Return Nothing
-            If item.Formula IsNot Nothing Then Return FromStored(Evaluate(item.Formula, Sheet, depth))
+            If item.Formula IsNot Nothing Then Return FromStored(Evaluate(item.Formula, Sheet, depth, r, c))
             Return FromStored(item.Value)
         End Function
 
