@@ -220,6 +220,25 @@ Public Class StartTests
         End Try
     End Sub
 
+    ''' <summary>With Open the last workbook at startup on, the workbook saved is opened at the next start;
+    ''' once its file is gone, the start skips it without a message.</summary>
+    <Fact>
+    Public Sub LastWorkbookSavedOpensAtTheNextStart()
+        Dim saved = Path.Combine(Path.GetTempPath(), "StartTests-" & Guid.NewGuid().ToString("N") & ".xlsx")
+        Using New RegistryValues("AutoOpenLastFile", "LastFile")
+            Try
+                RunHost({"macro Options.set_AutoOpenLastFile TRUE", "type A1 saved", "workbook save " & saved})
+
+                Assert.Equal({"1 saved"}, Prints(RunHost({"print"}), RowLine).Single())
+                File.Delete(saved)
+                Assert.DoesNotContain("message:", RunHost({"print"}))
+            Finally
+                TableViews.DvOptions.AutoOpenLastFile = False
+                File.Delete(saved)
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WorkbookInfoListsTheLoadedConfiguration()
         Run("click ButtonWorkbookInfo")

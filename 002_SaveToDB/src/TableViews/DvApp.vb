@@ -329,10 +329,10 @@ Friend NotInheritable Class DvApp
         DvWindowManager.ResizeAppWindows(app)
     End Sub
 
-    ''' <summary>Remembers the file for the auto-open option.</summary>
+    ''' <summary>With the auto-open option on, remembers the file for the next start.</summary>
     Friend Shared Sub WorkbookOpen(ByVal wb As Excel.Workbook)
         DvApplication.WorkbookAdd(wb)
-        DvRegistry.SetValue("LastFile", wb.FullName)
+        If DvOptions.AutoOpenLastFile Then DvRegistry.LastFile = wb.FullName
     End Sub
 
     ''' <summary>
@@ -342,7 +342,7 @@ Friend NotInheritable Class DvApp
     Friend Shared Sub WorkbookNew(ByVal wb As Excel.Workbook)
         DvApplication.WorkbookAdd(wb)
         If Not DvOptions.AutoOpenLastFile OrElse wb.Application.Workbooks.Count <> 1 Then Exit Sub
-        Dim lastFile As String = CStr(DvRegistry.GetValue("LastFile", Nothing))
+        Dim lastFile As String = DvRegistry.LastFile
         If Not String.IsNullOrEmpty(lastFile) AndAlso IO.File.Exists(lastFile) Then wb.Application.Workbooks.Open(lastFile)
     End Sub
 
@@ -356,7 +356,12 @@ Friend NotInheritable Class DvApp
             .SaveWindows(wb)
             .Save(wb)
         End With
-        If Not String.IsNullOrEmpty(wb.Path) Then DvRegistry.SetValue("LastFile", wb.FullName)
+    End Sub
+
+    ''' <summary>With the auto-open option on, remembers the file saved (a new workbook has its file
+    ''' only after the save) for the next start.</summary>
+    Friend Shared Sub WorkbookAfterSave(ByVal wb As Excel.Workbook)
+        If DvOptions.AutoOpenLastFile Then DvRegistry.LastFile = wb.FullName
     End Sub
 
     Friend Shared Sub WorkbookRename(ByVal wb As Excel.Workbook, ByVal oldName As String)

@@ -133,6 +133,10 @@ Friend NotInheritable Class DvExcelEvents
         DvApp.WorkbookBeforeSave(e.Wb)
     End Sub
 
+    Private Shared Sub ExcelEvent_WorkbookAfterSave(sender As Object, e As WorkbookAfterSaveEventArgs)
+        DvApp.WorkbookAfterSave(e.Wb)
+    End Sub
+
     Private Shared Sub ExcelEvent_WorkbookRename(sender As Object, e As WorkbookRenameEventArgs)
         DvApp.WorkbookRename(e.Wb, e.OldName)
     End Sub
@@ -201,6 +205,7 @@ Friend NotInheritable Class DvExcelEvents
         AddHandler ExcelEvents.WorkbookNew, AddressOf ExcelEvent_WorkbookNew
         AddHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
         AddHandler ExcelEvents.WorkbookBeforeSave, AddressOf ExcelEvent_WorkbookBeforeSave
+        AddHandler ExcelEvents.WorkbookAfterSave, AddressOf ExcelEvent_WorkbookAfterSave
         AddHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
         AddHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
         AddHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
@@ -227,6 +232,7 @@ Friend NotInheritable Class DvExcelEvents
         RemoveHandler ExcelEvents.WorkbookNew, AddressOf ExcelEvent_WorkbookNew
         RemoveHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
         RemoveHandler ExcelEvents.WorkbookBeforeSave, AddressOf ExcelEvent_WorkbookBeforeSave
+        RemoveHandler ExcelEvents.WorkbookAfterSave, AddressOf ExcelEvent_WorkbookAfterSave
         RemoveHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
         RemoveHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
         RemoveHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
