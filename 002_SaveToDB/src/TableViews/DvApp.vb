@@ -332,7 +332,7 @@ Friend NotInheritable Class DvApp
     ''' <summary>With the auto-open option on, remembers the file for the next start.</summary>
     Friend Shared Sub WorkbookOpen(ByVal wb As Excel.Workbook)
         DvApplication.WorkbookAdd(wb)
-        If DvOptions.AutoOpenLastFile Then DvRegistry.LastFile = wb.FullName
+        If DvOptions.AutoOpenLastFile Then DvRegistry.SetValue("LastFile", wb.FullName)
     End Sub
 
     ''' <summary>
@@ -342,7 +342,7 @@ Friend NotInheritable Class DvApp
     Friend Shared Sub WorkbookNew(ByVal wb As Excel.Workbook)
         DvApplication.WorkbookAdd(wb)
         If Not DvOptions.AutoOpenLastFile OrElse wb.Application.Workbooks.Count <> 1 Then Exit Sub
-        Dim lastFile As String = DvRegistry.LastFile
+        Dim lastFile As String = CStr(DvRegistry.GetValue("LastFile", Nothing))
         If Not String.IsNullOrEmpty(lastFile) AndAlso IO.File.Exists(lastFile) Then wb.Application.Workbooks.Open(lastFile)
     End Sub
 
@@ -361,7 +361,7 @@ Friend NotInheritable Class DvApp
     ''' <summary>With the auto-open option on, remembers the file saved (a new workbook has its file
     ''' only after the save) for the next start.</summary>
     Friend Shared Sub WorkbookAfterSave(ByVal wb As Excel.Workbook)
-        If DvOptions.AutoOpenLastFile Then DvRegistry.LastFile = wb.FullName
+        If DvOptions.AutoOpenLastFile Then DvRegistry.SetValue("LastFile", wb.FullName)
     End Sub
 
     Friend Shared Sub WorkbookRename(ByVal wb As Excel.Workbook, ByVal oldName As String)

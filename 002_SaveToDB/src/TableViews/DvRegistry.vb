@@ -49,16 +49,6 @@ Friend NotInheritable Class DvRegistry
         End Set
     End Property
 
-    ''' <summary>The workbook file opened or saved last, kept while the auto-open option is on.</summary>
-    Friend Shared Property LastFile() As String
-        Get
-            Return CStr(Registry.GetValue(KeyName, "LastFile", Nothing))
-        End Get
-        Set(ByVal value As String)
-            Registry.SetValue(KeyName, "LastFile", value)
-        End Set
-    End Property
-
     Friend Shared Function GetValue(ByVal name As String, ByVal defaultValue As Object) As Object
         Dim value As Object = Registry.GetValue(KeyName, name, defaultValue)
         ' Registry.GetValue returns Nothing, not the default, when the key itself does not exist.
