@@ -72,21 +72,29 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
                     lines.CompleteAdding()
                 End Sub) With {.IsBackground = True}
             reader.Start()
-            Using watcher As New System.Windows.Forms.Timer With {.Interval = 100}
+            ' Excel's message loop always runs: results the add-in shows later appear, closed forms go, and a
+            ' pane's controls get their keys preprocessed (ProcessCmdKey), which Application.DoEvents skips under Mono.
+            Dim messageLoop As New System.Windows.Forms.ApplicationContext()
+            Using watcher As New System.Windows.Forms.Timer With {.Interval = 100}, commands As New System.Windows.Forms.Timer With {.Interval = 10}
                 AddHandler watcher.Tick, Sub() host.AnswerMessageBoxes()
-                watcher.Start()
-                Do Until lines.IsCompleted
-                    Dim line As String = Nothing
-                    If lines.TryTake(line, 50) Then
+                AddHandler commands.Tick,
+                    Sub()
+                        Dim line As String = Nothing
+                        If Not lines.TryTake(line) Then
+                            If lines.IsCompleted Then messageLoop.ExitThread()
+                            Return
+                        End If
+                        commands.Stop()
                         Try
-                            If Not host.Execute(line) Then Exit Do
+                            If Not host.Execute(line) Then messageLoop.ExitThread() : Return
                         Catch ex As Exception
                             failures += host.Report(ex)
                         End Try
-                    End If
-                    ' Excel's message loop always runs: results the add-in shows later appear, closed forms go.
-                    System.Windows.Forms.Application.DoEvents()
-                Loop
+                        commands.Start()
+                    End Sub
+                watcher.Start()
+                commands.Start()
+                System.Windows.Forms.Application.Run(messageLoop)
             End Using
             Try
                 ' Excel closes its workbooks (without saving here) before it shuts the add-ins down.

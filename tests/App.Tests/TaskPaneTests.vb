@@ -190,6 +190,42 @@ Public Class TaskPaneTests
         Assert.True(input.Met, output.ToString())
     End Sub
 
+    ''' <summary>Runs ExcelHost on a workbook whose C3 offers red, green and blue (red chosen), selects C3 and
+    ''' quits once the condition holds on the list editor shown (Nothing until it shows).</summary>
+    Private Shared Function RunListEditor(condition As Func(Of TaskPartListEditor, Worksheet, Boolean)) As Boolean
+        Dim excel As New Microsoft.Office.Interop.Excel.Application()
+        Dim ws = CType(excel.Workbooks.Add().Worksheets(1), Worksheet)
+        ws.Range("C3").Validation.Add(XlDVType.xlValidateList, Formula1:="red,green,blue")
+        ws.Range("C3").Value = "red"
+        Dim shown = Function()
+                        Try
+                            Return condition(TaskPaneManager.CustomTaskPanes.Cast(Of Microsoft.Office.Tools.CustomTaskPane)().Where(Function(p) p.Visible).SelectMany(Function(p) p.Control.Controls.OfType(Of TaskPartListEditor)()).FirstOrDefault(), ws)
+                        Catch ex As Exception
+                            Return False
+                        End Try
+                    End Function
+        Dim input As New WaitingInput({"sheet add", "sheet activate Sheet1", "select C3", "quit"}, shown)
+        Assert.Equal(0, ExcelHost.Host.Run(input, New StringWriter(), excel))
+        Return input.Met
+    End Function
+
+    ''' <summary>Down and Enter typed into the list editor in ExcelHost reach its ProcessCmdKey through the host's
+    ''' message loop: Enter writes the item chosen.</summary>
+    <Fact>
+    Public Sub ListEditorEnterInTheHostWritesTheChosenItem()
+        Dim typed As Boolean
+        Assert.True(RunListEditor(Function(editor, ws)
+                                      If editor IsNot Nothing AndAlso Not typed Then
+                                          typed = True
+                                          editor.BeginInvoke(Sub()
+                                                                 editor.ListBox1.Focus()
+                                                                 SendKeys.Send("{DOWN}{ENTER}")
+                                                             End Sub)
+                                      End If
+                                      Return "green".Equals(ws.Range("C3").Value)
+                                  End Function))
+    End Sub
+
     <Fact>
     Public Sub PaneSizeAndColumnsSurviveSaveAndReopen()
         CreateItems()
