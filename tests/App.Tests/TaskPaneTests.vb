@@ -226,6 +226,18 @@ Public Class TaskPaneTests
                                   End Function))
     End Sub
 
+    ''' <summary>At quit ExcelHost disposes the panes it showed, with their controls, as the VSTO runtime does, so
+    ''' no finalizer of theirs crashes Mono at exit.</summary>
+    <Fact>
+    Public Sub HostQuitAfterAPaneShowedDisposesIt()
+        Dim shown As TaskPartListEditor = Nothing
+        Assert.True(RunListEditor(Function(editor, ws)
+                                      shown = editor
+                                      Return editor IsNot Nothing
+                                  End Function))
+        Assert.True(shown.IsDisposed)
+    End Sub
+
     <Fact>
     Public Sub PaneSizeAndColumnsSurviveSaveAndReopen()
         CreateItems()

@@ -83,10 +83,10 @@ Namespace Microsoft.Office.Tools
                                             End Sub
         End Sub
 
-        ''' <summary>Closes the pane's window when the pane is removed; the control is kept.</summary>
+        ''' <summary>Closes the pane's window when the pane is removed or the add-in shuts down, and disposes it with
+        ''' the control, as the VSTO runtime disposes a pane and its control.</summary>
         Friend Sub CloseWindow()
             If _Window Is Nothing Then Return
-            _Window.Controls.Remove(Control)
             _Window.Dispose()
             _Window = Nothing
         End Sub
