@@ -178,34 +178,75 @@ Public Class FormatPivotTests
     End Sub
 
     ''' <summary>
-    ''' A pivot of a text file, its cache a recordset that Excel cannot refresh, in a workbook open
-    ''' when Excel starts with the add-in: right-clicking it shows the add-in's Refresh in place of
-    ''' Excel's, and choosing it loads the changed file.
+    ''' Shuts the add-in down and starts ExcelHost on the workbooks open, as Excel starts with the
+    ''' add-in; does the commands and quits. Returns what the host printed.
+    ''' </summary>
+    Private Function RunHost(ParamArray commands As String()) As String
+        AddIn.OnShutdown()
+        AddIn = Nothing
+        Dim output As New StringWriter()
+        Dim failures = ExcelHost.Host.Run(New StringReader(String.Join(vbLf, commands) & vbLf & "quit"), output, App)
+        Assert.True(failures = 0, output.ToString())
+        Return output.ToString()
+    End Function
+
+    ''' <summary>
+    ''' A table's context menu Refresh shows a change of its source: Excel's refreshes the query of
+    ''' fp_items; a JSON table has no query, so the add-in's Refresh takes its place and reloads it.
     ''' </summary>
     <Fact>
-    Public Sub PivotContextMenuReloadsAPivotExcelCannotRefresh()
-        File.WriteAllLines(CsvFile, {"ID;Name;Qty", "1;Apple;1"})
+    Public Sub TableContextMenuRefreshShowsTheChangedSource()
+        Using service As New Stubs.WebService.WebService()
+            Dim lo = InsertTable("TABLE")
+            Dim ws = CType(lo.Parent, Worksheet)
+            Dim utilities = CType(AddIn.GetAutomationObject(), AddInUtilities)
+            Assert.True(utilities.InsertConnectedListObject(ws.Range("H2"), Nothing, service.Url & "/json/products", "HTTP"), utilities.LastResultMessage)
+            Query("UPDATE fp_items SET qty = 5 WHERE name = 'pear'")
+            service.Products("4")(0)("Name") = "Apricot"
+
+            RunHost("rightclick D3 Refresh", "rightclick I3 Refresh")
+
+            Assert.Equal({"1", "5", "Apricot"}, Texts(ws.Range("E3:E4")).Concat(Texts(ws.Range("I3"))))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A pivot from Connect Pivot To DB, name as rows and the sum of qty, in a workbook open when
+    ''' Excel starts with the add-in: of fp_items, Excel's Refresh in its context menu runs the query
+    ''' again; of a text file, its cache a recordset that Excel cannot refresh, the add-in's Refresh
+    ''' takes its place and loads the changed file. Both show the new sums.
+    ''' </summary>
+    <Theory>
+    <InlineData("TABLE")>
+    <InlineData("TEXT")>
+    Public Sub PivotContextMenuRefreshShowsTheNewSums(objectType As String)
+        File.WriteAllLines(CsvFile, {"id;name;qty", "1;apple;1", "2;pear;2"})
         Dim ws = NewSheet()
         Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)))
-        info.ObjectType.TypeName = "TEXT"
-        info.Connection.Provider = Galtario.Data.DbProviders.TextProvider
-        info.Connection.FileName = CsvFile
-        info.ObjectCode = CsvFile
+        If objectType = "TEXT" Then
+            info.ObjectType.TypeName = "TEXT"
+            info.Connection.Provider = Galtario.Data.DbProviders.TextProvider
+            info.Connection.FileName = CsvFile
+            info.ObjectCode = CsvFile
+        Else
+            info.Connection.ExcelConnectionString = ConnectionText
+            info.QueryObject = "public.fp_items"
+        End If
         info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
         Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
         Dim message As String = Nothing
         Dim pt = DbDataTable.InsertListObject(ws, "B3", info, False, Nothing, message)?.PivotTable
         Assert.True(pt IsNot Nothing, message)
-        AddIn.OnShutdown()
-        AddIn = Nothing
-        File.WriteAllLines(CsvFile, {"ID;Name;Qty", "1;Apple;5"})
-        Dim output As New StringWriter()
+        CType(pt.PivotFields("name"), PivotField).Orientation = XlPivotFieldOrientation.xlRowField
+        pt.AddDataField(pt.PivotFields("qty"), "Sum of qty", XlConsolidationFunction.xlSum)
+        pt.RefreshTable()
+        File.WriteAllLines(CsvFile, {"id;name;qty", "1;apple;1", "2;pear;5"})
+        Query("UPDATE fp_items SET qty = 5 WHERE name = 'pear'")
 
-        Dim failures = ExcelHost.Host.Run(New StringReader("rightclick B3" & vbLf & "rightclick B3 Refresh" & vbLf & "quit"), output, App)
+        Dim output = RunHost("rightclick C4", "rightclick C4 Refresh")
 
-        Assert.True(failures = 0, output.ToString())
-        Assert.Matches("(?m)^  Refresh\r?$", output.ToString())
-        Assert.Equal({"1,Apple,5"}, CType(pt.PivotCache.Recordset, ADODB.Recordset).Rows.Select(Function(row) String.Join(",", row)))
+        Assert.Matches("(?m)^  Refresh\r?$", output)
+        Assert.Equal({"1", "5", "6"}, Texts(ws.Range("C4:C6")))
     End Sub
 
     ''' <summary>

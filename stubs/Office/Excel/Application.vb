@@ -49,8 +49,11 @@ Namespace Microsoft.Office.Interop.Excel
             CommandBars("Worksheet Menu Bar").Controls.Add(Id:=18).Caption = "&Duplicate"
             CommandBars("Cell").Controls.Add(Id:=3125)._Action = Sub() CType(Selection, Range)?.ClearContents()
             CommandBars("Worksheet Menu Bar").Controls.Add(Id:=873)._Action = Sub() CType(Selection, Range)?.ClearContents()
-            CommandBars("PivotTable Context Menu").Controls.Add(Id:=459).Caption = "&Refresh"
-            ' The table context menu: copy, paste, and insert or delete the active cell's table row.
+            ' Refresh of the pivot table at the active cell: its cache reads its source again and it is laid out again.
+            Dim pivotRefresh As CommandBarControl = CommandBars("PivotTable Context Menu").Controls.Add(Id:=459)
+            pivotRefresh.Caption = "&Refresh"
+            pivotRefresh._Action = Sub() PivotTableAt(ActiveCell).RefreshTable()
+            ' The table context menu: copy, paste, refresh of the table's query, and insert or delete the active cell's table row.
             Dim tableMenu As CommandBarControls = CommandBars("List Range Popup").Controls
             Dim copy As CommandBarControl = tableMenu.Add(Id:=19)
             copy.Caption = "&Copy"
@@ -61,6 +64,9 @@ Namespace Microsoft.Office.Interop.Excel
                                 ' Out of copy mode, the text another program put on the clipboard is pasted.
                                 If CutCopyMode = 0 Then TypeValue(ActiveCell, Global.System.Windows.Forms.Clipboard.GetText()) Else ActiveCell.PasteSpecial()
                             End Sub
+            Dim refresh As CommandBarControl = tableMenu.Add(Id:=459)
+            refresh.Caption = "&Refresh"
+            refresh._Action = Sub() ActiveCell.ListObject.QueryTable.Refresh(False)
             Dim insert As CommandBarPopup = CType(tableMenu.Add(MsoControlType.msoControlPopup), CommandBarPopup)
             insert.Caption = "&Insert"
             Dim rowAbove As CommandBarControl = insert.Controls.Add()
@@ -357,11 +363,17 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Raises SheetBeforeRightClick as a right-click on Target does; returns Cancel.</summary>
         Public Function RaiseSheetBeforeRightClick(Sh As Object, Target As Range) As Boolean
             Dim cancel As Boolean = False
-            ' Excel cannot refresh a pivot table whose cache holds a recordset: its menu's Refresh is disabled.
-            Dim pivot As PivotTable = Target._Sheet._PivotTables.Items.Cast(Of PivotTable).FirstOrDefault(Function(pt) Intersect(Target, pt.TableRange2) IsNot Nothing)
+            ' Excel cannot refresh a pivot table whose cache holds a recordset, or a table without a query: their menu's Refresh is disabled.
+            Dim pivot As PivotTable = PivotTableAt(Target)
             CommandBars("PivotTable Context Menu").FindControl(Id:=459).Enabled = pivot Is Nothing OrElse pivot.PivotCache().Recordset Is Nothing
+            CommandBars("List Range Popup").FindControl(Id:=459).Enabled = Target.ListObject?.QueryTable IsNot Nothing
             If EnableEvents Then RaiseEvent SheetBeforeRightClick(Sh, Target, cancel)
             Return cancel
+        End Function
+
+        ''' <summary>The pivot table whose cells Target meets, or Nothing.</summary>
+        Private Function PivotTableAt(target As Range) As PivotTable
+            Return target._Sheet._PivotTables.Items.Cast(Of PivotTable).FirstOrDefault(Function(pt) Intersect(target, pt.TableRange2) IsNot Nothing)
         End Function
 
         ''' <summary>Raises SheetPivotTableUpdate as a pivot table refresh does.</summary>

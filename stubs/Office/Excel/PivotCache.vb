@@ -6,7 +6,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>A pivot cache: it keeps its source and places pivot tables, whose fields (and items)
     ''' come from the header row (and values) of a range source, or the columns (and rows) of an ODBC
-    ''' query.</summary>
+    ''' query or a recordset.</summary>
     Public Class PivotCache
         Friend _Workbook As Workbook
 
@@ -47,10 +47,19 @@ Namespace Microsoft.Office.Interop.Excel
             Return result
         End Function
 
-        ''' <summary>The source's rows under its field names: a range's header row and values, or what
-        ''' CommandText returns over an "ODBC;…" connection, run as QueryTable.Refresh runs it; Nothing
-        ''' for other sources.</summary>
+        ''' <summary>The source's rows under its field names: a recordset's fields and rows, a range's header
+        ''' row and values, or what CommandText returns over an "ODBC;…" connection, run as
+        ''' QueryTable.Refresh runs it; Nothing for other sources.</summary>
         Friend Function Records(sheet As Worksheet) As DataTable
+            If Recordset IsNot Nothing Then
+                Dim fields As List(Of String) = Recordset.Fields().Names
+                Dim result As New DataTable
+                result.Columns.AddRange(fields.Select(Function(f) New DataColumn(f, GetType(Object))).ToArray())
+                For Each row As Object() In Recordset.Rows
+                    result.Rows.Add(row.Select(Function(v) ToStored(v, "@")).ToArray())
+                Next
+                Return result
+            End If
             If CStr(_Connection)?.StartsWith("ODBC;", StringComparison.OrdinalIgnoreCase) Then
                 Dim result As DataTable = New QueryTable With {.Connection = _Connection, .CommandText = CommandText, .CommandType = CommandType}.Query()
                 For Each row As DataRow In result.Rows
