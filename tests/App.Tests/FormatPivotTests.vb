@@ -4,7 +4,7 @@ Imports SaveToDB
 
 ''' <summary>
 ''' Table formats, pivot tables, merge and SQL debug as a user meets them, with the add-in started as
-''' ThisAddIn starts it (or as ExcelHost starts it): tables of fp_items (PostgreSQL) or of a text file,
+''' ThisAddIn starts it (or as ExcelHost starts it): tables of fp_items (PostgreSQL), of a text file or of JSON,
 ''' the ribbon's buttons, double-click, typing, the context menu and the automation object.
 ''' </summary>
 <Collection("Database")>
