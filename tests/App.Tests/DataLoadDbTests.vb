@@ -214,6 +214,33 @@ Public Class DataLoadDbTests
         Assert.Equal(2, routine.ListObject.ListRows.Count)
     End Sub
 
+    ''' <summary>
+    ''' Reload Table Fully after the workbook's data language changes: a column with no row in the
+    ''' new language, or in a language with no rows at all, reads as its own name.
+    ''' </summary>
+    <Fact>
+    Public Sub ReloadsFullyInAnotherDataLanguage()
+        Run("PostgreSQL", "DROP TABLE IF EXISTS i23_items", "CREATE TABLE i23_items (id int PRIMARY KEY, name varchar(20), qty int)",
+            "DELETE FROM xls.translations WHERE TABLE_NAME = 'i23_items'",
+            "INSERT INTO xls.translations (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, LANGUAGE_NAME, TRANSLATED_NAME) VALUES" &
+                " ('public', 'i23_items', 'name', 'en', 'Item name'), ('public', 'i23_items', 'qty', 'en', 'Quantity'), ('public', 'i23_items', 'qty', 'de', 'Menge')")
+        Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
+        Dim dbwb = DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook))
+        dbwb.DataCultureInfo = New Globalization.CultureInfo("en")
+        Dim info = NewInfo("PostgreSQL", "i23_items", CType(ws.Parent, Workbook))
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim sd = DbDataTable.InsertListObject(ws, "B2", info, False, Nothing, message)
+        Dim headers = Function(language As String)
+                          dbwb.DataCultureInfo = New Globalization.CultureInfo(language)
+                          Assert.True(DbDataTable.ReloadQuery(sd, True, False, message), message)
+                          Return CType(ws.Range("D2:E2").Value, Object(,)).Cast(Of Object)
+                      End Function
+        Assert.Equal({"Item name", "Quantity"}, headers("en"))
+        Assert.Equal({"name", "Menge"}, headers("de"))
+        Assert.Equal({"name", "qty"}, headers("fr"))
+    End Sub
+
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MariaDB")>
