@@ -154,12 +154,13 @@ Public Class EventJobsTests
         Assert.Equal({"1 apple 1 1", "2 pear 20 2"}, Items())
     End Sub
 
-    ''' <summary>Handlers that act on cell edits: Change runs its SQL (and its header gets a comment),
+    ''' <summary>Handlers that act on cell edits (and DoNotSelect, which leaves its column out of the table): Change runs its SQL (and its header gets a comment),
     ''' DoNotChange and ProtectRows undo the edit, FormulaValue fills its column, DoNotSave keeps its
     ''' column out of the save, Formula puts its formula into the column.</summary>
     <Theory>
     <InlineData("qty|Change|Save qty|CODE|UPDATE ev_items SET qty = @qty * 100 WHERE id = @id|", "type D2 5", "", "1 apple 5 1", "1 apple 500 1")>
     <InlineData("qty|DoNotChange||ATTRIBUTE||", "type D2 5", "Do not change columns: qty", "1 apple 1 1", "1 apple 1 1")>
+    <InlineData("cat_id|DoNotSelect||ATTRIBUTE||", "", "", "1 apple 1", "1 apple 1 1")>
     <InlineData("|ProtectRows||ATTRIBUTE||", "rightclick B2 Delete > Table Rows", "Do not add or delete rows", "1 apple 1 1", "1 apple 1 1")>
     <InlineData("name|FormulaValue||ATTRIBUTE|=username()|", "type D2 5", "", "1 savetodb 5 1", "1 apple 1 1")>
     <InlineData("name|DoNotSave||ATTRIBUTE||", "type C2 plum;type D2 5;click ButtonDbSave", "", "1 apple 5 1", "1 apple 5 1")>

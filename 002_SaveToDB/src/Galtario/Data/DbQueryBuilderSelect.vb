@@ -13,14 +13,15 @@ Namespace Galtario.Data
         End Sub
 
         ''' <summary>
-        ''' Selects the fields that are not skipped (* when none is) and filters by the fields that
-        ''' have a non-empty value: SELECT * FROM t WHERE a = 1 AND b = 'x'.
+        ''' Selects the fields that are not skipped, in the parameters dialog or by a DoNotSelect
+        ''' handler (* when none is), and filters by the fields that have a non-empty value:
+        ''' SELECT * FROM t WHERE a = 1 AND b = 'x'.
         ''' </summary>
         Friend Shared Function SelectQuery(server As DbServer, queryObject As String, fields As IList(Of DbFieldInfo),
                                            values As IDictionary(Of String, Object)) As String
             Dim command = New DbQueryCommand(server).Append("SELECT ")
-            If fields.Any(Function(f) f.SkipSelect) Then
-                command.Append(String.Join(", ", fields.Where(Function(f) Not f.SkipSelect).Select(
+            If fields.Any(Function(f) f.SkipSelect OrElse f.DoNotSelect) Then
+                command.Append(String.Join(", ", fields.Where(Function(f) Not f.SkipSelect AndAlso Not f.DoNotSelect).Select(
                     Function(f) If(f.DataTypeProperties Is Nothing, server.QuoteName(f.Name), f.DataTypeProperties.FormatSelectField(f.Name)))))
             Else
                 command.Append("*")
