@@ -63,6 +63,24 @@ Public Class WebSourceTests
         End Try
     End Sub
 
+    ''' <summary>A text file named with a parameter is named from its current value on each load.</summary>
+    <Fact>
+    Public Sub TextFileNameTakesItsParameter()
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "i23_" & Guid.NewGuid().ToString("N"))).FullName
+        File.WriteAllLines(Path.Combine(folder, "sales_a.csv"), {"Name", "Apple"})
+        File.WriteAllLines(Path.Combine(folder, "sales_b.csv"), {"Name", "Pear"})
+        Try
+            Dim ws = NewSheet()
+            Assert.True(Utilities.InsertConnectedListObject(ws.Range("B3"), Nothing, Path.Combine(folder, "sales_{Region=a}.csv"), "TEXT"), Utilities.LastResultMessage)
+            Utilities.ParameterValue(ws.ListObjects(1), "Region") = "b"
+            Assert.True(Utilities.Load(ws.ListObjects(1)), Utilities.LastResultMessage)
+            Assert.Equal("Pear", ColumnValues(ws.ListObjects(1), "Name"))
+            Assert.Equal(Path.Combine(folder, "sales_b.csv"), Utilities.CommandText(ws.ListObjects(1)))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     <Theory>
     <InlineData("3")>
     <InlineData("4")>

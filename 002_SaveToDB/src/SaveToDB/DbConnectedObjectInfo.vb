@@ -1209,12 +1209,13 @@ Namespace SaveToDB
 
             End If
 
-            ' Server-level text sources build the text from the connection alone. The ";CodePage="
-            ' suffix is what GetTextSaveKey strips. Example: sales.csv with code page 1252 gives
-            ' "sales.csv;CodePage=1252".
+            ' Server-level text sources build the text from the connection's file, a TEXT object
+            ' from its file name with the current parameter values, as a URL is built. The
+            ' ";CodePage=" suffix is what GetTextSaveKey strips. Example: sales.csv with code page
+            ' 1252 gives "sales.csv;CodePage=1252".
             If Connection.Provider.Server.IsText Then
                 ' Simple text-based objectType: build CommandText from connection
-                Return Connection.FileName &
+                Return If(ObjectType.IsText, TextParser.BuildQuery(ObjectCode, CommandValues), Connection.FileName) &
                     If(String.IsNullOrEmpty(Connection.CodePage), "", ";CodePage=" & Connection.CodePage)
             End If
 
