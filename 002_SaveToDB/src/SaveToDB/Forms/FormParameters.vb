@@ -245,7 +245,8 @@ Const TopicId As String = "1033"
         End Try
 
         LocalizationManager.Load(Me)
-        Text &= " - " & ConnectionInfo.TranslatedName
+        ' A text file has no object name: its file name is the title.
+        Text &= " - " & If(ConnectionInfo.ObjectType.IsText, IO.Path.GetFileName(ConnectionInfo.ObjectCode), ConnectionInfo.TranslatedName)
 
         ' Widens the form so the value column is at least 200 pixels. A 150-pixel column adds 50
         ' to the form width.
