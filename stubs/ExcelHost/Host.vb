@@ -32,6 +32,9 @@ table <range>                  make an Excel table of a range whose first row ho
 pivot <source> <cell> <row field> <data field>
                                make a pivot table of a range or table at a cell, with a row field and the sum of a
                                data field (Insert > PivotTable)
+pivotfield <cell> <field> row|column|page|data|hidden | show|hide <item>
+                               put a field of the pivot table at a cell in an area or take it out, or show or hide
+                               one of its items (the field list, the row label filter)
 print                          the active sheet's used range without hidden rows, its tables and pivot tables, the workbook's names and sheets
 help                           this list
 quit                           close the workbooks without saving, shut the add-in down and exit
@@ -180,6 +183,7 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
                 Case "macro" : Macro(FirstWord(rest, argument), argument)
                 Case "table" : ActiveSheet.ListObjects.Add(Excel.XlListObjectSourceType.xlSrcRange, ActiveSheet.Range(rest), , Excel.XlYesNoGuess.xlYes)
                 Case "pivot" : Pivot(rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
+                Case "pivotfield" : PivotField(rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries))
                 Case "print" : PrintSheet()
                 Case Else : Throw New ArgumentException("unknown command '" & command & "'; type help")
             End Select
@@ -231,6 +235,28 @@ pivot tables, sheets and workbooks by address or name. A message box the add-in 
             CType(table.PivotFields(words(2)), Excel.PivotField).Orientation = Excel.XlPivotFieldOrientation.xlRowField
             table.AddDataField(table.PivotFields(words(3)), "Sum of " & words(3), Excel.XlConsolidationFunction.xlSum)
             table.RefreshTable()
+        End Sub
+
+        ''' <summary>Acts on a field of the pivot table at a cell as Excel's field list and row label filter do: puts
+        ''' it in the rows, columns, page or data area or takes it out, or shows or hides one of its items (an
+        ''' item of a page field as with Select Multiple Items).</summary>
+        Private Sub PivotField(words As String())
+            If words.Length < 3 Then Throw New ArgumentException("pivotfield <cell> <field> row|column|page|data|hidden | show|hide <item>")
+            Dim target As Excel.Range = ActiveSheet.Range(words(0))
+            Dim table As Excel.PivotTable = CType(ActiveSheet.PivotTables(), Excel.PivotTables).Cast(Of Excel.PivotTable).FirstOrDefault(Function(pt) _Application.Intersect(target, pt.TableRange2) IsNot Nothing)
+            If table Is Nothing Then Throw New InvalidOperationException(words(0) & " is not in a pivot table")
+            Dim field As Excel.PivotField = CType(table.PivotFields(words(1)), Excel.PivotField)
+            Select Case words(2).ToLowerInvariant()
+                Case "row" : field.Orientation = Excel.XlPivotFieldOrientation.xlRowField
+                Case "column" : field.Orientation = Excel.XlPivotFieldOrientation.xlColumnField
+                Case "page" : field.Orientation = Excel.XlPivotFieldOrientation.xlPageField
+                Case "data" : table.AddDataField(field)
+                Case "hidden" : field.Orientation = Excel.XlPivotFieldOrientation.xlHidden
+                Case "show", "hide"
+                    If field.Orientation = Excel.XlPivotFieldOrientation.xlPageField Then field.EnableMultiplePageItems = True
+                    CType(field.PivotItems(String.Join(" ", words.Skip(3))), Excel.PivotItem).Visible = words(2).ToLowerInvariant() = "show"
+                Case Else : Throw New ArgumentException("pivotfield <cell> <field> row|column|page|data|hidden | show|hide <item>")
+            End Select
         End Sub
 
         ''' <summary>Refreshes the query of the table at the active cell, as Data > Refresh does.</summary>

@@ -185,7 +185,10 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlPivotCellType
         xlPivotCellValue = 0
+        xlPivotCellPivotItem = 1
         xlPivotCellGrandTotal = 3
+        xlPivotCellDataField = 4
+        xlPivotCellPivotField = 5
     End Enum
 
     Public Enum XlPivotFieldCalculation

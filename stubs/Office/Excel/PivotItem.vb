@@ -18,7 +18,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property RecordCount As Integer
 
-        Public Property ShowDetail As Boolean
+        Public Property ShowDetail As Boolean = True
 
         Public Property SourceName As Object
 
@@ -26,7 +26,18 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property Value As String
 
-        Public Property Visible As Boolean = True
+        Friend _Visible As Boolean = True
+
+        ''' <summary>Whether the item is shown; the table is laid out again when it changes.</summary>
+        Public Property Visible As Boolean
+            Get
+                Return _Visible
+            End Get
+            Set(value As Boolean)
+                _Visible = value
+                Parent?._Table?.Relayout()
+            End Set
+        End Property
 
     End Class
 

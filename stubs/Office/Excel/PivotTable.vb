@@ -8,22 +8,26 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class PivotTable
         Friend _Sheet As Worksheet
         Friend ReadOnly _Fields As New PivotFields
+        ''' <summary>The source rows the last refresh read.</summary>
+        Private _Data As DataTable
         ''' <summary>The cells the last layout wrote, by cell key, with what each shows.</summary>
         Friend ReadOnly _Cells As New Dictionary(Of Long, PivotCell)
 
-        ''' <summary>The fields of one orientation (all but hidden ones for VisibleFields), or one of them.</summary>
+        ''' <summary>The fields of one orientation by position (all but hidden ones for VisibleFields), or one of them.</summary>
         Private Function Fields(index As Object, keep As Func(Of PivotField, Boolean)) As Object
             Dim result As New PivotFields
-            result.Items.AddRange(_Fields.Items.Where(Function(f) keep(CType(f, PivotField))))
+            result.Items.AddRange(_Fields.Items.Cast(Of PivotField).Where(keep).OrderBy(Function(f) f._Order))
             If IsMissing(index) Then Return result
             Return result.Item(index)
         End Function
 
+        ''' <summary>Puts the field last among the data fields (captioned "Sum of" its name unless a caption is given).</summary>
         Public Function AddDataField(Field As Object, Optional Caption As Object = Nothing, Optional [Function] As Object = Nothing) As PivotField
             Dim result As PivotField = CType(Field, PivotField)
             result.Orientation = XlPivotFieldOrientation.xlDataField
-            If Not IsMissing(Caption) Then result.Caption = CStr(Caption)
+            result.Caption = If(IsMissing(Caption), "Sum of " & result.SourceName, CStr(Caption))
             If Not IsMissing([Function]) Then result.Function = CType([Function], XlConsolidationFunction)
+            Relayout()
             Return result
         End Function
 
@@ -90,7 +94,10 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property PivotColumnAxis As New PivotAxis With {.PivotLines = New PivotLines}
 
         Public Function PivotFields(Optional Index As Object = Nothing) As Object
-            Return Fields(Index, Function(f) True)
+            Dim result As New PivotFields
+            result.Items.AddRange(_Fields.Items)
+            If IsMissing(Index) Then Return result
+            Return result.Item(Index)
         End Function
 
         Public Property PivotRowAxis As New PivotAxis With {.PivotLines = New PivotLines}
@@ -115,6 +122,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Adds an item for each new value of a field's column and sets each item's RecordCount
         ''' to its number of rows (0 when they are gone).</summary>
         Friend Sub UpdateItems(data As DataTable)
+            _Data = data
             For Each field As PivotField In _Fields.Items
                 If Not data.Columns.Contains(field.SourceName) Then Continue For
                 Dim names As List(Of String) = data.Rows.Cast(Of DataRow).Select(Function(row) ItemName(row(field.SourceName))).ToList()
@@ -128,40 +136,119 @@ Namespace Microsoft.Office.Interop.Excel
             Next
         End Sub
 
-        ''' <summary>Lays the table out at its first cell from the source rows, in compact form: a header
-        ''' row, a row per visible item with records of the first row field with the sum of each data
-        ''' field, and a grand total row. Each cell written keeps its PivotCell.</summary>
+        ''' <summary>Lays the table out again from the rows the last refresh read, as Excel does after a
+        ''' change of the fields or items.</summary>
+        Friend Sub Relayout()
+            If _Data IsNot Nothing Then Layout(_Data)
+        End Sub
+
+        ''' <summary>A source row's item of a field.</summary>
+        Private Shared Function ItemOf(field As PivotField, row As DataRow) As PivotItem
+            Dim name As String = ItemName(row(field.SourceName))
+            Return CType(field.PivotItems(), PivotItems).Items.Cast(Of PivotItem).First(Function(i) i.Name = name)
+        End Function
+
+        ''' <summary>Adds a line for each visible item with records of the row field after the path, each
+        ''' followed by the lines of the next row field within it unless the item hides its detail.</summary>
+        Private Shared Sub AddLines(fields As List(Of PivotField), path As List(Of PivotItem), records As List(Of DataRow), lines As List(Of Tuple(Of PivotItem, List(Of PivotItem), List(Of DataRow))))
+            If path.Count = fields.Count Then Return
+            Dim field As PivotField = fields(path.Count)
+            For Each item As PivotItem In CType(field.VisibleItems, PivotItems).Items
+                Dim rows As List(Of DataRow) = records.Where(Function(row) ItemOf(field, row) Is item).ToList()
+                If rows.Count = 0 Then Continue For
+                Dim itemPath As New List(Of PivotItem)(path) From {item}
+                lines.Add(Tuple.Create(item, itemPath, rows))
+                If item.ShowDetail Then AddLines(fields, itemPath, rows, lines)
+            Next
+        End Sub
+
+        ''' <summary>Adds a line of one cell to an axis.</summary>
+        Private Shared Sub AddLine(axis As PivotAxis, cell As PivotCell)
+            Dim line As New PivotLine With {.PivotLineCells = New PivotLineCells}
+            line.PivotLineCells.Items.Add(cell)
+            axis.PivotLines.Items.Add(line)
+        End Sub
+
+        ''' <summary>Writes a cell of the table and keeps what it shows.</summary>
+        Private Function Put(r As Integer, c As Integer, value As Object, type As XlPivotCellType, field As PivotField, item As PivotItem, Optional rowItems As List(Of PivotItem) = Nothing, Optional columnItem As PivotItem = Nothing) As PivotCell
+            _Sheet.SetContent(r, c, value, 0)
+            Dim cell As New PivotCell With {.PivotCellType = type, .PivotField = field, .PivotItem = item, .Range = New Range(_Sheet, r, c, r, c), .ColumnItems = New PivotItemList, .RowItems = New PivotItemList,
+                .DataField = If(field IsNot Nothing AndAlso field.Orientation = XlPivotFieldOrientation.xlDataField, field, Nothing)}
+            If rowItems IsNot Nothing Then cell.RowItems.Items.AddRange(rowItems)
+            If columnItem IsNot Nothing Then cell.ColumnItems.Items.Add(columnItem)
+            _Cells(r * KeyBase + c) = cell
+            Return cell
+        End Function
+
+        ''' <summary>Lays the table out at its first cell from the source rows whose items are visible in its
+        ''' row, column and page fields, in compact form: header rows, a line per item with records of the
+        ''' row fields (nested by position), a column per item of the first column field and data field,
+        ''' the sums of each data field, and grand totals. Each cell written keeps its PivotCell; the axes
+        ''' list their lines and the fields their ranges.</summary>
         Private Sub Layout(data As DataTable)
-            Dim rowField As PivotField = CType(RowFields, PivotFields).Items.Cast(Of PivotField).FirstOrDefault()
-            If rowField Is Nothing Then Return
+            Dim labelFields As List(Of PivotField) = CType(RowFields, PivotFields).Items.Cast(Of PivotField).Where(Function(f) data.Columns.Contains(f.SourceName)).ToList()
+            Dim columnField As PivotField = CType(ColumnFields, PivotFields).Items.Cast(Of PivotField).FirstOrDefault(Function(f) data.Columns.Contains(f.SourceName))
             Dim valueFields As List(Of PivotField) = CType(DataFields, PivotFields).Items.Cast(Of PivotField).ToList()
-            Dim items As List(Of PivotItem) = CType(rowField.PivotItems(), PivotItems).Items.Cast(Of PivotItem).Where(Function(i) i.Visible AndAlso i.RecordCount > 0).ToList()
-            Dim sum = Function(field As PivotField, item As PivotItem) data.Rows.Cast(Of DataRow).
-                Where(Function(row) item Is Nothing OrElse ItemName(row(rowField.SourceName)) = item.Name).
-                Select(Function(row) row(field.SourceName)).OfType(Of Double).Sum()
+            Dim filters As List(Of PivotField) = CType(VisibleFields, PivotFields).Items.Cast(Of PivotField).Where(Function(f) f.Orientation <> XlPivotFieldOrientation.xlDataField AndAlso data.Columns.Contains(f.SourceName)).ToList()
+            Dim records As List(Of DataRow) = data.Rows.Cast(Of DataRow).Where(Function(row) filters.All(Function(f) ItemOf(f, row).Visible)).ToList()
+            Dim lines As New List(Of Tuple(Of PivotItem, List(Of PivotItem), List(Of DataRow)))
+            AddLines(labelFields, New List(Of PivotItem), records, lines)
+            lines.Add(Tuple.Create(CType(Nothing, PivotItem), New List(Of PivotItem), records))
+            Dim columnItems As New List(Of PivotItem)
+            If columnField IsNot Nothing Then columnItems.AddRange(CType(columnField.VisibleItems, PivotItems).Items.Cast(Of PivotItem).Where(Function(i) records.Any(Function(row) ItemOf(columnField, row) Is i)))
+            columnItems.Add(Nothing)
+            Dim columns As List(Of Tuple(Of PivotItem, PivotField)) = columnItems.SelectMany(Function(i) valueFields.Select(Function(f) Tuple.Create(i, f))).ToList()
             Dim top As Area = TableRange1.First
             _Sheet.ClearArea({top}, True, False)
             _Cells.Clear()
-            _Sheet.SetContent(top.R1, top.C1, "Row Labels", 0)
-            For Each field As PivotField In valueFields
-                _Sheet.SetContent(top.R1, top.C1 + 1 + valueFields.IndexOf(field), If(field.Caption, "Sum of " & field.SourceName), 0)
+            PivotRowAxis.PivotLines.Items.Clear()
+            PivotColumnAxis.PivotLines.Items.Clear()
+            TableRange1 = New Range(_Sheet, top.R1, top.C1, top.R1, top.C1)
+            TableRange2 = TableRange1
+            DataBodyRange = Nothing
+            If labelFields.Count = 0 AndAlso columns.Count = 0 Then Return
+            Dim labels As Integer = If(labelFields.Count = 0 AndAlso columnField Is Nothing, 0, 1)
+            Dim heads As Integer = If(columnField Is Nothing, 1, 2)
+            Dim r0 As Integer = top.R1 + heads, c0 As Integer = top.C1 + labels
+            If labels = 1 Then Put(r0 - 1, top.C1, If(labelFields.Count = 0, Nothing, "Row Labels"), XlPivotCellType.xlPivotCellPivotField, labelFields.FirstOrDefault(), Nothing)
+            If columnField IsNot Nothing Then
+                Put(top.R1, top.C1, If(valueFields.Count = 1, valueFields(0).Caption, Nothing), XlPivotCellType.xlPivotCellDataField, valueFields.FirstOrDefault(), Nothing)
+                columnField.LabelRange = Put(top.R1, c0, "Column Labels", XlPivotCellType.xlPivotCellPivotField, columnField, Nothing).Range
+            End If
+            For i As Integer = 0 To columns.Count - 1
+                Dim item As PivotItem = columns(i).Item1, field As PivotField = columns(i).Item2
+                Dim text As String = If(columnField Is Nothing, field.Caption, If(item Is Nothing, "Grand Total", item.Name) & If(valueFields.Count > 1, " " & field.Caption, ""))
+                Dim head As PivotCell = Put(r0 - 1, c0 + i, text, If(columnField Is Nothing, XlPivotCellType.xlPivotCellDataField, If(item Is Nothing, XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellPivotItem)), If(item Is Nothing, field, columnField), item)
+                If columnField IsNot Nothing Then AddLine(PivotColumnAxis, head)
             Next
-            For row As Integer = 0 To items.Count
-                Dim item As PivotItem = If(row < items.Count, items(row), Nothing)
-                Dim r As Integer = top.R1 + 1 + row
-                _Sheet.SetContent(r, top.C1, If(item Is Nothing, "Grand Total", item.Name), 0)
-                For Each field As PivotField In valueFields
-                    Dim c As Integer = top.C1 + 1 + valueFields.IndexOf(field)
-                    Dim cell As New PivotCell With {.PivotCellType = If(item Is Nothing, XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellValue),
-                        .DataField = field, .PivotField = field, .Range = New Range(_Sheet, r, c, r, c), .ColumnItems = New PivotItemList, .RowItems = New PivotItemList}
-                    If item IsNot Nothing Then cell.RowItems.Items.Add(item)
-                    _Sheet.SetContent(r, c, sum(field, item), 0)
-                    _Cells(r * KeyBase + c) = cell
+            If labelFields.Count = 0 Then lines.RemoveRange(0, lines.Count - 1)
+            For l As Integer = 0 To lines.Count - 1
+                Dim r As Integer = r0 + l, item As PivotItem = lines(l).Item1, path As List(Of PivotItem) = lines(l).Item2
+                If labels = 1 Then
+                    Dim label As PivotCell = Put(r, top.C1, If(item Is Nothing, If(labelFields.Count = 0, Nothing, "Grand Total"), item.Name), If(item Is Nothing, XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellPivotItem), item?.Parent, item, path)
+                    AddLine(PivotRowAxis, label)
+                End If
+                For i As Integer = 0 To columns.Count - 1
+                    Dim columnItem As PivotItem = columns(i).Item1, field As PivotField = columns(i).Item2
+                    Dim sum As Double = lines(l).Item3.Where(Function(row) columnItem Is Nothing OrElse ItemOf(columnField, row) Is columnItem).Select(Function(row) row(field.SourceName)).OfType(Of Double).Sum()
+                    Put(r, c0 + i, sum, If(item Is Nothing OrElse (columnItem Is Nothing AndAlso columnField IsNot Nothing), XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellValue), field, Nothing, path, columnItem)
                 Next
             Next
-            TableRange1 = New Range(_Sheet, top.R1, top.C1, top.R1 + 1 + items.Count, top.C1 + valueFields.Count)
+            Dim bottom As Integer = r0 + lines.Count - 1
+            TableRange1 = New Range(_Sheet, top.R1, top.C1, bottom, Math.Max(top.C1, c0 + columns.Count - 1))
             TableRange2 = TableRange1
-            DataBodyRange = If(valueFields.Count = 0, Nothing, New Range(_Sheet, top.R1 + 1, top.C1 + 1, top.R1 + 1 + items.Count, top.C1 + valueFields.Count))
+            If columns.Count > 0 Then DataBodyRange = New Range(_Sheet, r0, c0, bottom, c0 + columns.Count - 1)
+            For Each field As PivotField In labelFields
+                Dim own As List(Of Integer) = Enumerable.Range(0, lines.Count).Where(Function(l) lines(l).Item1?.Parent Is field).DefaultIfEmpty(0).ToList()
+                field.DataRange = New Range(_Sheet, r0 + own.First(), top.C1, r0 + own.Last(), top.C1)
+                field.LabelRange = New Range(_Sheet, r0 - 1, top.C1, r0 - 1, top.C1)
+            Next
+            If columnField IsNot Nothing Then columnField.DataRange = New Range(_Sheet, r0 - 1, c0, r0 - 1, c0 + Math.Max(0, columns.Count - valueFields.Count - 1))
+            For Each field As PivotField In valueFields
+                Dim own As List(Of Integer) = Enumerable.Range(0, columns.Count).Where(Function(i) columns(i).Item2 Is field).ToList()
+                field.DataRange = New Range(_Sheet, own.Select(Function(i) New Area(r0, c0 + i, bottom, c0 + i)))
+                field.LabelRange = New Range(_Sheet, r0 - 1, c0 + own.First(), r0 - 1, c0 + own.First())
+            Next
         End Sub
 
         Public Sub RowAxisLayout(RowLayout As XlLayoutRowType)
@@ -177,7 +264,17 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property TableRange2 As Range
 
+        Private _TableStyle2 As Object = New TableStyle With {.Name = "PivotStyleLight16"}
+
+        ''' <summary>The pivot style, Excel's default for a new pivot table; set by name or as a style.</summary>
         Public Property TableStyle2 As Object
+            Get
+                Return _TableStyle2
+            End Get
+            Set(value As Object)
+                _TableStyle2 = If(TypeOf value Is String, New TableStyle With {.Name = CStr(value)}, value)
+            End Set
+        End Property
 
         Public ReadOnly Property VisibleFields(Optional Index As Object = Nothing) As Object
             Get
