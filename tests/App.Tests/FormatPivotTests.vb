@@ -177,6 +177,35 @@ Public Class FormatPivotTests
         Assert.Equal({"1", "9", "10"}, Texts(ws.Range("C4:C6")))
     End Sub
 
+    ''' <summary>A pivot of fp_items as Connect Pivot To DB inserts it, laid out with a row per name and pear
+    ''' hidden: the table formats dialog saves it in the workbook, and restoring it hides pear again.</summary>
+    <Fact>
+    Public Sub TableFormatsOfAConnectedPivotRestoreItsHiddenItems()
+        Dim ws = NewSheet()
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)))
+        info.Connection.ExcelConnectionString = ConnectionText
+        info.QueryObject = "public.fp_items"
+        info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim pt = DbDataTable.InsertListObject(ws, "B3", info, False, Nothing, message)?.PivotTable
+        Assert.True(pt IsNot Nothing, message)
+        Dim pear = CType(CType(pt.PivotFields("name"), PivotField).PivotItems("pear"), PivotItem)
+        CType(pt.PivotFields("name"), PivotField).Orientation = XlPivotFieldOrientation.xlRowField
+        pt.AddDataField(pt.PivotFields("qty"))
+        pear.Visible = False
+        Dim formats As New List(Of Forms.DbTableFormatInfo)
+        Forms.DbTableFormatInfo.Load(CType(ws.Parent, Workbook), formats)
+        Dim format = formats.Single(Function(f) f.sd IsNot Nothing AndAlso f.sd.PivotTable Is pt)
+
+        format.SaveInWorkbook()
+        pear.Visible = True
+        format.LoadFromWorkbook()
+
+        Assert.False(pear.Visible)
+        Assert.Equal({"Row Labels", "Sum of qty", "apple", "1", "Grand Total", "1"}, Texts(ws.Range("B3:C5")))
+    End Sub
+
     ''' <summary>
     ''' A pivot of a text file, its cache a recordset that Excel cannot refresh, in a workbook open
     ''' when Excel starts with the add-in: right-clicking it shows the add-in's Refresh in place of

@@ -109,6 +109,27 @@ Public Class TableViewsTests
         Assert.Equal({3.0, 1.0, 4.0, 2.0}, Column(lo, 2))
     End Sub
 
+    ''' <summary>A pivot of Orders (a row per name, the sum of qty at F2) saved as a view with b hidden: choosing
+    ''' the view after b was shown again hides b, and the grand total leaves b's 6 out.</summary>
+    <Fact>
+    Public Sub PivotViewBringsBackAHiddenItemAndTheGrandTotalWithoutIt()
+        Dim lo As ListObject = OpenTable()
+        Dim ws As Worksheet = CType(lo.Parent, Worksheet)
+        Dim pt As PivotTable = CType(ws.Parent, Workbook).PivotCaches().Create(XlPivotTableSourceType.xlDatabase, "Orders").CreatePivotTable(ws.Range("F2"))
+        Dim name As PivotField = CType(pt.PivotFields("Name"), PivotField)
+        name.Orientation = XlPivotFieldOrientation.xlRowField
+        pt.AddDataField(pt.PivotFields("Qty"))
+        CType(name.PivotItems("b"), PivotItem).Visible = False
+        DvApp.SaveView(New DvListObject(pt), "No b")
+        CType(name.PivotItems("b"), PivotItem).Visible = True
+        ws.Range("G3").Select()
+
+        Dim ribbon As RibbonTableViews = AddIn.Ribbon
+        ribbon.DropDownTableView.DoSelectionChanged(ribbon.DropDownTableView.Items.FindIndex(Function(i) i.Label = "No b"))
+
+        Assert.Equal({"Row Labels", "Sum of Qty", "a", "1", "c", "3", "Grand Total", "4"}, ws.Range("F2:G5").Cells.Cast(Of Range).Select(Function(c) CStr(c.Text)))
+    End Sub
+
     <Fact>
     Public Sub ViewsRenamedReorderedAndDeletedAsTheOrganizerDoesShowInTheContextMenu()
         Dim lo As ListObject = OpenTable()

@@ -119,10 +119,10 @@ Namespace SaveToDB.Forms
 		End Property
 		Public ReadOnly Property SheetName As String
 			Get
-				' Entries without a grid report an empty sheet name, which keeps them out of
-				' OnSheetsAppliedCount.
-				If _ListObject Is Nothing Then Return ""
-				Return CType(ListObject.Parent, Excel.Worksheet).Name
+				' Entries without a grid (a table or pivot table) report an empty sheet name, which
+				' keeps them out of OnSheetsAppliedCount.
+				If _sd Is Nothing Then Return ""
+				Return _sd.Worksheet.Name
 			End Get
 		End Property
 		Public ReadOnly Property Server As String 'used for data grid view column
@@ -482,13 +482,18 @@ Namespace SaveToDB.Forms
 		''' </summary>
 		Friend Sub SaveInWorkbook()
 			'save the format of the object with key objectSaveKey to names sheet of the workbook
-			If ListObject Is Nothing Then Exit Sub
-			Dim app As Excel.Application = ListObject.Application
+			If sd Is Nothing Then Exit Sub
+			Dim app As Excel.Application = sd.Worksheet.Application
 			' Screen updating is switched off only if it was on, and Finally restores the previous
 			' state.
 			Dim screenUpdating As Boolean = app.ScreenUpdating
 			If screenUpdating Then app.ScreenUpdatingLogged("DbTableFormatInfo.SaveInWorkbook", False)
 			Try
+				' A pivot table's layout, fields and hidden items are saved under the same key.
+				If sd.PivotTable IsNot Nothing Then
+					Galtario.ExcelFormats.ExcelTableFormat.SaveFormat(sd.PivotTable, sd.ObjectSaveKey, "SaveToDB_Data")
+					Exit Try
+				End If
 				' Save and load both run with the column translation undone and then reapplied. If
 				' SaveFormat throws, the columns stay untranslated, because only screen updating
 				' is restored in Finally.
@@ -506,10 +511,14 @@ Namespace SaveToDB.Forms
 		''' </summary>
 		Friend Sub LoadFromWorkbook()
 			'load the format of the objects with key objectSaveKey from the workbook names
-			If Not (SavedInWB And Not (ListObject Is Nothing)) Then Exit Sub
-			Dim app As Excel.Application = ListObject.Application
+			If Not (SavedInWB And Not (sd Is Nothing)) Then Exit Sub
+			Dim app As Excel.Application = sd.Worksheet.Application
 			app.ScreenUpdatingLogged("DbTableFormatInfo.LoadFromWorkbook", False)
 			Try
+				If sd.PivotTable IsNot Nothing Then
+					Galtario.ExcelFormats.ExcelTableFormat.LoadFormat(sd.PivotTable, sd.ObjectSaveKey, "SaveToDB_Data")
+					Exit Try
+				End If
 				DbColumnTranslation.RestoreTranslatedColumns(sd)
 				Galtario.ExcelFormats.ExcelTableFormat.LoadFormat(sd.ListObject, sd.ObjectSaveKey, "SaveToDB_Data", False, True, Nothing)
 				DbColumnTranslation.TranslateColumns(sd)
