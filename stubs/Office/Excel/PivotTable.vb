@@ -230,8 +230,8 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
                 For i As Integer = 0 To columns.Count - 1
                     Dim columnItem As PivotItem = columns(i).Item1, field As PivotField = columns(i).Item2
-                    Dim sum As Double = lines(l).Item3.Where(Function(row) columnItem Is Nothing OrElse ItemOf(columnField, row) Is columnItem).Select(Function(row) row(field.SourceName)).OfType(Of Double).Sum()
-                    Put(r, c0 + i, sum, If(item Is Nothing OrElse (columnItem Is Nothing AndAlso columnField IsNot Nothing), XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellValue), field, Nothing, path, columnItem)
+                    Dim cellRows As List(Of DataRow) = lines(l).Item3.Where(Function(row) columnItem Is Nothing OrElse ItemOf(columnField, row) Is columnItem).ToList()
+                    Put(r, c0 + i, If(cellRows.Count = 0, Nothing, CObj(cellRows.Select(Function(row) row(field.SourceName)).OfType(Of Double).Sum())), If(item Is Nothing OrElse (columnItem Is Nothing AndAlso columnField IsNot Nothing), XlPivotCellType.xlPivotCellGrandTotal, XlPivotCellType.xlPivotCellValue), field, Nothing, path, columnItem)
                 Next
             Next
             Dim bottom As Integer = r0 + lines.Count - 1
