@@ -223,7 +223,7 @@ Public Class DataLoadDbTests
         Run("PostgreSQL", "DROP TABLE IF EXISTS i23_items", "CREATE TABLE i23_items (id int PRIMARY KEY, name varchar(20), qty int)",
             "DELETE FROM xls.translations WHERE TABLE_NAME = 'i23_items'",
             "INSERT INTO xls.translations (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, LANGUAGE_NAME, TRANSLATED_NAME) VALUES" &
-                " ('public', 'i23_items', 'name', 'en', 'Item name'), ('public', 'i23_items', 'qty', 'en', 'Quantity'), ('public', 'i23_items', 'qty', 'de', 'Menge')")
+                " ('public', 'i23_items', NULL, 'en', 'Item list'), ('public', 'i23_items', 'name', 'en', 'Item name'), ('public', 'i23_items', 'qty', 'en', 'Quantity'), ('public', 'i23_items', 'qty', 'de', 'Menge')")
         Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
         Dim dbwb = DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook))
         dbwb.DataCultureInfo = New Globalization.CultureInfo("en")
@@ -237,7 +237,9 @@ Public Class DataLoadDbTests
                           Return CType(ws.Range("D2:E2").Value, Object(,)).Cast(Of Object)
                       End Function
         Assert.Equal({"Item name", "Quantity"}, headers("en"))
+        Assert.Equal("Item list", sd.ConnectedObject.TranslatedName)
         Assert.Equal({"name", "Menge"}, headers("de"))
+        Assert.Equal("i23_items", sd.ConnectedObject.TranslatedName)
         Assert.Equal({"name", "qty"}, headers("fr"))
     End Sub
 
