@@ -72,7 +72,7 @@ Public Class WorkbookAsDBTests
         Dim startRow, endRow As Integer
         WorkbookAsDB.FindOldData(ws, "Lost", startRow, endRow)
 
-        Assert.Equal({0, -2146826246}, {startRow, endRow})
+        Assert.Equal({0, -1}, {startRow, endRow})
         Assert.Equal("Start Lost without the end!!!", ws.Range("A5").Value)
     End Sub
 

@@ -67,6 +67,7 @@ Namespace Galtario.ExcelCore
       (ByVal app As Excel.Application, ByVal lookupValue As Object,
        ByVal lookupArray As Excel.Range, ByVal matchType As Integer) As Integer
       If TypeOf (lookupValue) Is String Then
+        Dim unescapedValue As String = CType(lookupValue, String)
         ' "~" must be escaped first. Otherwise the "~" added before "?" and "*" would itself be
         ' doubled. The escaping turns Excel's MATCH wildcards into literal characters.
         lookupValue = CType(lookupValue, String).Replace("~", "~~") _
@@ -82,22 +83,24 @@ Namespace Galtario.ExcelCore
           ur = Nothing
           ' lookupBottomRow is at least 2, so this range always spans two or more cells. Its Value
           ' is then a 1-based two-dimensional array and the cast holds. The range starts at row 1,
-          ' so the index returned below is the worksheet row number.
+          ' so the index below is the worksheet row number, turned into a position in lookupArray.
           Dim values(,) As Object = CType(
             app.Range(ws.Cells(1, lookupArray.Column), ws.Cells(lookupBottomRow, lookupArray.Column)).Value,
             Object(,))
-          Dim k As String = CType(lookupValue, String)
-          For i As Integer = 1 To values.GetLength(0)
+          Dim k As String = unescapedValue
+          For i As Integer = lookupArray.Row To Math.Min(values.GetLength(0), lookupArray.Row + lookupArray.Rows.Count - 1)
             If TypeOf (values(i, 1)) Is String AndAlso
               CType(values(i, 1), String).Length > 1 AndAlso
               String.Equals(CType(values(i, 1), String), k, StringComparison.Ordinal) Then
-              Return i
+              Return i - lookupArray.Row + 1
             End If
           Next
           Return -1
         End If
       End If
-      Return app.Match(lookupValue, lookupArray, matchType)
+      Dim matchResult As Object = app.Match(lookupValue, lookupArray, matchType)
+      If TypeOf (matchResult) Is Integer AndAlso CType(matchResult, Integer) < 1 Then Return -1
+      Return CType(matchResult, Integer)
     End Function
     Friend Shared Sub ApplicationCutCopyModeFalse(ByVal app As Excel.Application)
       ' Assigning 0 is the same as setting CutCopyMode to False, which ends a pending cut or copy.
@@ -486,6 +489,7 @@ Namespace Galtario.ExcelCore
       Try
         Dim undoDropDown As CommandBarControl =
           app.CommandBars.Item("Standard").FindControl(Id:=128)
+        If undoDropDown Is Nothing Then Return result
         ' The drop-down list is 1-based.
         For i As Object = 1 To undoDropDown.ListCount
           result.Add(undoDropDown.List(i))
