@@ -62,6 +62,7 @@ Namespace Galtario.ExcelEvents
       RemoveHandler ExcelEvents.WorkbookClose, AddressOf ExcelEvent_WorkbookClose
       RemoveHandler ExcelEvents.WorkbookActivate, AddressOf ExcelEvent_WorkbookActivate
       RemoveHandler ExcelEvents.WorkbookDeactivate, AddressOf ExcelEvent_WorkbookDeactivate
+      RemoveHandler ExcelEvents.WorkbookRename, AddressOf ExcelEvent_WorkbookRename
       RemoveHandler ExcelEvents.WorkbookNewSheet, AddressOf ExcelEvent_WorkbookNewSheet
       RemoveHandler ExcelEvents.SheetActivate, AddressOf ExcelEvent_SheetActivate
       RemoveHandler ExcelEvents.SheetDeactivate, AddressOf ExcelEvent_SheetDeactivate
