@@ -73,4 +73,24 @@ Public Class ExcelEventsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ASheetRenamedOnlyInLetterCaseStaysTracked()
+        AddHandler ExcelEvents.SheetRename, AddressOf Record
+        AddHandler ExcelEvents.SheetCopy, AddressOf Record
+        Try
+            Dim app As New Application()
+            Dim wb As Workbook = SavedWorkbook(app)
+            ExcelEvents.LoadWorkbooksAtStartup(app)
+            Dim ws As Worksheet = CType(wb.Sheets(1), Worksheet)
+            ws.Name = "SHEET1"
+            ExcelEvents.CheckSheet(ws)
+            ws.Copy(After:=ws)
+            ExcelEvents.CheckSheet(wb.Sheets(2))
+            Assert.Equal({"SheetCopy SHEET1 (2)"}, Log)
+        Finally
+            RemoveHandler ExcelEvents.SheetRename, AddressOf Record
+            RemoveHandler ExcelEvents.SheetCopy, AddressOf Record
+        End Try
+    End Sub
+
 End Class

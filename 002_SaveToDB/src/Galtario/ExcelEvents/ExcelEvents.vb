@@ -614,7 +614,7 @@ Friend NotInheritable Class ExcelEvents
 		Else
 			Dim changeSets As New SheetChangeSets
 			changeSets.Current = GetCurrentSheets(wb)
-			changeSets.Deleted = New HashSet(Of String)
+			changeSets.Deleted = New HashSet(Of String)(StringComparer.CurrentCultureIgnoreCase)
 			changeSets.Added = New HashSet(Of String)
 
 			' An empty stored set means the workbook has not been scanned yet, so every worksheet
