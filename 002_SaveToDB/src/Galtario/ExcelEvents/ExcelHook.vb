@@ -225,9 +225,9 @@ Friend NotInheritable Class ExcelHook
                     AppWindowMoveSizeSet.Add(wParam)
                 End If
         End Select
-        ' Returning 0 lets Windows go ahead with the move, size or min/max; a nonzero value would
-        ' stop it.
-        Return 0
+        ' The next hook's result, 0 when there is none, lets Windows go ahead with the move, size
+        ' or min/max; a nonzero value would stop it.
+        Return NativeMethods.CallNextHookEx(CbtHookId, code, wParam, lParam)
     End Function
 #End Region
 
@@ -246,7 +246,7 @@ Friend NotInheritable Class ExcelHook
     <System.Diagnostics.DebuggerStepThrough()>
     Private Shared Function ForegroundIdleProcHook(ByVal code As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
         If code < 0 Then
-            Return NativeMethods.CallNextHookEx(CbtHookId, code, wParam, lParam)
+            Return NativeMethods.CallNextHookEx(IdleHookId, code, wParam, lParam)
         End If
         ' Each idle callback raises at most one event. App windows go first, then workbook
         ' windows, and the general idle event fires only once both sets are empty. So a burst of
@@ -270,7 +270,7 @@ Friend NotInheritable Class ExcelHook
             RaiseAppForegroundIdle()
         End If
         ' Continue Idle Processing
-        Return NativeMethods.CallNextHookEx(CbtHookId, code, wParam, lParam)
+        Return NativeMethods.CallNextHookEx(IdleHookId, code, wParam, lParam)
     End Function
 #End Region
 
