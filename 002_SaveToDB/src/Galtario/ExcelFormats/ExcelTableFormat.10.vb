@@ -96,18 +96,18 @@ Partial Friend NotInheritable Class ExcelTableFormat
             If nowrapColumns.Count >= wrapColumns.Count Then
                 lo.DataBodyRange.WrapText = False
                 If wrapColumns.Count > 0 Then
-                    Dim uRange As Excel.Range = wrapColumns(0).Range
+                    Dim uRange As Excel.Range = wrapColumns(0).DataBodyRange
                     For i As Integer = 1 To wrapColumns.Count - 1
-                        uRange = app_.Union(uRange, wrapColumns(i).Range)
+                        uRange = app_.Union(uRange, wrapColumns(i).DataBodyRange)
                     Next
                     uRange.WrapText = True
                 End If
             Else
                 lo.DataBodyRange.WrapText = True
                 If nowrapColumns.Count > 0 Then
-                    Dim uRange As Excel.Range = nowrapColumns(0).Range
+                    Dim uRange As Excel.Range = nowrapColumns(0).DataBodyRange
                     For i As Integer = 1 To nowrapColumns.Count - 1
-                        uRange = app_.Union(uRange, nowrapColumns(i).Range)
+                        uRange = app_.Union(uRange, nowrapColumns(i).DataBodyRange)
                     Next
                     uRange.WrapText = False
                 End If
