@@ -289,7 +289,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
     If v Is Nothing OrElse Not TypeOf v Is Boolean Then
       Return
     End If
-    CType(fcObj, FormatCondition).StopIfTrue = CBool(v)
+    CallByName(fcObj, "StopIfTrue", CallType.Let, CBool(v))
   End Sub
 End Class
 End Namespace
