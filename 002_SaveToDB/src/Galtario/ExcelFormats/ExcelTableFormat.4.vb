@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
                 If pf.IncludeNewItemsInFilter Then
                     For Each pi As Excel.PivotItem In pf.PivotItems()
                         Dim prefix As String = String.Format(CultureInfo.InvariantCulture, "PivotItems(""{0}"").", pi.SourceNameStandard)
-                        Store.AddSaveValue(columnName, prefix & "Hidden", True)
+                        If Not pi.Visible Then Store.AddSaveValue(columnName, prefix & "Hidden", True)
                     Next pi
                 Else
                     ' ShowDetail is stored only when False, so expanded is the default on load.
@@ -471,7 +471,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
                             Else
                                 ' Only the interval is passed; start and end are left for Excel to
                                 ' choose.
-                                rngItem.Group(, , New Double() {groupParams.GroupBy})
+                                rngItem.Group(, , groupParams.GroupBy)
                             End If
                         Catch exc As COMException
                             MsgBox(exc.Message)
