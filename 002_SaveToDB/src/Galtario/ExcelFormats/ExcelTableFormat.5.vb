@@ -231,7 +231,7 @@ Namespace Galtario.ExcelFormats
                                         ' as a base field.
                                         Case Excel.XlPivotFieldCalculation.xlDifferenceFrom, Excel.XlPivotFieldCalculation.xlPercentOf, Excel.XlPivotFieldCalculation.xlPercentDifferenceFrom
                                             Dim baseField = Store.GetProperty(item & "_BaseField.SourceName")
-                                            Dim baseItem = Store.GetProperty(item & "_BaseField.SourceName")
+                                            Dim baseItem = Store.GetProperty(item & "_BaseItem.SourceName")
                                             ' A base field or item that no longer exists is
                                             ' ignored, and the data field keeps its calculation.
                                             Try
