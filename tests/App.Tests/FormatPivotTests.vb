@@ -392,4 +392,19 @@ Public Class FormatPivotTests
         Assert.Equal({"Row Labels", "Sum of qty", "apple", "1", "Grand Total", "1"}, Texts(ws.Range("B3:C5")))
     End Sub
 
+    ''' <summary>A filter on a value list that includes the blank survives a reload: apple and the blank name stay shown, pear is hidden.</summary>
+    <Fact>
+    Public Sub AValuesFilterWithTheBlankSurvivesAReload()
+        File.WriteAllLines(CsvFile, {"ID;Name;Qty", "1;Apple;1", "2;;2", "3;Pear;3"})
+        Dim lo = InsertTable("TEXT")
+        lo.Range.AutoFilter(2, New String() {"Apple", ""}, XlAutoFilterOperator.xlFilterValues)
+        DbListObjects.GetDbListObject(lo).LastLoadFormatDate = DateTime.MinValue
+        lo.DataBodyRange.Cells(1, 2).Select()
+
+        AddIn.Ribbon.ButtonDbLoad.DoClick()
+
+        lo = CType(lo.Parent, Worksheet).ListObjects(1)
+        Assert.Equal({"1", "2"}, Texts(lo.ListColumns("ID").DataBodyRange, True))
+    End Sub
+
 End Class

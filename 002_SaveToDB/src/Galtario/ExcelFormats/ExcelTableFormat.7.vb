@@ -207,7 +207,7 @@ Namespace Galtario.ExcelFormats
 												  value, formula1, Reflection.Missing.Value)
 				End Select
 
-				Store.LoadObjectProperties(columnData.Validation, columnName, "_Validation", ValidationProperties)
+				Store.LoadObjectProperties(columnData.Validation, columnName, "_Validation.", ValidationProperties)
 			Catch ex As COMException
 			End Try
 		End Sub
@@ -519,7 +519,7 @@ Namespace Galtario.ExcelFormats
 			For Each curCell As Range In r
 				Dim v As Object = curCell.Value()
 
-				Select Case v.GetType().ToString
+				Select Case If(v Is Nothing, String.Empty, v.GetType().ToString)
 					Case "System.Double"
 						v = CDbl(v).ToString(CultureInfo.InvariantCulture)
 					Case "System.String"
