@@ -142,8 +142,6 @@ Namespace Galtario.ExcelFormats
 
             Next
 
-            ' ReSharper disable once PossibleInvalidCastException
-            Dim sep As String = CStr(A.International(XlApplicationInternational.xlColumnSeparator))
             ' Restores each range shrunk in the first pass, matched by priority. A rule whose
             ' address already matches the saved one is left alone.
             With bodyRange.FormatConditions
@@ -154,13 +152,12 @@ Namespace Galtario.ExcelFormats
                     Dim addr As String = condsAddresses(priority)
                     If appliesTo.Address(, , XlReferenceStyle.xlA1) = addr Then Continue For
 
-                    ' The saved address joins areas with commas; these are swapped for the
-                    ' application's column separator before A.Range is called.
-                    addr = addr.Replace(",", sep)
+                    ' The saved address joins areas with commas, which the rule's worksheet
+                    ' Range accepts as they are.
                     Try
-                        CallByName(fco, "ModifyAppliesToRange", CallType.Method, A.Range(addr))
+                        CallByName(fco, "ModifyAppliesToRange", CallType.Method, appliesTo.Worksheet.Range(addr))
                     Catch ex As System.Runtime.InteropServices.COMException
-
+                        MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation, "Table Conditional Format Save")
                     End Try
                 Next
 
