@@ -56,7 +56,7 @@ Namespace Galtario.ExcelRibbon
       MyBase.Insert(index, item)
       ' Inserting at or before the selection shifts the selection so it stays on the same item.
       ' For example, with item 2 selected, an insert at 1 moves the selection to 3.
-      If _Control.SelectedItemIndex >= index Then _Control.SelectedItemIndex = _Control.SelectedItemIndex + 1
+      If Me.Count > 1 AndAlso _Control.SelectedItemIndex >= index Then _Control.SelectedItemIndex = _Control.SelectedItemIndex + 1
       _Control.Changed = True
     End Sub
     <DebuggerStepThrough()> _
