@@ -76,4 +76,16 @@ Public Class WorkbookAsDBTests
         Assert.Equal("Start Lost without the end!!!", ws.Range("A5").Value)
     End Sub
 
+    <Fact>
+    Public Sub TextColumnsKeepNumberLikeTextOnTheFirstSaveOfAList()
+        Dim wb As Workbook = NewWorkbook()
+        Dim ws As Worksheet = CType(wb.Worksheets(1), Worksheet)
+        ws.Range("B2:B3").NumberFormat = "@"
+        ws.Range("A1:B3").Value = New Object(,) {{"id", "code"}, {1, "007"}, {2, "x"}}
+
+        WorkbookAsDB.SaveDbRange(wb, DataSheet, "L", ws.Range("A1:B3"), New HashSet(Of String) From {"code"})
+
+        Assert.Equal("007", WorkbookAsDB.LoadArray(wb, DataSheet, "L")(2, 2))
+    End Sub
+
 End Class

@@ -179,7 +179,13 @@ Namespace Galtario.ExcelStorage
 					' appended below the used range. For example, a used range of A1:C10 means
 					' writing starts at row 11.
 					Dim newStartRow As Integer = used.Row + used.Rows.Count
-					app.Range(ws.Cells(newStartRow, 1), ws.Cells(newStartRow + arr.GetLength(0) - 1, arr.GetLength(1))).Value = arr
+					Dim newRange As Range = app.Range(ws.Cells(newStartRow, 1), ws.Cells(newStartRow + arr.GetLength(0) - 1, arr.GetLength(1)))
+					If stringColumns IsNot Nothing Then
+						For I As Integer = 0 To stringColumns.Count - 1
+							CType(newRange.Columns.Item(stringColumns(I)), Range).NumberFormat = "@"
+						Next
+					End If
+					newRange.Value = arr
 					used = Nothing
 					Exit Sub
 				End If
