@@ -198,10 +198,10 @@ Friend Module ListObjectExtensions
     <Extension()> _
     Friend Function ColumnName(ByVal lo As Excel.ListObject, ByVal cell As Excel.Range) As String
         ' Example: for a table starting in column C (3) and a cell in column E (5), 5 - 3 + 1 = 3
-        ' gives the third column. Cells left of the table give Nothing.
+        ' gives the third column. Cells left or right of the table give Nothing.
         Dim offset As Integer = cell.Column - lo.Range.Column + 1
 
-        If offset > 0 Then
+        If offset > 0 AndAlso offset <= lo.ListColumns.Count Then
             Return lo.ListColumns(offset).Name
         Else
             Return Nothing
