@@ -452,6 +452,9 @@ Namespace SaveToDB
                 Return LastBadResult(LocalizationManager.GetString(ActiveSheetIsNothing))
             End If
             Dim dbListObj As DbListObject = GetDbListObject(ListObject)
+            If dbListObj Is Nothing Then
+                Return LastBadResult(LocalizationManager.GetString(ListObjectNotFound))
+            End If
             Dim errorMessage As String = Nothing
             If Not IgnoreChanges Then
                 ' Unless IgnoreChanges is set, pending edits are checked first. False with no
@@ -636,6 +639,7 @@ Namespace SaveToDB
                 ' ChangeConnection then swaps it into the table.
                 Dim newLoc As New DbObjectConnection(dbListObj.Connection.CurrentDirectory)
                 newLoc.ExcelConnectionString = value
+                ResetLastResult()
                 dbListObj.ChangeConnection(newLoc)
             End Set
         End Property
@@ -678,6 +682,7 @@ Namespace SaveToDB
                     _LastResultMessage = LocalizationManager.GetString(ProviderNotSupported, value)
                     Return
                 End If
+                ResetLastResult()
                 dbListObj.ChangeConnection(newLoc)
             End Set
         End Property
@@ -710,6 +715,7 @@ Namespace SaveToDB
                 Dim newLoc As New DbObjectConnection(dbListObj.Connection.CurrentDirectory)
                 ' Changing the connection string keeps the table's current provider.
                 newLoc.SetConnectionString(dbListObj.Connection.Provider.ProviderName, value)
+                ResetLastResult()
                 dbListObj.ChangeConnection(newLoc)
             End Set
         End Property
@@ -738,6 +744,7 @@ Namespace SaveToDB
                     _LastResultMessage = LocalizationManager.GetString(ListObjectNotFound)
                     Return
                 End If
+                ResetLastResult()
                 ' The new text is stored and then pushed into the Excel table's own command text.
                 dbListObj.CommandText = value
                 dbListObj.UpdateListObjectCommandText()
