@@ -213,7 +213,7 @@ Namespace SaveToDB
                 Dim f = Forms(i)
                 If f Is Nothing OrElse f.IsDisposed Then
                     Forms.RemoveAt(i)
-                ElseIf TypeOf f Is T Then
+                ElseIf reUse AndAlso TypeOf f Is T Then
                     ' A FormHtml also matches on SourceCaption, so it is found even when its Text
                     ' differs from caption.
                     If f.Text = caption OrElse (TypeOf f Is FormHtml AndAlso DirectCast(f, FormHtml).SourceCaption = caption) Then
