@@ -192,6 +192,24 @@ Public Class DataSaveTests
         Assert.Equal(Edited, Run(server))
     End Sub
 
+    ''' <summary>With the log's header row deleted, the log starts below where the header goes back, so saving the log runs every logged command.</summary>
+    <Theory>
+    <InlineData("PostgreSQL")>
+    Public Sub SqlDebugLogWithoutItsHeaderRowRunsEveryLoggedCommand(server As String)
+        Dim sd = InsertTable(server)
+        EditTable(sd)
+        DbSheets.SqlDebugEnabled(sd.Workbook) = True
+        Dim log = CType(sd.Workbook.Worksheets("SaveToDB_SQLDebug"), Worksheet)
+        log.Rows(2).Delete()
+        Dim message As String = Nothing
+        Assert.True(DbDataTable.SaveChanges(sd, True, False, message), message)
+        Assert.Equal("1,a,1;2,b,2;3,c,3", Run(server))
+
+        DbCache.SaveToDb(log)
+
+        Assert.Equal(Edited, Run(server))
+    End Sub
+
     ''' <summary>
     ''' Exports the table as a user does through Save Table Data As, or its query's data through
     ''' Save Query Data As, choosing the file type whose description holds the given words, and

@@ -45,7 +45,7 @@ Friend NotInheritable Class DbCache
     Dim beginRow As Integer = 3
     ' New rows go after the used range, so rows 1 and 2 stay reserved. For example, if rows 1 to
     ' 10 are used, writing starts at row 11.
-    If wsCache.UsedRange IsNot Nothing Then beginRow = wsCache.UsedRange.Rows.Count + 1
+    If wsCache.UsedRange IsNot Nothing Then beginRow = Math.Max(beginRow, wsCache.UsedRange.Rows.Count + 1)
     Dim sheet As String = ws.Name
     Dim server As String = connection.Server
     Dim database As String = connection.Database
@@ -101,8 +101,11 @@ Friend NotInheritable Class DbCache
     ' With fewer than five columns, the header is written to row 2 and the region is read again.
     If dataRange.Columns.Count < 5 Then
       If enableEvents Then app.EnableEvents = False
-      ws.Range("A2:E2").Value = New String() {"Sheet", "Server", "Database", "Command", "Executed"}
-      If enableEvents Then app.EnableEvents = enableEvents
+      Try
+        ws.Range("A2:E2").Value = New String() {"Sheet", "Server", "Database", "Command", "Executed"}
+      Finally
+        If enableEvents Then app.EnableEvents = enableEvents
+      End Try
       dataRange = ws.Range("A2").CurrentRegion
     End If
 
@@ -132,14 +135,17 @@ Friend NotInheritable Class DbCache
         End If
 
         If enableEvents Then app.EnableEvents = False
-        If dbOc Is Nothing OrElse Not dbOc.Provider.Server.IsSaveToDB Then
-          CType(ws.Cells(i, 5), Excel.Range).Value = "Connection string not found"
-        ElseIf Not DbLoader.ExecuteNonQuery(dbOc, query, Nothing) Then
-          CType(ws.Cells(i, 5), Excel.Range).Value = DbLoader.LastMessage()
-        Else
-          CType(ws.Cells(i, 5), Excel.Range).Value = "Yes"
-        End If
-        If enableEvents Then app.EnableEvents = enableEvents
+        Try
+          If dbOc Is Nothing OrElse Not dbOc.Provider.Server.IsSaveToDB Then
+            CType(ws.Cells(i, 5), Excel.Range).Value = "Connection string not found"
+          ElseIf Not DbLoader.ExecuteNonQuery(dbOc, query, Nothing) Then
+            CType(ws.Cells(i, 5), Excel.Range).Value = DbLoader.LastMessage()
+          Else
+            CType(ws.Cells(i, 5), Excel.Range).Value = "Yes"
+          End If
+        Finally
+          If enableEvents Then app.EnableEvents = enableEvents
+        End Try
       End If
     Next
   End Sub
