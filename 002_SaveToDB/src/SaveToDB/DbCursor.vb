@@ -23,13 +23,14 @@ Namespace SaveToDB
             If String.IsNullOrEmpty(RowFunction) Then
                 Dim app = ws.Application
                 Dim tmp_cell = DirectCast(ws.Cells(10, 1), Excel.Range)
+                Dim tmp_formula = tmp_cell.Formula
                 Dim EnableEvents = app.EnableEvents
                 If EnableEvents Then app.EnableEvents = False
                 Try
                     tmp_cell.Formula = "=ROW()"
                     ' With an English user interface, "=ROW()" becomes "ROW".
                     RowFunction = CStr(tmp_cell.FormulaLocal).Replace("()", String.Empty).Replace("=", String.Empty)
-                    tmp_cell.Formula = Nothing
+                    tmp_cell.Formula = tmp_formula
                 Finally
                     If EnableEvents Then app.EnableEvents = EnableEvents
                 End Try
@@ -61,9 +62,9 @@ Namespace SaveToDB
             If (cursorRow = 0) Then
                 ' Derives the row from the selection when none is given. Example: table at row 5
                 ' with headers and selection on row 8 gives 3. Without headers, selection on row 5
-                ' gives 1. Anything outside 1 to lo.Range.Count becomes 1.
+                ' gives 1. Anything outside 1 to lo.ListRows.Count becomes 1.
                 cursorRow = originalCell.Row - lo.Range.Row + (If(lo.ShowHeaders, 0, 1))
-                If cursorRow > lo.Range.Count Then
+                If cursorRow > lo.ListRows.Count Then
                     cursorRow = 1
                 ElseIf cursorRow < 1 Then
                     cursorRow = 1
@@ -94,10 +95,11 @@ Namespace SaveToDB
                 End Try
 
                 LoadRowFunction(ws)
-                ' Example for a table at B5: "=ROW()-ROW($B$5)=CursorRow_Table1". With headers, a
-                ' stored value of 1 means the first data row. The localized function name is used
-                ' because FormatConditions.Add takes the formula in the user's language.
-                Dim formula = String.Format(Globalization.CultureInfo.InvariantCulture, "={0}()-{0}({1})={2}", RowFunction, DirectCast(lo.Range.Cells(1, 1), Excel.Range).Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1), cursorRowName)
+                ' Example for a table at B5: "=ROW()-ROW($B$5)=CursorRow_Table1", or
+                ' "=ROW()-ROW($B$5)+1=CursorRow_Table1" without headers, so a stored value of 1
+                ' means the first data row. The localized function name is used because
+                ' FormatConditions.Add takes the formula in the user's language.
+                Dim formula = String.Format(Globalization.CultureInfo.InvariantCulture, "={0}()-{0}({1}){3}={2}", RowFunction, DirectCast(lo.Range.Cells(1, 1), Excel.Range).Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1), cursorRowName, If(lo.ShowHeaders, "", "+1"))
                 target_range.Worksheet.Activate()
                 target_range.Select()
                 Try
