@@ -274,4 +274,23 @@ Public Class DataLoadDbTests
         Assert.Equal(0.0, arr(0, 1))
     End Sub
 
+    ''' <summary>A view's text column of formulas whose rows differ: each row keeps its own formula.</summary>
+    <Theory>
+    <InlineData("PostgreSQL", "=SUM(1;1),=SUM(1;1),=SUM(2;2)", "2,2,4")>
+    <InlineData("PostgreSQL", "=SUM(1;1),=SUM(2;2)", "2,4")>
+    Public Sub FormulaColumnRowsThatDifferKeepTheirOwnFormulas(server As String, formulas As String, values As String)
+        Run(server, "DROP VIEW IF EXISTS dl_calc_v", "DROP TABLE IF EXISTS dl_calc",
+            "CREATE TABLE dl_calc (id int PRIMARY KEY, f varchar(20))", "CREATE VIEW dl_calc_v AS SELECT id, f FROM dl_calc",
+            "INSERT INTO dl_calc (id, f) VALUES " & String.Join(", ", formulas.Split(","c).Select(Function(f, i) "(" & (i + 1) & ", '" & f.Replace(";", ",") & "')")))
+        Dim ws As Worksheet = CType(DataTestWorkbook.AddSaved(Excel).Worksheets(1), Worksheet)
+        Dim info = NewInfo(server, "dl_calc_v", CType(ws.Parent, Workbook))
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim sd = DbDataTable.InsertListObject(ws, "B2", info, False, Nothing, message)
+        Assert.True(sd IsNot Nothing, message)
+
+        Dim column = sd.ListObject.ListColumns("f").DataBodyRange
+        Assert.Equal(values, String.Join(",", CType(column.Value, Object(,)).Cast(Of Object)))
+    End Sub
+
 End Class

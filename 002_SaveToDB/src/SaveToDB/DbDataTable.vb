@@ -438,7 +438,7 @@ Friend NotInheritable Class DbDataTable
                 End If
             Catch ex As COMException
                 If ws.Application.DisplayAlerts Then
-                    If finishedStep = 13 AndAlso connectionInfo.ObjectType.IsDbRoutine Then
+                    If finishedStep = 2 AndAlso connectionInfo.ObjectType.IsDbRoutine Then
                         message = LocalizationManager.GetString("Do not print messages from the stored procedures." & "\r\n" &
                                                                "For Microsoft SQL Server add the SET NOCOUNT ON statement after the AS keyword.") & vbCrLf & vbCrLf &
                                   ex.Message & vbCrLf & vbCrLf & ex.StackTrace
@@ -1040,7 +1040,7 @@ Friend NotInheritable Class DbDataTable
                         ' row 2 for two-row tables, hold the same text as row 1. Otherwise cells
                         ' are written one by one. DDE formulas always are.
                         If Not checkColumn AndAlso String.IsNullOrEmpty(oldFormula) AndAlso rowCount > 1 Then
-                            For i As Integer = 2 To If(rowCount > 3, 3, 2)
+                            For i As Integer = 2 To If(rowCount >= 3, 3, 2)
                                 If Not String.Equals(firstF, CStr(CType(column.Cells.Item(i, 1), Range).Value), StringComparison.Ordinal) Then
                                     checkColumn = True
                                     Exit For
@@ -1062,13 +1062,13 @@ Friend NotInheritable Class DbDataTable
                             End If
                             Dim columnArr As Object(,) = RangeExtensions.GetRangeValueArray(column)
 
-                            Dim from0 As Integer = arr.GetLowerBound(0) - 1
-                            Dim to1 As Integer = arr.GetUpperBound(1)
+                            Dim from0 As Integer = columnArr.GetLowerBound(0) - 1
+                            Dim to1 As Integer = columnArr.GetLowerBound(1)
                             For i As Integer = 1 To rowCount
                                 Dim cellR As Range = CType(column.Cells.Item(i, 1), Range)
                                 If Not SetRangeFormula(cellR, CStr(columnArr(i + from0, to1))) Then
                                     For r As Integer = 1 To i - 1
-                                        cellR.Value = columnArr(i + from0, to1)
+                                        CType(column.Cells.Item(r, 1), Range).Value = columnArr(r + from0, to1)
                                     Next
                                     Exit For
                                 End If
