@@ -75,6 +75,7 @@ Private Shared Function FindPivotTableName(ByVal cell As Range) As String
   ' Arbitrary large upper limit should do there
   For pivotTableCount As Integer = 1 To 100000
     Dim candidateTabName As String = String.Format(CultureInfo.InvariantCulture, "{0}{1}{2}", pivotTableNameBase, pivotTableBase, pivotTableCount)
+    result = Nothing
     result = ws.PivotTables(candidateTabName)
     If result Is Nothing Then
       Return candidateTabName
@@ -303,9 +304,9 @@ Friend Shared Sub CreateQueryPivotTable(ByVal ws As Worksheet, ByVal address As 
     With pc
       ' The pivotcache seems to need the ODBC; string
       If connectionString.StartsWith("ODBC;", StringComparison.OrdinalIgnoreCase) Then
-        .Connection = Galtario.ExcelCore.ExcelFunctions.StringToArray(connectionString)
-      Else
         .Connection = Galtario.ExcelCore.ExcelFunctions.StringToArray(Replace(connectionString, "ODBC;", "OLEDB;", 1, 1, CompareMethod.Text))
+      Else
+        .Connection = Galtario.ExcelCore.ExcelFunctions.StringToArray(connectionString)
       End If
 
       .CommandType = Galtario.ExcelCore.ExcelFunctions.CommandTextToCommandType(commandText)
