@@ -320,7 +320,7 @@ Namespace SaveToDB.DbExcelEvents
                 .ButtonExcelOptions.Visible = IsFullRibbon
 
                 .CheckBoxShowCellEditor.Visible = IsFullRibbon
-                .CheckBoxShowListEditor.Enabled = IsFullRibbon
+                .CheckBoxShowListEditor.Visible = IsFullRibbon
                 .GroupHelp.Visible = IsFullRibbon
 
                 .Invalidate()
