@@ -284,4 +284,14 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>A ValidationList handler without a handler name has no list; the table loads without it.</summary>
+    <Fact>
+    Public Sub ValidationListHandlerWithoutANameIsSkipped()
+        Prepare("cat_id|ValidationList||CODE|SELECT id, name FROM ev_cats|")
+
+        Dim output = Run({"print"})
+
+        Assert.Equal("3 1 2 pear 2 2", Prints(output).Single()(2))
+    End Sub
+
 End Class

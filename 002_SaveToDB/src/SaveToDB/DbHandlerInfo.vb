@@ -123,6 +123,7 @@ Namespace SaveToDB
             Get
                 If HandlerType.IsMenuSeparator _
                         OrElse Not HandlerType.IsParametersSupported _
+                        OrElse HandlerConnectedObject Is Nothing _
                         OrElse HandlerConnectedObject.Parameters.Count = 0 Then Return False
                 If _EventType = DbEventType.Actions AndAlso (String.IsNullOrEmpty(EditParameters) _
                         OrElse DbSqlHelper.GetBooleanValue(EditParameters)) Then Return True
@@ -458,8 +459,9 @@ Namespace SaveToDB
             Get
                 If _HandlerConnectedObject Is Nothing Then
                     _HandlerConnectedObject = CreateHandlerConnectedObject()
-                    If _EventType = DbEventType.ValidationList _
-                       OrElse _EventType = DbEventType.SelectionList Then
+                    If _HandlerConnectedObject IsNot Nothing _
+                       AndAlso (_EventType = DbEventType.ValidationList _
+                       OrElse _EventType = DbEventType.SelectionList) Then
                         _HandlerConnectedObject.NotUseRowNumbers = True
                     End If
                 End If
