@@ -294,4 +294,30 @@ Public Class EventJobsTests
         Assert.Equal("3 1 2 pear 2 2", Prints(output).Single()(2))
     End Sub
 
+    ''' <summary>A value that holds its own placeholder, or an empty value for a placeholder met twice,
+    ''' is put in once per placeholder.</summary>
+    <Fact>
+    Public Sub HandlerNamePlaceholdersAreEachReplacedOnce()
+        Dim values As New Dictionary(Of String, Object) From {{"name", "a {name}"}, {"qty", ""}}
+        Dim expand = Threading.Tasks.Task.Run(Function() SaveToDB.DbHandlers.ExpandHandlerName("{qty}{qty}Show {name}", values))
+
+        Assert.True(expand.Wait(5000), "ExpandHandlerName does not return")
+        Assert.Equal("Show a {name}", expand.Result)
+    End Sub
+
+    ''' <summary>A ContextMenu handler of a column whose header is translated runs from the menu that
+    ''' names it.</summary>
+    <Fact>
+    Public Sub ContextMenuHandlerOfATranslatedColumnRuns()
+        Prepare("cat_id|ContextMenu|Show|CODE|SELECT concat('category ', @cat_id)|_MsgBox")
+        Execute("INSERT INTO xls.translations (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, LANGUAGE_NAME, TRANSLATED_NAME) VALUES ('public', 'ev_items', 'cat_id', 'en', 'Category')")
+        Try
+            Dim output = Run({"rightclick E3 SaveToDB Drill-Down > Show"})
+
+            Assert.Equal({"category 2"}, Messages(output))
+        Finally
+            Execute("DELETE FROM xls.translations WHERE TABLE_NAME LIKE 'ev_%'")
+        End Try
+    End Sub
+
 End Class

@@ -291,6 +291,7 @@ Friend NotInheritable Class DbHandlers
         ' execute selected handler.
         Dim values As IDictionary(Of String, Object) = GetEventContextValues(sd, context, columnName, handler.EventName)
         Dim command As DbConnectedObjectInfo = handler.HandlerConnectedObject
+        If command Is Nothing Then Return False
         ' set values
         command.SetCommandValues(values)
 
@@ -649,8 +650,8 @@ Friend NotInheritable Class DbHandlers
                 Do
                     result = result.Remove(index, findKey.Length)
                     result = result.Insert(index, s)
-                    index = result.IndexOf(findKey, StringComparison.OrdinalIgnoreCase)
-                Loop While (index > 0)
+                    index = result.IndexOf(findKey, index + s.Length, StringComparison.OrdinalIgnoreCase)
+                Loop While (index >= 0)
 
             End If
         Next
@@ -967,7 +968,13 @@ Friend NotInheritable Class DbHandlers
 
         If String.IsNullOrEmpty(columnName) Then Return False
 
-        Dim handler As DbHandlerInfo = GetHandler(sd, "contextmenu", columnName, ctrl.Tag)
+        Dim handlerColumnName As String = Nothing
+        If Not sd.HeaderTranslations.TryGetValue(columnName, handlerColumnName) Then
+            handlerColumnName = columnName
+        End If
+
+        Dim handler As DbHandlerInfo = GetHandler(sd, "contextmenu", handlerColumnName, ctrl.Tag)
+        If handler Is Nothing Then Return False
 
         Return RunQuery(sd, handler, context, columnName, reloadQuery, False)
 
@@ -1036,7 +1043,7 @@ Friend NotInheritable Class DbHandlers
         For Each handler In handlers
             If (handler.TargetOutput <> DbHandlerInfo.DbTargetOutput.TaskPane) OrElse
                 ((context.DbListObject.ShowTaskPanes) AndAlso Not TaskPaneManager.IsTaskPartClosed(context, handler.HandlerQueryObject)) Then
-                ret = ret OrElse RunQuery(context.DbListObject, handler, context, columnName, reloadQuery, skipWindowsActivate)
+                ret = RunQuery(context.DbListObject, handler, context, columnName, reloadQuery, skipWindowsActivate) OrElse ret
             End If
         Next
         If ret Then
