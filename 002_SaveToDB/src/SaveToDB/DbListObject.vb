@@ -781,7 +781,7 @@ Partial Friend Class DbListObject
                         cell = ws.Range(cellName)
                     Catch ex As Runtime.InteropServices.COMException
                         Try
-                            cell = app.Range(cellName)
+                            cell = Workbook.Names.Item(cellName).RefersToRange
                         Catch ex2 As Runtime.InteropServices.COMException
                             _CursorFieldNames.Remove(cellName)
                             Continue For
@@ -841,7 +841,7 @@ Partial Friend Class DbListObject
             Next
         Finally
             If enableEvents AndAlso Not isFirstChange Then app.EnableEvents = enableEvents
-            If changedRange IsNot Nothing Then
+            If Not isFirstChange Then
                 If screenUpdating Then app.ScreenUpdating = screenUpdating
             End If
         End Try
