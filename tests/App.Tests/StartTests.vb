@@ -249,4 +249,17 @@ Public Class StartTests
         End Using
     End Sub
 
+    ''' <summary>Clean Named Cells deletes a name whose reference is gone, and keeps a named constant.</summary>
+    <Fact>
+    Public Sub CleanNamedCellsKeepsNamedConstants()
+        Dim app As New Excel.Application()
+        Dim book = app.Workbooks.Add()
+        book.Names.Add("rate", "=0.2")
+        book.Names.Add("gone", "=#REF!")
+
+        Dim output = RunHost({"click ButtonCleanNamedCells", "print"}, app)
+
+        Assert.Equal({"rate =0.2"}, Prints(output, NameLine).Single())
+    End Sub
+
 End Class

@@ -188,10 +188,9 @@ Friend NotInheritable Class DbNamedCells
     Friend Shared Sub SheetDelete(ByVal wb As Workbook, ByVal names As String())
         Dim dbWorkbook As DbWorkbook = DbApplication.GetDbWorkbook(wb)
         For Each name As String In names
-            ' Address lists are removed only for sheets that also had named cells indexed.
-            If dbWorkbook.NamedCells.Remove(name) Then
-                dbWorkbook.NamedRanges.Remove(name)
-            End If
+            ' Named cells and address lists are removed for each deleted sheet.
+            dbWorkbook.NamedCells.Remove(name)
+            dbWorkbook.NamedRanges.Remove(name)
         Next
     End Sub
 
@@ -218,7 +217,7 @@ Friend NotInheritable Class DbNamedCells
         ' try workbook scope name first in case Excel finds the workbook scope name first
         If dbWorkbook.NamedCells.TryGetValue("", names) AndAlso names.Contains(cursorName) Then
             Try
-                Return wb.Application.Range(cursorName)
+                Return wb.Names.Item(cursorName).RefersToRange
             Catch ex As COMException
             End Try
         End If
@@ -356,12 +355,16 @@ Friend NotInheritable Class DbNamedCells
         For Each nm As Microsoft.Office.Interop.Excel.Name In wb.Names
             Dim ok As Boolean = False
             Try
-                ' Names that Excel cannot resolve throw instead of returning an error value; both
-                ' cases count as broken.
+                ' Names that do not refer to a range throw; they count as broken only when their
+                ' reference contains #REF!.
                 If Not IsError(nm.RefersToRange) Then
                     ok = True
                 End If
             Catch ex As ExternalException
+                Try
+                    ok = CStr(nm.RefersTo).IndexOf("#REF!", StringComparison.OrdinalIgnoreCase) < 0
+                Catch ex2 As ExternalException
+                End Try
             End Try
             If ok Then
                 Continue For
@@ -565,7 +568,7 @@ Friend NotInheritable Class DbNamedCells
             ' the cached index inside the loop.
             For Each name As String In names.ToList()
                 Try
-                    result.Item(name) = app.Range(name).Value
+                    result.Item(name) = wb.Names.Item(name).RefersToRange.Value
                 Catch ex As ExternalException
                     names.Remove(name)
                 End Try
@@ -628,9 +631,8 @@ Friend NotInheritable Class DbNamedCells
 
     ''' <summary>
     ''' Rebuilds the name index only when wb.Names.Count differs from the cached count. A rename
-    ''' keeps the count, so callers that rename names call ClearWorkbookData first. Only the
-    ''' workbook-scope set is replaced here; per-sheet sets and address lists are added to, not
-    ''' reset.
+    ''' keeps the count, so callers that rename names call ClearWorkbookData first. All sets and
+    ''' address lists are reset before the rebuild.
     ''' </summary>
     Friend Shared Function LoadWorkbook(ByVal wb As Workbook) As DbWorkbook
         Dim dbWorkbook As DbWorkbook = DbApplication.GetDbWorkbook(wb)
@@ -641,6 +643,8 @@ Friend NotInheritable Class DbNamedCells
         ' Incremented on every rebuild, so a changed Version means the index was reloaded.
         DbNamedCells.Version += 1
         dbWorkbook.NamedCellsCount = namedCellsCount
+        dbWorkbook.NamedCells.Clear()
+        dbWorkbook.NamedRanges.Clear()
         dbWorkbook.NamedCells("") = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each name As Microsoft.Office.Interop.Excel.Name In wb.Names
             Try
