@@ -468,12 +468,16 @@ Friend NotInheritable Class DbSaveAs
                 System.Text.Encoding.GetEncoding(format.CodePage))
         Catch ex As ArgumentException
             MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation)
+            Return False
         Catch ex As IO.IOException
             MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation)
+            Return False
         Catch ex As Security.SecurityException
             MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation)
+            Return False
         Catch ex As NotSupportedException
             MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation)
+            Return False
         End Try
 
         Return True
