@@ -96,7 +96,7 @@ Friend NotInheritable Class DbSheets
                         End If
                         ' When turning debug off, the debug sheet stays visible if the data sheets
                         ' are shown, so it matches the Show state.
-                        If DirectCast(wb.Sheets("SaveToDB_Data"), Excel.Worksheet).Visible <> Excel.XlSheetVisibility.xlSheetVisible Then
+                        If Not DbSheets.Show(wb) Then
                             .Visible = Excel.XlSheetVisibility.xlSheetVeryHidden
                         End If
                     End With
