@@ -38,7 +38,8 @@ Friend NotInheritable Class DbTableFormat
     Friend Shared Function LoadFormatXML(wb As Excel.Workbook, objectSaveKey As String, tableViewsOnly As Boolean, ByRef skipPivotViews As Boolean) As String
         Dim xmlSb As New StringBuilder()
         xmlSb.AppendLine("<?xml version=""1.0"" encoding=""Unicode""?>")
-        xmlSb.AppendFormat("<table name=""{0}"">{1}", objectSaveKey, vbCrLf)
+        xmlSb.AppendFormat("<table name=""{0}"">{1}",
+            objectSaveKey.Replace("&", "&#38;").Replace("""", "&#34;").Replace("<", "&#60;").Replace(">", "&#62;"), vbCrLf)
 
         If Not tableViewsOnly AndAlso WorksheetExists(wb, "SaveToDB_Data") Then
             xmlSb.AppendLine("<columnFormats>")
@@ -380,7 +381,7 @@ Friend NotInheritable Class DbTableFormat
         ' Selection is only cast when a worksheet is active, since on other sheet types it may not
         ' be a Range.
         Dim initialSelection As Excel.Range = If(ExcelFunctions.GetSheetType(activeSheet) = Excel.XlSheetType.xlWorksheet,
-                                                 DirectCast(ws.Application.Selection, Excel.Range),
+                                                 TryCast(ws.Application.Selection, Excel.Range),
                                                  Nothing)
 
         ' Record only if we changed the active sheet
