@@ -481,7 +481,7 @@ Friend Class WorksheetContext
 
     Friend ReadOnly Property DbListObjectCount As Integer
         Get
-            Return ListObjectsCount + PivotTablesCount
+            Return ListObjectsCount + Math.Max(PivotTablesCount, 0)
         End Get
     End Property
 
@@ -553,6 +553,7 @@ Friend Class WorksheetContext
         Return pt
     End Function
     Friend Function HasEditablePivotTables() As Boolean
+        If PivotTables Is Nothing Then Return False
         For Each pt As Microsoft.Office.Interop.Excel.PivotTable In PivotTables
             ' xlDatabase means the pivot cache is built from a worksheet range, which is the only
             ' source type counted here as editable.
