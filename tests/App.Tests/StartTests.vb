@@ -262,4 +262,13 @@ Public Class StartTests
         Assert.Equal({"rate =0.2"}, Prints(output, NameLine).Single())
     End Sub
 
+    ''' <summary>Fields at F1, then a reload with the header active leaves no cursor row: a value typed
+    ''' into a field is not written to the table's header.</summary>
+    <Fact>
+    Public Sub FormFieldTypedWithoutACursorRowLeavesTheHeader()
+        Dim output = Run("answer F1", "click ButtonAddFormFields", "select C1", "click ButtonDbLoad", "type G2 plum", "print")
+
+        Assert.Equal({"1 _RowNum id name Quantity  id 1", "2 0 1 apple 1  name plum"}, Prints(output, RowLine)(0).Take(2))
+    End Sub
+
 End Class

@@ -310,7 +310,7 @@ Namespace SaveToDB.ExcelApp
                 Try
                     dlo.CheckTableRows()
                 Catch ex As COMException
-                    checkTables = False
+                    checkTables = True
                 End Try
             Next dlo
 
@@ -357,10 +357,10 @@ Namespace SaveToDB.ExcelApp
                         End If
 
                         ' A value is written only when the table exists, it has the column, and
-                        ' its cursor row lies between 0 and the number of list rows.
+                        ' its cursor row lies between 1 and the number of list rows.
                         Dim index As Integer
                         If Not dlo Is Nothing AndAlso dlo.ColumnNumbers.TryGetValue(columnName, index) AndAlso _
-                                dlo.CursorRow >= 0 AndAlso dlo.CursorRow <= dlo.ListObject.ListRows.Count Then
+                                dlo.CursorRow >= 1 AndAlso dlo.CursorRow <= dlo.ListObject.ListRows.Count Then
                             CType(dlo.ListObject.DataBodyRange.Cells(dlo.CursorRow, index), Microsoft.Office.Interop.Excel.Range).Value = kvp.Value
                         End If
                     End If
@@ -648,7 +648,7 @@ Namespace SaveToDB.ExcelApp
 
             TaskPaneManager.ClearTaskParts(context, cl.ToArray)
         End Sub
-        Private Shared PictureExtensions As New HashSet(Of String) From {".jpg", ".jpeg", ".png", ".gif"}
+        Private Shared PictureExtensions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {".jpg", ".jpeg", ".png", ".gif"}
         Private Const WebImagePrefix As String = "WebImage_"
         Private Shared Function IsPicture(value As String) As Boolean
             Dim i0 As Integer = value.LastIndexOf("."c)
