@@ -407,4 +407,21 @@ Public Class FormatPivotTests
         Assert.Equal({"1", "2"}, Texts(lo.ListColumns("ID").DataBodyRange, True))
     End Sub
 
+    ''' <summary>Page field name shows apple and pear (two values), page field kind only fruit: the page
+    ''' stays ambiguous, so an edit is not written to the source rows.</summary>
+    <Fact>
+    Public Sub PageValuesStayAmbiguousWhenALaterPageFieldHasOneValue()
+        Dim wb = App.Workbooks.Add()
+        Dim ws = CType(wb.Worksheets(1), Worksheet)
+        ws.Range("A1:C3").Value = New Object(,) {{"name", "kind", "qty"}, {"apple", "fruit", 1}, {"pear", "fruit", 2}}
+        Dim lo = ws.ListObjects.Add(XlListObjectSourceType.xlSrcRange, ws.Range("A1:C3"), , XlYesNoGuess.xlYes)
+        Dim pt = wb.PivotCaches().Create(XlPivotTableSourceType.xlDatabase, lo.Name).CreatePivotTable(ws.Range("E5"), "Pivot")
+        CType(pt.PivotFields("name"), PivotField).Orientation = XlPivotFieldOrientation.xlPageField
+        CType(pt.PivotFields("kind"), PivotField).Orientation = XlPivotFieldOrientation.xlPageField
+        pt.AddDataField(pt.PivotFields("qty"), "Sum of qty", XlConsolidationFunction.xlSum)
+        pt.RefreshTable()
+
+        Assert.True(SaveToDB.ExcelApp.dbPivotTable.GetPivotTablePageValues(pt, New Dictionary(Of String, List(Of String)), True))
+    End Sub
+
 End Class

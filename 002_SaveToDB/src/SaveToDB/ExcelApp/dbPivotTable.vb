@@ -259,6 +259,7 @@ Friend NotInheritable Class dbPivotTable
                 IsPivotCellUpdated = True ' disable SheetPivotTableUpdate event
                 pt.RefreshTable()
             Catch ex As System.Runtime.InteropServices.COMException
+                IsPivotCellUpdated = False
             End Try
 
         End If
@@ -347,7 +348,7 @@ Friend NotInheritable Class dbPivotTable
                         pitems = Nothing
                     End Try
                 End If
-            ElseIf pf.EnableMultiplePageItems AndAlso CStr(pf.DataRange.Value()).IndexOf("("c) > 0 Then
+            ElseIf pf.EnableMultiplePageItems AndAlso CStr(pf.DataRange.Value()).IndexOf("("c) >= 0 Then
                 Dim pitems As PivotItems = CType(pf.PivotItems, PivotItems)
                 Try
                     Dim n As Integer = 0
@@ -477,7 +478,7 @@ Friend NotInheritable Class dbPivotTable
                     Next
 
                     ' In this mode, only items that have records become filter values.
-                    result = filter_items.Count > 1
+                    result = result OrElse filter_items.Count > 1
                     values(pf.SourceName) = filter_items
 
                 Else
@@ -503,7 +504,7 @@ Friend NotInheritable Class dbPivotTable
                         filter_items.Add(GetPivotItemValue(pitem))
                     End If
                 Next
-                result = filter_items.Count > 1
+                result = result OrElse filter_items.Count > 1
                 values(pf.SourceName) = filter_items
 
                 pitems = Nothing
