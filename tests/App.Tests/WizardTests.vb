@@ -169,4 +169,27 @@ Public Class WizardTests
         Assert.Equal("Quince", Values(ws.ListObjects(1), "name"))
     End Sub
 
+    ''' <summary>The cell to insert at is picked on another sheet: the table goes there, and the sheet the wizard started on keeps its cell.</summary>
+    <Fact>
+    Public Sub InsertsTableAtACellPickedOnAnotherSheet()
+        Execute("PostgreSQL Unicode", "DROP TABLE IF EXISTS wz_items; CREATE TABLE wz_items (id int PRIMARY KEY, name varchar(20)); INSERT INTO wz_items VALUES (1, 'Apple'), (2, 'Pear')")
+        Dim app As New Microsoft.Office.Interop.Excel.Application()
+        Dim wb = app.Workbooks.Add()
+        Dim ws = CType(wb.Worksheets(1), Worksheet)
+        Dim other = CType(wb.Worksheets.Add(After:=ws), Worksheet)
+        ws.Activate()
+        ws.Range("B2").Value = "keep"
+        ws.Range("D5").Select()
+        app.InputBoxAnswer = other.Name & "!B2"
+        Assert.True(RunWizard(ws, ConnectDialogMode.ConnectTables,
+            Sub(wizard)
+                Connect(wizard, "PostgreSQL", "savetodb")
+                wizard.ListBoxObjects.SelectedIndex = wizard.ListBoxObjects.FindString("public.wz_items (TABLE)")
+                wizard.ButtonFinish.PerformClick()
+            End Sub))
+        Assert.Equal("keep", ws.Range("B2").Value)
+        Assert.Equal(0, ws.ListObjects.Count)
+        Assert.Equal("Apple|Pear", Values(other.ListObjects(1), "name"))
+    End Sub
+
 End Class

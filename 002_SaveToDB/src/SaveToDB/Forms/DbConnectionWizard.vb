@@ -51,6 +51,10 @@ Public NotInheritable Class DbConnectionWizard
                     lo = ws.ListObjects(1)
                     sd = DbListObjects.GetDbListObject(lo)
                 End If
+                If lo Is Nothing Then
+                    MsgBox(LocalizationManager.GetString("Select a cell of a table."), MsgBoxStyle.Information)
+                    Return False
+                End If
             Case ConnectDialogMode.ChangeSourceFile
                 If Not DbExcelObjectTools.HasDatabaseQueryTables(wb) Then
                     MsgBox(LocalizationManager.GetString("There are no tables in the active workbook to change connection strings."), MsgBoxStyle.Information)
@@ -156,6 +160,7 @@ Public NotInheritable Class DbConnectionWizard
                     Return False
                 End If
             Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation, "SaveToDB Connection Wizard")
                 Return False
             End Try
 
@@ -303,7 +308,7 @@ Public NotInheritable Class DbConnectionWizard
                     DbQueryList.ReloadObjectList(wb, .Connection, .QueryList, objectInfoList)
                 End With
 
-                DbDataTable.InsertListObjectFromConnectDialog(ws, rng.Address, connectedInfo)
+                DbDataTable.InsertListObjectFromConnectDialog(rng.Worksheet, rng.Address, connectedInfo)
 
             Case ConnectDialogMode.PublishTable
                 ' The published table goes on a new sheet added right after the source sheet.
