@@ -167,4 +167,26 @@ Public Class FormsTests
         End Using
     End Sub
 
+    ''' <summary>With an interface language that only TableViews translates, OK closes and keeps the display language.</summary>
+    <Fact>
+    Public Sub OptionsOkUnderALanguageOnlyTableViewsTranslatesCloses()
+        Dim translation = Path.Combine(Path.GetDirectoryName(GetType(FormOptions).Assembly.Location), "TableViews-fr.txt")
+        Using New RegistryValues("DisplayLanguage")
+            Try
+                File.WriteAllText(translation, "Cancel=Annuler")
+                LocalizationManager.Load("TableViews-", New Globalization.CultureInfo("fr"))
+                Using form = NewForm("FormOptions")
+                    form.Show()
+                    CType(form, FormOptions).ButtonOK.PerformClick()
+
+                    Assert.False(form.Visible)
+                    Assert.Null(AppReg.DbRegistry.DisplayLanguage)
+                End Using
+            Finally
+                File.Delete(translation)
+                LocalizationManager.Load("SaveToDB-", New Globalization.CultureInfo("en"))
+            End Try
+        End Using
+    End Sub
+
 End Class

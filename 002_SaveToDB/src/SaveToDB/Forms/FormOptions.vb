@@ -40,8 +40,10 @@ Partial Public Class FormOptions
     Private Sub SaveOptions()
         ' The combo index maps straight into this list, so Form_Load must fill the combo from the
         ' same call in the same order.
-        DbRegistry.DisplayLanguage =
-            LocalizationManager.AvailableInterfaceCultures("SaveToDB-")(ComboBoxDisplayLanguage.SelectedIndex).Name
+        If ComboBoxDisplayLanguage.SelectedIndex >= 0 Then
+            DbRegistry.DisplayLanguage =
+                LocalizationManager.AvailableInterfaceCultures("SaveToDB-")(ComboBoxDisplayLanguage.SelectedIndex).Name
+        End If
 
         ' Index 0 is the "No translation" entry added first in Form_Load, so installed cultures
         ' are offset by one.
