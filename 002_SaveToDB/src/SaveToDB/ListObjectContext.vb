@@ -238,7 +238,7 @@ Friend Class ListObjectContext
                 '  do nothing
             Else
                 _ScreenUpdating = If(value, 1, 2)
-                Me.Application.ScreenUpdating = True
+                Me.Application.ScreenUpdating = value
             End If
         End Set
     End Property
