@@ -47,6 +47,8 @@ Public Class PictureBoxEx
         Try
             stream = New MemoryStream(data)
             Me.Image = System.Drawing.Image.FromStream(stream)
+            ' The image keeps reading from its stream, so the stream stays open with it.
+            stream = Nothing
         Catch ex As System.ArgumentException
             MsgBox(ex.Message)
         Finally
@@ -62,6 +64,7 @@ Public Class PictureBoxEx
             Return
         End If
         NextURL = Nothing
+        IsLoading = True
 
         Me.ImageURL = url
         ' A cached file is loaded without saving it again, while a URL load is written to the
@@ -83,7 +86,7 @@ Public Class PictureBoxEx
     ''' </summary>
     Friend Shared Function GetOleImageHeaderLength(ByVal data As Byte()) As Integer
         Dim probeLength As Integer = Math.Min(300, data.Length)
-        Dim imageProbe As String = Encoding.UTF7.GetString(data, 0, probeLength)
+        Dim imageProbe As String = Encoding.GetEncoding(28591).GetString(data, 0, probeLength)
         If imageProbe.Length > probeLength Then imageProbe = imageProbe.Substring(0, probeLength)
         For Each pattern As String In {"BM", "ÿØÿ", ChrW(137) & "PNG" & ChrW(13) & ChrW(10) & ChrW(26) & ChrW(10), "GIF8", "II*" & ControlChars.NullChar}
             Dim pos As Integer = imageProbe.IndexOf(pattern, StringComparison.Ordinal)
