@@ -192,4 +192,15 @@ Public Class WizardTests
         Assert.Equal("Apple|Pear", Values(other.ListObjects(1), "name"))
     End Sub
 
+    ''' <summary>Very small numbers, written by "G" in exponent form, are published as decimals, not integers.</summary>
+    <Fact>
+    Public Sub PublishCountsDecimalsOfSmallNumbers()
+        Dim ws = NewSheet({"Name", "Rate"}, {"Apple", 0.00001}, {"Pear", 0.00002})
+        Dim columns As New List(Of DbPublishColumnInfo)
+        PublishTable.Load(ws.ListObjects(1), columns)
+        Dim rate = columns.Single(Function(c) c.ExcelColumnName = "Rate")
+        Assert.Equal(Galtario.Data.DbExcelType.DecimalNumber, rate.ExcelDataType)
+        Assert.Equal(5, rate.ExcelMaxScale)
+    End Sub
+
 End Class

@@ -161,10 +161,13 @@ Namespace SaveToDB
                 dbColumn = dbListObject.GetFieldByName(If(String.IsNullOrEmpty(ci.DbColumnName), ci.ExcelColumnName, ci.DbColumnName))
 
                 ' Columns already processed keep the database settings assigned before this
-                ' return.
+                ' return, except the key flag, which Load assigns again.
                 If dbColumn Is Nothing Then
                     ' if no match by name: quit assignment;
                     ' other info will come from the appropriate method: Excel analysis or saved info in the list object
+                    For Each prev As DbPublishColumnInfo In columnInfoList
+                        If prev IsNot columnInfoList(0) Then prev.IsPrimaryKey = False
+                    Next
                     Return False
 
                 Else
@@ -248,11 +251,16 @@ Namespace SaveToDB
                         numberFormat = doubleTemp.ToString("G", CultureInfo.InvariantCulture)
 
                         Dim pointAt As Integer = numberFormat.IndexOf("."c)
+                        Dim expAt As Integer = numberFormat.IndexOf("E"c)
                         Dim decimals As Integer
 
                         If pointAt > 0 Then
                             integerDigits = pointAt
                             decimals = numberFormat.Length - pointAt - 1
+                            If decimals > maxDecimals Then maxDecimals = decimals
+                        ElseIf expAt > 0 AndAlso numberFormat.Chars(expAt + 1) = "-"c Then
+                            integerDigits = expAt
+                            decimals = Integer.Parse(numberFormat.Substring(expAt + 2), CultureInfo.InvariantCulture)
                             If decimals > maxDecimals Then maxDecimals = decimals
                         Else
                             integerDigits = numberFormat.Length
@@ -461,7 +469,7 @@ Namespace SaveToDB
                             ' Anchors the new column after the nearest earlier column whose name
                             ' is found in the new header.
                             For c As Integer = ci - 1 To 0 Step -1
-                                column = ExcelFunctions.ApplicationMatch(app, columnInfoList(c).DbColumnName, r, 0)
+                                column = ExcelFunctions.ApplicationMatch(app, If(String.IsNullOrEmpty(columnInfoList(c).NewExcelColumnName), columnInfoList(c).DbColumnName, columnInfoList(c).NewExcelColumnName), r, 0)
                                 If column > 0 Then Exit For
                             Next
 
@@ -548,8 +556,8 @@ Namespace SaveToDB
                 With columnInfoList(ci)
                     If Not String.IsNullOrEmpty(.NewExcelColumnName) And _
                             Not String.Equals(.NewExcelColumnName, .ExcelColumnName, StringComparison.OrdinalIgnoreCase) Then
-                        formula = formula.Replace(String.Format(CultureInfo.InvariantCulture, "[@{0}]", .ExcelColumnName), String.Format(CultureInfo.InvariantCulture, "[@{0}]", .NewExcelColumnName))
-                        formula = formula.Replace(String.Format(CultureInfo.InvariantCulture, "[@[{0}]]", .ExcelColumnName), String.Format(CultureInfo.InvariantCulture, "[@{0}]", .NewExcelColumnName))
+                        formula = formula.Replace(String.Format(CultureInfo.InvariantCulture, "[@{0}]", .ExcelColumnName), String.Format(CultureInfo.InvariantCulture, "[@[{0}]]", .NewExcelColumnName))
+                        formula = formula.Replace(String.Format(CultureInfo.InvariantCulture, "[@[{0}]]", .ExcelColumnName), String.Format(CultureInfo.InvariantCulture, "[@[{0}]]", .NewExcelColumnName))
                         formula = formula.Replace(String.Format(CultureInfo.InvariantCulture, "],[{0}]", .ExcelColumnName), String.Format(CultureInfo.InvariantCulture, "],[{0}]", .NewExcelColumnName))
                     End If
                 End With
