@@ -63,6 +63,7 @@ Partial Public Class TaskPaneControl
                 If part IsNot Nothing Then
                     If part.Visible Then _VisibleCount -= 1
                     Me.Controls.Remove(part)
+                    part.Dispose()
                 End If
                 part = Nothing
             End If
@@ -147,7 +148,7 @@ Partial Public Class TaskPaneControl
 
                 Dim style As DockStyle = GetControlDockStyle(Me.CustomTaskPane)
                 For Each part As TaskPartBase In TaskParts.Values
-                    If part.Visible Then
+                    If part.Visible OrElse Object.ReferenceEquals(part, newPart) Then
                         ResetPartDock(part, style)
                     End If
                 Next
@@ -225,6 +226,7 @@ Partial Public Class TaskPaneControl
             End If
             TaskParts.Remove(info.ID)
             Me.Controls.Remove(part)
+            part.Dispose()
         End If
 
     End Sub
