@@ -266,4 +266,23 @@ Public Class TaskPaneTests
         End Try
     End Sub
 
+    ''' <summary>A stored size that is not a whole number is applied, shown as chosen, and can be chosen again.</summary>
+    <Fact>
+    Public Sub CellEditorTakesAFractionalFontSize()
+        Using New RegistryValues("CellEditorFontSize", "CellEditorFontName")
+            AppReg.DbRegistry.CellEditorFontSize = 8.5F
+            Dim ws = NewSheet()
+            App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+            ws.Range("B2").Select()
+
+            Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
+            Assert.Equal(8.5F, editor.EditBox.Font.Size)
+            Assert.Equal("8.5", CStr(editor.ToolStripComboBoxFontSize.SelectedItem))
+            editor.ToolStripComboBoxFontSize.SelectedItem = "12"
+            Assert.Equal(12.0F, editor.EditBox.Font.Size)
+            editor.ToolStripComboBoxFontSize.SelectedItem = "8.5"
+            Assert.Equal(8.5F, AppReg.DbRegistry.CellEditorFontSize)
+        End Using
+    End Sub
+
 End Class

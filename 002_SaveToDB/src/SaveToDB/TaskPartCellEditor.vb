@@ -61,28 +61,29 @@ Public Class TaskPartCellEditor
         If size = 0.0 Then
             size = EditBox.Font.Size
         End If
+        If FontDefined Then
+            Try
+                EditBox.Font = New Font(name, size)
+            Catch ex As Exception
+                ' Fontul salvat nu poate fi construit; listele arată fontul curent.
+                name = EditBox.Font.Name
+                size = EditBox.Font.Size
+            End Try
+        End If
         ' Keep the size list ascending: insert before the first larger entry, or append. For
         ' example, 13 goes before "14", and 22 goes at the end.
         If ToolStripComboBoxFontSize.Items.IndexOf(size.ToString("G", CultureInfo.InvariantCulture)) < 0 Then
             Dim NotAdd As Boolean = False
             For i As Integer = 0 To ToolStripComboBoxFontSize.Items.Count - 1
                 If Single.Parse(CStr(ToolStripComboBoxFontSize.Items(i)), NumberStyles.Number, CultureInfo.InvariantCulture) > size Then
-                    ToolStripComboBoxFontSize.Items.Insert(i, size)
+                    ToolStripComboBoxFontSize.Items.Insert(i, size.ToString("G", CultureInfo.InvariantCulture))
                     NotAdd = True
                     Exit For
                 End If
             Next i
             If Not NotAdd Then
-                ToolStripComboBoxFontSize.Items.Add(size)
+                ToolStripComboBoxFontSize.Items.Add(size.ToString("G", CultureInfo.InvariantCulture))
             End If
-        End If
-
-        If FontDefined Then
-            Try
-                EditBox.Font = New Font(name, size)
-            Catch ex As Exception
-                ' Erori nu pot apărea ...
-            End Try
         End If
 
         ToolStripComboBoxFontName.SelectedItem = name
@@ -220,8 +221,8 @@ Public Class TaskPartCellEditor
     End Sub
 
     Private Sub ToolStripComboBoxFontSize_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ToolStripComboBoxFontSize.SelectedIndexChanged
-        Dim newValue As Integer = Integer.Parse(CStr(ToolStripComboBoxFontSize.SelectedItem),
-                                      NumberStyles.Integer, CultureInfo.InvariantCulture)
+        Dim newValue As Single = Single.Parse(CStr(ToolStripComboBoxFontSize.SelectedItem),
+                                      NumberStyles.Number, CultureInfo.InvariantCulture)
         If AppReg.DbRegistry.CellEditorFontSize <> newValue Then
             AppReg.DbRegistry.CellEditorFontSize = newValue
             EditBox.Font = New Font(EditBox.Font.FontFamily, newValue)
