@@ -187,7 +187,7 @@ Partial Public Class TaskPartHtml
         preferred.Height += 40
 
         ' set height by golden ratio
-        If preferred.Height * 1.618 < preferred.Width Then preferred.Height = CInt(Math.Round(preferred.Width * 1.618))
+        If preferred.Height * 1.618 < preferred.Width Then preferred.Height = CInt(Math.Round(preferred.Width / 1.618))
 
         Return preferred
 
