@@ -285,4 +285,15 @@ Public Class TaskPaneTests
         End Using
     End Sub
 
+    ''' <summary>Typing in the filter box of a cleared list editor shows an empty list.</summary>
+    <Fact>
+    Public Sub ListEditorFilterTypedAfterClearShowsNoList()
+        Using editor As New TaskPartListEditor()
+            editor.SetItem("red", "red,green", New System.ComponentModel.BindingList(Of Object)(New List(Of Object) From {"red", "green"}))
+            editor.Clear()
+            editor.ToolStripTextBoxFilter.Text = "g"
+            Assert.Equal(0, editor.ListBox1.Items.Count)
+        End Using
+    End Sub
+
 End Class

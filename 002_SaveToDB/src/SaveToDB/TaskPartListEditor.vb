@@ -201,7 +201,7 @@ Public Class TaskPartListEditor
         ' The selection is captured before rebinding, because changing DataSource resets it, and
         ' is restored afterwards.
         Dim selectedText As String = ListBox1.SelectedItem
-        If String.IsNullOrEmpty(searchString) Then
+        If String.IsNullOrEmpty(searchString) OrElse Items Is Nothing Then
             ListBox1.BeginUpdate()
             ListBox1.DataSource = Items
             ListBox1.EndUpdate()
