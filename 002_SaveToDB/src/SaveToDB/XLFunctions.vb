@@ -410,12 +410,13 @@ Public Class XLFunctions : Implements IXLFunctions
     <ComRegisterFunctionAttribute()> _
     Private Shared Sub RegisterFunction(ByVal type As Type)
         ' Add the programmable subkey to the CLSID key
-        Registry.ClassesRoot.CreateSubKey(GetSubKeyName(type, "Programmable"))
+        Registry.ClassesRoot.CreateSubKey(GetSubKeyName(type, "Programmable")).Close()
 
         ' Get a reference to the key that was just created
-        Dim regKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(XLFunctions.GetSubKeyName(type, "InprocServer32"), True)    'the 'true' makes the resulting key writeable
-        ' insert the fully qualified path to mscoree.dll
-        regKey.SetValue("", Environment.SystemDirectory + "\mscoree.dll", RegistryValueKind.String)
+        Using regKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(XLFunctions.GetSubKeyName(type, "InprocServer32"), True)    'the 'true' makes the resulting key writeable
+            ' insert the fully qualified path to mscoree.dll
+            regKey.SetValue("", Environment.SystemDirectory + "\mscoree.dll", RegistryValueKind.String)
+        End Using
     End Sub
 
     <ComUnregisterFunctionAttribute()> _
