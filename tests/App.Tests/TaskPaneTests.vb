@@ -296,4 +296,19 @@ Public Class TaskPaneTests
         End Using
     End Sub
 
+    ''' <summary>The docked cell editor stays open, empty, when several cells change at once.</summary>
+    <Fact>
+    Public Sub DockedCellEditorFollowsAChangeOfSeveralCells()
+        Dim ws = NewSheet()
+        ws.ListObjects.Add(XlListObjectSourceType.xlSrcRange, ws.Range("E2:F3"), , XlYesNoGuess.xlYes)
+        App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+        ws.Range("B2").Select()
+        Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
+        Assert.False(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)).CellEditorFloated)
+
+        ws.Range("B2:C3").ClearContents()
+
+        Assert.Equal("", editor.EditBox.Text)
+    End Sub
+
 End Class

@@ -85,6 +85,7 @@ Public NotInheritable Class dbCellEditor
             End If
         Else
             GetCellEditorValue(r, value)
+            If TypeOf value Is Array Then value = Nothing
         End If
 
         TaskPaneManager.ShowCellEditor(dbWorkbook, CStr(value))
