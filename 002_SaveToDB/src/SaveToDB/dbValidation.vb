@@ -414,7 +414,7 @@ Friend NotInheritable Class dbValidation
                     values(r, valueCol) = key & " [" & values(r, keyCol).ToString() & "]"
                 Else
                     values(r, valueCol) = key & " [" & values(r, keyCol).ToString() & "]"
-                    values(countIndex, valueCol) = key & " [" & values(countIndex, keyCol).ToString() & "]"
+                    values(countIndex, valueCol) = values(countIndex, valueCol).ToString() & " [" & values(countIndex, keyCol).ToString() & "]"
                     counts(key) = -1
                     ret = True
                 End If
@@ -442,7 +442,7 @@ Friend NotInheritable Class dbValidation
                 values(r) = New KeyValuePair(Of String, Object)(value.Key &
                     " [" & value.Value.ToString() & "]", value.Value)
                 If countIndex >= 0 Then
-                    values(countIndex) = New KeyValuePair(Of String, Object)(value.Key &
+                    values(countIndex) = New KeyValuePair(Of String, Object)(values(countIndex).Key &
                         " [" & values(countIndex).Value.ToString() & "]", values(countIndex).Value)
                     counts(value.Key) = -1
                 End If
@@ -791,7 +791,7 @@ Friend NotInheritable Class dbValidation
                     newRow = .Row + .Rows.Count + 1
                 End With
             End If
-            Dim rangeAddress As String = String.Format(CultureInfo.InvariantCulture, "{0}:{1}", row, row + sd.Range.Rows.Count + 1)
+            Dim rangeAddress As String = String.Format(CultureInfo.InvariantCulture, "{0}:{1}", row, row + sd.Range.Rows.Count)
             sd.Worksheet.Range(rangeAddress).Cut()
             sd.Worksheet.Range(String.Format(CultureInfo.InvariantCulture, "{0}:{0}", newRow)).Insert(Excel.XlDirection.xlDown)
         End If
