@@ -31,7 +31,7 @@ Namespace TableViews.DvExcelEvents
                 AddHandler .DropDownTableView.SelectionChanged, AddressOf DropDownTableView_SelectionChanged
 
                 AddHandler .ButtonShowAll.Click, AddressOf ButtonShowAll_Click
-                AddHandler .ButtonSave.Click, AddressOf ButtonSaveAs_Click
+                AddHandler .ButtonSave.Click, AddressOf ButtonSave_Click
                 AddHandler .ButtonCopyAndInsertRows.Click, AddressOf ButtonCopyAndInsertRows_Click
 
                 AddHandler .ButtonOrganizeTableViews.Click, AddressOf ButtonOrganizeTableViews_Click
