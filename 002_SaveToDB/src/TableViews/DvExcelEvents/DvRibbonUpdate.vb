@@ -231,6 +231,9 @@ Public NotInheritable Class DvRibbonUpdate
             Try
                 MyRibbon.LastListObject = New DvListObject(CType(ws.PivotTables(), Excel.PivotTables).Item(1))
             Catch e As COMException
+                MyRibbon.LastListObject = Nothing
+                RibbonTurnOff(ws)
+                Return
             End Try
         Else
             MyRibbon.LastListObject = New DvListObject(ws.Application.ActiveCell)
