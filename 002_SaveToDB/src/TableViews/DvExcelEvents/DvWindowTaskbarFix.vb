@@ -40,9 +40,9 @@ Friend NotInheritable Class DvWindowTaskBarFix
             Return
         End If
 
-        ' A workbook with a single window is left alone; the fix is only tried with two or more
+        ' A workbook without a window is left alone; the fix is tried with one or more
         ' windows.
-        If wb.Windows.Count = 1 Then
+        If wb.Windows.Count < 1 Then
             Return
         End If
 
