@@ -121,12 +121,12 @@ Friend Class DvWindowLayoutManager
             ' afterwards.
             dstWindow.Activate() : Dim dstActiveSheet As Object = app.ActiveSheet
 
-            For Each sheet As Excel.Worksheet In wb.Worksheets
+            For Each sheet As Object In wb.Sheets
                 ' A hidden sheet cannot be activated, so it is skipped.
                 If sheet.Visible <> Excel.XlSheetVisibility.xlSheetVisible Then _
                                 Continue For
 
-                srcWindow.Activate() : sheet.Activate()
+                srcWindow.Activate() : SheetActivate(sheet)
                 Select Case GetSheetType(sheet)
                     Case Excel.XlSheetType.xlWorksheet
                         '' saving
@@ -135,7 +135,7 @@ Friend Class DvWindowLayoutManager
                         Dim srcSplitRow As Integer = srcWindow.SplitRow
                         Dim srcSplitColumn As Integer = srcWindow.SplitColumn
 
-                        dstWindow.Activate() : sheet.Activate()
+                        dstWindow.Activate() : SheetActivate(sheet)
                         If dstWindow.DisplayGridlines <> srcWindow.DisplayGridlines Then _
                                     dstWindow.DisplayGridlines = srcWindow.DisplayGridlines
                         If dstWindow.DisplayHeadings <> srcWindow.DisplayHeadings Then _
@@ -152,7 +152,7 @@ Friend Class DvWindowLayoutManager
                         ' because activating the cell replaces it.
                         If srcFreezePanes Then
                             Dim pseudoSelection As Excel.Range = CType(dstWindow.Selection, Excel.Range)
-                            CType(sheet.Cells(srcSplitRow + 1, srcSplitColumn + 1), Excel.Range).Activate()
+                            CType(CType(sheet, Excel.Worksheet).Cells(srcSplitRow + 1, srcSplitColumn + 1), Excel.Range).Activate()
                             dstWindow.SplitColumn = 0
                             dstWindow.SplitRow = 0
                             dstWindow.FreezePanes = True
@@ -166,7 +166,7 @@ Friend Class DvWindowLayoutManager
                             dstWindow.Split = True
                         End If
                     Case Excel.XlSheetType.xlChart
-                        dstWindow.Activate() : sheet.Activate()
+                        dstWindow.Activate() : SheetActivate(sheet)
                         If dstWindow.DisplayHorizontalScrollBar <> srcWindow.DisplayHorizontalScrollBar Then _
                                     dstWindow.DisplayHorizontalScrollBar = srcWindow.DisplayHorizontalScrollBar
                         If dstWindow.DisplayVerticalScrollBar <> srcWindow.DisplayVerticalScrollBar Then _
