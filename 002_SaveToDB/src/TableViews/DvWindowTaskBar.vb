@@ -62,7 +62,7 @@ L0:
 
                     If aw.Visible Then
                         If wnumber = number Then
-                            ShowWorkbookWindowInTaskbar(wbname & ":" & number, True)
+                            ShowWorkbookWindowInTaskbar(If(.Count = 1, wbname, wbname & ":" & number), True)
                         Else
                             ShowWorkbookWindowInTaskbar(wbname & ":" & wnumber, _
                                 Not DvOptions.AutoHideTaskbarMdiWindows)
