@@ -228,4 +228,13 @@ Public Class TableViewsTests
         Assert.Equal({"a", "b", "c", "b"}, VisibleNames(lo))
     End Sub
 
+    ''' <summary>The object of a query table's command, keyed for its views, is the whole name.</summary>
+    <Theory>
+    <InlineData("SELECT * FROM dbo.Orders", "dbo.Orders")>
+    <InlineData("SELECT *" & vbLf & "FROM dbo.Orders", "dbo.Orders")>
+    <InlineData("BEGIN dbo.SendReport END", "dbo.SendReport")>
+    Public Sub QueryObjectIsTheWholeObjectName(commandText As String, expected As String)
+        Assert.Equal(expected, DvWorkbook.GetQueryObject(commandText))
+    End Sub
+
 End Class

@@ -280,7 +280,7 @@ Namespace TableViews
                 ' Keys are "<sheet> <list name>", so the list name is found after the sheet part.
                 ' The entry of every sheet that points at this view is collected first and removed
                 ' afterwards, because the dictionary cannot change during enumeration.
-                If kv.Key.IndexOf(" " & listName, StringComparison.Ordinal) > 0 AndAlso kv.Value = name Then
+                If kv.Key.EndsWith(" " & listName, StringComparison.Ordinal) AndAlso kv.Value = name Then
                     deleteList.Add(kv.Key)
                 End If
             Next
@@ -297,7 +297,7 @@ Namespace TableViews
             Dim changedLasttViews As New List(Of String)
 
             For Each kv In LastViews
-                If kv.Key.IndexOf(" " & listName, StringComparison.Ordinal) > 0 AndAlso kv.Value = oldName Then
+                If kv.Key.EndsWith(" " & listName, StringComparison.Ordinal) AndAlso kv.Value = oldName Then
                     changedLasttViews.Add(kv.Key)
                 End If
             Next
@@ -409,12 +409,15 @@ Namespace TableViews
             ' Last-view keys are "<sheet> <list name>", so a renamed sheet shows up as the key
             ' prefix. When the list name is the sheet's own "sheet:" name, both parts change. With
             ' oldName "Data", "Data sheet:Data" is cut at 4 * 2 + 7 = 15 characters and becomes
-            ' "New sheet:New". Other keys only get the leading sheet name replaced.
+            ' "New sheet:New". Keys of "pivottable:<sheet>:" lists change both parts as well.
+            ' Other keys only get the leading sheet name replaced.
             For Each oldCombList In LastViews.Keys.ToArray()
                 If oldCombList.StartsWith(oldName & " ", StringComparison.Ordinal) Then
                     Dim newCombList As String
                     If oldCombList.StartsWith(oldName & " sheet:" & oldName, StringComparison.Ordinal) Then
                         newCombList = newName & " sheet:" & newName & oldCombList.Substring(oldName.Length * 2 + "sheet:".Length + 1)
+                    ElseIf oldCombList.StartsWith(oldName & " pivottable:" & oldName & ":", StringComparison.Ordinal) Then
+                        newCombList = newName & " pivottable:" & newName & oldCombList.Substring(oldName.Length * 2 + " pivottable:".Length)
                     Else
                         newCombList = newName & oldCombList.Substring(oldName.Length)
                     End If
@@ -600,7 +603,7 @@ Namespace TableViews
                 End If
 
             End If
-            cmdText = cmdText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbCr, " ")
+            cmdText = cmdText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ")
             ' InStr with CompareMethod.Text matches the keywords in any case.
             If cmdText.StartsWith("SELECT ", StringComparison.OrdinalIgnoreCase) Then
                 If InStr(cmdText, " GROUP BY ", CompareMethod.Text) > 0 Then
@@ -610,7 +613,7 @@ Namespace TableViews
                     Return Nothing ' "joined"
 
                 ElseIf InStr(cmdText, " FROM ", CompareMethod.Text) > 0 Then
-                    cmdText = Trim(Mid(cmdText, InStr(cmdText, " FROM ", CompareMethod.Text) + 7))
+                    cmdText = Trim(Mid(cmdText, InStr(cmdText, " FROM ", CompareMethod.Text) + 6))
 
                     If InStr(cmdText, " WHERE ", CompareMethod.Text) > 0 Then
                         cmdText = Trim(Left(cmdText, InStr(cmdText, " WHERE ", Compare:=CompareMethod.Text) - 1))
@@ -636,7 +639,7 @@ Namespace TableViews
                 If InStr(cmdText, "(", CompareMethod.Text) > 0 Then
                     cmdText = Trim(Left(cmdText, InStr(cmdText, "(", CompareMethod.Text) - 1))
                 Else
-                    cmdText = Trim(Left(cmdText, InStr(cmdText, "END", CompareMethod.Text) - 1))
+                    cmdText = Trim(Left(cmdText, InStrRev(cmdText, "END", -1, CompareMethod.Text) - 1))
                 End If
             ElseIf cmdText.StartsWith("CALL", StringComparison.OrdinalIgnoreCase) Then
                 cmdText = Trim(Mid(cmdText, InStr(cmdText, " ", CompareMethod.Text) + 1))
