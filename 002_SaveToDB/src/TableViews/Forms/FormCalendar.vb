@@ -40,12 +40,12 @@ Public Class FormCalendar
     ClientSize = MonthCalendar1.PreferredSize
 
     ' Non-date cell values are read as OLE Automation serials, where 0 is 30 Dec 1899. Negative
-    ' serials fall back to today.
+    ' serials and non-numeric values fall back to today.
     If Target IsNot Nothing AndAlso Target.Value IsNot Nothing Then
       If IsDate(Target.Value) = True Then
         CellDate = CDate(Target.Value)
       Else
-        If CDbl(Target.Value) < 0 Then
+        If Not IsNumeric(Target.Value) OrElse CDbl(Target.Value) < 0 Then
           CellDate = Date.Now
         Else
           CellDate = Date.FromOADate(CDbl(Target.Value))
