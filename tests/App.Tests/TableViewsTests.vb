@@ -237,4 +237,28 @@ Public Class TableViewsTests
         Assert.Equal(expected, DvWorkbook.GetQueryObject(commandText))
     End Sub
 
+    ''' <summary>Three windows, each in its own column: the active one covers the first two columns of
+    ''' the top row, and both others are in the row below, the last one in the last column. Arrange
+    ''' keeps them apart.</summary>
+    <Fact>
+    Public Sub ArrangeKeepsAWindowInTheLastColumnBelowTheActiveOne()
+        Dim lo As ListObject = OpenTable()
+        Dim wb As Workbook = CType(lo.Parent, Worksheet).Parent
+        App.EnableEvents = False
+        Dim first As Window = wb.Windows(1)
+        Dim second As Window = wb.NewWindow()
+        Dim third As Window = wb.NewWindow()
+        For Each w In {first, second, third}
+            w.WindowState = XlWindowState.xlNormal
+        Next
+        first.Left = 1 : first.Top = 1 : first.Width = 700 : first.Height = 500
+        second.Left = 300 : second.Top = 300 : second.Width = 200 : second.Height = 200
+        third.Left = 600 : third.Top = 300 : third.Width = 300 : third.Height = 200
+        App.EnableEvents = True
+
+        AddIn.Ribbon.ButtonArrangeWindows.DoClick()
+
+        Assert.True(third.Left >= second.Left + second.Width)
+    End Sub
+
 End Class

@@ -491,7 +491,7 @@ Friend Class DvWindowManager
                 Exit For
             ElseIf Cells(aw.Row, col).IsUsed Then
                 If col < MaxCol AndAlso Not Cells(aw.Row, col + 1).IsUsed AndAlso
-                        Cells(aw.Row, col).Windows(0).Right > Columns(aw.Col + 1).Left + MinWidth Then
+                        Cells(aw.Row, col).Windows(0).Right > Columns(col + 1).Left + MinWidth Then
                     ' Move dw to the right
                     Dim dw As DvWindow = Cells(aw.Row, col).Windows(0)
                     dw.Col = col + 1
@@ -525,7 +525,7 @@ Friend Class DvWindowManager
                         b = True
                         Exit For
                     ElseIf Cells(row, col).IsUsed Then
-                        If col >= MaxCol OrElse Cells(row, lastCol + 1).IsUsed OrElse
+                        If lastCol >= MaxCol OrElse Cells(row, lastCol + 1).IsUsed OrElse
                              Cells(row, col).Windows(0).Right <= Columns(lastCol + 1).Left + MinWidth Then
                             b = True
                             Exit For
