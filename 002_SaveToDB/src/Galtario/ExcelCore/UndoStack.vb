@@ -63,7 +63,7 @@ Friend NotInheritable Class UndoStack
     Private Shared Sub LoadUndoList(ByVal list As List(Of String))
         Dim cbc = UndoControl
         list.Clear()
-        If cbc.Enabled Then
+        If cbc IsNot Nothing AndAlso cbc.Enabled Then
             Try
                 ' Reads from ListCount down to 1, so index 0 holds the oldest entry and the last
                 ' index the newest. A disabled control leaves the list empty, and a COMException
