@@ -365,4 +365,63 @@ Public Class FormatPivotTests
         Assert.Equal("Yes", log.Range("E3").Value)
     End Sub
 
+    ''' <summary>As above, with new items included in the filter: only pear is saved as hidden, so apple stays shown.</summary>
+    <Fact>
+    Public Sub TableFormatsOfAPivotIncludingNewItemsHideOnlyTheHiddenItems()
+        Dim ws = NewSheet()
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)))
+        info.Connection.ExcelConnectionString = ConnectionText
+        info.QueryObject = "public.fp_items"
+        info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim pt = DbDataTable.InsertListObject(ws, "B3", info, False, Nothing, message)?.PivotTable
+        Assert.True(pt IsNot Nothing, message)
+        Dim name = CType(pt.PivotFields("name"), PivotField)
+        name.Orientation = XlPivotFieldOrientation.xlRowField
+        pt.AddDataField(pt.PivotFields("qty"))
+        name.IncludeNewItemsInFilter = True
+        CType(name.PivotItems("pear"), PivotItem).Visible = False
+        Dim formats As New List(Of Forms.DbTableFormatInfo)
+        Forms.DbTableFormatInfo.Load(CType(ws.Parent, Workbook), formats)
+        Dim format = formats.Single(Function(f) f.sd IsNot Nothing AndAlso f.sd.PivotTable Is pt)
+
+        format.SaveInWorkbook()
+        format.LoadFromWorkbook()
+
+        Assert.Equal({"Row Labels", "Sum of qty", "apple", "1", "Grand Total", "1"}, Texts(ws.Range("B3:C5")))
+    End Sub
+
+    ''' <summary>A filter on a value list that includes the blank survives a reload: apple and the blank name stay shown, pear is hidden.</summary>
+    <Fact>
+    Public Sub AValuesFilterWithTheBlankSurvivesAReload()
+        File.WriteAllLines(CsvFile, {"ID;Name;Qty", "1;Apple;1", "2;;2", "3;Pear;3"})
+        Dim lo = InsertTable("TEXT")
+        lo.Range.AutoFilter(2, New String() {"Apple", ""}, XlAutoFilterOperator.xlFilterValues)
+        DbListObjects.GetDbListObject(lo).LastLoadFormatDate = DateTime.MinValue
+        lo.DataBodyRange.Cells(1, 2).Select()
+
+        AddIn.Ribbon.ButtonDbLoad.DoClick()
+
+        lo = CType(lo.Parent, Worksheet).ListObjects(1)
+        Assert.Equal({"1", "2"}, Texts(lo.ListColumns("ID").DataBodyRange, True))
+    End Sub
+
+    ''' <summary>Page field name shows apple and pear (two values), page field kind only fruit: the page
+    ''' stays ambiguous, so an edit is not written to the source rows.</summary>
+    <Fact>
+    Public Sub PageValuesStayAmbiguousWhenALaterPageFieldHasOneValue()
+        Dim wb = App.Workbooks.Add()
+        Dim ws = CType(wb.Worksheets(1), Worksheet)
+        ws.Range("A1:C3").Value = New Object(,) {{"name", "kind", "qty"}, {"apple", "fruit", 1}, {"pear", "fruit", 2}}
+        Dim lo = ws.ListObjects.Add(XlListObjectSourceType.xlSrcRange, ws.Range("A1:C3"), , XlYesNoGuess.xlYes)
+        Dim pt = wb.PivotCaches().Create(XlPivotTableSourceType.xlDatabase, lo.Name).CreatePivotTable(ws.Range("E5"), "Pivot")
+        CType(pt.PivotFields("name"), PivotField).Orientation = XlPivotFieldOrientation.xlPageField
+        CType(pt.PivotFields("kind"), PivotField).Orientation = XlPivotFieldOrientation.xlPageField
+        pt.AddDataField(pt.PivotFields("qty"), "Sum of qty", XlConsolidationFunction.xlSum)
+        pt.RefreshTable()
+
+        Assert.True(SaveToDB.ExcelApp.dbPivotTable.GetPivotTablePageValues(pt, New Dictionary(Of String, List(Of String)), True))
+    End Sub
+
 End Class

@@ -249,4 +249,26 @@ Public Class StartTests
         End Using
     End Sub
 
+    ''' <summary>Clean Named Cells deletes a name whose reference is gone, and keeps a named constant.</summary>
+    <Fact>
+    Public Sub CleanNamedCellsKeepsNamedConstants()
+        Dim app As New Excel.Application()
+        Dim book = app.Workbooks.Add()
+        book.Names.Add("rate", "=0.2")
+        book.Names.Add("gone", "=#REF!")
+
+        Dim output = RunHost({"click ButtonCleanNamedCells", "print"}, app)
+
+        Assert.Equal({"rate =0.2"}, Prints(output, NameLine).Single())
+    End Sub
+
+    ''' <summary>Fields at F1, then a reload with the header active leaves no cursor row: a value typed
+    ''' into a field is not written to the table's header.</summary>
+    <Fact>
+    Public Sub FormFieldTypedWithoutACursorRowLeavesTheHeader()
+        Dim output = Run("answer F1", "click ButtonAddFormFields", "select C1", "click ButtonDbLoad", "type G2 plum", "print")
+
+        Assert.Equal({"1 _RowNum id name Quantity  id 1", "2 0 1 apple 1  name plum"}, Prints(output, RowLine)(0).Take(2))
+    End Sub
+
 End Class

@@ -266,4 +266,49 @@ Public Class TaskPaneTests
         End Try
     End Sub
 
+    ''' <summary>A stored size that is not a whole number is applied, shown as chosen, and can be chosen again.</summary>
+    <Fact>
+    Public Sub CellEditorTakesAFractionalFontSize()
+        Using New RegistryValues("CellEditorFontSize", "CellEditorFontName")
+            AppReg.DbRegistry.CellEditorFontSize = 8.5F
+            Dim ws = NewSheet()
+            App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+            ws.Range("B2").Select()
+
+            Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
+            Assert.Equal(8.5F, editor.EditBox.Font.Size)
+            Assert.Equal("8.5", CStr(editor.ToolStripComboBoxFontSize.SelectedItem))
+            editor.ToolStripComboBoxFontSize.SelectedItem = "12"
+            Assert.Equal(12.0F, editor.EditBox.Font.Size)
+            editor.ToolStripComboBoxFontSize.SelectedItem = "8.5"
+            Assert.Equal(8.5F, AppReg.DbRegistry.CellEditorFontSize)
+        End Using
+    End Sub
+
+    ''' <summary>Typing in the filter box of a cleared list editor shows an empty list.</summary>
+    <Fact>
+    Public Sub ListEditorFilterTypedAfterClearShowsNoList()
+        Using editor As New TaskPartListEditor()
+            editor.SetItem("red", "red,green", New System.ComponentModel.BindingList(Of Object)(New List(Of Object) From {"red", "green"}))
+            editor.Clear()
+            editor.ToolStripTextBoxFilter.Text = "g"
+            Assert.Equal(0, editor.ListBox1.Items.Count)
+        End Using
+    End Sub
+
+    ''' <summary>The docked cell editor stays open, empty, when several cells change at once.</summary>
+    <Fact>
+    Public Sub DockedCellEditorFollowsAChangeOfSeveralCells()
+        Dim ws = NewSheet()
+        ws.ListObjects.Add(XlListObjectSourceType.xlSrcRange, ws.Range("E2:F3"), , XlYesNoGuess.xlYes)
+        App.TypeValue(ws.Range("B2"), "first" & vbLf & "second")
+        ws.Range("B2").Select()
+        Dim editor = EditorPart(Of TaskPartCellEditor)(ws, DbWorkbook.CommonTaskPane.CellEditor)
+        Assert.False(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)).CellEditorFloated)
+
+        ws.Range("B2:C3").ClearContents()
+
+        Assert.Equal("", editor.EditBox.Text)
+    End Sub
+
 End Class
