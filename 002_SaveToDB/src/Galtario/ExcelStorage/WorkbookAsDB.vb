@@ -109,10 +109,10 @@ Namespace Galtario.ExcelStorage
 
 		Friend Shared Sub ClearData(ByVal wb As Workbook, ByVal dataSheetName As String, ByVal listName As String)
 			Dim dataWS As Worksheet = CType(wb.Sheets(dataSheetName), Worksheet)
-			Dim 行列表开始 As Integer
-			Dim 行列表结束 As Integer
-			FindOldData(dataWS, listName, 行列表开始, 行列表结束)
-			If (行列表开始 < 1) OrElse (行列表结束 < 1) Then
+			Dim startRow As Integer
+			Dim endRow As Integer
+			FindOldData(dataWS, listName, startRow, endRow)
+			If (startRow < 1) OrElse (endRow < 1) Then
 				Exit Sub
 			End If
 
@@ -124,8 +124,8 @@ Namespace Galtario.ExcelStorage
 				app.EnableEvents = False
 			End If
 
-			Dim List行 As Range = CType(dataWS.Rows.Item(String.Format(CultureInfo.InvariantCulture, "{0}:{1}", 行列表开始, 行列表结束)), Range)
-			List行.Delete(XlDirection.xlUp)
+			Dim listRows As Range = CType(dataWS.Rows.Item(String.Format(CultureInfo.InvariantCulture, "{0}:{1}", startRow, endRow)), Range)
+			listRows.Delete(XlDirection.xlUp)
 
 			If isWatchExprsActive Then
 				app.EnableEvents = isWatchExprsActive
@@ -162,9 +162,9 @@ Namespace Galtario.ExcelStorage
 		End Sub
 
 		Friend Shared Sub ReplaceData(ByVal ws As Worksheet, ByVal listName As String, ByVal arr As Array, ByVal stringColumns As List(Of Integer))
-			Dim 行列表开始 As Integer
-			Dim 行列表结束 As Integer
-			FindOldData(ws, listName, 行列表开始, 行列表结束)
+			Dim startRow As Integer
+			Dim endRow As Integer
+			FindOldData(ws, listName, startRow, endRow)
 
 			Dim app As Application = ws.Application
 			Dim isWatchExprsActive As Boolean = app.EnableEvents
@@ -173,7 +173,7 @@ Namespace Galtario.ExcelStorage
 			End If
 
 			Try
-				If (行列表开始 < 1) OrElse (行列表结束 < 1) Then
+				If (startRow < 1) OrElse (endRow < 1) Then
 					Dim used As Range = ws.UsedRange
 					' When there is no complete block, the whole array, markers included, is
 					' appended below the used range. For example, a used range of A1:C10 means
@@ -194,33 +194,33 @@ Namespace Galtario.ExcelStorage
 				' Both counts include the two marker rows. For example, an old block in rows 5..9
 				' gives OldNum 5. A new array of 7 rows inserts rows 5:6 and then fills rows
 				' 5..11; a new array of 3 rows deletes rows 5:6 instead.
-				Dim OldNum As Integer = 行列表结束 - 行列表开始 + 1
+				Dim OldNum As Integer = endRow - startRow + 1
 				If OldNum < DataNum Then
-					Dim List行 As Range = CType(ws.Rows.Item(String.Format(CultureInfo.InvariantCulture, "{0}:{1}", 行列表开始, 行列表开始 + DataNum - OldNum - 1)), Range)
+					Dim listRows As Range = CType(ws.Rows.Item(String.Format(CultureInfo.InvariantCulture, "{0}:{1}", startRow, startRow + DataNum - OldNum - 1)), Range)
 					' Rows are inserted or deleted at the top of the block, so lists stored
 					' further down shift with it and stay intact.
-					List行.Insert(XlInsertShiftDirection.xlShiftDown, XlInsertFormatOrigin.xlFormatFromLeftOrAbove)
+					listRows.Insert(XlInsertShiftDirection.xlShiftDown, XlInsertFormatOrigin.xlFormatFromLeftOrAbove)
 				ElseIf OldNum > DataNum Then
-					Dim List行 As Range = CType(ws.Rows.Item(String.Format(CultureInfo.InvariantCulture, "{0}:{1}", 行列表开始, 行列表开始 + OldNum - DataNum - 1)), Range)
-					List行.Delete(XlDirection.xlUp)
+					Dim listRows As Range = CType(ws.Rows.Item(String.Format(CultureInfo.InvariantCulture, "{0}:{1}", startRow, startRow + OldNum - DataNum - 1)), Range)
+					listRows.Delete(XlDirection.xlUp)
 				End If
 
 				' Whole rows are cleared, formats included, so old cells wider than the new array
 				' do not survive. This has to run before the text formats below are applied, or it
 				' would wipe them.
-				Dim 行 As Range = app.Range(ws.Cells(行列表开始, 1), ws.Cells(行列表开始 + arr.GetLength(0) - 1, arr.GetLength(1)))
-				行.EntireRow.Clear()
+				Dim listRange As Range = app.Range(ws.Cells(startRow, 1), ws.Cells(startRow + arr.GetLength(0) - 1, arr.GetLength(1)))
+				listRange.EntireRow.Clear()
 
 				If stringColumns IsNot Nothing Then
 					For I As Integer = 0 To stringColumns.Count - 1
 						' stringColumns are 1-based column numbers within this range. They are
 						' formatted as text before the write, so strings that look like numbers
 						' stay text.
-						CType(行.Columns.Item(stringColumns(I)), Range).NumberFormat = "@"
+						CType(listRange.Columns.Item(stringColumns(I)), Range).NumberFormat = "@"
 					Next
 				End If
 
-				行.Value = arr
+				listRange.Value = arr
 			Finally
 				If isWatchExprsActive Then
 					app.EnableEvents = isWatchExprsActive
