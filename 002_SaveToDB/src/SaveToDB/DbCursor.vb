@@ -147,8 +147,8 @@ Namespace SaveToDB
                 Dim fcs = target_range.FormatConditions
                 For i = fcs.Count To 1 Step -1
                     Try
-                        ' Type 2 is xlExpression, the only type AddTableCursorEx creates.
-                        If (ExcelFunctions.GetFormatConditionType(fcs.Item(i)) <> 2) Then Continue For
+                        ' xlExpression is the only type AddTableCursorEx creates.
+                        If (ExcelFunctions.GetFormatConditionType(fcs.Item(i)) <> Excel.XlFormatConditionType.xlExpression) Then Continue For
                         Dim fc = DirectCast(fcs.Item(i), Excel.FormatCondition)
                         Dim str = fc.Formula1
                         If (String.IsNullOrEmpty(str)) Then Continue For

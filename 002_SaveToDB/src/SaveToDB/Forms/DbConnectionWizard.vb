@@ -409,9 +409,7 @@ Public NotInheritable Class DbConnectionWizard
 
                     ' - Use the active table of the same object
                     Dim sd As DbListObject = DbListObjects.GetActiveDbListObject(ws)
-                    ' A TableType of 0 means a regular table here, as opposed to the PivotTable
-                    ' value checked below.
-                    If sd IsNot Nothing AndAlso sd.TableType = 0 AndAlso DbObjectInfo.EqualSchemaNameType(connectedInfo, sd) Then
+                    If sd IsNot Nothing AndAlso sd.TableType = DbConnectedObjectInfo.ExcelTableType.Table AndAlso DbObjectInfo.EqualSchemaNameType(connectedInfo, sd) Then
                         rng = sd.Range.Cells(1, 1)
                         Return rng
                     End If
