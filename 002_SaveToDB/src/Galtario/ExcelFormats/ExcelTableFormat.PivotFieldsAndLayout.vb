@@ -185,7 +185,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
             End If
             Try
                 ' we have to select one cell as there is no way to check these settings through a pivot field object 
-                ' which would be based on clicked cell... (lesson learned #100)
+                ' which would be based on clicked cell...
                 ' DO NOT TRY with entire first row: results in very slow execution (and 
                 ' very misleading results - possibly 'showDetail' prevails in this case)
                 CType(pf.DataRange.Cells(1, 1), Excel.Range).Select()
@@ -332,7 +332,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
                 Select Case cubeField.Orientation
                     Case Excel.XlPivotFieldOrientation.xlHidden
                         If Not cubeField.AllItemsVisible Then
-                            ' this will happen if page filter field wasn't used - #143
+                            ' this will happen if page filter field wasn't used
                             pf.ClearAllFilters()
                         End If
                     Case Excel.XlPivotFieldOrientation.xlDataField
