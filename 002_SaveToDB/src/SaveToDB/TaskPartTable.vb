@@ -192,33 +192,31 @@ Public Class TaskPartTable
     End Function
 
     Friend Shared Function GetPreferredTableSize(ByVal table As DataGridView, ByVal maxRows As Integer) As Drawing.Size
-        Dim preferedSize As Integer = table.PreferredSize.Height
-        Dim preferedWidht As Integer = 5 ' Margin
+        Dim preferredHeight As Integer = table.PreferredSize.Height
+        Dim preferredWidth As Integer = 5 ' Margin
 
         If maxRows > 0 AndAlso table.RowCount > maxRows Then
             ' Every row is assumed to be as tall as the first. For example, 25 rows of 22 pixels
             ' with maxRows 10 removes 15 * 22 = 330 pixels. Then 15 pixels are added for the
             ' vertical scroll bar.
-            preferedSize -= (table.RowCount - maxRows) * (table.Rows(0).Height + table.Rows(0).DividerHeight)
-            preferedWidht += 15 ' La barra de scroll vertical
+            preferredHeight -= (table.RowCount - maxRows) * (table.Rows(0).Height + table.Rows(0).DividerHeight)
+            preferredWidth += 15 ' La barra de scroll vertical
         End If
 
         For Each column As DataGridViewColumn In table.Columns
             If column.Visible Then
                 Dim columnWidth As Integer = column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
                 If columnWidth < column.MinimumWidth Then columnWidth = column.MinimumWidth
-                preferedWidht += columnWidth
+                preferredWidth += columnWidth
             End If
         Next
 
         ' Si la tabla si lo ajusta, calculo la anchura prefijada
-        If preferedWidht < table.PreferredSize.Width AndAlso preferedWidht > table.Width Then
-            preferedWidht = table.PreferredSize.Width
+        If preferredWidth < table.PreferredSize.Width AndAlso preferredWidth > table.Width Then
+            preferredWidth = table.PreferredSize.Width
         End If
 
-        Dim preferedDisplayRect As Size = New Size(preferedWidht, preferedSize)
-
-        Return preferedDisplayRect
+        Return New Size(preferredWidth, preferredHeight)
     End Function
 
 #End Region
