@@ -148,12 +148,12 @@ Friend Class FormTableFormats
     End Sub
 
     Private Sub EnableAddIn()
-        Dim ws As Excel.Workbook = Me.Application.ActiveWorkbook
+        Dim wb As Excel.Workbook = Me.Application.ActiveWorkbook
         ' Runs before the actions that write into the workbook: save in workbook, save in database
         ' and restore from database.
-        If Not AddInGlobal.AddInEnabled(ws) Then
-            DbSheets.Insert(ws)
-            DbSheets.Show(ws) = False
+        If Not AddInGlobal.AddInEnabled(wb) Then
+            DbSheets.Insert(wb)
+            DbSheets.Show(wb) = False
         End If
     End Sub
 
