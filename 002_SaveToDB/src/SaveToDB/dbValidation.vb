@@ -355,12 +355,12 @@ Friend NotInheritable Class dbValidation
     End Function
 
     Friend Shared Sub MakeValidationUniqueNames(sd As DbListObject)
-        Dim ws As Excel.ListObject = sd.ListObject
-        Dim rng As Excel.Range = ws.DataBodyRange
+        Dim lo As Excel.ListObject = sd.ListObject
+        Dim rng As Excel.Range = lo.DataBodyRange
         If rng Is Nothing Then
             Exit Sub
         End If
-        Dim hasRowNumbers As Boolean = ws.HasRowNumbers()
+        Dim hasRowNumbers As Boolean = lo.HasRowNumbers()
         If rng.Columns.Count <> If(hasRowNumbers, 3, 2) Then
             Exit Sub
         End If
@@ -521,12 +521,12 @@ Friend NotInheritable Class dbValidation
         ' rAllValidation as Nothing.
         On Error Resume Next
         sd.ValidationListObjects.Clear()
-        Dim ws As Excel.ListObject = sd.ListObject
+        Dim lo As Excel.ListObject = sd.ListObject
 
-        Dim app As Excel.Application = ws.Application
-        Dim rng As Excel.Range = ws.DataBodyRange
+        Dim app As Excel.Application = lo.Application
+        Dim rng As Excel.Range = lo.DataBodyRange
         If rng Is Nothing Then
-            rng = ws.InsertRowRange
+            rng = lo.InsertRowRange
         End If
         Dim c As Excel.Range = rng.Rows(1)
         Dim displayAlerts As Boolean = app.DisplayAlerts
@@ -563,7 +563,7 @@ Friend NotInheritable Class dbValidation
             If vList Is Nothing Then
                 Continue For
             End If
-            Dim colName As String = ws.ListColumns(cValidated.Column - firstCol).Name
+            Dim colName As String = lo.ListColumns(cValidated.Column - firstCol).Name
             Dim headerName As String = Nothing
             ' The map is keyed by the translated header when one exists, so both lookups share the
             ' same column names.
