@@ -778,7 +778,7 @@ Friend Shared Function CommentFormulas(ByVal lo As ListObject) As Range
   ' First determine the direct formulae (top formulae)
   Dim app As Application = lo.Application
   Dim dataRange As Range = lo.Range
-  Dim SAVETOselection As Range = Nothing
+  Dim commentedCells As Range = Nothing
 
   Dim allRanges As Range = Nothing
 
@@ -828,18 +828,18 @@ Friend Shared Function CommentFormulas(ByVal lo As ListObject) As Range
   For Each cell As Range In introRange
     If app.Intersect(cell, dataRange) Is Nothing Then
 
-      If SAVETOselection Is Nothing Then
-        SAVETOselection = cell
+      If commentedCells Is Nothing Then
+        commentedCells = cell
       Else
         ' Add the cell to the selection set used for removing the '
-        SAVETOselection = app.Union(SAVETOselection, cell)
+        commentedCells = app.Union(commentedCells, cell)
       End If
       ' The returned range lists exactly these cells so UncommentFormulas can restore them.
       cell.Value = "'" & CStr(cell.Formula)
     End If
   Next
 
-  Return SAVETOselection
+  Return commentedCells
 End Function
 
 Friend Shared Sub UncommentFormulas(ByVal commentedRange As Range)
