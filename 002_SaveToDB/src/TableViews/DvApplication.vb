@@ -274,7 +274,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowGroupAtDataTab, Boolean)
+            Return _ShowGroupAtDataTab
         End Get
         Set(ByVal value As Boolean)
             _ShowGroupAtDataTab = value
@@ -286,7 +286,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowGroupAtViewTab, Boolean)
+            Return _ShowGroupAtViewTab
         End Get
         Set(ByVal value As Boolean)
             _ShowGroupAtViewTab = value
@@ -299,7 +299,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowGroupAtDesignTab, Boolean)
+            Return _ShowGroupAtDesignTab
         End Get
         Set(ByVal value As Boolean)
             _ShowGroupAtDesignTab = value
@@ -312,7 +312,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowContextMenu, Boolean)
+            Return _ShowContextMenu
         End Get
         Set(ByVal value As Boolean)
             _ShowContextMenu = value
@@ -325,7 +325,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowUrlMenu, Boolean)
+            Return _ShowUrlMenu
         End Get
         Set(ByVal value As Boolean)
             _ShowUrlMenu = value
@@ -339,7 +339,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowDoubleClickCalendar, Boolean)
+            Return _ShowDoubleClickCalendar
         End Get
         Set(ByVal value As Boolean)
             _ShowDoubleClickCalendar = value
@@ -352,7 +352,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowDoubleClickPivot, Boolean)
+            Return _ShowDoubleClickPivot
         End Get
         Set(ByVal value As Boolean)
             _ShowDoubleClickPivot = value
@@ -365,7 +365,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowCellEditor, Boolean)
+            Return _ShowCellEditor
         End Get
         Set(ByVal value As Boolean)
             ' This is not written to the registry until SaveOptions runs. If it is set before any
@@ -378,7 +378,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_ShowListEditor, Boolean)
+            Return _ShowListEditor
         End Get
         Set(ByVal value As Boolean)
             _ShowListEditor = value
@@ -389,7 +389,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_AutoFilterRow, Boolean)
+            Return _AutoFilterRow
         End Get
         Set(ByVal value As Boolean)
             _AutoFilterRow = value
@@ -402,7 +402,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_AutoOpenLastFile, Boolean)
+            Return _AutoOpenLastFile
         End Get
         Set(ByVal value As Boolean)
             _AutoOpenLastFile = value
@@ -417,7 +417,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_AutoActivateTableRelatedWindows, Boolean)
+            Return _AutoActivateTableRelatedWindows
         End Get
         Set(ByVal value As Boolean)
             _AutoActivateTableRelatedWindows = value
@@ -436,7 +436,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_AutoArrangeWindows, Boolean)
+            Return _AutoArrangeWindows
         End Get
         Set(ByVal value As Boolean)
             _AutoArrangeWindows = value
@@ -453,7 +453,7 @@ Friend NotInheritable Class DvOptions
             If Not OptionsLoaded Then
                 LoadOptions()
             End If
-            Return CType(_AutoHideTaskbarMdiWindows, Boolean)
+            Return _AutoHideTaskbarMdiWindows
         End Get
         Set(ByVal value As Boolean)
             _AutoHideTaskbarMdiWindows = value
