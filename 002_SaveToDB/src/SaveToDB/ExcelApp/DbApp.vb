@@ -1097,7 +1097,7 @@ Namespace SaveToDB.ExcelApp
         Friend Shared Function RunFormSaveTableDataAs() As Boolean
             Dim ws As Microsoft.Office.Interop.Excel.Worksheet = CType(Application.ActiveSheet, Microsoft.Office.Interop.Excel.Worksheet)
             Dim dlo As DbListObject = DbListObjects.GetActiveDbListObject(ws)
-            Dim lo As Microsoft.Office.Interop.Excel.ListObject = CType(Application.ActiveCell.ListObject, Microsoft.Office.Interop.Excel.ListObject)
+            Dim lo As Microsoft.Office.Interop.Excel.ListObject = Application.ActiveCell.ListObject
             If dlo Is Nothing AndAlso lo Is Nothing Then
                 If ws.ListObjects.Count = 1 Then
                     lo = ws.ListObjects(1)
@@ -1135,19 +1135,19 @@ Namespace SaveToDB.ExcelApp
         End Function
 
         Friend Shared Function RunConnectionWizard() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.ConnectTables)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.ConnectTables)
         End Function
 
         Friend Shared Function RunPivotConnectionWizard() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.ConnectPivot)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.ConnectPivot)
         End Function
 
         Friend Shared Function RunConfigureQueryWizard() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.ConfigureQuery)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.ConfigureQuery)
         End Function
 
         Friend Shared Function RunConfigureQueryListWizard() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.ConfigureQueryList)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.ConfigureQueryList)
         End Function
 
         Friend Shared Function RunPublishWizard() As Boolean
@@ -1159,15 +1159,15 @@ Namespace SaveToDB.ExcelApp
         End Function
 
         Friend Shared Function RunChangeConnectionWizard() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.SetupServers)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.SetupServers)
         End Function
 
         Friend Shared Function RunManageFrameworkWizard() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.ConnectLogin)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.ConnectLogin)
         End Function
 
         Friend Shared Function RunMakeFrameworkWorkbook() As Boolean
-            Return Forms.DbConnectionWizard.RunConnectionWizard(CType(Application, Microsoft.Office.Interop.Excel.Application), Galtario.ConnectionWizard.ConnectDialogMode.MakeFramework)
+            Return Forms.DbConnectionWizard.RunConnectionWizard(Application, Galtario.ConnectionWizard.ConnectDialogMode.MakeFramework)
         End Function
 
         ''' <summary>
@@ -1229,7 +1229,7 @@ Namespace SaveToDB.ExcelApp
             Dim wb As Microsoft.Office.Interop.Excel.Workbook = Application.ActiveWorkbook
 
             Using f As New Forms.FormOptions
-                f.Application = CType(Application, Microsoft.Office.Interop.Excel.Application)
+                f.Application = Application
 
                 If Not wb Is Nothing Then
                     f.ActiveDbWorkbook = DbApplication.GetDbWorkbook(wb)
@@ -1258,7 +1258,7 @@ Namespace SaveToDB.ExcelApp
         ''' </summary>
         Friend Shared Function RunFormWorkbookInfo() As Boolean
             formWorkbookInfo = New Forms.FormWorkbookInfo
-            formWorkbookInfo.Application = CType(Application, Microsoft.Office.Interop.Excel.Application)
+            formWorkbookInfo.Application = Application
             formWorkbookInfo.Show()
 
             Return False
