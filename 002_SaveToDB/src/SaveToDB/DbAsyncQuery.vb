@@ -236,10 +236,9 @@ Namespace SaveToDB
             If isOnTop AndAlso Not form.TopMost Then
                 form.TopMost = True
             End If
-            Dim formGrid = DirectCast(form, Galtario.Core.FormGrid)
-            formGrid.StatusString = status
-            formGrid.TransposeMode = transpose
-            formGrid.Data = data
+            form.StatusString = status
+            form.TransposeMode = transpose
+            form.Data = data
             ' A visible window that is reused is updated in place rather than shown again.
             If Not form.Visible Then
                 form.Show()
@@ -251,10 +250,9 @@ Namespace SaveToDB
             If isOnTop AndAlso Not form.TopMost Then
                 form.TopMost = True
             End If
-            Dim formGrid = DirectCast(form, Galtario.Core.FormHtml)
-            formGrid.Text = caption
-            formGrid.SourceCaption = caption
-            formGrid.HtmlText = data
+            form.Text = caption
+            form.SourceCaption = caption
+            form.HtmlText = data
             If Not form.Visible Then
                 form.Show()
             End If
@@ -265,7 +263,7 @@ Namespace SaveToDB
             If isOnTop AndAlso Not form.TopMost Then
                 form.TopMost = True
             End If
-            DirectCast(form, Forms.FormImage).LoadPicture(caption, data)
+            form.LoadPicture(caption, data)
             If Not form.Visible Then
                 form.Show()
             End If
