@@ -148,7 +148,7 @@ Public Class XLFunctions : Implements IXLFunctions
                         Case "C", "P", "CALL", "PUT"
                             Option1CallsPits.Add(TestValue)
                         Case Else
-                            Strings.Add(CStr(TestValue))
+                            Strings.Add(TestValue)
                     End Select
                 Case Else
                     Return ErrValue()
@@ -159,7 +159,7 @@ Public Class XLFunctions : Implements IXLFunctions
         Select Case Dates.Count
             Case 0 'ok
             Case 1
-                ExpDateValue = CDate(Dates(0))
+                ExpDateValue = Dates(0)
             Case Else
                 Return ErrValue()
         End Select
@@ -167,7 +167,7 @@ Public Class XLFunctions : Implements IXLFunctions
         'What if the user put the expdate in the bottom numeric field? Sort it out
         Select Case Numbers.Count
             Case 0 '....
-            Case 1 : StrikeValue = CDbl(Numbers(0))
+            Case 1 : StrikeValue = Numbers(0)
             Case 2
                 ' A Date argument plus two numbers leaves no place for the second number.
                 If ExpDateValue > Date.MinValue Then Return ErrValue()
@@ -175,9 +175,9 @@ Public Class XLFunctions : Implements IXLFunctions
                 ' Excel serial date and the other as the strike. If both qualify, the first is the
                 ' date; if neither does, the result is #VALUE!.
                 If Numbers(0) >= 32874 Then 'not likely that user inputs a bottom number >= 32874
-                    ExpDateValue = Date.FromOADate(CDbl(Numbers(0))) : StrikeValue = CDbl(Numbers(1))
+                    ExpDateValue = Date.FromOADate(Numbers(0)) : StrikeValue = Numbers(1)
                 ElseIf Numbers(1) >= 32874 Then
-                    ExpDateValue = Date.FromOADate(CDbl(Numbers(1))) : StrikeValue = CDbl(Numbers(0))
+                    ExpDateValue = Date.FromOADate(Numbers(1)) : StrikeValue = Numbers(0)
                 Else
                     Return ErrValue()
                 End If
@@ -187,11 +187,11 @@ Public Class XLFunctions : Implements IXLFunctions
 
         Select Case Option1CallsPits.Count
             Case 1
-                OptionTypeValue = DirectCast(Option1CallsPits(0), String)
+                OptionTypeValue = Option1CallsPits(0)
             Case 2
                 ' When two arguments look like call/put words, the first is taken as the symbol,
                 ' so a ticker such as "C" still works.
-                SymbolValue = DirectCast(Option1CallsPits(0), String) : OptionTypeValue = DirectCast(Option1CallsPits(1), String)
+                SymbolValue = Option1CallsPits(0) : OptionTypeValue = Option1CallsPits(1)
             Case Else
                 Return ErrValue()
         End Select
