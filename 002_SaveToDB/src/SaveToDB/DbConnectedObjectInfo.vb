@@ -1184,7 +1184,7 @@ Namespace SaveToDB
                 If Not String.IsNullOrEmpty(value) Then
                     Connection.RootPath = value
                 Else
-                    Connection.RootPath = CType(Nothing, String)
+                    Connection.RootPath = Nothing
                 End If
 
                 ' Pages applies only when the object code has a Pages= term. A numeric "Pages"

@@ -636,7 +636,7 @@ Friend NotInheritable Class DbNamedCells
     ''' </summary>
     Friend Shared Function LoadWorkbook(ByVal wb As Workbook) As DbWorkbook
         Dim dbWorkbook As DbWorkbook = DbApplication.GetDbWorkbook(wb)
-        Dim namedCellsCount As Integer = CType(wb.Names.Count, Integer)
+        Dim namedCellsCount As Integer = wb.Names.Count
         If dbWorkbook.NamedCellsCount = namedCellsCount Then
             Return dbWorkbook
         End If

@@ -285,8 +285,8 @@ Partial Public Class TaskPaneControl
             ' new part so do initial autosize to taskpane size and adjust task pane if possible
             info.Resized = True
             dimensions = part.GetPreferredSize(Me.Size)
-            Dim horScrollbarWidth As Integer = CInt(If(Me.Size.Width = 0, 10, Me.CustomTaskPane.Width - Me.Size.Width))
-            Dim verScrollbarHeight As Integer = CInt(If(Me.Size.Height = 0, 28, Me.CustomTaskPane.Height - Me.Size.Height))
+            Dim horScrollbarWidth As Integer = If(Me.Size.Width = 0, 10, Me.CustomTaskPane.Width - Me.Size.Width)
+            Dim verScrollbarHeight As Integer = If(Me.Size.Height = 0, 28, Me.CustomTaskPane.Height - Me.Size.Height)
 
             Select Case Me.CustomTaskPane.DockPosition
                 Case Microsoft.Office.Core.MsoCTPDockPosition.msoCTPDockPositionLeft, Microsoft.Office.Core.MsoCTPDockPosition.msoCTPDockPositionRight

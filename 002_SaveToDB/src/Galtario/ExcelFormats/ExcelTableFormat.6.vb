@@ -373,7 +373,7 @@ Namespace Galtario.ExcelFormats
             Store.LoadObjectPropertiesDefault(cell, "", ExcelTableFormat.Properties.ColumnProperties, defaultValues)
             ' WrapText is removed from the collected defaults, so it is never compared against a
             ' default value.
-            defaultValues.Remove(CStr(NameOf(cell.WrapText)))
+            defaultValues.Remove(NameOf(cell.WrapText))
             Dim font = CType(CallByName(cell, "Font", CallType.Get), Microsoft.Office.Interop.Excel.Font)
             Store.LoadObjectPropertiesDefault(font, "Font.", ExcelTableFormat.Properties.FontProperties, defaultValues)
             Store.LoadObjectPropertiesDefault(font, "Font.", ExcelTableFormat.Properties.ColorProperties, defaultValues)
