@@ -143,7 +143,7 @@ Namespace SaveToDB
             End If
             ' The workbook comes from the target cell's sheet, not from ActiveWorkbook, so a table
             ' can be inserted into any open workbook.
-            Dim dbwb As DbWorkbook = DbApplication.GetDbWorkbook(CType(CType(masterCell.Worksheet, Excel.Worksheet).Parent, Excel.Workbook))
+            Dim dbwb As DbWorkbook = DbApplication.GetDbWorkbook(CType(masterCell.Worksheet.Parent, Excel.Workbook))
             Dim loi As New DbConnectedObjectInfo(dbwb)
             loi.ObjectType.TypeName = ObjectType
             If loi.ObjectType.IsHttp Then

@@ -72,7 +72,7 @@ Friend NotInheritable Class DbDataTable
             End If
         End If
 
-        Dim address As String = CStr(CType(sd.ListObject.Range.Cells.Item(1, 1), Range).Address())
+        Dim address As String = CType(sd.ListObject.Range.Cells.Item(1, 1), Range).Address()
         Dim newSd As DbListObject = InsertListObject(sd.Worksheet, address, connectionInfo, False, Nothing, message)
         Return newSd IsNot Nothing
     End Function
@@ -693,7 +693,7 @@ Friend NotInheritable Class DbDataTable
 
     Private Shared Function ReloadNonQueryTable(sd As DbListObject, ByRef message As String, forceReloadDetails As Boolean) As Boolean
         ' A non-query table is rebuilt in place by a full insert at its top-left cell.
-        Dim address As String = CStr(CType(sd.ListObject.Range.Cells.Item(1, 1), Range).Address())
+        Dim address As String = CType(sd.ListObject.Range.Cells.Item(1, 1), Range).Address()
 
         If sd.IsValidationListObject Then
             sd = InsertValidationListObject(sd.Worksheet, address, sd, sd.Name, message)

@@ -561,7 +561,7 @@ Friend Shared Sub ResizeListObject(ByVal app As Application, ByVal lo As ListObj
     With DirectCast(lo.Parent, Worksheet)
       ' Deletes lorc - rowCount rows directly below the header. For example, lorc 10 and rowCount
       ' 4 delete 6 rows, so the total row stays attached.
-      rowRange = DirectCast(lo.Application.Range(.Cells(cell.Row + 1, cell.Column), .Cells(cell.Row + 1 + lorc - rowCount - 1, cell.Column + newCellCount - 1)), Range)
+      rowRange = lo.Application.Range(.Cells(cell.Row + 1, cell.Column), .Cells(cell.Row + 1 + lorc - rowCount - 1, cell.Column + newCellCount - 1))
     End With
 
     Dim oldEnableEvents As Boolean = app.EnableEvents
@@ -576,7 +576,7 @@ Friend Shared Sub ResizeListObject(ByVal app As Application, ByVal lo As ListObj
     With DirectCast(lo.Parent, Worksheet)
       ' Inserts rowCount - lorc rows just past the current table range, formatted from the row
       ' above. For example, a header at row 1 with locr 5 and rowCount 8 inserts rows 6 to 8.
-      rowRange = DirectCast(lo.Application.Range(.Cells(cell.Row + locr, cell.Column), .Cells(cell.Row + locr + rowCount - lorc - 1, cell.Column + newCellCount - 1)), Range)
+      rowRange = lo.Application.Range(.Cells(cell.Row + locr, cell.Column), .Cells(cell.Row + locr + rowCount - lorc - 1, cell.Column + newCellCount - 1))
     End With
 
     Dim oldEnableEvents As Boolean = app.EnableEvents
@@ -789,7 +789,7 @@ Friend Shared Function CommentFormulas(ByVal lo As ListObject) As Range
   End If
   Try
     ' Any failure to get dependents returns Nothing, so callers must accept Nothing.
-    allRanges = DirectCast(dataRange.DirectDependents, Range)
+    allRanges = dataRange.DirectDependents
   Catch e As Reflection.TargetInvocationException
     Return Nothing
   Catch e As COMException

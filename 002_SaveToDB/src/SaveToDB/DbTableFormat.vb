@@ -567,7 +567,7 @@ Friend NotInheritable Class DbTableFormat
             End If
         Next
 
-        For Each fmtRange In DirectCast(r.Columns, Excel.Range)
+        For Each fmtRange In r.Columns
             fmtRange.EntireColumn.AutoFit()
             ' AutoFit can make wide text columns very wide, so the width is capped.
             If CDbl(fmtRange.ColumnWidth) > 70.71 Then

@@ -297,7 +297,7 @@ Friend NotInheritable Class DvApp
         Dim app As Excel.Application = DvExcelEvents.DvRibbonUpdate.Application
         If ctrl.Tag.StartsWith(ViewTagPrefix, StringComparison.Ordinal) Then
             cancelDefault = True
-            LoadView(New DvListObject(CType(app.ActiveCell, Excel.Range)), ctrl.Tag.Substring(ViewTagPrefix.Length))
+            LoadView(New DvListObject(app.ActiveCell), ctrl.Tag.Substring(ViewTagPrefix.Length))
             Return True
         ElseIf ctrl.Tag.StartsWith(UrlTagPrefix, StringComparison.Ordinal) Then
             cancelDefault = True

@@ -214,7 +214,7 @@ Partial Friend NotInheritable Class ExcelTableFormat
             End If
             ' The original cell's address is used on the temp sheet, so relative references are
             ' read from the same position.
-            src = CType(tempSheet.Range(cell.Address()), Microsoft.Office.Interop.Excel.Range)
+            src = tempSheet.Range(cell.Address())
             ' Local notations are tried before standard ones. Whichever is accepted, reading
             ' .Formula returns standard A1 notation.
             For i As Integer = 0 To 4
