@@ -198,75 +198,61 @@ Namespace Galtario.ExcelRibbon
 
             ' The getter callbacks have no error handling, so their exceptions go straight to the
             ' host.
-            Dim result As String = Me.GetControl(control).Content()
-            Return result
+            Return Me.GetControl(control).Content()
         End Function
 
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetSelectedItemIndex(ByVal control As Microsoft.Office.Core.IRibbonControl) As Integer
-            Dim result As Integer = Me.GetControl(control).SelectedItemIndex
-            Return result
+            Return Me.GetControl(control).SelectedItemIndex
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetItemCount(ByVal control As Microsoft.Office.Core.IRibbonControl) As Integer
-            Dim result As Integer = Me.GetControl(control).Items.Count
-            Return result
+            Return Me.GetControl(control).Items.Count
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetItemLabel(ByVal control As Microsoft.Office.Core.IRibbonControl, ByVal index As Integer) As String
             ' The index comes from Office and is passed unchecked. It must lie within Items, or
             ' Item throws.
-            Dim result As String = Me.GetControl(control).Items.Item(index).Label
-            Return result
+            Return Me.GetControl(control).Items.Item(index).Label
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetItemScreenTip(ByVal control As Microsoft.Office.Core.IRibbonControl, ByVal index As Integer) As String
-            Dim result As String = Me.GetControl(control).Items.Item(index).ScreenTip
-            Return result
+            Return Me.GetControl(control).Items.Item(index).ScreenTip
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetItemSuperTip(ByVal control As Microsoft.Office.Core.IRibbonControl, ByVal index As Integer) As String
-            Dim result As String = Me.GetControl(control).Items.Item(index).SuperTip
-            Return result
+            Return Me.GetControl(control).Items.Item(index).SuperTip
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetText(ByVal control As Microsoft.Office.Core.IRibbonControl) As String
-            Dim result As String = Me.GetControl(control).Text
-            Return result
+            Return Me.GetControl(control).Text
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetVisible(ByVal control As Microsoft.Office.Core.IRibbonControl) As Boolean
-            Dim result As Boolean = Me.GetControl(control).Visible
-            Return result
+            Return Me.GetControl(control).Visible
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetEnabled(ByVal control As Microsoft.Office.Core.IRibbonControl) As Boolean
-            Dim result As Boolean = Me.GetControl(control).Enabled
-            Return result
+            Return Me.GetControl(control).Enabled
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetPressed(ByVal control As Microsoft.Office.Core.IRibbonControl) As Boolean
-            Dim result As Boolean = Me.GetControl(control).Pressed
-            Return result
+            Return Me.GetControl(control).Pressed
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetLabel(ByVal control As Microsoft.Office.Core.IRibbonControl) As String
-            Dim result As String = Me.GetControl(control).Label
-            Return result
+            Return Me.GetControl(control).Label
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetScreenTip(ByVal control As Microsoft.Office.Core.IRibbonControl) As String
-            Dim result As String = Me.GetControl(control).ScreenTip
-            Return result
+            Return Me.GetControl(control).ScreenTip
         End Function
         <System.Diagnostics.DebuggerStepThrough()> _
         Public Function GetSuperTip(ByVal control As Microsoft.Office.Core.IRibbonControl) As String
-            Dim result As String = Me.GetControl(control).SuperTip
-            Return result
+            Return Me.GetControl(control).SuperTip
         End Function
         Public Function GetImage(ByVal control As Microsoft.Office.Core.IRibbonControl) As Object
-            Dim result As Object = Me.GetControl(control).Image
-            Return result
+            Return Me.GetControl(control).Image
         End Function
     End Class
 End Namespace
