@@ -244,8 +244,7 @@ Namespace SaveToDB
                 ' Context values from named cells on the table's sheet are substituted into the
                 ' save SQL.
                 Dim contextValues As IDictionary(Of String, Object) = DbNamedCells.GetContextValues(dbListObj.Worksheet)
-                Dim query As String = dbListObj.GetSaveChangesSQL(contextValues, byMerge)
-                Return query
+                Return dbListObj.GetSaveChangesSQL(contextValues, byMerge)
             Catch ex As COMException
                 Return LastEmptyResult(ex.Message & vbCrLf & vbCrLf & ex.StackTrace)
             End Try

@@ -604,8 +604,7 @@ Friend NotInheritable Class dbValidation
         If rValidation Is Nothing Then
             Return Nothing
         End If
-        Dim lValidation As Excel.ListObject = rValidation.ListObject
-        Return lValidation
+        Return rValidation.ListObject
     End Function
 
     Private Shared Function GetValidationAndSelectionListHandlers(sd As DbListObject) As IList(Of DbHandlerInfo)

@@ -665,8 +665,7 @@ Namespace TableViews
             End If
 
             ' Brackets and double quotes are removed, so "[dbo].[Orders]" gives "dbo.Orders".
-            Dim cleanname = cmdText.Replace("[", "").Replace("]", "").Replace(ControlChars.Quote, "")
-            Return cleanname
+            Return cmdText.Replace("[", "").Replace("]", "").Replace(ControlChars.Quote, "")
         End Function
 
 
