@@ -143,7 +143,7 @@ Namespace SaveToDB
             End If
             ' The workbook comes from the target cell's sheet, not from ActiveWorkbook, so a table
             ' can be inserted into any open workbook.
-            Dim dbwb As DbWorkbook = DbApplication.GetDbWorkbook(CType(CType(masterCell.Worksheet, Excel.Worksheet).Parent, Excel.Workbook))
+            Dim dbwb As DbWorkbook = DbApplication.GetDbWorkbook(CType(masterCell.Worksheet.Parent, Excel.Workbook))
             Dim loi As New DbConnectedObjectInfo(dbwb)
             loi.ObjectType.TypeName = ObjectType
             If loi.ObjectType.IsHttp Then
@@ -244,8 +244,7 @@ Namespace SaveToDB
                 ' Context values from named cells on the table's sheet are substituted into the
                 ' save SQL.
                 Dim contextValues As IDictionary(Of String, Object) = DbNamedCells.GetContextValues(dbListObj.Worksheet)
-                Dim query As String = dbListObj.GetSaveChangesSQL(contextValues, byMerge)
-                Return query
+                Return dbListObj.GetSaveChangesSQL(contextValues, byMerge)
             Catch ex As COMException
                 Return LastEmptyResult(ex.Message & vbCrLf & vbCrLf & ex.StackTrace)
             End Try
