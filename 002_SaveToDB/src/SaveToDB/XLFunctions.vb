@@ -120,7 +120,7 @@ Public Class XLFunctions : Implements IXLFunctions
         Dim Strings As New List(Of String) 'will contain string args if they can't be used for anything else, and will be parsed later
         Dim Numbers As New List(Of Double)
         Dim Dates As New List(Of Date)
-        Dim Option1CallsPits As New List(Of String) 'from here we will look for "C", "P", etc.
+        Dim CallsPuts As New List(Of String) 'from here we will look for "C", "P", etc.
 
 
         For I As Integer = 0 To PseudoList.Count - 1
@@ -146,7 +146,7 @@ Public Class XLFunctions : Implements IXLFunctions
 
                     Select Case TestValue.ToUpperInvariant
                         Case "C", "P", "CALL", "PUT"
-                            Option1CallsPits.Add(TestValue)
+                            CallsPuts.Add(TestValue)
                         Case Else
                             Strings.Add(TestValue)
                     End Select
@@ -185,13 +185,13 @@ Public Class XLFunctions : Implements IXLFunctions
                 Return ErrValue()
         End Select
 
-        Select Case Option1CallsPits.Count
+        Select Case CallsPuts.Count
             Case 1
-                OptionTypeValue = Option1CallsPits(0)
+                OptionTypeValue = CallsPuts(0)
             Case 2
                 ' When two arguments look like call/put words, the first is taken as the symbol,
                 ' so a ticker such as "C" still works.
-                SymbolValue = Option1CallsPits(0) : OptionTypeValue = Option1CallsPits(1)
+                SymbolValue = CallsPuts(0) : OptionTypeValue = CallsPuts(1)
             Case Else
                 Return ErrValue()
         End Select
