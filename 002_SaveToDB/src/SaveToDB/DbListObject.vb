@@ -776,8 +776,8 @@ Partial Friend Class DbListObject
 
                     Dim cell As Range = Nothing
                     Try
-                        ' A sheet-level name is tried first, then the name through the
-                        ' application.
+                        ' A sheet-level name is tried first, then the workbook's name of
+                        ' this table's workbook, active or not.
                         cell = ws.Range(cellName)
                     Catch ex As Runtime.InteropServices.COMException
                         Try
