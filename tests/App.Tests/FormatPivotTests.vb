@@ -206,6 +206,33 @@ Public Class FormatPivotTests
         Assert.Equal({"Row Labels", "Sum of qty", "apple", "1", "Grand Total", "1"}, Texts(ws.Range("B3:C5")))
     End Sub
 
+    ''' <summary>As above, with new items included in the filter: only pear is saved as hidden, so apple stays shown.</summary>
+    <Fact>
+    Public Sub TableFormatsOfAPivotIncludingNewItemsHideOnlyTheHiddenItems()
+        Dim ws = NewSheet()
+        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)))
+        info.Connection.ExcelConnectionString = ConnectionText
+        info.QueryObject = "public.fp_items"
+        info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
+        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
+        Dim message As String = Nothing
+        Dim pt = DbDataTable.InsertListObject(ws, "B3", info, False, Nothing, message)?.PivotTable
+        Assert.True(pt IsNot Nothing, message)
+        Dim name = CType(pt.PivotFields("name"), PivotField)
+        name.Orientation = XlPivotFieldOrientation.xlRowField
+        pt.AddDataField(pt.PivotFields("qty"))
+        name.IncludeNewItemsInFilter = True
+        CType(name.PivotItems("pear"), PivotItem).Visible = False
+        Dim formats As New List(Of Forms.DbTableFormatInfo)
+        Forms.DbTableFormatInfo.Load(CType(ws.Parent, Workbook), formats)
+        Dim format = formats.Single(Function(f) f.sd IsNot Nothing AndAlso f.sd.PivotTable Is pt)
+
+        format.SaveInWorkbook()
+        format.LoadFromWorkbook()
+
+        Assert.Equal({"Row Labels", "Sum of qty", "apple", "1", "Grand Total", "1"}, Texts(ws.Range("B3:C5")))
+    End Sub
+
     ''' <summary>
     ''' Shuts the add-in down and starts ExcelHost on the workbooks open, as Excel starts with the
     ''' add-in; does the commands and quits. Returns what the host printed.
@@ -363,33 +390,6 @@ Public Class FormatPivotTests
         AddIn.Ribbon.ButtonDbSave.DoClick()
         Assert.Equal(7, CInt(Query("SELECT qty FROM fp_items WHERE name = 'pear'")))
         Assert.Equal("Yes", log.Range("E3").Value)
-    End Sub
-
-    ''' <summary>As above, with new items included in the filter: only pear is saved as hidden, so apple stays shown.</summary>
-    <Fact>
-    Public Sub TableFormatsOfAPivotIncludingNewItemsHideOnlyTheHiddenItems()
-        Dim ws = NewSheet()
-        Dim info As New DbConnectedObjectInfo(DbApplication.GetDbWorkbook(CType(ws.Parent, Workbook)))
-        info.Connection.ExcelConnectionString = ConnectionText
-        info.QueryObject = "public.fp_items"
-        info.TableType = DbConnectedObjectInfo.ExcelTableType.PivotTable
-        Assert.True(DbLoader.LoadObjectInformation(info), DbLoader.LastMessage)
-        Dim message As String = Nothing
-        Dim pt = DbDataTable.InsertListObject(ws, "B3", info, False, Nothing, message)?.PivotTable
-        Assert.True(pt IsNot Nothing, message)
-        Dim name = CType(pt.PivotFields("name"), PivotField)
-        name.Orientation = XlPivotFieldOrientation.xlRowField
-        pt.AddDataField(pt.PivotFields("qty"))
-        name.IncludeNewItemsInFilter = True
-        CType(name.PivotItems("pear"), PivotItem).Visible = False
-        Dim formats As New List(Of Forms.DbTableFormatInfo)
-        Forms.DbTableFormatInfo.Load(CType(ws.Parent, Workbook), formats)
-        Dim format = formats.Single(Function(f) f.sd IsNot Nothing AndAlso f.sd.PivotTable Is pt)
-
-        format.SaveInWorkbook()
-        format.LoadFromWorkbook()
-
-        Assert.Equal({"Row Labels", "Sum of qty", "apple", "1", "Grand Total", "1"}, Texts(ws.Range("B3:C5")))
     End Sub
 
     ''' <summary>A filter on a value list that includes the blank survives a reload: apple and the blank name stay shown, pear is hidden.</summary>
